@@ -1,0 +1,152 @@
+Partial Class frmLandUseFields
+    Inherits ESRI.APWR.ApFramework.ApForm
+
+        'Form overrides dispose to clean up the component list.
+        <System.Diagnostics.DebuggerNonUserCode()> _
+        Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+            If disposing Then
+                If Not (components Is Nothing) Then
+                    components.Dispose()
+                End If
+            End If
+            MyBase.Dispose(disposing)
+        End Sub
+
+        'Required by the Windows Form Designer
+        Private components As System.ComponentModel.IContainer
+
+        Friend WithEvents Label4 As System.Windows.Forms.Label
+    Friend WithEvents lblApInput2 As System.Windows.Forms.Label
+    Friend WithEvents txtApOutput1 As System.Windows.Forms.TextBox
+    Friend WithEvents lblApInput1 As System.Windows.Forms.Label
+    Friend WithEvents cboApInput1 As System.Windows.Forms.ComboBox
+    Friend WithEvents cboFields As System.Windows.Forms.ComboBox
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.Label4 = New System.Windows.Forms.Label
+        Me.lblApInput2 = New System.Windows.Forms.Label
+        Me.txtApOutput1 = New System.Windows.Forms.TextBox
+        Me.cboFields = New System.Windows.Forms.ComboBox
+        Me.lblApInput1 = New System.Windows.Forms.Label
+        Me.cboApInput1 = New System.Windows.Forms.ComboBox
+        Me.GroupBox1 = New System.Windows.Forms.GroupBox
+        Me.cmdCancel = New System.Windows.Forms.Button
+        Me.cmdHelp = New System.Windows.Forms.Button
+        Me.cmdOK = New System.Windows.Forms.Button
+        Me.GroupBox1.SuspendLayout()
+        Me.SuspendLayout()
+        '
+        'Label4
+        '
+        Me.Label4.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.Label4.Location = New System.Drawing.Point(14, 78)
+        Me.Label4.Name = "Label4"
+        Me.Label4.Size = New System.Drawing.Size(159, 19)
+        Me.Label4.TabIndex = 23
+        Me.Label4.Text = "Summary Manning Table"
+        '
+        'lblApInput2
+        '
+        Me.lblApInput2.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.lblApInput2.Location = New System.Drawing.Point(14, 46)
+        Me.lblApInput2.Name = "lblApInput2"
+        Me.lblApInput2.Size = New System.Drawing.Size(140, 19)
+        Me.lblApInput2.TabIndex = 22
+        Me.lblApInput2.Text = "Select Landuse Field"
+        '
+        'txtApOutput1
+        '
+        Me.txtApOutput1.Location = New System.Drawing.Point(178, 74)
+        Me.txtApOutput1.Name = "txtApOutput1"
+        Me.txtApOutput1.Size = New System.Drawing.Size(192, 22)
+        Me.txtApOutput1.TabIndex = 21
+        Me.txtApOutput1.Text = "txtApOutput1"
+        '
+        'cboFields
+        '
+        Me.cboFields.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+        Me.cboFields.Location = New System.Drawing.Point(178, 42)
+        Me.cboFields.Name = "cboFields"
+        Me.cboFields.Size = New System.Drawing.Size(192, 24)
+        Me.cboFields.TabIndex = 20
+        '
+        'lblApInput1
+        '
+        Me.lblApInput1.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.lblApInput1.Location = New System.Drawing.Point(14, 14)
+        Me.lblApInput1.Name = "lblApInput1"
+        Me.lblApInput1.Size = New System.Drawing.Size(149, 18)
+        Me.lblApInput1.TabIndex = 19
+        Me.lblApInput1.Text = "Land Use"
+        '
+        'cboApInput1
+        '
+        Me.cboApInput1.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+        Me.cboApInput1.Location = New System.Drawing.Point(178, 9)
+        Me.cboApInput1.Name = "cboApInput1"
+        Me.cboApInput1.Size = New System.Drawing.Size(192, 24)
+        Me.cboApInput1.TabIndex = 18
+        '
+        'GroupBox1
+        '
+        Me.GroupBox1.Controls.Add(Me.cmdCancel)
+        Me.GroupBox1.Controls.Add(Me.cmdHelp)
+        Me.GroupBox1.Controls.Add(Me.cmdOK)
+        Me.GroupBox1.Location = New System.Drawing.Point(31, 106)
+        Me.GroupBox1.Name = "GroupBox1"
+        Me.GroupBox1.Size = New System.Drawing.Size(322, 56)
+        Me.GroupBox1.TabIndex = 28
+        Me.GroupBox1.TabStop = False
+        '
+        'cmdCancel
+        '
+        Me.cmdCancel.Location = New System.Drawing.Point(216, 14)
+        Me.cmdCancel.Name = "cmdCancel"
+        Me.cmdCancel.Size = New System.Drawing.Size(96, 32)
+        Me.cmdCancel.TabIndex = 20
+        Me.cmdCancel.Text = "Cancel"
+        '
+        'cmdHelp
+        '
+        Me.cmdHelp.Location = New System.Drawing.Point(113, 14)
+        Me.cmdHelp.Name = "cmdHelp"
+        Me.cmdHelp.Size = New System.Drawing.Size(96, 32)
+        Me.cmdHelp.TabIndex = 19
+        Me.cmdHelp.Text = "Help"
+        '
+        'cmdOK
+        '
+        Me.cmdOK.Location = New System.Drawing.Point(10, 14)
+        Me.cmdOK.Name = "cmdOK"
+        Me.cmdOK.Size = New System.Drawing.Size(96, 32)
+        Me.cmdOK.TabIndex = 18
+        Me.cmdOK.Text = "OK"
+        '
+        'frmLandUseFields
+        '
+        Me.AutoScaleBaseSize = New System.Drawing.Size(6, 15)
+        Me.ClientSize = New System.Drawing.Size(384, 175)
+        Me.Controls.Add(Me.GroupBox1)
+        Me.Controls.Add(Me.Label4)
+        Me.Controls.Add(Me.lblApInput2)
+        Me.Controls.Add(Me.txtApOutput1)
+        Me.Controls.Add(Me.cboFields)
+        Me.Controls.Add(Me.lblApInput1)
+        Me.Controls.Add(Me.cboApInput1)
+        Me.Name = "frmLandUseFields"
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
+        Me.Text = "frmLandUseFields"
+        Me.GroupBox1.ResumeLayout(False)
+        Me.ResumeLayout(False)
+        Me.PerformLayout()
+
+    End Sub
+    Friend WithEvents cmdOK As System.Windows.Forms.Button
+    Friend WithEvents cmdHelp As System.Windows.Forms.Button
+    Friend WithEvents cmdCancel As System.Windows.Forms.Button
+    Friend WithEvents GroupBox1 As System.Windows.Forms.GroupBox
+End Class

@@ -1,0 +1,480 @@
+Imports System.Windows.Forms
+Imports System.IO
+Imports System.Xml
+Imports System.Data
+
+Imports ESRI.APWR.ApFramework
+Imports ESRI.APWR.GISXDE
+Imports ESRI.APWR.GISXDE.Config
+Imports ESRI.APWR.GISXDE.Utils
+
+Imports ESRI.ArcGIS.ArcMapUI
+Imports ESRI.ArcGIS.Framework
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Geodatabase
+
+Public Class frmXMLExport
+    Public m_sHelpFileName As String
+    Public m_sHelpTopic As String
+
+    Private Enum DataFormatType
+        Georas
+        GxDE
+        unknown
+    End Enum
+    Private m_DataFormat As DataFormatType = DataFormatType.unknown
+
+    Private pMxDoc As IMxDocument
+    Private m_Map As IMap
+    Private m_pApp As IApplication
+
+    Private GeoRasNetConfig As GeoRasNetConfig
+    Private m_OK As Boolean
+
+    Public Sub New()
+        MyBase.New()
+
+        'This call is required by the Windows Form Designer.
+        InitializeComponent()
+
+        'Add any initialization after the InitializeComponent() call
+        GeoRasNetConfig.initConfig("TelnoVik.xml", False, "Ap", 0, "")
+        AddHandler Load, AddressOf frmXMLExport_Load
+    End Sub
+
+    Private Function ExportRasData_Classic() As Boolean
+
+    End Function
+
+    ''' <summary>
+    ''' The next generation of RAS SDF export 
+    ''' </summary>
+    ''' <param name="sdllPath">Assembly path to read NewRasControl.xml control file and Xsl 
+    ''' transformation template</param>
+    ''' <param name="sOutputDir">Output directory for exported RAS SDF XML file</param>
+    ''' <param name="sExportXml">Output file name for RAS SDF XML file.</param>
+    ''' <returns>Return true if successfully exported RAS XML file, otherwise, return False</returns>
+    ''' <remarks></remarks>
+    Private Function ExportGDB2ESRIXML(ByVal sdllPath As String, ByVal sOutputDir As String _
+                , ByVal sExportXml As String) As Boolean
+        Dim sError As String = Nothing
+
+        Try
+            Dim _XDECaption As String = "Export RAS Data"
+            Dim _ConfigNodeName As String = ApConfig.ConfigNodeName("")
+
+            Dim _ControlFilePath As String = _
+                System.IO.Path.Combine(sdllPath, "NewRasControl.xml")
+
+            'Check require control file
+            If Not File.Exists(_ControlFilePath) Then
+                MsgBox(_ControlFilePath & " does not exist!", vbOKOnly, _XDECaption)
+                Return False
+            End If
+
+            '(1) create GDB exporter
+            Dim _gdxde As New GXDE
+            Dim _exporter As Exporter.GDEExporter = _gdxde.newGDEExporter
+            ' Attached before the control file is loaded, so anything the exporter reports from
+            ' here on reaches the grid through Messages_Changed.
+            AddHandler _exporter.Messages.Changed, AddressOf Messages_Changed
+            AddMessage("Export control file: " & _ControlFilePath)
+
+            'Create a duplicate control file with the ConfigNode name substituted
+            Dim _UpdatedControlFile As String = _
+                System.IO.Path.Combine(System.IO.Path.GetTempPath(), _
+                    System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName) _
+                    & ".xml")
+            ' GetTempFileName creates an empty .tmp file in the temp folder. Only its base name is
+            ' reused here, with an .xml extension, so each run writes a distinct control file.
+            AddMessage("Updated control file: " & _UpdatedControlFile)
+
+            If Not GeoRasNetConfig.UpdateExportControlConfig(_ControlFilePath, _
+                                            _UpdatedControlFile, _ConfigNodeName, _
+                                            sError, GxDEMsgsDGV) Then
+                AddMessage("Failed to update control file at " & _UpdatedControlFile)
+                MsgBox("Failed to update control file!" & vbLf & _ControlFilePath, _
+                        vbOKOnly, _XDECaption)
+                Return False
+            End If
+            AddMessage("Updated control file created: " & _UpdatedControlFile)
+
+            '(2) set GDB exporter control file
+            _exporter.LoadConfigurationPath(_UpdatedControlFile)
+            AddMessage("Updated control file loaded to exporter: " & _UpdatedControlFile)
+
+            '(3) invoke GDB to XML export
+            Dim _IntermediateXmlFile As String = _
+                IO.Path.Combine(sOutputDir, _
+                sExportXml.Substring(0, sExportXml.Length - 4) & "1.xml")
+            ' The intermediate name drops the last four characters of sExportXml and appends
+            ' "1.xml", so "river.xml" becomes "river1.xml" in sOutputDir. A name shorter than four
+            ' characters makes Substring throw, which the Catch below reports.
+            If System.IO.File.Exists(_IntermediateXmlFile) Then
+                System.IO.File.Delete(_IntermediateXmlFile)
+            End If
+
+            AddMessage("Intermediate XML file name is: " & _IntermediateXmlFile)
+
+            '(3.3) export GDB to ESRI XML
+            Dim _bExportSucceed As Boolean
+            Dim _exportStream As System.IO.FileStream = Nothing
+            _exportStream = New FileStream(_IntermediateXmlFile, FileMode.Create _
+                                           , FileAccess.ReadWrite, FileShare.None)
+
+            AddMessage("Creating export workspace")
+            GxDEWSExportUtil.PrepareGxdeWorkspaces(_exporter.GDEWSExports)
+            AddMessage("Export workspace created")
+
+            _bExportSucceed = _exporter.Export(_exportStream)
+            ' Closed before Transform reads this same file as input. The stream was opened with
+            ' FileShare.None, so no other open of the file succeeds while it is held.
+            _exportStream.Close()
+
+            If Not _bExportSucceed Then
+                With _exporter.Messages
+                    Dim Msg As Message.GDEMsg
+                    Dim i As Integer
+                    ' Only message types 0, 1 and 2 get a box, one box per message. Other types
+                    ' are not shown here.
+                    For i = 0 To .Count - 1
+                        Msg = .Item(i)
+                        If Msg.Type = 0 Then
+                            MsgBox(Msg.Message, vbOKOnly, _XDECaption)
+                        ElseIf Msg.Type = 1 Then
+                            MsgBox(Msg.Message, vbOKOnly, _XDECaption)
+                        ElseIf Msg.Type = 2 Then
+                            MsgBox(Msg.Message, vbOKOnly, _XDECaption)
+                        End If
+                    Next
+                End With
+                Return False
+            End If
+
+            '(3.4) Invoke Xsl translation from ESRI XML to Old Ras XML
+            'Invoke Xsl conversion to field renaming transformation
+            Dim _XslFile1 As String = "NewDump2OldDump.xsl"
+            _XslFile1 = System.IO.Path.Combine(sdllPath, _XslFile1)
+
+            If Not System.IO.File.Exists(_XslFile1) Then
+                MsgBox("Failed to find transform file at:" & vbLf & _
+                        _XslFile1, vbOKOnly, "TelnoVik")
+                AddMessage("Failed to find transform file at: " & _XslFile1)
+                Return False
+            End If
+
+            'Output file
+            Dim _IntermediateRasOutputXml As String = Path.Combine(sOutputDir, sExportXml)
+            ' Removing any old output first means the existence check after Transform only passes
+            ' if this run wrote the file.
+            If System.IO.File.Exists(_IntermediateRasOutputXml) Then
+                System.IO.File.Delete(_IntermediateRasOutputXml)
+            End If
+
+            _exporter.Transform(_XslFile1, _IntermediateXmlFile, _IntermediateRasOutputXml)
+            AddMessage("Intermediate XML created : " & _IntermediateRasOutputXml)
+
+            If Not System.IO.File.Exists(_IntermediateRasOutputXml) Then
+                MsgBox("Failed to create intermediate RAS XML file!", vbOKOnly, "TelnoVik")
+                Return False
+            End If
+
+            Return True
+        Catch ex As Exception
+            MsgBox("Failed to create intermediate ESRI XML file!" + ex.Message, vbOKOnly, "TelnoVik")
+            AddMessage("Failed to create intermediate ESRI XML file! " + ex.Message)
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Classifies by content. A RAS2GIS root element means Georas, a WorkspaceDefinition element at
+    ''' any depth means GxDE, and anything else is unknown. The root is tested first, so a RAS2GIS
+    ''' document that also contains WorkspaceDefinition is Georas. A file that cannot be read or
+    ''' parsed shows the exception and also returns unknown.
+    ''' </summary>
+    Private Function IsXmlBogus(ByVal XmlUri As String) As DataFormatType
+        Try
+            Dim xmlDoc As New Xml.XPath.XPathDocument(System.Xml.XmlReader.Create(XmlUri))
+            Dim xmlNavigator As Xml.XPath.XPathNavigator
+            Dim xmlNodeIterator As Xml.XPath.XPathNodeIterator
+            Dim xmlExpression As Xml.XPath.XPathExpression
+            xmlNavigator = xmlDoc.CreateNavigator()
+            xmlExpression = xmlNavigator.Compile("/RAS2GIS")
+            xmlNodeIterator = xmlNavigator.Select(xmlExpression)
+            If xmlNodeIterator.MoveNext Then
+                Return DataFormatType.Georas
+            Else
+                xmlExpression = xmlNavigator.Compile("//WorkspaceDefinition")
+                xmlNodeIterator = xmlNavigator.Select(xmlExpression)
+                If xmlNodeIterator.MoveNext Then
+                    Return DataFormatType.GxDE
+                Else
+                    Return DataFormatType.unknown
+                End If
+            End If
+        Catch ex As Exception
+            System.Windows.Forms.MessageBox.Show(ex.ToString, "Wrong RAS Configuration XML!")
+            Return DataFormatType.unknown
+        End Try
+    End Function
+
+    Private Sub Messages_Changed(ByVal sender As Object, ByVal e As Message.GDEMsgChangeEventArgs)
+
+        Dim _Msg As Message.GDEMsg = e.ChangedItem
+
+        'Add this message to msg table
+        AddMessage(_Msg)
+        ' Export runs on the UI thread, so pumping messages here is what lets the grid and status
+        ' box repaint while it works. Input is processed too; cmdOK_Click disables OK before
+        ' exporting, so a click handled here cannot start a second export.
+        Application.DoEvents()
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>
+    ''' The Type column shows Msg.Type as text, while the string overload below labels its rows
+    ''' "Informative" instead. Both overloads also copy the message into statusTxt.
+    ''' </summary>
+    Private Sub AddMessage(ByVal Msg As Message.GDEMsg)
+        Dim Row As New DataGridViewRow
+        Dim Cell As New DataGridViewTextBoxCell
+        Cell.Value = Now.ToShortTimeString()
+        Row.Cells.Add(Cell)
+        Cell = New DataGridViewTextBoxCell
+        Cell.Value = Msg.Type.ToString
+        Row.Cells.Add(Cell)
+        Cell = New DataGridViewTextBoxCell
+        Cell.Value = Msg.Message
+        Row.Cells.Add(Cell)
+        GxDEMsgsDGV.Rows.Add(Row)
+        Dim index As Integer
+        ' Scrolls so the new row is shown with up to five earlier rows above it. Row 12 sets the
+        ' first displayed row to 7, while rows 0 to 5 become the first displayed row themselves.
+        If Row.Index > 5 Then
+            index = Row.Index - 5
+        Else
+            index = Row.Index
+        End If
+        GxDEMsgsDGV.FirstDisplayedScrollingRowIndex = index
+        GxDEMsgsDGV.Update()
+
+        statusTxt.Text = Msg.Message
+        statusTxt.Update()
+    End Sub
+
+    Private Sub AddMessage(ByVal Msg As String)
+        Dim Row As New DataGridViewRow
+        Dim Cell As New DataGridViewTextBoxCell
+        Cell.Value = Now.ToShortTimeString()
+        Row.Cells.Add(Cell)
+        Cell = New DataGridViewTextBoxCell
+        Cell.Value = "Informative"
+        Row.Cells.Add(Cell)
+        Cell = New DataGridViewTextBoxCell
+        Cell.Value = Msg
+        Row.Cells.Add(Cell)
+        GxDEMsgsDGV.Rows.Add(Row)
+        Dim index As Integer
+        If Row.Index > 5 Then
+            index = Row.Index - 5
+        Else
+            index = Row.Index
+        End If
+        GxDEMsgsDGV.FirstDisplayedScrollingRowIndex = index
+        GxDEMsgsDGV.Update()
+
+        statusTxt.Text = Msg
+        statusTxt.Update()
+    End Sub
+
+    ''' <summary>
+    ''' Returns the first ApLayer under the focused map view whose TagName attribute matches
+    ''' sTagName, ignoring case. It returns Nothing when there is no document, no match, or any
+    ''' error. An ApLayer without a TagName attribute raises such an error, so the search ends there
+    ''' with Nothing instead of moving on to later layers.
+    ''' </summary>
+    Public Function GetXMLNodeByTagName(ByVal oXMLDom As XmlDocument, ByVal sTagName As String) As XmlNode
+        On Error GoTo L0
+        GetXMLNodeByTagName = Nothing
+        Dim oNodeList As XmlNodeList
+        Dim oNode As XmlNode
+
+        Dim sTagNameLocal As String
+        Dim sXPath As String
+        Dim sFocusedMapViewName As String
+
+        Dim sMapViewsXPath As String
+
+        If pMxDoc Is Nothing Then
+            Return Nothing
+        End If
+
+        sFocusedMapViewName = ApConfigWork.pApProgMgr.GetElementName(pMxDoc.FocusMap)
+
+        sMapViewsXPath = "//FrameworkConfig/" & ApConfig.ConfigNodeName("") & "/MapViews/" & sFocusedMapViewName & "/ApLayers/ApLayer"
+
+        If Trim(sMapViewsXPath) <> "" Then
+            sXPath = sMapViewsXPath
+            sXPath = IIf(MiscUtil.Right(sXPath, 1) = "/", _
+                                    MiscUtil.Left(sXPath, Len(sXPath) - 1), _
+                                    sXPath)
+        Else
+            Exit Function
+        End If
+
+
+        oNodeList = oXMLDom.SelectNodes(sXPath)
+
+        If Not oNodeList Is Nothing Then
+            For Each oNode In oNodeList
+                'Get the Tag Name value
+                sTagNameLocal = UCase(oNode.Attributes.GetNamedItem("TagName").InnerText)
+                If UCase(sTagNameLocal) = UCase(sTagName) Then
+                    GetXMLNodeByTagName = oNode
+                    Exit For
+                End If
+            Next
+        End If
+        Exit Function
+L0:
+        Return Nothing
+    End Function
+    Private Function CreateDOM() As XmlDocument
+        Dim oXMLDom As New XmlDocument
+        Return oXMLDom
+    End Function
+    Private Function CreateDOMNet() As XmlDocument
+        Dim oXMLDom As New XmlDocument
+        Return oXMLDom
+    End Function
+    Public Property FormApplication() As IApplication
+        Get
+            Return Me.m_pApp
+        End Get
+        Set(ByVal app As IApplication)
+            Me.m_pApp = app
+        End Set
+    End Property
+
+    Public Property FormDocument() As IMxDocument
+        Get
+            FormDocument = pMxDoc
+        End Get
+        Set(ByVal Value As IMxDocument)
+            pMxDoc = Value
+        End Set
+    End Property
+
+    Public Property FormMap() As IMap
+        Get
+            FormMap = m_Map
+        End Get
+        Set(ByVal Value As IMap)
+            m_Map = Value
+        End Set
+    End Property
+    Public Property FormHelpFile() As String
+        Get
+            FormHelpFile = m_sHelpFileName
+
+        End Get
+        Set(ByVal Value As String)
+            m_sHelpFileName = Value
+        End Set
+    End Property
+
+    Public Property FormHelpTopic() As String
+        Get
+            FormHelpTopic = m_sHelpTopic
+
+        End Get
+        Set(ByVal Value As String)
+            m_sHelpTopic = Value
+        End Set
+    End Property
+
+    Public Property OK() As Boolean
+        Get
+            OK = m_OK
+
+        End Get
+        Set(ByVal Value As Boolean)
+            m_OK = Value
+        End Set
+    End Property
+    Private Sub cmdFileLocation_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdFileLocation.Click
+        SaveFileDialog1.ShowDialog()
+        txtFileName.Text = SaveFileDialog1.FileName
+
+    End Sub
+
+    Private Sub cmdHelp_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdHelp.Click
+        Try
+            ' A file name containing ".HLP" anywhere, in any case, goes to WinHelp with the topic.
+            ' Any other file is opened by the shell. With no file set, the topic text itself is
+            ' shown. Errors from either call are swallowed.
+            If m_sHelpFileName <> "" Then
+                If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
+                    Call GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, 261, m_sHelpTopic)
+                Else
+                    Dim RetVal As Integer
+                    RetVal = GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, 1, 1, 1)
+                End If
+            Else
+                MsgBox(Me.m_sHelpTopic)
+            End If
+        Catch ex As Exception
+
+        End Try
+    End Sub
+
+    Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
+
+        Dim bExportflag As Boolean
+
+        Try
+
+            ' OK is re-enabled only when no file name was entered, so each dialog instance runs at
+            ' most one export.
+            cmdOK.Enabled = False
+
+            If txtFileName.Text.Length = 0 Then
+                MsgBox("Enter a name", vbOKOnly, "TelnoVik")
+                cmdOK.Enabled = True
+                Exit Sub
+            End If
+            bExportflag = False
+            If radClassic.Checked Then
+                bExportflag = ExportRasData_Classic()
+            Else
+                bExportflag = ExportRasData_Updated()
+            End If
+            If bExportflag Then
+                statusTxt.Text = "Geodatabase exported to RAS SDF file!"
+                statusTxt.Update()
+
+            Else
+                statusTxt.Text = "Failed to export geodatabase to RAS SDF file!"
+                statusTxt.Update()
+
+            End If
+
+        Catch ex As Exception
+            Exit Sub
+
+        Finally
+            ' Runs on every exit from the Try, including the empty-name Exit Sub and exceptions,
+            ' so Cancel reads "Close" after the first OK click.
+            cmdCancel.Text = "Close"
+        End Try
+
+
+    End Sub
+
+    Private Sub cmdCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdCancel.Click
+        Dispose()
+
+
+    End Sub
+End Class

@@ -22,6 +22,7 @@ Public Class SparseSolverSolution
 #Region " Enumerations "
     Public Enum enumConvergenceResult
         Convered
+        ConvergedWithSolution = Convered
         NotConverged
         Crashed
     End Enum

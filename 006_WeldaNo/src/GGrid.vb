@@ -2066,6 +2066,7 @@ SkipCellFill:
                 If s_sol(u) < 0.0# Then s_sol(u) = 0.0#
                 _Matrix(NewC(u), NewR(u)) = s_sol(u)
             Next
+            _ResetParameters = True
             Return True
         End If
         Return False

@@ -259,6 +259,8 @@ namespace TeeChart {
     [ComSourceInterfaces("TeeChart.ITeeCommanderEvents\0\0")]
     public class TeeCommanderClass : ITeeCommander, TeeCommander, ITeeCommanderEvents_Event {
         
+        public extern virtual event ITeeCommanderEvents_OnEditedChartEventHandler OnEditedChart;
+        
         /// <summary>
         ///            Display a Dialog about The TeeCommander OleControl.
         /// </summary>
@@ -303,6 +305,10 @@ namespace TeeChart {
     [ComSourceInterfaces("TeeChart.ITeeListBoxEvents\0\0")]
     public class TeeListBoxClass : ITeeListBox, TeeListBox, ITeeListBoxEvents_Event {
         
+        public extern virtual event ITeeListBoxEvents_OnDblClickSeriesEventHandler OnDblClickSeries;
+        
+        public extern virtual event ITeeListBoxEvents_OnClickEventHandler OnClick;
+        
         /// <summary>
         ///            Display a Dialog about the TeeListBox OleControl.
         /// </summary>
@@ -344,6 +350,10 @@ namespace TeeChart {
     [ComImport()]
     [ComSourceInterfaces("TeeChart.ITeePreviewPanelEvents\0\0")]
     public class TeePreviewPanelClass : ITeePreviewPanel, TeePreviewPanel, ITeePreviewPanelEvents_Event {
+        
+        public extern virtual event ITeePreviewPanelEvents_OnChangeMarginsEventHandler OnChangeMargins;
+        
+        public extern virtual event ITeePreviewPanelEvents_OnAfterDrawEventHandler OnAfterDraw;
         
         /// <summary>
         ///            Display a Dialog about The TeePreviewPanel OleControl.

@@ -178,7 +178,10 @@ namespace TeeChart
                                     // gets a fresh connection point. The test uses the count taken
                                     // before RemoveAt, so a value of 1 means the list is now
                                     // empty.
-                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(m_ConnectionPoint);
+                                    // A connection point that is no COM object (a managed
+                                    // control) holds no COM reference to release.
+                                    if (System.Runtime.InteropServices.Marshal.IsComObject(m_ConnectionPoint))
+                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(m_ConnectionPoint);
                                     m_ConnectionPoint = null;
                                     m_aEventSinkHelpers = null;
                                 } // end of if (_aEventSinkHelpersCnt == 1)
@@ -244,7 +247,8 @@ namespace TeeChart
                                 m_ConnectionPoint.Unadvise(_SinkHelper.m_dwCookie);
                                 if (_aEventSinkHelpersCnt == 1)
                                 {
-                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(m_ConnectionPoint);
+                                    if (System.Runtime.InteropServices.Marshal.IsComObject(m_ConnectionPoint))
+                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(m_ConnectionPoint);
                                     m_ConnectionPoint = null;
                                     m_aEventSinkHelpers = null;
                                 } // end of if (_aEventSinkHelpersCnt == 1)
@@ -406,7 +410,8 @@ namespace TeeChart
                                 // a later add looks it up again.
                                 if (_aEventSinkHelpersCnt == 1)
                                 {
-                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(m_ConnectionPoint);
+                                    if (System.Runtime.InteropServices.Marshal.IsComObject(m_ConnectionPoint))
+                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(m_ConnectionPoint);
                                     m_ConnectionPoint = null;
                                     m_aEventSinkHelpers = null;
                                 } // end of if (_aEventSinkHelpersCnt == 1)
@@ -575,7 +580,8 @@ namespace TeeChart
                                 // click and double-click handlers together.
                                 if (_aEventSinkHelpersCnt == 1)
                                 {
-                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(m_ConnectionPoint);
+                                    if (System.Runtime.InteropServices.Marshal.IsComObject(m_ConnectionPoint))
+                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(m_ConnectionPoint);
                                     m_ConnectionPoint = null;
                                     m_aEventSinkHelpers = null;
                                 } // end of if (_aEventSinkHelpersCnt == 1)
@@ -643,7 +649,8 @@ namespace TeeChart
                                 m_ConnectionPoint.Unadvise(_SinkHelper.m_dwCookie);
                                 if (_aEventSinkHelpersCnt == 1)
                                 {
-                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(m_ConnectionPoint);
+                                    if (System.Runtime.InteropServices.Marshal.IsComObject(m_ConnectionPoint))
+                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(m_ConnectionPoint);
                                     m_ConnectionPoint = null;
                                     m_aEventSinkHelpers = null;
                                 } // end of if (_aEventSinkHelpersCnt == 1)
@@ -795,7 +802,8 @@ namespace TeeChart
                                 // point. A later add looks it up again.
                                 if (_aEventSinkHelpersCnt == 1)
                                 {
-                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(m_ConnectionPoint);
+                                    if (System.Runtime.InteropServices.Marshal.IsComObject(m_ConnectionPoint))
+                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(m_ConnectionPoint);
                                     m_ConnectionPoint = null;
                                     m_aEventSinkHelpers = null;
                                 } // end of if (_aEventSinkHelpersCnt == 1)
@@ -867,6 +875,8 @@ namespace TeeChart
     [System.Runtime.InteropServices.ComSourceInterfaces("TeeChart.IChartGridEvents\0\0")]
     public class ChartGridClass : TeeChart.IChartGrid, TeeChart.ChartGrid, TeeChart.IChartGridEvents_Event
     {
+        public virtual extern event TeeChart.IChartGridEvents_OnClickEventHandler OnClick;
+        
         #region IChartGrid Members
         [System.Runtime.InteropServices.DispId(-552)]
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.InternalCall, MethodCodeType = System.Runtime.CompilerServices.MethodCodeType.Runtime)]

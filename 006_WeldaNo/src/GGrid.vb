@@ -2097,8 +2097,8 @@ SkipCellFill:
         sw.WriteLine(0.0#)  ' no rotations        
 
         sw.WriteLine(-_CellSize) ' pixel size y
-        sw.WriteLine(_Extent.MinX + _CellSize * 0.5) ' ULcorner X
-        sw.WriteLine(_Extent.MaxY - _CellSize * 0.5)  ' ULcorner Y
+        sw.WriteLine(Extent.MinX + _CellSize * 0.5) ' ULcorner X
+        sw.WriteLine(Extent.MaxY - _CellSize * 0.5)  ' ULcorner Y
 
         sw.Close()
 

@@ -165,7 +165,8 @@ Public Class frmXSTransitions
         For Each raster As RasterDefinition In rasters
             Dim filename As String = GridFilename(dir, transition, raster, profiles)
             If filename Is Nothing Then Continue For
-            Dim grid As GGrid = ComputeGrid(raster, floodplain, transitions, Path.GetFileNameWithoutExtension(filename), filename)
+            Dim grid As GGrid = ComputeGrid(raster, floodplain, transitions, sections.Select(Function(xs) xs.ValueLine).ToList(), _
+                                              Path.GetFileNameWithoutExtension(filename), filename)
             SaveGrid(grid)
             Log("Wrote " & filename)
             _Plot.AddLayer(grid, _FirstGridLayers)
@@ -178,7 +179,7 @@ Public Class frmXSTransitions
     ''' transition that reaches into it, so each transition is solved whole and tiles agree there.
     ''' </summary>
     Private Function ComputeGrid(ByVal raster As RasterDefinition, ByVal floodplain As GPolygon, ByVal transitions As GPolygon, _
-                                 ByVal layerName As String, ByVal filename As String) As GGrid
+                                 ByVal valueLines As List(Of GPolyline), ByVal layerName As String, ByVal filename As String) As GGrid
         Dim cell As Double = raster.CellSize
         Dim rasterExtent As New GExtent(raster.LowerLeftX + cell * raster.NumberColumns, raster.LowerLeftX, _
                                         raster.LowerLeftY + cell * raster.NumberRows, raster.LowerLeftY)
@@ -207,6 +208,10 @@ Public Class frmXSTransitions
             ' From here on cells outside the floodplain stay NoData.
             work.DrawNoDataMode = GGrid.enumDrawNoDataMode.PreserveNoData
             If inside.Parts.Count > 0 Then work.SmoothFillIn(inside, Tolerance, _Progress, False, False, mask)
+            ' Every section's values are fixed cells for the rest, also a section with no neighbour.
+            For Each line As GPolyline In valueLines
+                work.DrawLines(line)
+            Next
             ' The rest of the floodplain (beyond end sections, at junctions, past cut line ends).
             If Not work.SmoothFillIn_Full(UnknownValue, False, Tolerance, _Progress) Then
                 Log("Grid " & layerName & ": floodplain cells without any value to fill from are left NoData.")

@@ -128,6 +128,27 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub LoneCrossSectionStillGivesItsValues()
+        Dim dir As String = CopyExample()
+        Dim export As String = Path.Combine(dir, "Creek.RASexport.xml")
+        Dim doc As New XmlDocument
+        doc.Load(export)
+        For Each station As String In New String() {"500", "400"}
+            Dim xs As XmlNode = doc.SelectSingleNode("//CrossSection[@Station='" & station & "']")
+            xs.ParentNode.RemoveChild(xs)
+        Next
+        doc.Save(export)
+
+        Compute(dir)
+
+        ' Station 600 (x = 1355, column 35) is the only section left in its reach.
+        Dim p2 = ReadGrid(Path.Combine(dir, "velP2.flt"), 60, 40)
+        Dim fa = Values(dir, "600", "P2")
+        Assert.Equal(fa.Values(1), p2(35, 12), 5)
+        Assert.Equal(fa.Values(3), p2(35, 19), 5)
+    End Sub
+
+    <Fact>
     Public Sub ProfileWithoutFloodplainGetsNoGridAndOldOneIsRemoved()
         Dim dir As String = CopyExample()
         Dim floodplains As String = Path.Combine(dir, "Floodplains.xml")

@@ -42,7 +42,7 @@ Public Class GGridTests
         Assert.Equal(5.0, g.Range)
         Assert.Equal(530.0, g.Extent.MaxX)
         Assert.Equal(120.0, g.Extent.MaxY)
-        ' Row 0 is the top row: (505, 115) is column 0 of row 0, (525, 105) column 2 of row 1.
+        ' Row 0 is the top row.
         Assert.Equal(115.0, g.CellCenter(0, 0).Y)
     End Sub
 
@@ -64,6 +64,7 @@ Public Class GGridTests
         big.Add(Ring(-5, -5, 0, 15, -5, 0, 15, 15, 0, -5, 15, 0))
         Assert.Equal(91, g.FillPolygon(big, 2, g.FillPolygon_RowData(p)))
         Assert.Equal(g.NoDataValue, g.Matrix(5, 5))
+        Assert.Equal(9, g.ReplaceValues(g.NoDataValue, 0))
     End Sub
 
     <Fact>
@@ -73,9 +74,18 @@ Public Class GGridTests
         Dim p As New GPolygon
         ' Z runs from 0 on the left side to 10 on the right side.
         p.Add(Ring(1, 1, 0, 11, 1, 10, 11, 11, 10, 1, 11, 0))
+        Dim masked As GGrid = g.Copy("masked", TempFlt())
+        masked.DrawNoDataMode = GGrid.enumDrawNoDataMode.OverwriteNoData
+        Dim left As New GPolygon
+        left.Add(Ring(0, 0, 0, 6, 0, 0, 6, 12, 0, 0, 12, 0))
         Using prog As New frmProgress
             Assert.True(g.SmoothFillIn(p, 0.000001, prog, False, False, Nothing) > 0)
+            ' With a mask, cells outside it are neither fixed nor solved.
+            Assert.True(masked.SmoothFillIn(p, 0.000001, prog, False, False, masked.FillPolygon_RowData(left)) > 0)
         End Using
+        Assert.Equal(masked.NoDataValue, masked.Matrix(8, 6))
+        Assert.Equal(masked.NoDataValue, masked.Matrix(11, 6))
+        Assert.NotEqual(masked.NoDataValue, masked.Matrix(3, 6))
         ' Row 6, from the left side (Z 0) to the right side (Z 10): rising all the way.
         For c As Integer = 1 To 10
             Assert.True(g.Matrix(c + 1, 6) > g.Matrix(c, 6))

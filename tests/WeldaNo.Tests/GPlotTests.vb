@@ -21,7 +21,8 @@ Public Class GPlotTests
             line.Add(GFactory.CreatePoint(10, 50, 1))
             line.Add(GFactory.CreatePoint(90, 50, 2))
             Dim lines As New GPolylineLayer(plot, "lines", "", New GPen(Color.Blue, 1))
-            lines.DataTable.NewShapeRow(line)
+            lines.DataTable.Columns.Add("River")
+            lines.DataTable.NewShapeRow(line)("River") = "Creek"
             plot.AddLayer(lines, True)
             plot.AddLayer(grid, True)
             form.Show()
@@ -44,6 +45,18 @@ Public Class GPlotTests
                 Dim p As Point = plot.CreatePixelPoint(30, 50)
                 Assert.Equal(Color.Magenta.ToArgb(), bm.GetPixel(p.X, p.Y).ToArgb())
             End Using
+
+            ' Data table: the layer's menu opens the view, and a row selected there is selected in the plot.
+            lines.ContextMenu.Items(1).PerformClick()
+            Dim view As GDataTableView = Application.OpenForms.OfType(Of GDataTableView)().Single()
+            Assert.Equal("Creek", view.DataGridView.Rows(0).Cells(0).Value)
+            view.DataGridView.Rows(0).Selected = True
+            Assert.True(DirectCast(lines.DataTable.Rows(0), GDataRowShape(Of GPolyline)).Selected)
+            Using sel As New frmPlotSelection
+                sel.ShowSelection(view.DataGridView.Rows(0))
+                Assert.Equal("Creek", sel.Controls.OfType(Of DataGridView)().Single().Rows(0).Cells(1).Value)
+            End Using
+            view.Close()
 
             ' Pan: a drag of 40 pixels to the right moves the view left by 40 / scale.
             modes(3).Checked = True

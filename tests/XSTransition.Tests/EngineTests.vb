@@ -149,6 +149,39 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub CutLineDrawnTheOtherWayGivesTheSameGrid()
+        Dim whole As String = CopyExample()
+        Compute(whole)
+        Dim dir As String = CopyExample()
+        Dim export As String = Path.Combine(dir, "Creek.RASexport.xml")
+        Dim doc As New XmlDocument
+        doc.Load(export)
+        ' Station 800: vertices in reverse order, AlongF measured from the other end.
+        Dim xs As XmlNode = doc.SelectSingleNode("//CrossSection[@Station='800']")
+        Dim cutLine As XmlNode = xs.SelectSingleNode("CutLine")
+        For Each pt As XmlNode In cutLine.SelectNodes("Point")
+            cutLine.PrependChild(pt)
+        Next
+        For Each pt As XmlElement In xs.SelectNodes("Velocities/VelocityValues/Point")
+            pt.SetAttribute("AlongF", (1 - Double.Parse(pt.GetAttribute("AlongF"), Globalization.CultureInfo.InvariantCulture)).ToString(Globalization.CultureInfo.InvariantCulture))
+        Next
+        doc.Save(export)
+
+        Compute(dir)
+
+        Dim expected = ReadGrid(Path.Combine(whole, "velP1.flt"), 60, 40)
+        Dim actual = ReadGrid(Path.Combine(dir, "velP1.flt"), 60, 40)
+        ' A cut line cell holding a value point takes the value of the segment drawn last, so drawn
+        ' the other way it may differ by what the section changes within one cell, and the cells
+        ' beside it follow (here under 0.1); a transition joined the wrong way round is off by ~1.
+        For r As Integer = 0 To 39
+            For c As Integer = 0 To 59
+                Assert.InRange(actual(c, r), expected(c, r) - 0.1, expected(c, r) + 0.1)
+            Next
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ProfileWithoutFloodplainGetsNoGridAndOldOneIsRemoved()
         Dim dir As String = CopyExample()
         Dim floodplains As String = Path.Combine(dir, "Floodplains.xml")

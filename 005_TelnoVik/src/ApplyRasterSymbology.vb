@@ -29,13 +29,13 @@ Imports System
 ''' Toolbar command that copies the renderer of a chosen source raster layer onto each raster layer
 ''' named in the dialog's grid list.
 ''' </summary>
-<Guid("146ac30a-0261-450d-9f4b-05a29baf9b03"), ClassInterface(ClassInterfaceType.None), ComClass(ApplyRasterSymbology.ClassId, ApplyRasterSymbology.InterfaceId, ApplyRasterSymbology.EventsId), ProgId("TelnoVik.ApplyRasterSymbology")> _
+<ComClass(ApplyRasterSymbology.ClassId, ApplyRasterSymbology.InterfaceId, ApplyRasterSymbology.EventsId), ProgId("TelnoVik.ApplyRasterSymbology")> _
 Public NotInheritable Class ApplyRasterSymbology
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 
 #Region "COM GUIDs"
     ''' <summary>
-    ''' ClassId must stay equal to the Guid attribute on the class, because both name the COM class
+    ''' ClassId is the class ID of the ComClass attribute, the COM class
     ''' that ArcMap loads.
     ''' </summary>
     Public Const ClassId As String = "146ac30a-0261-450d-9f4b-05a29baf9b03"

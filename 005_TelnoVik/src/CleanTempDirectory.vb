@@ -24,8 +24,7 @@ Imports System.Runtime.InteropServices
 ''' The only action is telling the user that the 2D Animation tool is retired; nothing in the map or
 ''' on disk is changed.
 ''' </summary>
-<Guid("9f303c47-40a1-4e11-8cd4-24ca355de995"), ClassInterface(ClassInterfaceType.None), _
- ComClass(CleanTempDirectory.ClassId, CleanTempDirectory.InterfaceId, CleanTempDirectory.EventsId)> _
+<ComClass(CleanTempDirectory.ClassId, CleanTempDirectory.InterfaceId, CleanTempDirectory.EventsId)> _
 Public Class CleanTempDirectory
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

@@ -8,7 +8,7 @@ Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.SpatialAnalyst
 Imports ESRI.ArcGIS.Geometry
 
-Public Module MiscUtil
+Partial Public Class MiscUtil
 
 
 #Region "Get AP Layers by Arraylist"
@@ -17,7 +17,7 @@ Public Module MiscUtil
     ''' GetApLayersByCollection. Bad input shows a message and returns Nothing. Any exception
     ''' returns an error collection instead.
     ''' </summary>
-    Public Function GetApLayersByWrapper(ByVal pApProgMgr As ApProgworkMgr, ByVal slayers As ArrayList, ByVal sParams As ArrayList, ByVal colFieldDefs As Collection, Optional ByVal oFormInput As ApForm = Nothing, Optional ByVal dUserFormParams As dCollection = Nothing) As dCollection
+    Public Shared Function GetApLayersByWrapper(ByVal pApProgMgr As ApProgworkMgr, ByVal slayers As ArrayList, ByVal sParams As ArrayList, ByVal colFieldDefs As Collection, Optional ByVal oFormInput As ApForm = Nothing, Optional ByVal dUserFormParams As dCollection = Nothing) As dCollection
         Try
 
             ' slayers must hold exactly 10 comma-separated strings, in the order Layers2ArrayList
@@ -313,7 +313,7 @@ Public Module MiscUtil
     ''' The order of the Add calls is the index order that GetApLayersByWrapper reads. Returns
     ''' Nothing if anything throws.
     ''' </summary>
-    Public Function Layers2ArrayList(ByVal sLayerTag As String, ByVal sLayerForInput As String, ByVal sLayerCanCreate As String, _
+    Public Shared Function Layers2ArrayList(ByVal sLayerTag As String, ByVal sLayerForInput As String, ByVal sLayerCanCreate As String, _
                                      ByVal sLayerType As String, ByVal sLayerShapeType As String, ByVal sLayerFeatureType As String, ByVal sLayerAllowNull As String, _
                                      ByVal sLayerName As String, ByVal sLayerDesc As String, ByVal sLayerAlias As String) As ArrayList
         Try
@@ -342,7 +342,7 @@ Public Module MiscUtil
     ''' <summary>
     ''' The order of the Add calls is the index order that GetApLayersByWrapper reads for sParams.
     ''' </summary>
-    Public Function Params2ArrayList(ByVal sTitle As String, ByVal g_sHelpFileName As String, ByVal m_sHelpTopic As String, ByVal sVerify As String, ByVal sMapName As String, ByVal g_sConfigNodeName As String) As ArrayList
+    Public Shared Function Params2ArrayList(ByVal sTitle As String, ByVal g_sHelpFileName As String, ByVal m_sHelpTopic As String, ByVal sVerify As String, ByVal sMapName As String, ByVal g_sConfigNodeName As String) As ArrayList
         Dim pParams As ArrayList
         Try
 
@@ -366,7 +366,7 @@ Public Module MiscUtil
     ''' Returns True only when reading or converting the value throws. A null field value makes CStr
     ''' throw on DBNull. An object that is neither a feature nor a row returns False.
     ''' </summary>
-    Public Function IsDataNull(ByVal pObject As Object, ByVal iField As Integer) As Boolean
+    Public Shared Function IsDataNull(ByVal pObject As Object, ByVal iField As Integer) As Boolean
         Dim sID As String
         Dim m_OID As Integer
         Try
@@ -395,7 +395,7 @@ Public Module MiscUtil
     ''' Returns the OID of the first feature whose field is null. Returns 0 when none is found and
     ''' -99 on error.
     ''' </summary>
-    Public Function CheckHydroID(ByVal pFC As IFeatureClass, ByVal iFieldIndex As Integer) As Integer
+    Public Shared Function CheckHydroID(ByVal pFC As IFeatureClass, ByVal iFieldIndex As Integer) As Integer
         Dim mFeature As IFeature
         Dim pFCursor As IFeatureCursor
         Try
@@ -430,7 +430,7 @@ Public Module MiscUtil
     ''' Returns Nothing when i is longer than s, or when the call throws (for example, a negative i
     ''' or a null s).
     ''' </summary>
-    Public Function Left(ByVal s As String, ByVal i As Integer) As String
+    Public Shared Function Left(ByVal s As String, ByVal i As Integer) As String
         Try
             If i > s.Length Then Exit Function
             Return s.Substring(0, i)
@@ -441,7 +441,7 @@ Public Module MiscUtil
     ''' <summary>
     ''' Example: Right("abc", 2) gives "bc". Right("abc", 4) gives Nothing.
     ''' </summary>
-    Public Function Right(ByVal s As String, ByVal i As Integer) As String
+    Public Shared Function Right(ByVal s As String, ByVal i As Integer) As String
         Try
             If i > s.Length Then Exit Function
             Return s.Substring(s.Length - i, i)
@@ -452,7 +452,7 @@ Public Module MiscUtil
     ''' Ensures the path ends with one backslash. Example: "C:\data" becomes "C:\data\", and
     ''' "C:\data\" is returned unchanged.
     ''' </summary>
-    Public Function FixDirectoryName(ByVal s As String) As String
+    Public Shared Function FixDirectoryName(ByVal s As String) As String
         Try
             Dim sLastChar As String
             sLastChar = Right(s, 1)
@@ -467,7 +467,7 @@ Public Module MiscUtil
         End Try
     End Function
 
-    Public Function CreateDOM() As XmlDocument
+    Public Shared Function CreateDOM() As XmlDocument
         Dim DOM As XmlDocument = New XmlDocument()
         Return DOM
     End Function
@@ -475,7 +475,7 @@ Public Module MiscUtil
     ''' <summary>
     ''' Returns False for a directory, and for a path that FileInfo rejects.
     ''' </summary>
-    Public Function FileExists(ByVal sTgtFile As String) As Boolean
+    Public Shared Function FileExists(ByVal sTgtFile As String) As Boolean
         Try
             Dim fInf As System.IO.FileInfo
             fInf = New System.IO.FileInfo(sTgtFile)
@@ -493,7 +493,7 @@ Public Module MiscUtil
     ''' <summary>
     ''' Returns the value as text, or "" when the value is null or cannot be read.
     ''' </summary>
-    Public Function CheckNullFieldValue(ByVal pFeature As IFeature, ByVal iFld As Integer) As String
+    Public Shared Function CheckNullFieldValue(ByVal pFeature As IFeature, ByVal iFld As Integer) As String
         On Error GoTo L0
         Dim strValue As String
         strValue = ""
@@ -508,7 +508,7 @@ L0:
     ''' Gives every flood raster one colour renderer built from the overall minimum and maximum. The
     ''' same colour then means the same value in every layer. Only top-level map layers are visited.
     ''' </summary>
-    Public Function ClassifyRaster(ByVal NumOfClasses As Integer, ByVal pMap As IMap, ByVal pMxDoc As IMxDocument) As Boolean
+    Public Shared Function ClassifyRaster(ByVal NumOfClasses As Integer, ByVal pMap As IMap, ByVal pMxDoc As IMxDocument) As Boolean
         ' On any error, the message is shown and the function returns False.
         On Error GoTo L0
         Dim pRsLayer As IRasterLayer
@@ -604,4 +604,4 @@ L0:
 
 #End Region
 
-End Module
+End Class

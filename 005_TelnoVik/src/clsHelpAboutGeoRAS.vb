@@ -39,9 +39,7 @@ Imports ESRI.APWR.ApFramework.ApDataStruct
 ''' <summary>
 ''' Command that shows the product's About message.
 ''' </summary>
-<Guid("F176BFC2-474B-43C8-92DE-945EEF7D40F8"), _
-ClassInterface(ClassInterfaceType.None), _
-ComClass(clsHelpAboutGeoRAS.ClassId, clsHelpAboutGeoRAS.InterfaceId, clsHelpAboutGeoRAS.EventsId)> _
+<ComClass(clsHelpAboutGeoRAS.ClassId, clsHelpAboutGeoRAS.InterfaceId, clsHelpAboutGeoRAS.EventsId)> _
 Public Class clsHelpAboutGeoRAS
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 #Region "COM GUIDs"

@@ -9,11 +9,9 @@ Imports System.Runtime.InteropServices
 Imports System.Windows.Forms
 
 ''' <summary>
-''' The Guid attribute and ClassId must stay identical, because a new value registers a different
+''' ClassId must not change, because a new value registers a different
 ''' COM class and drops the command from existing toolbars.
 ''' </summary>
-<Guid("9CBBA63A-5455-4310-8001-A3CD762CABC9")> _
-<ClassInterface(ClassInterfaceType.None)> _
 <ComClass(clsHelpGeoRASDoc.ClassId, clsHelpGeoRASDoc.InterfaceId, clsHelpGeoRASDoc.EventsId)> _
 Public Class clsHelpGeoRASDoc
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand

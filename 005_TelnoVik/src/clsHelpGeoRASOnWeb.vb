@@ -8,15 +8,13 @@ Imports ESRI.ArcGIS.ADF.CATIDs
 Imports ESRI.APWR.ApFramework
 Imports System.Runtime.InteropServices
 
-<Guid("2281490D-ECBE-4C3D-9BEB-8D1FDD246493")> _
-<ClassInterface(ClassInterfaceType.None)> _
 <ComClass(clsHelpGeoRASOnWeb.ClassId, clsHelpGeoRASOnWeb.InterfaceId, clsHelpGeoRASOnWeb.EventsId)> _
 Public Class clsHelpGeoRASOnWeb
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 
 #Region "Guids"
     ''' <summary>
-    ''' These must match the Guid attribute, because a new ClassId registers a different COM class.
+    ''' These must not change, because a new ClassId registers a different COM class.
     ''' </summary>
     Public Const ClassId As String = "2281490D-ECBE-4C3D-9BEB-8D1FDD246493"
     Public Const InterfaceId As String = "E19056BB-E8FD-4E24-A936-8A4B70EF402D"

@@ -26,8 +26,6 @@ Imports ESRI.ArcGIS.Version
 
 Imports System.Xml
 
-<Guid("b8f84c4e-e1c2-4286-a333-ab57732d57a1")> _
-<ClassInterface(ClassInterfaceType.None)> _
 <ComClass(clsMFloodCopyAnalysis.ClassId, clsMFloodCopyAnalysis.InterfaceId, clsMFloodCopyAnalysis.EventsId), _
  ProgId("TelnoVik.clsMFloodCopyAnalysis")> _
 Public NotInheritable Class clsMFloodCopyAnalysis

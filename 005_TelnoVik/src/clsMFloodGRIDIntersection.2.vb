@@ -307,7 +307,7 @@ Partial Public Class clsMFloodGRIDIntersection
                 ' finds and removes it on the next run for this profile.
                 If Not pRasterLayer Is Nothing Then pRasterLayer.Name = "d " & sWaterGridAlias
 
-                ExpandLayer(pRasterLayer, False)
+                tinUtil.ExpandLayer(pRasterLayer, False)
                 If bLogFileExists Then
                     If Not pRasterLayer Is Nothing Then
                         WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Depth grid added to map.")
@@ -508,7 +508,7 @@ Partial Public Class clsMFloodGRIDIntersection
                         pFloodLayer_2.FeatureClass = pFloodplainFC
                         pFloodLayer_2.Name = sFloodplainLayerName
                         map.AddLayer(CType(pFloodLayer_2, ESRI.ArcGIS.Carto.ILayer))
-                        ExpandLayer(CType(pFloodLayer_2, IFeatureLayer), False)
+                        tinUtil.ExpandLayer(CType(pFloodLayer_2, IFeatureLayer), False)
 
                         'Apply a symbology
                         ApplySymbology2Floodplain(pFloodLayer_2)

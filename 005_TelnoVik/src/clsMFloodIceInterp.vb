@@ -33,7 +33,7 @@ Imports System.IO
 ''' ArcMap command that maps ice thickness for selected flow profiles; COM registration adds it to
 ''' the ArcMap command category.
 ''' </summary>
-<Guid("86b858d2-1d23-4e61-9f36-eb9dbdd8432b"), ClassInterface(ClassInterfaceType.None), ComClass(clsMFloodIceInterp.ClassId, clsMFloodIceInterp.InterfaceId, clsMFloodIceInterp.EventsId), ProgId("TelnoVik.clsMFloodIceInterp")> _
+<ComClass(clsMFloodIceInterp.ClassId, clsMFloodIceInterp.InterfaceId, clsMFloodIceInterp.EventsId), ProgId("TelnoVik.clsMFloodIceInterp")> _
 Public NotInheritable Class clsMFloodIceInterp
     Inherits BaseCommand
 #Region "COM GUIDs"

@@ -3,10 +3,10 @@ Imports System.Runtime.InteropServices
 Imports ESRI.APWR.ApFramework
 
 ''' <summary>
-''' The Guid here must equal ClassId. These GUIDs identify the command to COM, so changing them
+''' These GUIDs identify the command to COM, so changing them
 ''' makes ArcMap treat it as a different command.
 ''' </summary>
-<Guid("9be3f0d9-6810-4525-8b9d-f5343b99637d"), ClassInterface(ClassInterfaceType.None), ComClass(clsMFloodPowerInterp.ClassId, clsMFloodPowerInterp.InterfaceId, clsMFloodPowerInterp.EventsId), ProgId("TelnoVik.clsMFloodPowerInterp")> _
+<ComClass(clsMFloodPowerInterp.ClassId, clsMFloodPowerInterp.InterfaceId, clsMFloodPowerInterp.EventsId), ProgId("TelnoVik.clsMFloodPowerInterp")> _
 Public NotInheritable Class clsMFloodPowerInterp
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

@@ -31,7 +31,7 @@ Imports System.Xml
 ''' ArcMap command that imports RAS GIS export results into the file geodatabase and adds the
 ''' results to the map. COM registration makes it available in ArcMap's command list.
 ''' </summary>
-<Guid("4623536F-5B32-4B65-918C-D903A1384A09"), ClassInterface(ClassInterfaceType.None), ComClass(clsMFloodReadRAS.ClassId, clsMFloodReadRAS.InterfaceId, clsMFloodReadRAS.EventsId)> _
+<ComClass(clsMFloodReadRAS.ClassId, clsMFloodReadRAS.InterfaceId, clsMFloodReadRAS.EventsId)> _
 Public Class clsMFloodReadRAS
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 #Region "ArcMap registration"
@@ -55,7 +55,7 @@ Public Class clsMFloodReadRAS
 
 #Region "COM GUIDs"
     ''' <summary>
-    ''' ClassId equals the Guid attribute on the class. Changing either one registers a different
+    ''' ClassId is the class ID of the ComClass attribute. Changing it registers a different
     ''' command, so toolbars that already hold this command no longer find it.
     ''' </summary>
     Public Const ClassId As String = "4623536F-5B32-4B65-918C-D903A1384A09"

@@ -5,8 +5,6 @@ Imports System.Runtime.InteropServices
 ''' <summary>
 ''' This value must stay equal to ClassId below, since both give the class's COM identity.
 ''' </summary>
-<Guid("56d80378-47e1-44ab-a3c4-cefb3d7fdffa")> _
-<ClassInterface(ClassInterfaceType.None)> _
 <ComClass(clsMFloodVisualization.ClassId, clsMFloodVisualization.InterfaceId, clsMFloodVisualization.EventsId)> _
 <ProgId("TelnoVik.clsMFloodVisualization")> _
 Public NotInheritable Class clsMFloodVisualization

@@ -40,9 +40,9 @@ End If
 #End Region
 
 #Region "COM GUIDs"
-Private Const ClassId As String = "B8A41DCE-6537-4C63-8CC2-2868067DBED5"
-Private Const InterfaceId As String = "E4EB904A-9FB5-4368-B7CD-130177A57CD8"
-Private Const EventsId As String = "F0A64517-E367-4358-BD52-6900FAC74543"
+Public Const ClassId As String = "B8A41DCE-6537-4C63-8CC2-2868067DBED5"
+Public Const InterfaceId As String = "E4EB904A-9FB5-4368-B7CD-130177A57CD8"
+Public Const EventsId As String = "F0A64517-E367-4358-BD52-6900FAC74543"
 #End Region
 
 

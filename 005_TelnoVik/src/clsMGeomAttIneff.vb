@@ -39,9 +39,9 @@ End If
 #End Region
 
 #Region "COM GUIDs"
-Private Const ClassId As String = "C7AC5C55-7084-434B-A437-00053C3E148A"
-Private Const InterfaceId As String = "BAC8F1B2-F871-4463-84D7-06A1E7739848"
-Private Const EventsId As String = "72BFB4A8-E3B4-4082-B830-5B748C4473E8"
+Public Const ClassId As String = "C7AC5C55-7084-434B-A437-00053C3E148A"
+Public Const InterfaceId As String = "BAC8F1B2-F871-4463-84D7-06A1E7739848"
+Public Const EventsId As String = "72BFB4A8-E3B4-4082-B830-5B748C4473E8"
 #End Region
 
 

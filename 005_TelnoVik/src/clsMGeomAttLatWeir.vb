@@ -40,9 +40,9 @@ End If
 #End Region
 
 #Region "COM GUIDs"
-Private Const ClassId As String = "8155E0F5-908C-4500-A0F3-25A19387A467"
-Private Const InterfaceId As String = "1ECCD636-8DAB-424D-A473-CE1B0EF99488"
-Private Const EventsId As String = "7CA73D4E-434E-4052-B8C2-03758B91F9F3"
+Public Const ClassId As String = "8155E0F5-908C-4500-A0F3-25A19387A467"
+Public Const InterfaceId As String = "1ECCD636-8DAB-424D-A473-CE1B0EF99488"
+Public Const EventsId As String = "7CA73D4E-434E-4052-B8C2-03758B91F9F3"
 #End Region
 
 

@@ -39,9 +39,9 @@ End If
 #End Region
 
 #Region "COM GUIDs"
-Private Const ClassId As String = "7097B5CA-33F2-45E0-9906-A08F30E02005"
-Private Const InterfaceId As String = "C5F60656-2C3D-41DD-AF63-6F3FAB03CB38"
-Private Const EventsId As String = "4D3DF77F-3631-4336-9E87-97946140BFBA"
+Public Const ClassId As String = "7097B5CA-33F2-45E0-9906-A08F30E02005"
+Public Const InterfaceId As String = "C5F60656-2C3D-41DD-AF63-6F3FAB03CB38"
+Public Const EventsId As String = "4D3DF77F-3631-4336-9E87-97946140BFBA"
 #End Region
 
 

@@ -37,9 +37,9 @@ End If
 #End Region
 
 #Region "COM GUIDs"
-Private Const ClassId As String = "0068A850-A0E7-4EE6-8020-D2E18FE9772D"
-Private Const InterfaceId As String = "5A241454-7720-4199-9679-2638B9941AAD"
-Private Const EventsId As String = "1EB1422C-F26F-4A8E-8B69-26217A490DAC"
+Public Const ClassId As String = "0068A850-A0E7-4EE6-8020-D2E18FE9772D"
+Public Const InterfaceId As String = "5A241454-7720-4199-9679-2638B9941AAD"
+Public Const EventsId As String = "1EB1422C-F26F-4A8E-8B69-26217A490DAC"
 #End Region
 
 

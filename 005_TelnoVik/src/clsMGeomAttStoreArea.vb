@@ -37,9 +37,9 @@ End If
 #End Region
 
 #Region "COM GUIDs"
-Private Const ClassId As String = "CEB295C3-88BF-47BE-8EE6-2069E06E6D81"
-Private Const InterfaceId As String = "EDFCE743-2232-4B26-9384-4E302CEFE972"
-Private Const EventsId As String = "71451B2C-414B-4CDF-A2D4-CF6B6B40D7D9"
+Public Const ClassId As String = "CEB295C3-88BF-47BE-8EE6-2069E06E6D81"
+Public Const InterfaceId As String = "EDFCE743-2232-4B26-9384-4E302CEFE972"
+Public Const EventsId As String = "71451B2C-414B-4CDF-A2D4-CF6B6B40D7D9"
 #End Region
 
 

@@ -42,9 +42,9 @@ End If
 #End Region
 
 #Region "COM GUIDs"
-Private Const ClassId As String = "6A5C8A3D-7387-478F-BEFB-45F6C4BB89D4"
-Private Const InterfaceId As String = "3E753DBA-5DA8-4519-90C8-E1E173D3933A"
-Private Const EventsId As String = "0D97F037-63A9-4506-8EEF-ABAF9F39F770"
+Public Const ClassId As String = "6A5C8A3D-7387-478F-BEFB-45F6C4BB89D4"
+Public Const InterfaceId As String = "3E753DBA-5DA8-4519-90C8-E1E173D3933A"
+Public Const EventsId As String = "0D97F037-63A9-4506-8EEF-ABAF9F39F770"
 #End Region
 
 

@@ -39,9 +39,9 @@ End If
 #End Region
 
 #Region "COM GUIDs"
-Private Const ClassId As String = "76D08BE1-A1B9-41E1-99BA-DC36F44B15FE"
-Private Const InterfaceId As String = "C40C2D9E-DDB3-4B97-A504-DEBB102353F1"
-Private Const EventsId As String = "A80577FA-E9B1-492C-AC7B-C85D75043627"
+Public Const ClassId As String = "76D08BE1-A1B9-41E1-99BA-DC36F44B15FE"
+Public Const InterfaceId As String = "C40C2D9E-DDB3-4B97-A504-DEBB102353F1"
+Public Const EventsId As String = "A80577FA-E9B1-492C-AC7B-C85D75043627"
 #End Region
 
 

@@ -39,9 +39,9 @@ End If
 #End Region
 
 #Region "COM GUIDs"
-Private Const ClassId As String = "9C5B8E32-5592-4629-8B79-B61DEB5144E5"
-Private Const InterfaceId As String = "994528F5-F983-4AD6-BB61-D3F593A4EB9A"
-Private Const EventsId As String = "8D6291F1-675B-42D2-B4AB-F2657846BCF1"
+Public Const ClassId As String = "9C5B8E32-5592-4629-8B79-B61DEB5144E5"
+Public Const InterfaceId As String = "994528F5-F983-4AD6-BB61-D3F593A4EB9A"
+Public Const EventsId As String = "8D6291F1-675B-42D2-B4AB-F2657846BCF1"
 #End Region
 
 

@@ -18,8 +18,7 @@ Imports ESRI.ArcGIS.Editor
 Imports ESRI.ArcGIS.CartoUI
 
 
-<ComClass(clsMGeomBlockedPositions.ClassId, clsMGeomBlockedPositions.InterfaceId, clsMGeomBlockedPositions.EventsId), _
- Guid("6D19AFC8-805A-41C1-9507-B8A0403A841A"), ClassInterface(ClassInterfaceType.None)> _
+<ComClass(clsMGeomBlockedPositions.ClassId, clsMGeomBlockedPositions.InterfaceId, clsMGeomBlockedPositions.EventsId)> _
 Public Class clsMGeomBlockedPositions
     Inherits BaseCommand
 

@@ -17,9 +17,9 @@ Imports ESRI.APWR.ApUniqueIDMgrExt
 Imports ESRI.APWR.ApFramework
 
 ''' <summary>
-''' The Guid attribute must stay equal to ClassId.
+''' The ComClass attribute takes its IDs from the constants below.
 ''' </summary>
-<Guid("5825AE27-9BD1-465B-9180-F3EE7CF4740C"), ClassInterface(ClassInterfaceType.None), ComClass(clsMGeomBridgeAll.ClassId, clsMGeomBridgeAll.InterfaceId, clsMGeomBridgeAll.EventsId)> _
+<ComClass(clsMGeomBridgeAll.ClassId, clsMGeomBridgeAll.InterfaceId, clsMGeomBridgeAll.EventsId)> _
 Public Class clsMGeomBridgeAll
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 #Region "COM GUIDs"

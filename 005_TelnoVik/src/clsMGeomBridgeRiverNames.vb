@@ -23,15 +23,13 @@ Imports System.IO
 ''' ArcMap command that copies RiverCode and ReachCode from the stream centerline each bridge or
 ''' culvert intersects onto that bridge feature.
 ''' </summary>
-<Guid("BAAE22A7-2A55-4DEA-990F-E1DA4A70E9FE")> _
-<ClassInterface(ClassInterfaceType.None)> _
 <ComClass(clsMGeomBridgeRiverNames.ClassId, clsMGeomBridgeRiverNames.InterfaceId, clsMGeomBridgeRiverNames.EventsId)> _
 Public Class clsMGeomBridgeRiverNames
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 
 #Region "COM GUIDs"
     ''' <summary>
-    ''' These GUIDs must match the Guid and ComClass attributes above; changing them registers the
+    ''' These GUIDs are the ComClass attribute's above; changing them registers the
     ''' command under a new COM identity.
     ''' </summary>
     Public Const ClassId As String = "BAAE22A7-2A55-4DEA-990F-E1DA4A70E9FE"
@@ -112,7 +110,7 @@ Public Class clsMGeomBridgeRiverNames
 
         If ApConfigWork.pApProgMgr Is Nothing Then Exit Sub
 
-        m_sHelpTopic = ApConfigWork.pApProgMgr.GetFunctionParam(ApConfig.get_ConfigNodeName(""), "BridgesCulvertsRiverReachNames", ApConfigWork.pApProgMgr.GetResString(ApConfigWork.ApKeyConstants.apApDialogHelpIdOffset), "", "")
+        m_sHelpTopic = ApConfigWork.pApProgMgr.GetFunctionParam(ApConfig.ConfigNodeName(""), "BridgesCulvertsRiverReachNames", ApConfigWork.pApProgMgr.GetResString(ApConfigWork.ApKeyConstants.apApDialogHelpIdOffset), "", "")
         ' Falls back to the caption when no help topic is configured.
         m_sHelpTopic = IIf(m_sHelpTopic = "", m_caption, m_sHelpTopic)
 
@@ -236,7 +234,7 @@ ch:
 
 
         Dim sListParams As ArrayList
-        sListParams = MiscUtil.Params2ArrayList(sOperationName, GeoRasNetConfig.g_sHelpFileName, m_sHelpTopic, 0, sSection, ApConfig.get_ConfigNodeName(""))
+        sListParams = MiscUtil.Params2ArrayList(sOperationName, GeoRasNetConfig.g_sHelpFileName, m_sHelpTopic, 0, sSection, ApConfig.ConfigNodeName(""))
 
         Dim sCalcFieldRules As New Collection
 

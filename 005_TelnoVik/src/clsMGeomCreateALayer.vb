@@ -3,12 +3,10 @@ Option Explicit On
 Imports System.Runtime.InteropServices
 
 ''' <summary>
-''' The GUID here must equal the class ID in ComClass, and none of the three IDs should change, or
+''' None of the three IDs should change, or
 ''' existing registrations and toolbar entries will no longer find this menu.
 ''' </summary>
-<Guid("1AE008B4-FEFF-4B2A-BC23-4937FEC727AC"), _
-ClassInterface(ClassInterfaceType.None), _
-ComClass("1AE008B4-FEFF-4B2A-BC23-4937FEC727AC", "E9E0B20D-9D96-4CC3-9BA6-99ECC2A087BC", "E25C3AF3-A5F9-4B1A-AB61-A13D66769816")> _
+<ComClass("1AE008B4-FEFF-4B2A-BC23-4937FEC727AC", "E9E0B20D-9D96-4CC3-9BA6-99ECC2A087BC", "E25C3AF3-A5F9-4B1A-AB61-A13D66769816")> _
 Public Class clsMGeomCreateALayer
     Implements ESRI.ArcGIS.SystemUI.IMenuDef
 

@@ -7,12 +7,10 @@ Imports ESRI.ArcGIS.Editor
 Imports ESRI.ArcGIS.Framework
 
 ''' <summary>
-''' This GUID must stay identical to ClassId below, or the COM registration and the ComClass
-''' identity will disagree.
+''' The ComClass attribute takes ClassId below, so the COM registration and the ComClass
+''' identity agree.
 ''' </summary>
-<Runtime.InteropServices.Guid("49AE3B0D-6D69-448F-952A-67E0CA57A359"), _
- Runtime.InteropServices.ClassInterface(Runtime.InteropServices.ClassInterfaceType.None), _
- ComClass(clsMGeomCreateLanduse.ClassId, clsMGeomCreateLanduse.InterfaceId, clsMGeomCreateLanduse.EventsId)> _
+<ComClass(clsMGeomCreateLanduse.ClassId, clsMGeomCreateLanduse.InterfaceId, clsMGeomCreateLanduse.EventsId)> _
 Public Class clsMGeomCreateLanduse
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

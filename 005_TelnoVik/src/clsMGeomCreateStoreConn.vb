@@ -21,12 +21,10 @@ Imports System.Runtime.InteropServices
 Imports Microsoft.VisualBasic
 
 ''' <summary>
-''' The Guid attribute and the ComClassAttribute IDs must stay identical to the ClassId, InterfaceId
+''' The ComClassAttribute IDs must stay identical to the ClassId, InterfaceId
 ''' and EventsId constants below. ArcMap finds and creates the command through these IDs.
 ''' </summary>
-<Guid("B68455CC-C6E1-4322-9944-22F6C6E0B283"), _
-    ClassInterface(ClassInterfaceType.None), _
-    ComClassAttribute("B68455CC-C6E1-4322-9944-22F6C6E0B283", "F941FB04-A7B8-4AC8-B3C7-0DFFC3277B15", "A4533169-7985-4E07-BBBD-A82401ECDAAC")> _
+<ComClassAttribute("B68455CC-C6E1-4322-9944-22F6C6E0B283", "F941FB04-A7B8-4AC8-B3C7-0DFFC3277B15", "A4533169-7985-4E07-BBBD-A82401ECDAAC")> _
 Public Class clsMGeomCreateStoreConn
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

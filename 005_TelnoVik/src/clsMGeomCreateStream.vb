@@ -21,12 +21,10 @@ Imports System.Runtime.InteropServices
 Imports Microsoft.VisualBasic
 
 ''' <summary>
-''' The Guid attribute and the ComClassAttribute IDs must stay identical to the ClassId, InterfaceId
+''' The ComClassAttribute IDs must stay identical to the ClassId, InterfaceId
 ''' and EventsId constants below.
 ''' </summary>
-<Guid("972A5EB8-C448-4BB3-8C25-404F3403974B"), _
-    ClassInterface(ClassInterfaceType.None), _
-    ComClassAttribute("972A5EB8-C448-4BB3-8C25-404F3403974B", "010471B2-03F9-4E44-A49B-40096504745B", "747EDB43-FAB8-4F16-AD8D-A3E83EC3089E")> _
+<ComClassAttribute("972A5EB8-C448-4BB3-8C25-404F3403974B", "010471B2-03F9-4E44-A49B-40096504745B", "747EDB43-FAB8-4F16-AD8D-A3E83EC3089E")> _
 Public Class clsMGeomCreateStream
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

@@ -263,7 +263,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         ' The same condition guards SetCursor below, so the cursor is never used while it is
         ' Nothing.
-        If modConst.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = 0 Then
             pMouseCursor = New MouseCursorClass
         End If
         Dim sErrInfo As String
@@ -293,7 +293,7 @@ ErrorHandler:
                     Next
                     MsgBox(sMsg, MsgBoxStyle.OkOnly, sTitle)
                 End If
-                If modConst.g_iRunDebug = 0 Then
+                If GeoRasNetConfig.g_iRunDebug = 0 Then
                     pMouseCursor.SetCursor(2)
                 End If
                 m_pApp.StatusBar.Message(0) = ""
@@ -326,9 +326,9 @@ ErrorHandler:
         modConst.ApErrorHandler(20001, "CreateLanduseAreaWk", sMsg)
 ErrorHandler:
         CreateLanduseAreaWk = Err.Number
-        If modConst.g_oAppErr IsNot Nothing Then
-            If CDbl(modConst.g_oAppErr.Message) <> 20000 Then
-                sErrInfo = modConst.g_oAppErr.ToString()
+        If GeoRasNetConfig.g_oAppErr IsNot Nothing Then
+            If CDbl(GeoRasNetConfig.g_oAppErr.Message) <> 20000 Then
+                sErrInfo = GeoRasNetConfig.g_oAppErr.ToString()
             End If
         End If
     End Function

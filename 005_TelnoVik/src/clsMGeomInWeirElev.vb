@@ -20,9 +20,7 @@ Imports ESRI.APWR.ApFramework
 ''' ArcMap command that converts 2D inline structure lines into 3D features draped over a terrain
 ''' TIN, DEM or tile set.
 ''' </summary>
-<ClassInterface(ClassInterfaceType.None), _
-Guid("DBCE2609-AD5A-4560-B651-9DC706F8126C"), _
-ComClass(clsMGeomInWeirElev.ClassId, clsMGeomInWeirElev.InterfaceId, clsMGeomInWeirElev.EventsId)> _
+<ComClass(clsMGeomInWeirElev.ClassId, clsMGeomInWeirElev.InterfaceId, clsMGeomInWeirElev.EventsId)> _
 Public Class clsMGeomInWeirElev
     Inherits BaseCommand
 
@@ -49,7 +47,7 @@ Public Class clsMGeomInWeirElev
 #Region "GUID"
 
     ''' <summary>
-    ''' Must equal the Guid attribute on the class. It is the CLSID the command is registered under.
+    ''' The ComClass attribute's class ID: the CLSID the command is registered under.
     ''' </summary>
     Public Const ClassId = "DBCE2609-AD5A-4560-B651-9DC706F8126C"
     Public Const InterfaceId = "15EBE3A4-A672-43E0-9627-D55DFAD2BF23"

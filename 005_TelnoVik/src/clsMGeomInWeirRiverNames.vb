@@ -12,11 +12,9 @@ Imports System.Math
 Imports System.Runtime.InteropServices
 
 ''' <summary>
-''' This GUID must equal ClassId, or the COM registration and the ComClass attribute disagree.
+''' The ComClass attribute takes its IDs from the constants below.
 ''' </summary>
-<Guid("C5537E91-5ADC-4412-B20D-303FD7043D89"), _
- ClassInterface(ClassInterfaceType.None), _
- ComClass(clsMGeomInWeirRiverNames.ClassId, clsMGeomInWeirRiverNames.InterfaceId, clsMGeomInWeirRiverNames.EventsId)> _
+<ComClass(clsMGeomInWeirRiverNames.ClassId, clsMGeomInWeirRiverNames.InterfaceId, clsMGeomInWeirRiverNames.EventsId)> _
 Public Class clsMGeomInWeirRiverNames
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

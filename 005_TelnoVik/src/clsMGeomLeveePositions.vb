@@ -24,15 +24,13 @@ Imports ESRI.ArcGIS.Editor
 Imports System.Runtime.InteropServices.Marshal
 Imports ESRI.APWR.GISXDE
 
-<Guid("ADE5BD98-0DB4-4F45-BBAC-DEC0B76DA794")> _
-<ClassInterface(ClassInterfaceType.None)> _
 <ComClass("ADE5BD98-0DB4-4F45-BBAC-DEC0B76DA794", "1E896CE4-F279-4623-BBDA-262F91F7D540", _
 "91B97E35-52DC-4274-AD67-7D2649FE34BE")> _
 Public Class clsMGeomLeveePositions
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 #Region "COMRegistration"
     ''' <summary>
-    ''' These identifiers must match the Guid and ComClass attributes above. The command is
+    ''' These identifiers must match the ComClass attribute above. The command is
     ''' registered under them.
     ''' </summary>
     Public Const ClassId As String = "ADE5BD98-0DB4-4F45-BBAC-DEC0B76DA794"

@@ -29,11 +29,9 @@ Imports ESRI.APWR.GISXDE.ArcGISCommun
 Imports TelnoVik.GeoRasNetConfig
 
 ''' <summary>
-''' The Guid attribute and ClassId must stay equal. Changing either needs a fresh COM registration.
+''' ClassId is the ComClass attribute's class ID. Changing it needs a fresh COM registration.
 ''' </summary>
-<Guid("95CE42A2-8E03-4A49-91B2-BBB68DFC8A6D"), _
-ClassInterface(ClassInterfaceType.None), _
-ComClass(clsMGeomSAConnElev.ClassId, clsMGeomSAConnElev.InterfaceId, clsMGeomSAConnElev.EventsId)> _
+<ComClass(clsMGeomSAConnElev.ClassId, clsMGeomSAConnElev.InterfaceId, clsMGeomSAConnElev.EventsId)> _
 Public Class clsMGeomSAConnElev
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 

@@ -6,9 +6,7 @@ Imports ESRI.APWR.ApFramework
 ''' ArcMap command that fills each storage-area connection's USSA and DSSA fields with the HydroIDs
 ''' of the two storage areas found around its midpoint.
 ''' </summary>
-<Guid("2E0EA5B0-8D4F-4FA3-9C1A-3FB52887614D"), _
- ClassInterface(ClassInterfaceType.None), _
- ComClass(clsMGeomSAConnNearest.ClassId, clsMGeomSAConnNearest.InterfaceId, clsMGeomSAConnNearest.EventsId)> _
+<ComClass(clsMGeomSAConnNearest.ClassId, clsMGeomSAConnNearest.InterfaceId, clsMGeomSAConnNearest.EventsId)> _
 Public Class clsMGeomSAConnNearest
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand
 
@@ -470,7 +468,7 @@ L0:
 
         Dim iCounter As Integer = 0
         Dim pFeature As ESRI.ArcGIS.Geodatabase.IFeature
-        Dim pSACurve As ESRI.ArcGIS.Geometry.ICurve
+        Dim pSACCurve As ESRI.ArcGIS.Geometry.ICurve
         Dim pSACPoint As ESRI.ArcGIS.Geometry.IPoint
         Dim pSACTopoOp As ESRI.ArcGIS.Geometry.ITopologicalOperator
         Dim pNearPoint As ESRI.ArcGIS.Geometry.IPoint

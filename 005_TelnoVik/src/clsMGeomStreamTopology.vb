@@ -24,14 +24,13 @@ Imports TelnoVik.GeoRasNetConfig
 ''' </summary>
 ''' <remarks></remarks>
 ''' 
-<Guid("E033DB1A-2567-46EC-9921-F716F9F55337"), _
- ComClass("E033DB1A-2567-46EC-9921-F716F9F55337", "169E887B-A6A2-4601-8695-BFF758A27A53", "90D35E74-FBEE-40C1-B059-FFE0E2930FD9")> _
+<ComClass("E033DB1A-2567-46EC-9921-F716F9F55337", "169E887B-A6A2-4601-8695-BFF758A27A53", "90D35E74-FBEE-40C1-B059-FFE0E2930FD9")> _
 Public Class clsMGeomStreamTopology
     Inherits ESRI.ArcGIS.ADF.BaseClasses.BaseCommand '
 
 #Region "COM GUIDs"
     ''' <summary>
-    ''' These GUIDs must match the Guid and ComClass attributes above. Changing any of them
+    ''' These GUIDs must match the ComClass attribute above. Changing any of them
     ''' registers the command as a new COM class.
     ''' </summary>
     Public Const ClassId As String = "E033DB1A-2567-46EC-9921-F716F9F55337"

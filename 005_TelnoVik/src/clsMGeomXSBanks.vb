@@ -14,9 +14,7 @@ Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geometry
 
-<Guid("E4797024-E57F-46F0-A9EE-08BF0B5A9AA2"), _
-ClassInterface(ClassInterfaceType.None), _
-ComClass(clsMGeomXSBanks.ClassId, clsMGeomXSBanks.InterfaceId, clsMGeomXSBanks.EventsId)> _
+<ComClass(clsMGeomXSBanks.ClassId, clsMGeomXSBanks.InterfaceId, clsMGeomXSBanks.EventsId)> _
 Public Class clsMGeomXSBanks
     Inherits BaseCommand
 

@@ -7,6 +7,7 @@ Public Class frmAllStorArea
     Public m_sHelpFileName As String
     Public m_sHelpTopic As String
     Private m_SliceFactor As Double = 0
+    Private pToolTip As New ToolTip
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
         Dim lStartTime As Long

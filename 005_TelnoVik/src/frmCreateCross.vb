@@ -395,7 +395,7 @@ GetUnitError:
         End Try
     End Sub
 
-    Overrides Function Init(ByVal dUserFormParams As dCollection, ByVal pApProgMgrIn As ApProgworkMgr, ByVal pProcessorIn As ApInputProcessor) As Point
+    Overrides Function Init(ByVal dUserFormParams As dCollection, ByVal pApProgMgrIn As ApProgworkMgr, ByVal pProcessorIn As ApInputProcessor) As System.Drawing.Point
         dFormParams = dUserFormParams
         m_pProcessor = pProcessorIn
         m_pApProgMgr = pApProgMgrIn
@@ -407,7 +407,7 @@ GetUnitError:
 
         sHelpTopic = dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, "")
         sHelpFileName = dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, "")
-        Dim myLocation As Point
+        Dim myLocation As System.Drawing.Point
 
         Dim sTitle As String
         sTitle = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")

@@ -12,6 +12,7 @@ Public Class frmEAVolume
     Public m_sHelpFileName As String
     Public m_sHelpTopic As String
     Private m_SliceFactor As Double = 0.0
+    Private pToolTip As New ToolTip
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
 

@@ -1,6 +1,5 @@
 Imports ESRI.APWR
 Imports ESRI.APWR.ApFramework
-Imports ESRI.ArcGIS.Geodatabase.IGeometryDef
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geometry

@@ -101,7 +101,7 @@ Public Class frmProfileWin
                 m_X = CInt(intX)
                 m_Y = CInt(intY)
 
-                Dim myLoc1 = New Point(e.X, e.Y)
+                Dim myLoc1 = New System.Drawing.Point(e.X, e.Y)
 
                 ' The chart is docked to fill the form from (0, 0), so the mouse's chart pixels
                 ' equal the form's client coordinates here.

@@ -47,6 +47,27 @@ Public Class frmXMLExport
     End Function
 
     ''' <summary>
+    ''' The New export: the geodatabase goes through ExportGDB2ESRIXML to the file named in
+    ''' txtFileName, with the control file and transform read from this assembly's folder.
+    ''' </summary>
+    Private Function ExportRasData_Updated() As Boolean
+        Dim sExportFile As String = Trim(txtFileName.Text)
+        Dim sdllPath As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
+        Return ExportGDB2ESRIXML(sdllPath, System.IO.Path.GetDirectoryName(sExportFile), System.IO.Path.GetFileName(sExportFile))
+    End Function
+
+    ''' <summary>
+    ''' Resets the result so a reused form starts unconfirmed.
+    ''' </summary>
+    Private Sub frmXMLExport_Load(ByVal sender As Object, ByVal e As EventArgs)
+        m_OK = False
+        Me.Icon = MiscUtil.GetRASIcon()
+        Me.MaximizeBox = False
+        Me.MinimizeBox = False
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
+    End Sub
+
+    ''' <summary>
     ''' The next generation of RAS SDF export 
     ''' </summary>
     ''' <param name="sdllPath">Assembly path to read NewRasControl.xml control file and Xsl 
@@ -133,7 +154,7 @@ Public Class frmXMLExport
 
             If Not _bExportSucceed Then
                 With _exporter.Messages
-                    Dim Msg As Message.GDEMsg
+                    Dim Msg As GISXDE.Message.GDEMsg
                     Dim i As Integer
                     ' Only message types 0, 1 and 2 get a box, one box per message. Other types
                     ' are not shown here.
@@ -219,9 +240,9 @@ Public Class frmXMLExport
         End Try
     End Function
 
-    Private Sub Messages_Changed(ByVal sender As Object, ByVal e As Message.GDEMsgChangeEventArgs)
+    Private Sub Messages_Changed(ByVal sender As Object, ByVal e As GISXDE.Message.GDEMsgChangeEventArgs)
 
-        Dim _Msg As Message.GDEMsg = e.ChangedItem
+        Dim _Msg As GISXDE.Message.GDEMsg = e.ChangedItem
 
         'Add this message to msg table
         AddMessage(_Msg)
@@ -236,7 +257,7 @@ Public Class frmXMLExport
     ''' The Type column shows Msg.Type as text, while the string overload below labels its rows
     ''' "Informative" instead. Both overloads also copy the message into statusTxt.
     ''' </summary>
-    Private Sub AddMessage(ByVal Msg As Message.GDEMsg)
+    Private Sub AddMessage(ByVal Msg As GISXDE.Message.GDEMsg)
         Dim Row As New DataGridViewRow
         Dim Cell As New DataGridViewTextBoxCell
         Cell.Value = Now.ToShortTimeString()

@@ -83,7 +83,7 @@ Public Class frmXMLImport
             Dim CaptionStr As String = "Export RAS Data"
             Dim ConfigNodeName As String = ApConfig.ConfigNodeName
 
-            Dim sRasControlFile As String = Path.Combine(sdllPath, "NewRasControl.xml")
+            Dim sRasControlFile As String = IO.Path.Combine(sdllPath, "NewRasControl.xml")
             If Not File.Exists(sRasControlFile) Then
                 MsgBox(sRasControlFile & " does not exist!", , CaptionStr)
                 Return False
@@ -114,7 +114,7 @@ Public Class frmXMLImport
             ' The intermediate name swaps the last four characters of sExportXml for "1.xml",
             ' so "ras.xml" becomes "ras1.xml". A name shorter than four characters throws, and
             ' the Catch below reports it.
-            Dim sOutputXmlFile As String = Path.Combine(sOutputDir, sExportXml.Substring(0, _
+            Dim sOutputXmlFile As String = IO.Path.Combine(sOutputDir, sExportXml.Substring(0, _
                                                         sExportXml.Length - 4) & "1.xml")
             If File.Exists(sOutputXmlFile) Then
                 File.Delete(sOutputXmlFile)
@@ -159,7 +159,7 @@ Public Class frmXMLImport
 
             ' Removing any earlier output means the existence check after Transform reflects
             ' only this run.
-            Dim OutputXMLFile As String = Path.Combine(sOutputDir, sExportXml)
+            Dim OutputXMLFile As String = IO.Path.Combine(sOutputDir, sExportXml)
             If File.Exists(OutputXMLFile) Then
                 File.Delete(OutputXMLFile)
             End If

@@ -5,7 +5,8 @@ Imports ESRI.ArcGIS.ArcMapUI
 Imports ESRI.ArcGIS.esriSystem
 
 ''' <summary>
-''' Fixed names and file names for the add-in, plus the shared state set while it loads.
+''' Fixed names and file names for the add-in, plus the loading of its configuration into the shared
+''' state, which GeoRasNetConfig holds.
 ''' </summary>
 Module modConst
 
@@ -14,16 +15,10 @@ Module modConst
     '===============================apFr DLL App Constant ================
     Public Const g_ApFrameworkProgID As String = "ApFramework9.ApProgWorkMgr"
 
-    Public g_iRunDebug As Integer
 
     Public Const g_XMLFileName As String = "TelnoVik.xml"
-    Public g_bXmlLoaded As Boolean
     Public g_sAppPath As String
-    Public g_sConfigNodeName As String
-    Public g_oAppErr As ApError
-    Public g_sHelpFileName As String
     Public Const g_HydroToolsName As String = "GeoRASTools"
-    Public g_pApProgMgr As ApProgworkMgr
 
     Public Const g_WSGridPrefix As String = "w"
     Public Const g_SAGridPrefix As String = "s"
@@ -64,7 +59,6 @@ Module modConst
     Public Const g_StorAreaTinResultPrefix As String = "tsa"
 
     Public Const g_ProfileTableProcess As String = "Processed"
-    Public g_blnCancel As Boolean
 
     Public Const g_sFloodXML As String = "Floodplains.xml"
     Public Const g_sTransXML As String = "Transitions.xml"

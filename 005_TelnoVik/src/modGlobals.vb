@@ -34,7 +34,6 @@ Module modGlobals
 
     'Global Application and Framework Variables
 
-    Public g_pApp As IApplication
 
     'Global layer list and Field lists variable 
     Public g_Lyrs() As String
@@ -59,38 +58,15 @@ Module modGlobals
     Public glSFld As Integer        'TIN Field Index 
 
     'TIN path and generation flag 
-    Public g_sRASOFileFullName As String
-    Public g_bTIN As Boolean    'Flag set if Running with a TIN
-    Public g_sTINFullName As String
-    Public g_sGDBShortName As String 'working gdb name
-    Public g_sAnalysisName As String
-    Public g_sOutDirFullName As String 'output directory name
     Public g_lCellSize As Integer  'cellsize for use with post-processing
-    Public g_bImported As Boolean
-    Public g_sRASOutParamsXML As String
 
     'Global Feature Classes 
-    Public g_sTileLayerFullName As String
-    Public g_pXSectionFC As IFeatureClass
-    Public g_pBoundaryFC As IFeatureClass
-    Public g_pStorAreaFC As IFeatureClass
-    Public g_pRiver3DFC As IFeatureClass
-    Public g_pRiver2DFC As IFeatureClass
-    Public g_pXSection3DFC As IFeatureClass
-    Public g_pStreamPointsFC As IFeatureClass
-    Public g_pVelPointsFC As IFeatureClass
-    Public g_pIcePointsFC As IFeatureClass
-    Public g_pWSEPointsFC As IFeatureClass
 
     Public g_pVelocityFC As IFeatureClass
     Public g_pIceFC As IFeatureClass
 
     'Global tables 
 
-    Public g_pProfileTable As ITable
-    Public g_pStreamPointsTable As ITable
-    Public g_pVelTable As ITable
-    Public g_pIceTable As ITable
 
 
     'Raster names 
@@ -105,18 +81,9 @@ Module modGlobals
     Public Const sTileName As String = "TileName"
     Public Const sTileDir As String = "TileDirectory"
     Public Const sTERRAINTYPE As String = "TerrainType"
-    Public g_pWorkBoundaryFC As IFeatureClass
 
-    Public g_bProfileProcessed As Boolean
 
     'Does the terrain consist of tiles?  Preprocessing
-    Public g_bIsTiled As Boolean
-    Public g_pTerrainTileFC As IFeatureClass
-    ''' <summary>
-    ''' In VB.NET both names in this declaration are Boolean, unlike VB6, where only the last name
-    ''' would be.
-    ''' </summary>
-    Public g_bIsTiledPrePro, g_bIsTINPrePro As Boolean
 
 
     ''' <summary>
@@ -139,15 +106,13 @@ Module modGlobals
 
     Public g_mxdPath As String
 
-    Public g_iSliceCount As Integer
-    Public g_bUseBankPoints As Boolean
     Public g_bImportBanks As Boolean
     Public Const g_sDTMGRIDName As String = "DTMGRID"
     Public g_bTerrainWasSetup As Boolean
 
 
     ''' <summary>
-    ''' Both flags are Boolean, the same as the paired declaration above.
+    ''' Both flags are Boolean, the same as the paired declaration in GeoRasNetConfig.
     ''' </summary>
     Public g_bVelProfileProcessed, g_bIceProfileProcessed As Boolean
     Public g_HTProfileAlias As Hashtable
@@ -155,7 +120,6 @@ Module modGlobals
     Public g_HTProfileProcessed As Hashtable
     Public Const g_GARNEMEXInterpolator As String = "XSTransitionEXE.exe"
     Public Const g_SDF2XMLExe As String = "SDF2XML.exe"
-    Public g_velIceProfiles As Boolean
     Public g_StorageAreaElevCheckbox As Boolean
 
     'Tile Toook Constants 

@@ -99,10 +99,5 @@ Namespace ESRI.ArcGIS.Analyst3D
     End Class
 
     ''' <summary>The 3D properties of a layer, as set.</summary>
-    Public Class ThreeDProperties
-        Implements I3DProperties
-        Public Property BaseOption As esriBaseOption Implements I3DProperties.BaseOption
-        Public Property BaseSurface As IFunctionalSurface Implements I3DProperties.BaseSurface
-    End Class
 
 End Namespace

@@ -149,9 +149,6 @@ Namespace ESRI.ArcGIS.Catalog
         End Function
     End Class
 
-    Public Class GxCatalogClass
-        Inherits GxCatalog
-    End Class
 
     ''' <summary>Folders, personal geodatabases (.mdb) and file geodatabases (.gdb folders).</summary>
     Public Class GxFilterContainers
@@ -259,8 +256,5 @@ Namespace ESRI.ArcGIS.CatalogUI
         End Function
     End Class
 
-    Public Class GxDialogClass
-        Inherits GxDialog
-    End Class
 
 End Namespace

@@ -177,9 +177,6 @@ Namespace ESRI.ArcGIS.Display
         End Sub
     End Class
 
-    Public Class RgbColorClass
-        Inherits RgbColor
-    End Class
 
     ''' <summary>A colour set by hue, saturation and value.</summary>
     Public Class HsvColor
@@ -319,9 +316,6 @@ Namespace ESRI.ArcGIS.Display
         End Sub
     End Class
 
-    Public Class AlgorithmicColorRampClass
-        Inherits AlgorithmicColorRamp
-    End Class
 
     ''' <summary>Size colours of random hue, saturation 50-100 % and value 60-100 %, from Seed.</summary>
     Public Class RandomColorRamp
@@ -342,9 +336,6 @@ Namespace ESRI.ArcGIS.Display
         End Sub
     End Class
 
-    Public Class RandomColorRampClass
-        Inherits RandomColorRamp
-    End Class
 
     '---------------- symbols
 
@@ -454,9 +445,6 @@ Namespace ESRI.ArcGIS.Display
         Public Property Style As esriSimpleMarkerStyle Implements ISimpleMarkerSymbol.Style
     End Class
 
-    Public Class SimpleMarkerSymbolClass
-        Inherits SimpleMarkerSymbol
-    End Class
 
     Public Class CharacterMarkerSymbol
         Inherits SymbolBase

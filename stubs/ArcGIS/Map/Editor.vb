@@ -212,9 +212,6 @@ Namespace ESRI.ArcGIS.Editor
         End Sub
     End Class
 
-    Public Class EditorClass
-        Inherits Editor
-    End Class
 
     ''' <summary>Snapping to a feature class's features at the part type given.</summary>
     Public Class FeatureSnap

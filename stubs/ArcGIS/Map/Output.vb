@@ -81,8 +81,5 @@ Namespace ESRI.ArcGIS.Output
         End Property
     End Class
 
-    Public Class ExportBMPClass
-        Inherits ExportBMP
-    End Class
 
 End Namespace

@@ -106,9 +106,6 @@ Namespace ESRI.ArcGIS.Carto
         Public Property Symbol As ILineSymbol = New SimpleLineSymbol() Implements ILineElement.Symbol
     End Class
 
-    Public Class LineElementClass
-        Inherits LineElement
-    End Class
 
     Public Class MarkerElement
         Inherits ElementBase
@@ -116,9 +113,6 @@ Namespace ESRI.ArcGIS.Carto
         Public Property Symbol As IMarkerSymbol = New SimpleMarkerSymbol() Implements IMarkerElement.Symbol
     End Class
 
-    Public Class MarkerElementClass
-        Inherits MarkerElement
-    End Class
 
     Public Class PolygonElement
         Inherits ElementBase
@@ -126,9 +120,6 @@ Namespace ESRI.ArcGIS.Carto
         Public Property Symbol As IFillSymbol = New SimpleFillSymbol() Implements IFillShapeElement.Symbol
     End Class
 
-    Public Class PolygonElementClass
-        Inherits PolygonElement
-    End Class
 
     ''' <summary>A group of elements; its geometry is the envelope of theirs.</summary>
     Public Class GroupElement

@@ -231,7 +231,7 @@ Namespace ESRI.ArcGIS.Carto
     <ProgId("esriCarto.FeatureLayer")>
     Public Class FeatureLayer
         Inherits LayerBase
-        Implements IGeoFeatureLayer, IFeatureSelection, IDataLayer, IDisplayRelationshipClass, IIdentify
+        Implements IGeoFeatureLayer, IFeatureSelection, IDataLayer, IDisplayRelationshipClass, IIdentify, ITable
 
         Private m_featureClass As IFeatureClass
         Private ReadOnly m_selected As New List(Of Integer)
@@ -342,6 +342,80 @@ Namespace ESRI.ArcGIS.Carto
             _RelationshipClass = relClass
             _JoinType = joinType
         End Sub
+        '---- a feature layer is also the table of its feature class
+
+        Private ReadOnly Property Tbl As ITable
+            Get
+                If m_featureClass Is Nothing Then Throw New InvalidOperationException("The layer has no feature class.")
+                Return CType(m_featureClass, ITable)
+            End Get
+        End Property
+
+        Public ReadOnly Property Fields As IFields Implements IClass.Fields
+            Get
+                Return Tbl.Fields
+            End Get
+        End Property
+
+        Public ReadOnly Property HasOID As Boolean Implements IClass.HasOID
+            Get
+                Return Tbl.HasOID
+            End Get
+        End Property
+
+        Public ReadOnly Property OIDFieldName As String Implements IClass.OIDFieldName
+            Get
+                Return Tbl.OIDFieldName
+            End Get
+        End Property
+
+        Public Function FindField(ByVal Name As String) As Integer Implements IClass.FindField
+            Return Tbl.FindField(Name)
+        End Function
+
+        Public Sub AddField(ByVal Field As IField) Implements IClass.AddField
+            Tbl.AddField(Field)
+        End Sub
+
+        Public Sub DeleteField(ByVal Field As IField) Implements IClass.DeleteField
+            Tbl.DeleteField(Field)
+        End Sub
+
+        Public Function CreateRow() As IRow Implements ITable.CreateRow
+            Return Tbl.CreateRow()
+        End Function
+
+        Public Function GetRow(ByVal OID As Integer) As IRow Implements ITable.GetRow
+            Return Tbl.GetRow(OID)
+        End Function
+
+        Public Function CreateRowBuffer() As IRowBuffer Implements ITable.CreateRowBuffer
+            Return Tbl.CreateRowBuffer()
+        End Function
+
+        Public Function Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean) As ICursor Implements ITable.Search
+            Return Tbl.Search(QueryFilter, Recycling)
+        End Function
+
+        Public Function Update(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean) As ICursor Implements ITable.Update
+            Return Tbl.Update(QueryFilter, Recycling)
+        End Function
+
+        Public Function Insert(ByVal useBuffering As Boolean) As ICursor Implements ITable.Insert
+            Return Tbl.Insert(useBuffering)
+        End Function
+
+        Public Function RowCount(ByVal QueryFilter As IQueryFilter) As Integer Implements ITable.RowCount
+            Return Tbl.RowCount(QueryFilter)
+        End Function
+
+        Public Sub DeleteSearchedRows(ByVal QueryFilter As IQueryFilter) Implements ITable.DeleteSearchedRows
+            Tbl.DeleteSearchedRows(QueryFilter)
+        End Sub
+
+        Public Function [Select](ByVal QueryFilter As IQueryFilter, ByVal selType As esriSelectionType, ByVal selOption As esriSelectionOption, ByVal selectionContainer As IWorkspace) As ISelectionSet Implements ITable.Select
+            Return Tbl.Select(QueryFilter, selType, selOption, selectionContainer)
+        End Function
     End Class
 
     Public Class FeatureLayerClass
@@ -349,55 +423,6 @@ Namespace ESRI.ArcGIS.Carto
     End Class
 
     ''' <summary>A group of layers.</summary>
-    Public Class GroupLayer
-        Inherits LayerBase
-        Implements IGroupLayer, ICompositeLayer
-
-        Private ReadOnly m_layers As New List(Of ILayer)
-
-        Friend ReadOnly Property Layers As IEnumerable(Of ILayer)
-            Get
-                Return m_layers
-            End Get
-        End Property
-
-        Public Sub Add(ByVal layer As ILayer) Implements IGroupLayer.Add
-            m_layers.Add(layer)
-        End Sub
-
-        Friend Function RemoveLayer(ByVal layer As ILayer) As Boolean
-            If m_layers.Remove(layer) Then Return True
-            For Each l As ILayer In m_layers
-                Dim g As GroupLayer = TryCast(l, GroupLayer)
-                If g IsNot Nothing AndAlso g.RemoveLayer(layer) Then Return True
-            Next
-            Return False
-        End Function
-
-        Public ReadOnly Property Count As Integer Implements ICompositeLayer.Count
-            Get
-                Return m_layers.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property Layer(ByVal index As Integer) As ILayer Implements ICompositeLayer.Layer
-            Get
-                Return m_layers(index)
-            End Get
-        End Property
-
-        Public Overrides ReadOnly Property Valid As Boolean
-            Get
-                Return m_layers.All(Function(l) l.Valid)
-            End Get
-        End Property
-
-        Protected Overrides ReadOnly Property Data As IGeoDataset
-            Get
-                Return Nothing
-            End Get
-        End Property
-    End Class
 
     ''' <summary>A layer of a raster: from a raster, a raster dataset or a file path; a stretched renderer by default.</summary>
     <ProgId("esriCarto.RasterLayer")>
@@ -575,9 +600,6 @@ Namespace ESRI.ArcGIS.Carto
         End Property
     End Class
 
-    Public Class GdbRasterCatalogLayerClass
-        Inherits GdbRasterCatalogLayer
-    End Class
 
     ''' <summary>A table shown in the table of contents without geometry.</summary>
     Public Class StandaloneTable
@@ -612,9 +634,6 @@ Namespace ESRI.ArcGIS.Carto
         End Property
     End Class
 
-    Public Class StandaloneTableClass
-        Inherits StandaloneTable
-    End Class
 
     ''' <summary>
     ''' A layer's selected features as a selection set: their OIDs, and a search over the table that

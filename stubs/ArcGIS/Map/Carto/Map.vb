@@ -257,14 +257,10 @@ Namespace ESRI.ArcGIS.Carto
         End Sub
 
         Public Sub DeleteLayer(ByVal layer As ILayer) Implements IBasicMap.DeleteLayer
-            If m_layers.Remove(layer) Then Return
-            For Each l As ILayer In m_layers
-                Dim g As GroupLayer = TryCast(l, GroupLayer)
-                If g IsNot Nothing AndAlso g.RemoveLayer(layer) Then Return
-            Next
+            m_layers.Remove(layer)
         End Sub
 
-        ''' <summary>The layers (inside group layers too when recursive) whose class implements the interface the UID names (all where it is Nothing).</summary>
+        ''' <summary>The layers (inside composite layers too when recursive) whose class implements the interface the UID names (all where it is Nothing).</summary>
         Public ReadOnly Property Layers(ByVal uid As UID, ByVal recursive As Boolean) As IEnumLayer Implements IMap.Layers
             Get
                 Dim iface As Type = Nothing
@@ -281,8 +277,14 @@ Namespace ESRI.ArcGIS.Carto
         Private Shared Sub Collect(ByVal layers As IEnumerable(Of ILayer), ByVal iface As Type, ByVal recursive As Boolean, ByVal result As List(Of ILayer))
             For Each l As ILayer In layers
                 If iface Is Nothing OrElse iface.IsInstanceOfType(l) Then result.Add(l)
-                Dim g As GroupLayer = TryCast(l, GroupLayer)
-                If recursive AndAlso g IsNot Nothing Then Collect(g.Layers, iface, True, result)
+                Dim g As ICompositeLayer = TryCast(l, ICompositeLayer)
+                If recursive AndAlso g IsNot Nothing Then
+                    Dim inner As New List(Of ILayer)
+                    For i As Integer = 0 To g.Count - 1
+                        inner.Add(g.Layer(i))
+                    Next
+                    Collect(inner, iface, True, result)
+                End If
             Next
         End Sub
 
@@ -357,9 +359,6 @@ Namespace ESRI.ArcGIS.Carto
         End Property
     End Class
 
-    Public Class MapClass
-        Inherits Map
-    End Class
 
     ''' <summary>The document's maps.</summary>
     Public Class Maps

@@ -85,78 +85,8 @@ Namespace ESRI.ArcGIS.Carto
         Public Property Label As String = "" Implements ISimpleRenderer.Label
     End Class
 
-    Public Class SimpleRendererClass
-        Inherits SimpleRenderer
-    End Class
 
     ''' <summary>A symbol and label per value of the renderer's fields.</summary>
-    Public Class UniqueValueRenderer
-        Implements IFeatureRenderer, IUniqueValueRenderer
-
-        Private ReadOnly m_fields As New List(Of String)
-        Private ReadOnly m_values As New List(Of String)
-        Private ReadOnly m_labels As New Dictionary(Of String, String)
-        Private ReadOnly m_symbols As New Dictionary(Of String, ISymbol)
-
-        Public Property FieldCount As Integer Implements IUniqueValueRenderer.FieldCount
-            Get
-                Return m_fields.Count
-            End Get
-            Set(ByVal value As Integer)
-                While m_fields.Count < value : m_fields.Add("") : End While
-                If m_fields.Count > value Then m_fields.RemoveRange(value, m_fields.Count - value)
-            End Set
-        End Property
-
-        Public Property Field(ByVal index As Integer) As String Implements IUniqueValueRenderer.Field
-            Get
-                Return m_fields(index)
-            End Get
-            Set(ByVal value As String)
-                If index >= m_fields.Count Then FieldCount = index + 1
-                m_fields(index) = value
-            End Set
-        End Property
-
-        Public ReadOnly Property ValueCount As Integer Implements IUniqueValueRenderer.ValueCount
-            Get
-                Return m_values.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property Value(ByVal index As Integer) As String Implements IUniqueValueRenderer.Value
-            Get
-                Return m_values(index)
-            End Get
-        End Property
-
-        Public Property Label(ByVal key As String) As String Implements IUniqueValueRenderer.Label
-            Get
-                Return m_labels(key)
-            End Get
-            Set(ByVal text As String)
-                If Not m_values.Contains(key) Then Throw New ArgumentException("No such value: " & key)
-                m_labels(key) = text
-            End Set
-        End Property
-
-        Public Property Symbol(ByVal key As String) As ISymbol Implements IUniqueValueRenderer.Symbol
-            Get
-                Return m_symbols(key)
-            End Get
-            Set(ByVal sym As ISymbol)
-                If Not m_values.Contains(key) Then Throw New ArgumentException("No such value: " & key)
-                m_symbols(key) = sym
-            End Set
-        End Property
-
-        Public Sub AddValue(ByVal value As String, ByVal heading As String, ByVal symbol As ISymbol) Implements IUniqueValueRenderer.AddValue
-            If m_values.Contains(value) Then Throw New ArgumentException("The value is already in the renderer: " & value)
-            m_values.Add(value)
-            m_labels(value) = value
-            m_symbols(value) = symbol
-        End Sub
-    End Class
 
     ''' <summary>
     ''' Classes given by their upper breaks, a minimum break below the first, and per class a
@@ -332,9 +262,6 @@ Namespace ESRI.ArcGIS.Carto
         End Sub
     End Class
 
-    Public Class RasterClassifyColorRampRendererClass
-        Inherits RasterClassifyColorRampRenderer
-    End Class
 
     ''' <summary>A band stretched over a colour ramp.</summary>
     Public Class RasterStretchColorRampRenderer
@@ -344,9 +271,6 @@ Namespace ESRI.ArcGIS.Carto
         Public Property ColorRamp As IColorRamp Implements IRasterStretchColorRampRenderer.ColorRamp
     End Class
 
-    Public Class RasterStretchColorRampRendererClass
-        Inherits RasterStretchColorRampRenderer
-    End Class
 
     ''' <summary>TIN triangles classed by elevation.</summary>
     Public Class TinElevationRenderer
@@ -403,9 +327,6 @@ Namespace ESRI.ArcGIS.Carto
         End Property
     End Class
 
-    Public Class TinElevationRendererClass
-        Inherits TinElevationRenderer
-    End Class
 
     ''' <summary>TIN breaklines by edge type value, each with a label and symbol, or all with the default symbol.</summary>
     Public Class TinBreaklineRenderer
@@ -450,8 +371,5 @@ Namespace ESRI.ArcGIS.Carto
         End Sub
     End Class
 
-    Public Class TinBreaklineRendererClass
-        Inherits TinBreaklineRenderer
-    End Class
 
 End Namespace

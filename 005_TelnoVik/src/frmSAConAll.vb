@@ -73,6 +73,25 @@ Public Class frmSAConAll
 
     End Sub
 
+    ''' <summary>
+    ''' A help file whose name holds .HLP goes to WinHelp with the topic as the search key, any other
+    ''' file is opened by the shell, and with no file the topic text is shown.
+    ''' </summary>
+    Private Sub cmdHelp_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdHelp.Click
+        Try
+            If m_sHelpFileName <> "" Then
+                If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
+                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, &H105, m_sHelpTopic)
+                Else
+                    GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, 1, 1, 1)
+                End If
+            Else
+                MsgBox(m_sHelpTopic)
+            End If
+        Catch ex As Exception
+        End Try
+    End Sub
+
     Public Overrides Function Init(ByVal dUserFormParams As dCollection, ByVal pApProgMgrIn As ApProgworkMgr, ByVal pProcessorIn As ApInputProcessor) As System.Drawing.Point
         'this is optional function when user wants to change user forms
         'set the self process and data class for the user form

@@ -111,8 +111,8 @@ Namespace ESRI.ArcGIS.ArcMapUI
         ''' <summary>The search tolerance in map units: the pixel tolerance at the focus map's display scale.</summary>
         Public ReadOnly Property SearchTolerance As Double Implements IMxDocument.SearchTolerance
             Get
-                Dim av As IActiveView = CType(m_focusMap, IActiveView)
-                Return av.ScreenDisplay.DisplayTransformation.FromPoints(SearchTolerancePixels)
+                Dim t As IDisplayTransformation = CType(m_focusMap, IActiveView).ScreenDisplay.DisplayTransformation
+                Return t.FromPoints(SearchTolerancePixels * 72.0 / t.Resolution)
             End Get
         End Property
 

@@ -1,6 +1,6 @@
 ' Stand-in for ArcCatalog objects (ESRI.ArcGIS.Catalog, ESRI.ArcGIS.CatalogUI): catalog items
 ' named by their path, the object filters, and the Gx dialog as a plain WinForms file or folder
-' picker over the stand-in's datasets (shapefiles, GridFloat rasters, TIN and workspace folders).
+' picker over the stand-in's datasets (shapefiles, GridFloat rasters; TINs and workspaces are folders).
 Imports System.IO
 Imports System.Windows.Forms
 Imports ESRI.ArcGIS.Geodatabase
@@ -63,7 +63,7 @@ Namespace ESRI.ArcGIS.Catalog
         End Property
     End Class
 
-    ''' <summary>A workspace (a folder, personal or file geodatabase) opened with the factory its path calls for.</summary>
+    ''' <summary>A workspace folder (plain, or a personal or file geodatabase) opened with the factory its path calls for.</summary>
     Public Class GxDatabase
         Inherits GxObject
         Implements IGxDatabase
@@ -137,7 +137,7 @@ Namespace ESRI.ArcGIS.Catalog
                 numFound = 1
                 Return New GxRemoteDatabaseFolder(dir)
             End If
-            If Directory.Exists(name) OrElse (File.Exists(name) AndAlso Path.GetExtension(name).ToLowerInvariant() = ".mdb") Then
+            If Directory.Exists(name) Then
                 numFound = 1
                 Return New GxDatabase(name)
             End If
@@ -150,14 +150,14 @@ Namespace ESRI.ArcGIS.Catalog
     End Class
 
 
-    ''' <summary>Folders, personal geodatabases (.mdb) and file geodatabases (.gdb folders).</summary>
+    ''' <summary>Folders: plain folders and geodatabases (.gdb and .mdb folders).</summary>
     Public Class GxFilterContainers
         Implements IGxObjectFilter
         Public ReadOnly Property Description As String = "Folders and geodatabases" Implements IGxObjectFilter.Description
         Public ReadOnly Property PicksFolders As Boolean = True Implements IGxObjectFilter.PicksFolders
         Public ReadOnly Property FileFilter As String = "" Implements IGxObjectFilter.FileFilter
         Public Function CanChooseObject(ByVal p As String) As Boolean Implements IGxObjectFilter.CanChooseObject
-            Return Directory.Exists(p) OrElse (File.Exists(p) AndAlso Path.GetExtension(p).ToLowerInvariant() = ".mdb")
+            Return Directory.Exists(p)
         End Function
     End Class
 

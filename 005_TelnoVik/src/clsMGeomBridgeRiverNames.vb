@@ -110,7 +110,7 @@ Public Class clsMGeomBridgeRiverNames
 
         If ApConfigWork.pApProgMgr Is Nothing Then Exit Sub
 
-        m_sHelpTopic = ApConfigWork.pApProgMgr.GetFunctionParam(ApConfig.ConfigNodeName(""), "BridgesCulvertsRiverReachNames", ApConfigWork.pApProgMgr.GetResString(ApConfigWork.ApKeyConstants.apApDialogHelpIdOffset), "", "")
+        m_sHelpTopic = ApConfigWork.pApProgMgr.GetFunctionParam(ApConfig.get_ConfigNodeName(""), "BridgesCulvertsRiverReachNames", ApConfigWork.pApProgMgr.GetResString(ApConfigWork.ApKeyConstants.apApDialogHelpIdOffset), "", "")
         ' Falls back to the caption when no help topic is configured.
         m_sHelpTopic = IIf(m_sHelpTopic = "", m_caption, m_sHelpTopic)
 
@@ -234,7 +234,7 @@ ch:
 
 
         Dim sListParams As ArrayList
-        sListParams = MiscUtil.Params2ArrayList(sOperationName, GeoRasNetConfig.g_sHelpFileName, m_sHelpTopic, 0, sSection, ApConfig.ConfigNodeName(""))
+        sListParams = MiscUtil.Params2ArrayList(sOperationName, GeoRasNetConfig.g_sHelpFileName, m_sHelpTopic, 0, sSection, ApConfig.get_ConfigNodeName(""))
 
         Dim sCalcFieldRules As New Collection
 

@@ -119,7 +119,7 @@ Public Class clsMGeomLatWeirRiverNames
                 Return
             End If
 
-            m_sHelpTopic = ApConfigWork.pApProgMgr.GetFunctionParam(ApConfig.ConfigNodeName(), "LateralStructuresRiverReachNames", ApConfigWork.pApProgMgr.GetResString(ApConfigWork.ApKeyConstants.apKeyHelpTopic))
+            m_sHelpTopic = ApConfigWork.pApProgMgr.GetFunctionParam(ApConfig.get_ConfigNodeName(), "LateralStructuresRiverReachNames", ApConfigWork.pApProgMgr.GetResString(ApConfigWork.ApKeyConstants.apKeyHelpTopic))
             ' If the configuration has no help topic for this function, the command caption is
             ' used as the topic.
             m_sHelpTopic = IIf(m_sHelpTopic = "", m_caption, m_sHelpTopic)
@@ -220,7 +220,7 @@ L0:
         Dim lOption As String
         ' lOption is a String, so with Option Strict Off the 0 is stored as "0".
         lOption = 0
-        arLayerParams = MiscUtil.Params2ArrayList(sTitle, TelnoVik.GeoRasNetConfig.g_sHelpFileName, m_sHelpTopic, lOption, sElementName, ApConfig.ConfigNodeName())
+        arLayerParams = MiscUtil.Params2ArrayList(sTitle, TelnoVik.GeoRasNetConfig.g_sHelpFileName, m_sHelpTopic, lOption, sElementName, ApConfig.get_ConfigNodeName())
 
         '****************************************************
         'Get layers using wrapper

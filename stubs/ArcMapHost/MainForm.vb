@@ -17,6 +17,7 @@ Public Class MainForm
     Private ReadOnly m_layers As New CheckedListBox() With {.Dock = DockStyle.Fill, .CheckOnClick = True}
     Private ReadOnly m_commands As New ListView() With {.Dock = DockStyle.Fill, .View = View.Details, .FullRowSelect = True, .MultiSelect = False}
     Private ReadOnly m_view As New MapView() With {.Dock = DockStyle.Fill}
+    Private ReadOnly m_split As New SplitContainer() With {.Dock = DockStyle.Fill}
     Private ReadOnly m_status As New StatusStrip()
     Private ReadOnly m_message As New ToolStripStatusLabel() With {.Spring = True, .TextAlign = ContentAlignment.MiddleLeft}
     Private ReadOnly m_progress As New ToolStripProgressBar()
@@ -31,7 +32,7 @@ Public Class MainForm
         Text = host.Application.Caption
         Size = New Size(1100, 750)
 
-        Dim split As New SplitContainer() With {.Dock = DockStyle.Fill, .SplitterDistance = 320}
+        Dim split As SplitContainer = m_split
         Dim tabs As New TabControl() With {.Dock = DockStyle.Fill}
         Dim layersPage As New TabPage("Layers")
         Dim addData As New Button() With {.Text = "Add Data...", .Dock = DockStyle.Top}
@@ -63,6 +64,7 @@ Public Class MainForm
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)
         MyBase.OnLoad(e)
         m_host.Application.hWnd = Handle.ToInt32()
+        m_split.SplitterDistance = 320
         For Each id As String In m_host.TopMenus()
             m_menu.Items.Add(MenuItem(id))
         Next

@@ -78,12 +78,6 @@ Namespace ESRI.APWR.ApUniqueIDMgrExt
             m_disabled = bDisable
         End Sub
 
-        Public ReadOnly Property IsEventDisabled As Boolean
-            Get
-                Return m_disabled
-            End Get
-        End Property
-
         Public ReadOnly Property UniqueIDServer As ESRI.APWR.ApUniqueIDMgr.ApUIDGen
             Get
                 Return m_server

@@ -87,7 +87,7 @@ Namespace ESRI.APWR.ApFramework
 
         ''' <summary>
         ''' The keys the parameters of a command are stored under, by resource id (GetResString):
-        ''' 101 title, 102 help topic, 103 map (element) name, 105 silent flag, 131 configuration
+        ''' 101 title, 102 help topic, 103 map (element) name, 105 verify flag, 131 configuration
         ''' node, 135 help file. The code names the help-topic key in many ways.
         ''' </summary>
         Public Enum ApKeyConstants
@@ -163,8 +163,6 @@ Namespace ESRI.APWR.ApFramework
         Public Shared ReadOnly K_Title As String = ApProgworkMgr.ResString(101)
         Public Shared ReadOnly K_HelpTopic As String = ApProgworkMgr.ResString(102)
         Public Shared ReadOnly K_MapName As String = ApProgworkMgr.ResString(103)
-        Public Shared ReadOnly K_IsSilent As String = ApProgworkMgr.ResString(105)
-        Public Shared ReadOnly K_ConfigNode As String = ApProgworkMgr.ResString(131)
         Public Shared ReadOnly K_HelpFileName As String = ApProgworkMgr.ResString(135)
         ''' <summary>The key of the command's own dialog (an ApForm) in the parameters.</summary>
         Public Shared ReadOnly K_UserForm As String = "UserForm"

@@ -17,7 +17,7 @@ Namespace ESRI.APWR.ApFramework
 
         ' The text a resource id names; the keys of the command parameters are among them.
         Private Shared ReadOnly s_resources As New Dictionary(Of Integer, String) From {
-            {101, "Title"}, {102, "HelpTopic"}, {103, "MapName"}, {105, "IsSilent"}, {131, "ConfigNode"}, {135, "HelpFile"}}
+            {101, "Title"}, {102, "HelpTopic"}, {103, "MapName"}, {105, "Verify"}, {131, "ConfigNode"}, {135, "HelpFile"}}
 
         ' The caption, category, message, name and tool tip the commands publish here.
         Public Shared m_caption As String = ""
@@ -248,9 +248,8 @@ Namespace ESRI.APWR.ApFramework
                     result.Add(New ApError(ApConfigWork.ApErrors.apErrCancelled, ApError.DescriptionOf(20000)), "1")
                     Return result
                 End If
-                Dim silent As Boolean = dParams.GetValueString(ApConfigWork.K_IsSilent, "0") <> "0"
                 form.bOk = False
-                If Not silent AndAlso Application.MessageLoop Then
+                If Application.MessageLoop Then
                     form.ShowDialog()
                 Else
                     ' No user to answer: the dialog is taken as filled in and accepted.

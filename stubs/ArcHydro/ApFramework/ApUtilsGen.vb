@@ -154,7 +154,7 @@ Namespace ESRI.APWR.ApFramework
         End Function
 
         Private Shared Function SamePath(ByVal a As String, ByVal b As String) As Boolean
-            Return String.Equals(Path.GetFullPath(a).TrimEnd("\"c, "/"c), Path.GetFullPath(b).TrimEnd("\"c, "/"c), StringComparison.OrdinalIgnoreCase)
+            Return String.Equals(IO.Path.GetFullPath(a).TrimEnd("\"c, "/"c), IO.Path.GetFullPath(b).TrimEnd("\"c, "/"c), StringComparison.OrdinalIgnoreCase)
         End Function
 
 #End Region
@@ -222,7 +222,7 @@ Namespace ESRI.APWR.ApFramework
         ''' tells whether it existed.
         ''' </summary>
         Public Function CreateMDBWorkSpace(ByVal sName As String, ByRef bExist As Boolean, ByVal sDir As String) As IWorkspace
-            Dim full As String = Path.Combine(sDir, sName)
+            Dim full As String = IO.Path.Combine(sDir, sName)
             bExist = Directory.Exists(full) OrElse File.Exists(full)
             If bExist Then Return OpenWorkspace(full)
             Dim fac As IWorkspaceFactory
@@ -347,8 +347,8 @@ Namespace ESRI.APWR.ApFramework
 
         Private Shared Function NameTaken(ByVal sDir As String, ByVal name As String) As Boolean
             If Not Directory.Exists(sDir) Then Return False
-            If Directory.Exists(Path.Combine(sDir, name)) Then Return True
-            Return Directory.GetFiles(sDir, name & ".*").Length > 0 OrElse File.Exists(Path.Combine(sDir, name))
+            If Directory.Exists(IO.Path.Combine(sDir, name)) Then Return True
+            Return Directory.GetFiles(sDir, name & ".*").Length > 0 OrElse File.Exists(IO.Path.Combine(sDir, name))
         End Function
 
         ''' <summary>sBase when the workspace has no feature class or table of that name, else sBase_1, sBase_2, ...</summary>
@@ -377,15 +377,15 @@ Namespace ESRI.APWR.ApFramework
         Friend Shared Function MakeField(ByVal f As ApField) As IField
             Dim fld As IField = New Field()
             Dim fe As IFieldEdit = CType(fld, IFieldEdit)
-            fe.Name_2 = f.FieldName
-            fe.Type_2 = f.FieldType
-            fe.AliasName_2 = If(String.IsNullOrEmpty(f.AliasName), f.FieldName, f.AliasName)
-            fe.IsNullable_2 = f.AllowNull
+            fe.Name = f.FieldName
+            fe.Type = f.FieldType
+            fe.AliasName = If(String.IsNullOrEmpty(f.AliasName), f.FieldName, f.AliasName)
+            fe.IsNullable = f.AllowNull
             If f.FieldType = esriFieldType.esriFieldTypeString Then
-                fe.Length_2 = If(f.FieldWidth > 0, f.FieldWidth, 50)
+                fe.Length = If(f.FieldWidth > 0, f.FieldWidth, 50)
             Else
-                If f.FieldWidth > 0 Then fe.Precision_2 = f.FieldWidth
-                If f.Decimals > 0 Then fe.Scale_2 = f.Decimals
+                If f.FieldWidth > 0 Then fe.Precision = f.FieldWidth
+                If f.Decimals > 0 Then fe.Scale = f.Decimals
             End If
             Return fld
         End Function
@@ -397,22 +397,22 @@ Namespace ESRI.APWR.ApFramework
             Dim fse As IFieldsEdit = CType(fields, IFieldsEdit)
             Dim oid As IField = New Field()
             With CType(oid, IFieldEdit)
-                .Name_2 = If(String.IsNullOrEmpty(sOIDName), "OBJECTID", sOIDName)
-                .Type_2 = esriFieldType.esriFieldTypeOID
+                .Name = If(String.IsNullOrEmpty(sOIDName), "OBJECTID", sOIDName)
+                .Type = esriFieldType.esriFieldTypeOID
             End With
             fse.AddField(oid)
             If geomType <> esriGeometryType.esriGeometryNull Then
                 Dim gd As IGeometryDef = New GeometryDef()
                 With CType(gd, IGeometryDefEdit)
-                    .GeometryType_2 = geomType
-                    .HasZ_2 = hasZ
-                    If pSR IsNot Nothing Then .SpatialReference_2 = pSR
+                    .GeometryType = geomType
+                    .HasZ = hasZ
+                    If pSR IsNot Nothing Then .SpatialReference = pSR
                 End With
                 Dim shp As IField = New Field()
                 With CType(shp, IFieldEdit)
-                    .Name_2 = If(String.IsNullOrEmpty(sShapeName), "Shape", sShapeName)
-                    .Type_2 = esriFieldType.esriFieldTypeGeometry
-                    .GeometryDef_2 = gd
+                    .Name = If(String.IsNullOrEmpty(sShapeName), "Shape", sShapeName)
+                    .Type = esriFieldType.esriFieldTypeGeometry
+                    .GeometryDef = gd
                 End With
                 fse.AddField(shp)
             End If
@@ -527,19 +527,19 @@ Namespace ESRI.APWR.ApFramework
                 Dim s As IField = src.Field(i)
                 Dim f As IField = New Field()
                 Dim fe As IFieldEdit = CType(f, IFieldEdit)
-                fe.Name_2 = s.Name
-                fe.Type_2 = s.Type
-                fe.AliasName_2 = s.AliasName
-                fe.IsNullable_2 = s.IsNullable
-                If s.Type = esriFieldType.esriFieldTypeString Then fe.Length_2 = s.Length
+                fe.Name = s.Name
+                fe.Type = s.Type
+                fe.AliasName = s.AliasName
+                fe.IsNullable = s.IsNullable
+                If s.Type = esriFieldType.esriFieldTypeString Then fe.Length = s.Length
                 If s.Type = esriFieldType.esriFieldTypeGeometry Then
                     Dim gd As IGeometryDef = New GeometryDef()
                     With CType(gd, IGeometryDefEdit)
-                        .GeometryType_2 = s.GeometryDef.GeometryType
-                        .HasZ_2 = s.GeometryDef.HasZ
-                        .SpatialReference_2 = If(sr, s.GeometryDef.SpatialReference)
+                        .GeometryType = s.GeometryDef.GeometryType
+                        .HasZ = s.GeometryDef.HasZ
+                        .SpatialReference = If(sr, s.GeometryDef.SpatialReference)
                     End With
-                    fe.GeometryDef_2 = gd
+                    fe.GeometryDef = gd
                 End If
                 fse.AddField(f)
             Next
@@ -603,7 +603,7 @@ Namespace ESRI.APWR.ApFramework
                 Dim doc As String = DocumentPath(app)
                 If doc = "" Then Return False
                 Dim bExist As Boolean
-                ws = CreateMDBWorkSpace(Path.GetFileNameWithoutExtension(doc) & ".gdb", bExist, Path.GetDirectoryName(doc))
+                ws = CreateMDBWorkSpace(IO.Path.GetFileNameWithoutExtension(doc) & ".gdb", bExist, IO.Path.GetDirectoryName(doc))
                 Dim mapName As String = If(map Is Nothing OrElse String.IsNullOrEmpty(map.Name), "Layers", map.Name.Replace(" ", "_"))
                 fds = TryCast(GetDatasetByName(ApGxDatasetWorkType.esriGxFeatureDatasets, "", "", mapName, esriDatasetType.esriDTFeatureDataset, ws), IFeatureDataset)
                 If fds Is Nothing AndAlso Not isTable Then fds = CType(ws, IFeatureWorkspace).CreateFeatureDataset(mapName, If(map Is Nothing, Nothing, map.SpatialReference))
@@ -738,8 +738,8 @@ Namespace ESRI.APWR.ApFramework
 
         ''' <summary>The cells of the raster inside the polygon (the others NoData), by the Spatial Analyst extraction.</summary>
         Public Function ExtractByPolygon(ByVal pGeoDataset As IGeoDataset, ByVal pPolygon As IPolygon, ByVal iReserved As Integer, ByVal dReserved As Double) As IGeoDataset
-            Dim op As ESRI.ArcGIS.SpatialAnalyst.IExtractionOp = New ESRI.ArcGIS.SpatialAnalyst.RasterExtractionOp()
-            Return op.ExtractByPolygon(pGeoDataset, pPolygon, False)
+            Dim op As ESRI.ArcGIS.SpatialAnalyst.IExtractionOp2 = New ESRI.ArcGIS.SpatialAnalyst.RasterExtractionOp()
+            Return op.Polygon(pGeoDataset, pPolygon, True)
         End Function
 
         ''' <summary>Saves the raster as a GRID sName in the directory and returns the saved dataset; Nothing when that fails.</summary>
@@ -747,7 +747,7 @@ Namespace ESRI.APWR.ApFramework
                                           ByVal pReserved2 As Object, ByVal pReserved3 As Object, ByVal bReserved As Boolean) As ESRI.ArcGIS.Geodatabase.IRasterDataset
             Dim ws As IWorkspace = SetRasterWorkspace(sDir)
             If ws Is Nothing Then Return Nothing
-            Dim saveAs As ISaveAs = TryCast(pRaster, ISaveAs)
+            Dim saveAs As ESRI.ArcGIS.DataSourcesRaster.ISaveAs = TryCast(pRaster, ESRI.ArcGIS.DataSourcesRaster.ISaveAs)
             If saveAs Is Nothing Then Return Nothing
             Return TryCast(saveAs.SaveAs(sName, ws, "GRID"), ESRI.ArcGIS.Geodatabase.IRasterDataset)
         End Function

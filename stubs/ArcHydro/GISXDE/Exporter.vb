@@ -1,8 +1,12 @@
 ' Stand-in for the ArcHydro GIS data exchange (ESRI.APWR.GISXDE.Exporter): GDEExporter, which
-' writes the datasets a control file names to XML and transforms XML with an XSL style sheet.
+' writes the feature classes and tables a control file names to XML, and transforms XML with an
+' XSL style sheet. The control file (see the README):
+'   <GxDEControl ConfigNodeName="..."><WorkspaceDefinition Path="...gdb"><Dataset Name="XSCutlines"/>...
 Imports System.IO
 Imports System.Xml
 Imports ESRI.APWR.GISXDE.Message
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
 
 Namespace ESRI.APWR.GISXDE.Exporter
 
@@ -23,13 +27,115 @@ Namespace ESRI.APWR.GISXDE.Exporter
             End Get
         End Property
 
+        ''' <summary>Reads the control file: each WorkspaceDefinition (its Path) and the datasets named under it.</summary>
         Public Sub LoadConfigurationPath(ByVal sControlFile As String)
-            Throw New NotImplementedException()
+            m_exports.Clear()
+            Dim doc As New XmlDocument()
+            doc.XmlResolver = Nothing
+            doc.Load(sControlFile)
+            For Each wd As XmlElement In doc.SelectNodes("//WorkspaceDefinition")
+                Dim e As New GDEWSExport() With {.Path = wd.GetAttribute("Path")}
+                For Each ds As XmlElement In wd.SelectNodes("Dataset")
+                    e.DatasetNames.Add(ds.GetAttribute("Name"))
+                Next
+                m_exports.Add(e)
+            Next
+            m_messages.Add(GDEMessageType.gdemtMessage, m_exports.Count & " workspaces to export from " & sControlFile)
         End Sub
 
+        ''' <summary>
+        ''' Writes every dataset of every workspace: WorkspaceDefinition/Dataset (Name, Type) with its
+        ''' fields and rows; a shape is written as its parts' points. False when a workspace or
+        ''' dataset cannot be read (the messages tell which).
+        ''' </summary>
         Public Function Export(ByVal output As Stream) As Boolean
-            Throw New NotImplementedException()
+            Dim ok As Boolean = True
+            Dim settings As New XmlWriterSettings() With {.Indent = True, .CloseOutput = False}
+            Using w As XmlWriter = XmlWriter.Create(output, settings)
+                w.WriteStartElement("GxDEExport")
+                For Each e As GDEWSExport In m_exports
+                    If e.Workspace Is Nothing Then e.Workspace = ESRI.APWR.ApFramework.ApUtilsGen.OpenWorkspace(e.Path)
+                    w.WriteStartElement("WorkspaceDefinition")
+                    w.WriteAttributeString("Path", e.Path)
+                    For Each name As String In e.DatasetNames
+                        Dim t As ITable = New ESRI.APWR.ApFramework.ApUtilsGen().GetpTableInWorkspace(e.Workspace, name)
+                        If t Is Nothing Then
+                            m_messages.Add(GDEMessageType.gdemtError, "Dataset " & name & " not found in " & e.Path)
+                            ok = False
+                            Continue For
+                        End If
+                        WriteTable(w, name, t)
+                        m_messages.Add(GDEMessageType.gdemtMessage, "Exported " & name)
+                    Next
+                    w.WriteEndElement()
+                Next
+                w.WriteEndElement()
+            End Using
+            Return ok
         End Function
+
+        Private Shared Sub WriteTable(ByVal w As XmlWriter, ByVal name As String, ByVal t As ITable)
+            w.WriteStartElement("Dataset")
+            w.WriteAttributeString("Name", name)
+            w.WriteAttributeString("Type", If(TypeOf t Is IFeatureClass, "FeatureClass", "Table"))
+            w.WriteStartElement("Fields")
+            For i As Integer = 0 To t.Fields.FieldCount - 1
+                w.WriteStartElement("Field")
+                w.WriteAttributeString("Name", t.Fields.Field(i).Name)
+                w.WriteAttributeString("Type", t.Fields.Field(i).Type.ToString())
+                w.WriteEndElement()
+            Next
+            w.WriteEndElement()
+            w.WriteStartElement("Records")
+            Dim cursor As ICursor = t.Search(Nothing, False)
+            Dim row As IRow = cursor.NextRow()
+            While row IsNot Nothing
+                w.WriteStartElement("Record")
+                For i As Integer = 0 To t.Fields.FieldCount - 1
+                    Dim f As IField = t.Fields.Field(i)
+                    Dim v As Object = row.Value(i)
+                    If v Is Nothing OrElse IsDBNull(v) Then Continue For
+                    If f.Type = esriFieldType.esriFieldTypeGeometry Then
+                        WriteShape(w, f.Name, TryCast(v, IGeometry))
+                    Else
+                        w.WriteAttributeString(f.Name, Convert.ToString(v, Globalization.CultureInfo.InvariantCulture))
+                    End If
+                Next
+                w.WriteEndElement()
+                row = cursor.NextRow()
+            End While
+            w.WriteEndElement()
+            w.WriteEndElement()
+        End Sub
+
+        Private Shared Sub WriteShape(ByVal w As XmlWriter, ByVal name As String, ByVal g As IGeometry)
+            If g Is Nothing Then Return
+            w.WriteStartElement(name)
+            Dim parts As IGeometryCollection = TryCast(g, IGeometryCollection)
+            Dim count As Integer = If(parts Is Nothing, 1, parts.GeometryCount)
+            For k As Integer = 0 To count - 1
+                w.WriteStartElement("Part")
+                Dim part As IGeometry = If(parts Is Nothing, g, parts.Geometry(k))
+                Dim pc As IPointCollection = TryCast(part, IPointCollection)
+                If pc Is Nothing Then
+                    WritePoint(w, TryCast(part, IPoint))
+                Else
+                    For i As Integer = 0 To pc.PointCount - 1
+                        WritePoint(w, pc.Point(i))
+                    Next
+                End If
+                w.WriteEndElement()
+            Next
+            w.WriteEndElement()
+        End Sub
+
+        Private Shared Sub WritePoint(ByVal w As XmlWriter, ByVal p As IPoint)
+            If p Is Nothing Then Return
+            w.WriteStartElement("Point")
+            w.WriteAttributeString("X", p.X.ToString("R", Globalization.CultureInfo.InvariantCulture))
+            w.WriteAttributeString("Y", p.Y.ToString("R", Globalization.CultureInfo.InvariantCulture))
+            w.WriteEndElement()
+        End Sub
 
         ''' <summary>Transforms the XML file with the style sheet into the output file.</summary>
         Public Sub Transform(ByVal sXslFile As String, ByVal sInputXml As String, ByVal sOutputXml As String)
@@ -40,9 +146,11 @@ Namespace ESRI.APWR.GISXDE.Exporter
         End Sub
     End Class
 
-    ''' <summary>One workspace of an export.</summary>
+    ''' <summary>One workspace of an export: its path, the datasets to write and, once prepared, the open workspace.</summary>
     Public Class GDEWSExport
         Public Property Path As String = ""
+        Public ReadOnly Property DatasetNames As New List(Of String)
+        Public Property Workspace As IWorkspace
     End Class
 
 End Namespace
@@ -50,9 +158,11 @@ End Namespace
 Namespace ESRI.APWR.GISXDE
 
     Public Class GxDEWSExportUtil
-        ''' <summary>Makes sure each export's workspace can be opened.</summary>
+        ''' <summary>Opens the workspace of each export (an error is thrown for one that cannot be opened).</summary>
         Public Shared Sub PrepareGxdeWorkspaces(ByVal exports As List(Of Exporter.GDEWSExport))
-            Throw New NotImplementedException()
+            For Each e As Exporter.GDEWSExport In exports
+                e.Workspace = ESRI.APWR.ApFramework.ApUtilsGen.OpenWorkspace(e.Path)
+            Next
         End Sub
     End Class
 

@@ -30,11 +30,11 @@ Namespace ESRI.APWR.ApUniqueIDMgr
                 first = last + 1
                 s_lastByWorkspace(key) = last + Math.Max(lCount, 0)
             End SyncLock
-            Dim elementType As Type = GetType(Integer)
+            Dim elementType As Type = GetType(Double)
             If ids IsNot Nothing AndAlso TypeOf ids Is Array Then elementType = ids.GetType().GetElementType()
             Dim arr As Array = Array.CreateInstance(elementType, Math.Max(lCount, 0))
             For i As Integer = 0 To lCount - 1
-                arr.SetValue(Convert.ChangeType(first + i, If(elementType Is GetType(Object), GetType(Integer), elementType)), i)
+                arr.SetValue(Convert.ChangeType(first + i, If(elementType Is GetType(Object), GetType(Double), elementType)), i)
             Next
             ids = arr
         End Sub

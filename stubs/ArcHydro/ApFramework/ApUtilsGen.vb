@@ -722,13 +722,13 @@ Namespace ESRI.APWR.ApFramework
         Private Shared Sub AddGraphic(ByVal pMap As IMap, ByVal el As IElement, ByVal sName As String, ByVal bRefresh As Boolean)
             Dim props As IElementProperties = TryCast(el, IElementProperties)
             If props IsNot Nothing Then props.Name = sName
-            CType(pMap, IGraphicsContainer).AddElement(el, 0)
+            CType(pMap, IActiveView).GraphicsContainer.AddElement(el, 0)
             If bRefresh Then CType(pMap, IActiveView).PartialRefresh(esriViewDrawPhase.esriViewGraphics, Nothing, Nothing)
         End Sub
 
         ''' <summary>Removes every graphic of the map.</summary>
         Public Sub RemoveAllGraphics(ByVal pMap As IMap, Optional ByVal bRefresh As Boolean = True)
-            CType(pMap, IGraphicsContainer).DeleteAllElements()
+            CType(pMap, IActiveView).GraphicsContainer.DeleteAllElements()
             If bRefresh Then CType(pMap, IActiveView).PartialRefresh(esriViewDrawPhase.esriViewGraphics, Nothing, Nothing)
         End Sub
 

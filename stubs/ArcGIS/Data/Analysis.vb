@@ -449,10 +449,6 @@ Namespace ESRI.ArcGIS.GeoAnalyst
         Inherits RasterAnalysis
     End Class
 
-    Public Class RasterMakerOpClass
-        Inherits RasterAnalysis
-    End Class
-
     ''' <summary>Features of a class (through a filter) with the field whose values a raster takes.</summary>
     Public Class FeatureClassDescriptor
         Implements IFeatureClassDescriptor, IGeoDataset

@@ -29,6 +29,12 @@ Namespace ESRI.ArcGIS.Geodatabase
         esriDTTerrain = 20
     End Enum
 
+    Public Enum esriWorkspaceType
+        esriFileSystemWorkspace = 0
+        esriLocalDatabaseWorkspace = 1
+        esriRemoteDatabaseWorkspace = 2
+    End Enum
+
     Public Enum esriFeatureType
         esriFTSimple = 1
         esriFTSimpleJunction = 7
@@ -182,6 +188,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Function Open(ByVal ConnectionProperties As IPropertySet, ByVal hWnd As Integer) As IWorkspace
         Function OpenFromFile(ByVal fileName As String, ByVal hWnd As Integer) As IWorkspace
         Function IsWorkspace(ByVal fileName As String) As Boolean
+        ReadOnly Property WorkspaceType As esriWorkspaceType
     End Interface
 
     Public Interface IWorkspaceFactory2
@@ -592,7 +599,7 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     Public Interface ITinSurface
         Inherits ISurface
-        Sub GetPartialVolumeAndArea(ByVal reference As Double, ByVal zFactor As Double, ByVal Type As esriPlaneReferenceType, ByRef pVolume As Double, ByRef pArea As Double, ByRef pProjectedArea As Double)
+        Sub GetPartialVolumeAndArea(ByVal reference As Double, ByVal Type As esriPlaneReferenceType, ByVal pTriangles As IEnumTinTriangle, ByRef pVolume As Double, ByRef pArea As Double, ByRef pProjectedArea As Double)
         Sub QueryPixelBlock(ByVal xOrigin As Double, ByVal yOrigin As Double, ByVal xPixelInterval As Double, ByVal yPixelInterval As Double, ByVal Type As esriRasterizationType, ByVal NodataValue As Object, ByVal pixelBlock As Object)
     End Interface
 
@@ -704,7 +711,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Function IsSelected(ByVal Index As Integer, ByVal elementType As esriTinElementType) As Boolean
         Sub SetSelected(ByVal Index As Integer, ByVal elementType As esriTinElementType, ByVal bSelect As Boolean)
         Function SelectedElementCount(ByVal elementType As esriTinElementType) As Integer
-        Sub SelectByArea(ByVal elementType As esriTinElementType, ByVal pArea As IGeometry, ByVal selType As esriTinSelectionType, ByVal relation As esriTinSelectionType, ByVal pFilter As ITinFilter)
+        Sub SelectByArea(ByVal elementType As esriTinElementType, ByVal pArea As IPolygon, Optional ByVal bPartialAllowed As Boolean = False, Optional ByVal bUseTagFilter As Boolean = False, Optional ByVal selType As esriTinSelectionType = esriTinSelectionType.esriTinSelectionNew)
     End Interface
 
 End Namespace

@@ -137,6 +137,10 @@ Namespace ESRI.ArcGIS.esriSystem
         Public Overrides Function ToString() As String
             Return CStr(m_value)
         End Function
+        ''' <summary>A UID handed where a ProgID is asked for (IObjectFactory.Create) gives its value.</summary>
+        Public Shared Widening Operator CType(ByVal u As UID) As String
+            Return If(u Is Nothing, Nothing, CStr(u.m_value))
+        End Operator
     End Class
 
     Public Class UIDClass

@@ -227,6 +227,11 @@ Namespace ESRI.ArcGIS.Geodatabase
         Friend Sub New(ByVal t As Tin, ByVal tris As List(Of Integer))
             m_tin = t : m_tris = tris
         End Sub
+        Friend ReadOnly Property Indices As List(Of Integer)
+            Get
+                Return m_tris
+            End Get
+        End Property
         Public Sub QueryNext(ByVal pTriangle As ITinTriangle) Implements IEnumTinTriangle.QueryNext
             Dim tt = DirectCast(pTriangle, TinTriangle)
             If m_pos >= m_tris.Count Then tt.SetTo(m_tin, -1) : Return
@@ -691,12 +696,14 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
 
         ''' <summary>Volume and area of the surface above or below a plane (z-factor scales heights).</summary>
-        Public Sub GetPartialVolumeAndArea(ByVal reference As Double, ByVal zFactor As Double, ByVal Type As esriPlaneReferenceType, ByRef pVolume As Double, ByRef pArea As Double, ByRef pProjectedArea As Double) Implements ITinSurface.GetPartialVolumeAndArea
+        Public Sub GetPartialVolumeAndArea(ByVal reference As Double, ByVal Type As esriPlaneReferenceType, ByVal pTriangles As IEnumTinTriangle, ByRef pVolume As Double, ByRef pArea As Double, ByRef pProjectedArea As Double) Implements ITinSurface.GetPartialVolumeAndArea
             Triangulate()
             pVolume = 0 : pArea = 0 : pProjectedArea = 0
-            For t As Integer = 0 To Tris.Count - 1
+            Dim which As IEnumerable(Of Integer) = Enumerable.Range(0, Tris.Count)
+            If pTriangles IsNot Nothing Then which = DirectCast(pTriangles, EnumTinTriangle).Indices
+            For Each t In which
                 If Not InsideData(t) Then Continue For
-                Dim pts = Tris(t).Select(Function(i) New Vtx(Nodes(i).X, Nodes(i).Y, (Nodes(i).Z - reference) * zFactor * If(Type = esriPlaneReferenceType.esriPlaneReferenceAbove, 1, -1), Double.NaN)).ToList()
+                Dim pts = Tris(t).Select(Function(i) New Vtx(Nodes(i).X, Nodes(i).Y, (Nodes(i).Z - reference) * If(Type = esriPlaneReferenceType.esriPlaneReferenceAbove, 1, -1), Double.NaN)).ToList()
                 ClipTriangle(pts, pVolume, pArea, pProjectedArea)
             Next
         End Sub
@@ -759,27 +766,25 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Function SelectedElementCount(ByVal elementType As esriTinElementType) As Integer Implements ITinSelection.SelectedElementCount
             Return Sel(elementType).Count
         End Function
-        Public Sub SelectByArea(ByVal elementType As esriTinElementType, ByVal pArea As IGeometry, ByVal selType As esriTinSelectionType, ByVal relation As esriTinSelectionType, ByVal pFilter As ITinFilter) Implements ITinSelection.SelectByArea
+        ''' <summary>Selects the elements inside a polygon (or touching it, when partial is allowed).</summary>
+        Public Sub SelectByArea(ByVal elementType As esriTinElementType, ByVal pArea As IPolygon, Optional ByVal bPartialAllowed As Boolean = False, Optional ByVal bUseTagFilter As Boolean = False, Optional ByVal selType As esriTinSelectionType = esriTinSelectionType.esriTinSelectionNew) Implements ITinSelection.SelectByArea
             Triangulate()
             Dim prep = NTS.Prepared.PreparedGeometryFactory.Prepare(GeometryConvert.ToNts(pArea))
             Dim s = Sel(elementType)
             If selType = esriTinSelectionType.esriTinSelectionNew Then s.Clear()
-            Dim filt = TryCast(pFilter, TinValueFilter)
             Dim count = If(elementType = esriTinElementType.esriTinNode, Nodes.Count, If(elementType = esriTinElementType.esriTinEdge, Tris.Count * 3, Tris.Count))
             For i As Integer = 0 To count - 1
-                Dim hit As Boolean
+                Dim g As NTS.Geometry
                 Select Case elementType
                     Case esriTinElementType.esriTinNode
-                        hit = prep.Covers(GeometryBase.Factory.CreatePoint(New NTS.Coordinate(Nodes(i).X, Nodes(i).Y)))
+                        g = GeometryBase.Factory.CreatePoint(New NTS.Coordinate(Nodes(i).X, Nodes(i).Y))
                     Case esriTinElementType.esriTinTriangle
-                        If filt IsNot Nothing AndAlso Not filt.Passes(Me, i) Then Continue For
-                        hit = If(relation = esriTinSelectionType.esriTinCompletelyWithin, prep.Covers(TriangleGeometry(i)), prep.Intersects(TriangleGeometry(i)))
+                        g = TriangleGeometry(i)
                     Case Else
                         Dim a = Nodes(Tris(i \ 3)(i Mod 3)), b = Nodes(Tris(i \ 3)((i Mod 3 + 1) Mod 3))
-                        Dim l = GeometryBase.Factory.CreateLineString({New NTS.Coordinate(a.X, a.Y), New NTS.Coordinate(b.X, b.Y)})
-                        hit = If(relation = esriTinSelectionType.esriTinCompletelyWithin, prep.Covers(l), prep.Intersects(l))
+                        g = GeometryBase.Factory.CreateLineString({New NTS.Coordinate(a.X, a.Y), New NTS.Coordinate(b.X, b.Y)})
                 End Select
-                If Not hit Then Continue For
+                If Not If(bPartialAllowed, prep.Intersects(g), prep.Covers(g)) Then Continue For
                 If selType = esriTinSelectionType.esriTinSelectionSubtract Then s.Remove(i) Else s.Add(i)
             Next
         End Sub

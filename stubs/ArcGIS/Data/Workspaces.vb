@@ -519,6 +519,12 @@ Namespace ESRI.ArcGIS.Geodatabase
             Return New Workspace(fileName, Kind, Me)
         End Function
 
+        Public ReadOnly Property WorkspaceType As esriWorkspaceType Implements IWorkspaceFactory.WorkspaceType
+            Get
+                Return If(Kind = WorkspaceKind.Geodatabase, esriWorkspaceType.esriLocalDatabaseWorkspace, esriWorkspaceType.esriFileSystemWorkspace)
+            End Get
+        End Property
+
         Public Overridable Function IsWorkspace(ByVal fileName As String) As Boolean Implements IWorkspaceFactory.IsWorkspace
             If String.IsNullOrEmpty(fileName) OrElse Not Directory.Exists(fileName) Then Return False
             If Extension <> "" Then Return fileName.TrimEnd("\"c, "/"c).EndsWith(Extension, StringComparison.OrdinalIgnoreCase)

@@ -97,6 +97,9 @@ Namespace ESRI.APWR.ApFramework
         Public Property Decimals As Integer
         Public Property AllowNull As Boolean = True
 
+        ' The configuration node the definition was read from (Nothing when made in code).
+        Friend Node As XmlNode
+
         ''' <summary>The field's name (its tag when no name is set).</summary>
         Public ReadOnly Property FieldName As String
             Get
@@ -104,9 +107,9 @@ Namespace ESRI.APWR.ApFramework
             End Get
         End Property
 
-        ''' <summary>Writes the definition to an ApField node of the configuration.</summary>
-        Public Sub UpdateNode(ByVal node As XmlNode)
-            If node Is Nothing Then Return
+        ''' <summary>Writes the definition back to the configuration node it was read from (nothing to write for one made in code).</summary>
+        Public Sub UpdateNode()
+            If Node Is Nothing Then Return
             ApLayer.SetChild(node, "TagName", TagName)
             ApLayer.SetChild(node, "Name", Name)
             ApLayer.SetChild(node, "AliasName", AliasName)
@@ -129,6 +132,7 @@ Namespace ESRI.APWR.ApFramework
             f.FieldWidth = CInt(Val(ApLayer.GetChild(node, "FieldWidth", "0")))
             f.Decimals = CInt(Val(ApLayer.GetChild(node, "Decimals", "0")))
             f.AllowNull = ApLayer.GetChild(node, "AllowNull", "1") <> "0"
+            f.Node = node
             Return f
         End Function
     End Class
@@ -200,6 +204,9 @@ Namespace ESRI.APWR.ApFramework
         ''' <summary>The stand-alone table matched or created for this definition (a table layer).</summary>
         Public Property pTable As ESRI.ArcGIS.Geodatabase.ITable
 
+        ' The configuration node the definition was read from (Nothing when made in code).
+        Private m_node As XmlNode
+
         ''' <summary>The layer's dataset name (its tag when no name is set).</summary>
         Public ReadOnly Property LayerName As String
             Get
@@ -245,8 +252,9 @@ Namespace ESRI.APWR.ApFramework
             Return c
         End Function
 
-        ''' <summary>Writes the definition (and its fields) to an ApLayer node of the configuration.</summary>
-        Public Sub UpdateNode(ByVal node As XmlNode)
+        ''' <summary>Writes the definition (and its fields) back to the configuration node it was read from (nothing to write for one made in code).</summary>
+        Public Sub UpdateNode()
+            Dim node As XmlNode = m_node
             If node Is Nothing Then Return
             SetChild(node, "TagName", TagName)
             SetChild(node, "Name", Name)
@@ -265,7 +273,8 @@ Namespace ESRI.APWR.ApFramework
                     If String.Equals(GetChild(n, "TagName", ""), f.TagName, StringComparison.OrdinalIgnoreCase) Then fn = n : Exit For
                 Next
                 If fn Is Nothing Then fn = fieldsNode.AppendChild(node.OwnerDocument.CreateElement("ApField"))
-                f.UpdateNode(fn)
+                f.Node = fn
+                f.UpdateNode()
             Next
         End Sub
 
@@ -286,6 +295,7 @@ Namespace ESRI.APWR.ApFramework
                 Dim f As ApField = ApField.FromNode(fn)
                 l.Fields.Add(f, f.TagName)
             Next
+            l.m_node = node
             Return l
         End Function
 

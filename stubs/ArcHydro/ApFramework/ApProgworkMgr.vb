@@ -37,13 +37,6 @@ Namespace ESRI.APWR.ApFramework
             m_xmlMgr = New ApXmlMgr(m_doc)
         End Sub
 
-        ''' <summary>The program manager ArcMap started (the framework's shared one).</summary>
-        Public Shared ReadOnly Property pApProgMgr As ApProgworkMgr
-            Get
-                Return ApConfigWork.pApProgMgr
-            End Get
-        End Property
-
         Public ReadOnly Property Name As String Implements ESRI.ArcGIS.esriSystem.IExtension.Name
             Get
                 Return "ApFramework"

@@ -309,7 +309,7 @@ Namespace ESRI.APWR.ApFramework
         End Function
 
         ''' <summary>Deletes the raster datasets of the workspace whose names start with the prefix; with no workspace there is nothing to remove.</summary>
-        Public Function Try2RemoveTempRasters(ByVal pWorkspace As IWorkspace, ByVal sPrefix As String) As Boolean
+        Public Function Try2RemoveTempRasters(Optional ByVal pWorkspace As IWorkspace = Nothing, Optional ByVal sPrefix As String = "") As Boolean
             If pWorkspace Is Nothing OrElse String.IsNullOrEmpty(sPrefix) Then Return True
             Dim ok As Boolean = True
             Dim datasets As IEnumDataset = pWorkspace.Datasets(esriDatasetType.esriDTRasterDataset)

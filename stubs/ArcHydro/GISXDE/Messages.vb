@@ -125,3 +125,23 @@ Namespace ESRI.APWR.GISXDE.ArcGISCommun.Workspaces.ConnectionParams
     End Class
 
 End Namespace
+
+Namespace ESRI.APWR.GISXDE.Utils
+
+    Public Class MiscUtil
+        ''' <summary>The data exchange's RAS icon, drawn: a blue water surface over a cross-section outline.</summary>
+        Public Shared Function GetRASIcon() As System.Drawing.Icon
+            Using bmp As New System.Drawing.Bitmap(16, 16)
+                Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(bmp)
+                    g.Clear(System.Drawing.Color.Transparent)
+                    g.FillRectangle(System.Drawing.Brushes.LightSkyBlue, 3, 7, 10, 5)
+                    g.DrawLines(System.Drawing.Pens.SaddleBrown, New System.Drawing.Point() {
+                        New System.Drawing.Point(0, 2), New System.Drawing.Point(3, 7), New System.Drawing.Point(5, 13),
+                        New System.Drawing.Point(10, 13), New System.Drawing.Point(12, 7), New System.Drawing.Point(15, 2)})
+                End Using
+                Return System.Drawing.Icon.FromHandle(bmp.GetHicon())
+            End Using
+        End Function
+    End Class
+
+End Namespace

@@ -293,7 +293,7 @@ Namespace ESRI.APWR.ApFramework
         End Function
 
         ''' <summary>
-        ''' Resolves the dialog's entries: each input to its map layer or table (fields marked must
+        ''' Resolves the dialog's entries (a disabled combo box's input is left unset): each input to its map layer or table (fields marked must
         ''' exist are checked, the others added when missing), each output to the map layer or
         ''' dataset of its name or, when the definition allows it, a new one. Returns 0, or 20001
         ''' with sErrMsg set.
@@ -310,8 +310,9 @@ Namespace ESRI.APWR.ApFramework
                 Dim name As String = If(cbo Is Nothing, def.LayerName, cbo.Text.Trim())
                 def.pLayer = Nothing
                 def.pTable = Nothing
+                If cbo IsNot Nothing AndAlso Not cbo.Enabled Then Continue For
                 If name = "" OrElse name = "Null" Then
-                    If def.AllowNull OrElse (cbo IsNot Nothing AndAlso Not cbo.Enabled) Then Continue For
+                    If def.AllowNull Then Continue For
                     Return Fail("No layer chosen for " & If(def.AliasName <> "", def.AliasName, def.TagName) & ".")
                 End If
                 If def.LayerType = ApLayer.ApLayerType.apLayerTypeTable Then

@@ -493,9 +493,6 @@ Namespace ESRI.ArcGIS.SpatialAnalyst
         Inherits ESRI.ArcGIS.GeoAnalyst.RasterAnalysis
     End Class
 
-    Public Class RasterExtractionOpClass
-        Inherits ESRI.ArcGIS.GeoAnalyst.RasterAnalysis
-    End Class
 
     Public Class RasterMathOps
         Inherits ESRI.ArcGIS.GeoAnalyst.RasterAnalysis

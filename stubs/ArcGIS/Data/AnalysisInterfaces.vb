@@ -137,7 +137,6 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
     Public Interface IGPValue
         Function GetAsText() As String
-        Sub SetAsText(ByVal text As String)
         ReadOnly Property IsEmpty As Boolean
     End Interface
 
@@ -160,13 +159,11 @@ Namespace ESRI.ArcGIS.Geoprocessing
     Public Interface IGPMessage
         ReadOnly Property Description As String
         ReadOnly Property ErrorCode As Integer
-        Function IsError() As Boolean
     End Interface
 
     Public Interface IGPMessages
         ReadOnly Property Count As Integer
         Function GetMessage(ByVal Index As Integer) As IGPMessage
-        Function MaxSeverity() As Integer
     End Interface
 
     Public Interface IGPEnvironment
@@ -226,9 +223,6 @@ Namespace ESRI.ArcGIS.Geoprocessor
     ''' <summary>A tool run by the Geoprocessor: its name and its parameters in order.</summary>
     Public Interface IGPProcess
         ReadOnly Property ToolName As String
-        ReadOnly Property [Alias] As String
-        ReadOnly Property ToolboxName As String
-        ReadOnly Property ParameterInfo As Object
     End Interface
 
 End Namespace

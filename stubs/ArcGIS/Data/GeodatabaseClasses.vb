@@ -53,10 +53,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             If GeometryDef IsNot Nothing Then c.GeometryDef = DirectCast(DirectCast(GeometryDef, IClone).Clone(), IGeometryDef)
             Return c
         End Function
-        Public Function IsEqual(ByVal other As IClone) As Boolean Implements IClone.IsEqual
-            Dim o = TryCast(other, Field)
-            Return o IsNot Nothing AndAlso o.Name = Name AndAlso o.Type = Type
-        End Function
 
         ''' <summary>Converts a value to the field's type (Nothing and empty text give DBNull).</summary>
         Friend Function Coerce(ByVal v As Object) As Object
@@ -77,9 +73,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
     End Class
 
-    Public Class FieldClass
-        Inherits Field
-    End Class
 
     Public Class Fields
         Implements IFieldsEdit, IClone
@@ -113,27 +106,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Sub DeleteField(ByVal Field As IField) Implements IFieldsEdit.DeleteField
             m_fields.Remove(Field)
         End Sub
-        Public Property FieldCount_2 As Integer Implements IFieldsEdit.FieldCount_2
-            Get
-                Return m_fields.Count
-            End Get
-            Set(ByVal value As Integer)
-                While m_fields.Count < value
-                    m_fields.Add(Nothing)
-                End While
-                While m_fields.Count > value
-                    m_fields.RemoveAt(m_fields.Count - 1)
-                End While
-            End Set
-        End Property
-        Public Property Field_2(ByVal Index As Integer) As IField Implements IFieldsEdit.Field_2
-            Get
-                Return m_fields(Index)
-            End Get
-            Set(ByVal value As IField)
-                m_fields(Index) = value
-            End Set
-        End Property
 
         Public Function Clone() As IClone Implements IClone.Clone
             Dim c As New Fields()
@@ -141,9 +113,6 @@ Namespace ESRI.ArcGIS.Geodatabase
                 c.AddField(DirectCast(DirectCast(f, IClone).Clone(), IField))
             Next
             Return c
-        End Function
-        Public Function IsEqual(ByVal other As IClone) As Boolean Implements IClone.IsEqual
-            Return other Is Me
         End Function
 
         Friend ReadOnly Property ShapeIndex As Integer
@@ -162,9 +131,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
     End Class
 
-    Public Class FieldsClass
-        Inherits Fields
-    End Class
 
     Public Class GeometryDef
         Implements IGeometryDefEdit, IClone
@@ -175,28 +141,11 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Property HasM As Boolean Implements IGeometryDef.HasM, IGeometryDefEdit.HasM
         Public Property SpatialReference As ISpatialReference Implements IGeometryDef.SpatialReference, IGeometryDefEdit.SpatialReference
         Public Property GridCount As Integer Implements IGeometryDef.GridCount, IGeometryDefEdit.GridCount
-        Public Property GridSize(ByVal Index As Integer) As Double Implements IGeometryDefEdit.GridSize
-            Get
-                Dim v As Double
-                m_grid.TryGetValue(Index, v)
-                Return v
-            End Get
-            Set(ByVal value As Double)
-                m_grid(Index) = value
-            End Set
-        End Property
         Public Function Clone() As IClone Implements IClone.Clone
             Return DirectCast(MemberwiseClone(), GeometryDef)
         End Function
-        Public Function IsEqual(ByVal other As IClone) As Boolean Implements IClone.IsEqual
-            Dim o = TryCast(other, GeometryDef)
-            Return o IsNot Nothing AndAlso o.GeometryType = GeometryType AndAlso o.HasZ = HasZ
-        End Function
     End Class
 
-    Public Class GeometryDefClass
-        Inherits GeometryDef
-    End Class
 
     '====================================================================== tables and feature classes
 
@@ -355,11 +304,6 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Return TableName
             End Get
         End Property
-        Public ReadOnly Property ObjectClassID As Integer Implements IObjectClass.ObjectClassID
-            Get
-                Return Math.Abs(BasePath.ToLowerInvariant().GetHashCode() Mod 100000)
-            End Get
-        End Property
 
         '---- ITable
         Public Function CreateRow() As IRow Implements ITable.CreateRow
@@ -447,9 +391,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             TableStore.DeleteFiles(BasePath)
             RowStore.Clear()
         End Sub
-        Public Function CanRename() As Boolean Implements IDataset.CanRename
-            Return True
-        End Function
         Public Sub Rename(ByVal Name As String) Implements IDataset.Rename
             Dim newBase = IO.Path.Combine(IO.Path.GetDirectoryName(BasePath), Name)
             If TableStore.Exists(newBase) Then Throw New IOException("A dataset named " & Name & " already exists")
@@ -499,11 +440,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public ReadOnly Property FeatureDataset As IFeatureDataset Implements IFeatureClass.FeatureDataset
             Get
                 Return Dataset
-            End Get
-        End Property
-        Public ReadOnly Property FeatureClassID As Integer Implements IFeatureClass.FeatureClassID
-            Get
-                Return ObjectClassID
             End Get
         End Property
         Public Function CreateFeature() As IFeature Implements IFeatureClass.CreateFeature
@@ -966,9 +902,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Property
     End Class
 
-    Public Class TableSortClass
-        Inherits TableSort
-    End Class
 
     Friend NotInheritable Class ValueComparer
         Implements IComparer(Of Object)
@@ -1025,16 +958,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Friend Sub New(ByVal origin As Table, ByVal originKey As String, ByVal dest As Table, ByVal destKey As String)
             m_origin = origin : m_originKey = originKey : m_dest = dest : m_destKey = destKey
         End Sub
-        Public ReadOnly Property OriginClass As IObjectClass Implements IRelationshipClass.OriginClass
-            Get
-                Return m_origin
-            End Get
-        End Property
-        Public ReadOnly Property DestinationClass As IObjectClass Implements IRelationshipClass.DestinationClass
-            Get
-                Return m_dest
-            End Get
-        End Property
         Public Function GetObjectsRelatedToObject(ByVal anObject As IObject) As ISet Implements IRelationshipClass.GetObjectsRelatedToObject
             Dim r = DirectCast(anObject, RowObject)
             Dim fromOrigin = r.Owner Is m_origin OrElse r.Owner.BasePath = m_origin.BasePath
@@ -1063,8 +986,5 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
     End Class
 
-    Public Class MemoryRelationshipClassFactoryClass
-        Inherits MemoryRelationshipClassFactory
-    End Class
 
 End Namespace

@@ -140,7 +140,6 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     Public Enum esriTinBoundType
         esriTinUniqueValue = 0
-        esriTinValueRange = 1
         esriTinInteriorDataBound = 2
     End Enum
 
@@ -254,7 +253,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property Subsets As IEnumDataset
         Function CanDelete() As Boolean
         Sub Delete()
-        Function CanRename() As Boolean
         Sub Rename(ByVal Name As String)
     End Interface
 
@@ -324,8 +322,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Inherits IFields
         Sub AddField(ByVal Field As IField)
         Sub DeleteField(ByVal Field As IField)
-        Property FieldCount_2 As Integer
-        Property Field_2(ByVal Index As Integer) As IField
     End Interface
 
     Public Interface IGeometryDef
@@ -343,7 +339,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Shadows Property HasM As Boolean
         Shadows Property SpatialReference As ISpatialReference
         Shadows Property GridCount As Integer
-        Property GridSize(ByVal Index As Integer) As Double
     End Interface
 
     '---------------- classes, tables, feature classes
@@ -360,7 +355,6 @@ Namespace ESRI.ArcGIS.Geodatabase
     Public Interface IObjectClass
         Inherits IClass
         ReadOnly Property AliasName As String
-        ReadOnly Property ObjectClassID As Integer
     End Interface
 
     Public Interface ITable
@@ -382,7 +376,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property ShapeFieldName As String
         ReadOnly Property FeatureType As esriFeatureType
         ReadOnly Property FeatureDataset As IFeatureDataset
-        ReadOnly Property FeatureClassID As Integer
         Function CreateFeature() As IFeature
         Function GetFeature(ByVal ID As Integer) As IFeature
         Function CreateFeatureBuffer() As IFeatureBuffer
@@ -508,8 +501,6 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     Public Interface IRelationshipClass
         Function GetObjectsRelatedToObject(ByVal anObject As IObject) As ISet
-        ReadOnly Property OriginClass As IObjectClass
-        ReadOnly Property DestinationClass As IObjectClass
     End Interface
 
     Public Interface IMemoryRelationshipClassFactory
@@ -558,7 +549,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Function GetNoDataMaskVal(ByVal plane As Integer, ByVal X As Integer, ByVal Y As Integer) As Object
         Function PixelDataByRef(ByVal plane As Integer) As Object
         Sub SetVal(ByVal plane As Integer, ByVal X As Integer, ByVal Y As Integer, ByVal Value As Object)
-        Property PixelData(ByVal plane As Integer) As Object
     End Interface
 
     Public Interface IRawPixels
@@ -640,8 +630,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Inherits ITinFilter
         Property ActiveBound As esriTinBoundType
         Property UniqueValue As Double
-        Property ValueMin As Double
-        Property ValueMax As Double
     End Interface
 
     Public Interface IEnumTinNode
@@ -668,8 +656,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Inherits ITin
         Sub Init(ByVal tinFileName As String)
         ReadOnly Property TriangleCount As Integer
-        ReadOnly Property NodeCount As Integer
-        ReadOnly Property EdgeCount As Integer
         ReadOnly Property ProcessCancelled As Boolean
         Property TrackCancel As ITrackCancel
         Sub QueryTriangle(ByVal Index As Integer, ByVal pTriangle As ITinTriangle)

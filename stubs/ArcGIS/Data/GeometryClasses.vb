@@ -109,16 +109,6 @@ Namespace ESRI.ArcGIS.Geometry
             Return c
         End Function
 
-        Public Function IsEqual(ByVal other As ESRI.ArcGIS.esriSystem.IClone) As Boolean Implements ESRI.ArcGIS.esriSystem.IClone.IsEqual
-            Dim o As GeometryBase = TryCast(other, GeometryBase)
-            If o Is Nothing OrElse o.GeometryType <> GeometryType Then Return False
-            Dim a = AllVertices().ToList(), b = o.AllVertices().ToList()
-            If a.Count <> b.Count Then Return False
-            For i As Integer = 0 To a.Count - 1
-                If Not a(i).SameXY(b(i)) Then Return False
-            Next
-            Return True
-        End Function
 
         '---- awareness
         Public Property ZAware As Boolean Implements IZAware.ZAware

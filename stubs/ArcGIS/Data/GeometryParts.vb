@@ -463,9 +463,6 @@ Namespace ESRI.ArcGIS.Geometry
         End Sub
     End Class
 
-    Public Class LineClass
-        Inherits Line
-    End Class
 
     Public Class Path
         Inherits CurveSet
@@ -486,9 +483,6 @@ Namespace ESRI.ArcGIS.Geometry
         End Function
     End Class
 
-    Public Class PathClass
-        Inherits Path
-    End Class
 
     Public Class Ring
         Inherits CurveSet
@@ -526,9 +520,6 @@ Namespace ESRI.ArcGIS.Geometry
         End Sub
     End Class
 
-    Public Class RingClass
-        Inherits Ring
-    End Class
 
     '====================================================================== Polyline, Polygon
 
@@ -666,9 +657,6 @@ Namespace ESRI.ArcGIS.Geometry
         End Sub
     End Class
 
-    Public Class MultipointClass
-        Inherits Multipoint
-    End Class
 
     ''' <summary>Triangles as a strip of vertices: 0-1-2, 1-2-3, ...</summary>
     Public Class TriangleStrip
@@ -688,9 +676,6 @@ Namespace ESRI.ArcGIS.Geometry
         End Function
     End Class
 
-    Public Class TriangleStripClass
-        Inherits TriangleStrip
-    End Class
 
     ''' <summary>A multipatch of triangle strips (and rings, taken as flat patches).</summary>
     Public Class MultiPatch
@@ -743,9 +728,6 @@ Namespace ESRI.ArcGIS.Geometry
         End Function
     End Class
 
-    Public Class MultiPatchClass
-        Inherits MultiPatch
-    End Class
 
     '====================================================================== GeometryBag
 
@@ -902,17 +884,12 @@ Namespace ESRI.ArcGIS.Geometry
             Dim result As GeometryBase
             Select Case dimension
                 Case esriGeometryDimension.esriGeometry0Dimension
+                    ' points always come back as a multipoint (as ArcObjects' Intersect gives them)
                     Dim pts = comps.OfType(Of NTS.Point)().ToList()
-                    If pts.Count = 1 AndAlso TypeOf g Is NTS.Point Then
-                        Dim p As New Point()
-                        p.SetFrom(ToVtx(pts(0).Coordinate))
-                        result = p
-                    Else
-                        Dim mp As New Multipoint()
-                        mp.m_parts.Add(pts.Select(Function(p) ToVtx(p.Coordinate)).ToList())
-                        If pts.Count = 0 Then mp.m_parts.Clear()
-                        result = mp
-                    End If
+                    Dim mp As New Multipoint()
+                    mp.m_parts.Add(pts.Select(Function(p) ToVtx(p.Coordinate)).ToList())
+                    If pts.Count = 0 Then mp.m_parts.Clear()
+                    result = mp
                 Case esriGeometryDimension.esriGeometry1Dimension
                     Dim pl As New Polyline()
                     For Each c In comps
@@ -1022,10 +999,6 @@ Namespace ESRI.ArcGIS.Geometry
         Public Function Clone() As ESRI.ArcGIS.esriSystem.IClone Implements ESRI.ArcGIS.esriSystem.IClone.Clone
             Return DirectCast(MemberwiseClone(), SpatialReferenceStandIn)
         End Function
-        Public Function IsEqual(ByVal other As ESRI.ArcGIS.esriSystem.IClone) As Boolean Implements ESRI.ArcGIS.esriSystem.IClone.IsEqual
-            Dim o = TryCast(other, SpatialReferenceStandIn)
-            Return o IsNot Nothing AndAlso o.m_code = m_code AndAlso o.Name = Name
-        End Function
 
         ''' <summary>Reads a reference back from a .prj text (name and EPSG code where given).</summary>
         Friend Shared Function FromWkt(ByVal wkt As String) As ISpatialReference
@@ -1093,15 +1066,6 @@ Namespace ESRI.ArcGIS.Geometry
         Inherits SpatialReferenceEnvironment
     End Class
 
-    Public Class UnknownCoordinateSystem
-        Inherits SpatialReferenceStandIn
-        Public Sub New()
-            MyBase.New(0, "Unknown", "UNK")
-        End Sub
-    End Class
 
-    Public Class UnknownCoordinateSystemClass
-        Inherits UnknownCoordinateSystem
-    End Class
 
 End Namespace

@@ -170,21 +170,6 @@ Namespace ESRI.ArcGIS.Geoprocessor
                 Return Me.GetType().Name
             End Get
         End Property
-        Public ReadOnly Property [Alias] As String Implements IGPProcess.Alias
-            Get
-                Return ToolboxName
-            End Get
-        End Property
-        Public Overridable ReadOnly Property ToolboxName As String Implements IGPProcess.ToolboxName
-            Get
-                Return Me.GetType().Namespace.Split("."c).Last()
-            End Get
-        End Property
-        Public ReadOnly Property ParameterInfo As Object Implements IGPProcess.ParameterInfo
-            Get
-                Return Me.GetType().GetProperties().Where(Function(p) p.DeclaringType Is Me.GetType()).Select(Function(p) p.GetValue(Me, Nothing)).ToArray()
-            End Get
-        End Property
     End Class
 
     ''' <summary>What a tool run gives back: its output and messages.</summary>
@@ -842,9 +827,6 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Public Function GetAsText() As String Implements IGPValue.GetAsText
             Return Text
         End Function
-        Public Sub SetAsText(ByVal text As String) Implements IGPValue.SetAsText
-            Me.Text = text
-        End Sub
         Public ReadOnly Property IsEmpty As Boolean Implements IGPValue.IsEmpty
             Get
                 Return String.IsNullOrEmpty(Text) AndAlso Value Is Nothing
@@ -874,9 +856,6 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Sub
     End Class
 
-    Public Class GPExtentClass
-        Inherits GPExtent
-    End Class
 
     Public Class GPCoordinateSystem
         Inherits GPValue
@@ -896,9 +875,6 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Implements IGPMessage
         Public Property Description As String Implements IGPMessage.Description
         Public Property ErrorCode As Integer Implements IGPMessage.ErrorCode
-        Public Function IsError() As Boolean Implements IGPMessage.IsError
-            Return ErrorCode <> 0
-        End Function
     End Class
 
     Public Class GPMessages
@@ -912,14 +888,8 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Public Function GetMessage(ByVal Index As Integer) As IGPMessage Implements IGPMessages.GetMessage
             Return Items(Index)
         End Function
-        Public Function MaxSeverity() As Integer Implements IGPMessages.MaxSeverity
-            Return If(Items.Any(Function(m) m.IsError()), 2, 0)
-        End Function
     End Class
 
-    Public Class GPMessagesClass
-        Inherits GPMessages
-    End Class
 
     Public Class GPDataType
         Implements IGPDataType
@@ -1033,6 +1003,21 @@ Namespace ESRI.ArcGIS.Geoprocessing
                 If msgs IsNot Nothing Then msgs.Items.Add(New GPMessage() With {.Description = ex.Message, .ErrorCode = 1})
                 Throw
             End Try
+        End Sub
+    End Class
+
+    ''' <summary>The toolbox's tools by name, as the ArcToolbox finds them (a class per tool the code asks for).</summary>
+    Friend NotInheritable Class FloatToRasterGPTool
+        Inherits GPTool
+        Public Sub New()
+            MyBase.New("FloatToRaster")
+        End Sub
+    End Class
+
+    Friend NotInheritable Class TinRasterGPTool
+        Inherits GPTool
+        Public Sub New()
+            MyBase.New("TinRaster")
         End Sub
     End Class
 
@@ -1151,8 +1136,5 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
     End Class
 
-    Public Class GpDispatchClass
-        Inherits GpDispatch
-    End Class
 
 End Namespace

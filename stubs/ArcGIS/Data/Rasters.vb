@@ -324,9 +324,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Sub Delete() Implements IDataset.Delete
             FloatGrid.DeleteFiles(BasePath)
         End Sub
-        Public Function CanRename() As Boolean Implements IDataset.CanRename
-            Return True
-        End Function
         Public Sub Rename(ByVal Name As String) Implements IDataset.Rename
             Dim g = Grid()
             Dim newBase = IO.Path.Combine(IO.Path.GetDirectoryName(BasePath), Name)
@@ -576,9 +573,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Sub
     End Class
 
-    Public Class DblPntClass
-        Inherits DblPnt
-    End Class
 
     ''' <summary>A block of pixels, indexed (x, y) from its top-left cell.</summary>
     Public Class PixelBlock
@@ -647,28 +641,8 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Function PixelDataByRef(ByVal plane As Integer) As Object Implements IPixelBlock3.PixelDataByRef
             Return m_data
         End Function
-        Public Property PixelData(ByVal plane As Integer) As Object Implements IPixelBlock3.PixelData
-            Get
-                Return m_data.Clone()
-            End Get
-            Set(ByVal value As Object)
-                Dim a = DirectCast(value, System.Array)
-                For x As Integer = 0 To m_w - 1
-                    For y As Integer = 0 To m_h - 1
-                        m_data(x, y) = Convert.ToSingle(a.GetValue(x, y), CultureInfo.InvariantCulture)
-                        m_mask(x, y) = CByte(If(m_data(x, y) = m_nodata, 0, 1))
-                    Next
-                Next
-            End Set
-        End Property
     End Class
 
-    Public Class PixelBlockClass
-        Inherits PixelBlock
-        Private Sub New()
-            MyBase.New(0, 0, 0)
-        End Sub
-    End Class
 
     ''' <summary>A raster: a grid view of a dataset, or a grid made in memory by an operation.</summary>
     Public Class Raster
@@ -829,9 +803,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Property RasterDataset As IRasterDataset
     End Class
 
-    Public Class RasterValueClass
-        Inherits RasterValue
-    End Class
 
     '====================================================================== raster catalogs
 
@@ -910,9 +881,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Sub Delete() Implements IDataset.Delete
             Directory.Delete(Folder, True)
         End Sub
-        Public Function CanRename() As Boolean Implements IDataset.CanRename
-            Return False
-        End Function
         Public Sub Rename(ByVal Name As String) Implements IDataset.Rename
             Throw New NotSupportedException("A raster catalog can't be renamed here")
         End Sub
@@ -962,9 +930,6 @@ Namespace ESRI.ArcGIS.DataSourcesRaster
         End Function
     End Class
 
-    Public Class PixelBlockCursorClass
-        Inherits PixelBlockCursor
-    End Class
 
     ''' <summary>Mosaics a raster's bands into a new grid dataset.</summary>
     Public Class RasterGeometryProc
@@ -979,8 +944,5 @@ Namespace ESRI.ArcGIS.DataSourcesRaster
         End Function
     End Class
 
-    Public Class RasterGeometryProcClass
-        Inherits RasterGeometryProc
-    End Class
 
 End Namespace

@@ -77,10 +77,8 @@ Namespace ESRI.ArcGIS.esriSystem
 
     Public Interface IAoInitialize
         Function Initialize(ByVal ProductCode As esriLicenseProductCode) As esriLicenseStatus
-        Function IsProductCodeAvailable(ByVal ProductCode As esriLicenseProductCode) As esriLicenseStatus
         Function CheckOutExtension(ByVal extensionCode As esriLicenseExtensionCode) As esriLicenseStatus
         Function CheckInExtension(ByVal extensionCode As esriLicenseExtensionCode) As esriLicenseStatus
-        Function InitializedProduct() As esriLicenseProductCode
         Sub Shutdown()
     End Interface
 
@@ -92,9 +90,6 @@ Namespace ESRI.ArcGIS.esriSystem
             m_product = ProductCode
             Return esriLicenseStatus.esriLicenseCheckedOut
         End Function
-        Public Function IsProductCodeAvailable(ByVal ProductCode As esriLicenseProductCode) As esriLicenseStatus Implements IAoInitialize.IsProductCodeAvailable
-            Return esriLicenseStatus.esriLicenseAvailable
-        End Function
         Public Function CheckOutExtension(ByVal extensionCode As esriLicenseExtensionCode) As esriLicenseStatus Implements IAoInitialize.CheckOutExtension
             m_out.Add(extensionCode)
             Return esriLicenseStatus.esriLicenseCheckedOut
@@ -102,9 +97,6 @@ Namespace ESRI.ArcGIS.esriSystem
         Public Function CheckInExtension(ByVal extensionCode As esriLicenseExtensionCode) As esriLicenseStatus Implements IAoInitialize.CheckInExtension
             m_out.Remove(extensionCode)
             Return esriLicenseStatus.esriLicenseCheckedIn
-        End Function
-        Public Function InitializedProduct() As esriLicenseProductCode Implements IAoInitialize.InitializedProduct
-            Return m_product
         End Function
         Public Sub Shutdown() Implements IAoInitialize.Shutdown
             m_out.Clear()
@@ -178,9 +170,6 @@ Namespace ESRI.ArcGIS.esriSystem
         End Property
     End Class
 
-    Public Class PropertySetClass
-        Inherits PropertySet
-    End Class
 
     '---------------- arrays and sets
 
@@ -220,9 +209,6 @@ Namespace ESRI.ArcGIS.esriSystem
         End Sub
     End Class
 
-    Public Class ArrayClass
-        Inherits Array
-    End Class
 
     Public Interface ILongArray
         ReadOnly Property Count As Integer
@@ -256,9 +242,6 @@ Namespace ESRI.ArcGIS.esriSystem
         End Sub
     End Class
 
-    Public Class LongArrayClass
-        Inherits LongArray
-    End Class
 
     Public Interface ISet
         ReadOnly Property Count As Integer
@@ -294,20 +277,15 @@ Namespace ESRI.ArcGIS.esriSystem
         End Sub
     End Class
 
-    Public Class SetClass
-        Inherits [Set]
-    End Class
 
     '---------------- misc small interfaces
 
     Public Interface IClone
         Function Clone() As IClone
-        Function IsEqual(ByVal other As IClone) As Boolean
     End Interface
 
     Public Interface IName
         Function Open() As Object
-        Property NameString As String
     End Interface
 
     Public Interface IObjectFactory
@@ -318,7 +296,6 @@ Namespace ESRI.ArcGIS.esriSystem
 
     Public Interface INumberFormat
         Function ValueToString(ByVal Value As Double) As String
-        Function StringToValue(ByVal str As String) As Double
     End Interface
 
     Public Interface INumericFormat
@@ -355,9 +332,6 @@ Namespace ESRI.ArcGIS.esriSystem
             Return s
         End Function
 
-        Public Function StringToValue(ByVal str As String) As Double Implements INumberFormat.StringToValue
-            Return Double.Parse(str.Trim(), NumberStyles.Any, CultureInfo.InvariantCulture)
-        End Function
     End Class
 
     Public Class NumericFormatClass
@@ -491,14 +465,12 @@ Namespace ESRI.ArcGIS.esriSystem
         Property MaxRange As Integer
         Property Position As Integer
         Property StepValue As Integer
-        Function OffsetPosition(ByVal offset As Integer) As Integer
         Sub [Step]()
     End Interface
 
     Public Interface IAnimationProgressor
         Inherits IProgressor
         Property Animation As Integer
-        Sub Play(Optional ByVal startFrame As Integer = 0, Optional ByVal endFrame As Integer = -1, Optional ByVal repeat As Object = Nothing)
         Sub [Stop]()
     End Interface
 
@@ -519,16 +491,8 @@ Namespace ESRI.ArcGIS.esriSystem
         Public Sub Hide() Implements IProgressor.Hide
             Visible = False
         End Sub
-        Public Function OffsetPosition(ByVal offset As Integer) As Integer Implements IStepProgressor.OffsetPosition
-            Dim old As Integer = Position
-            Position = Math.Min(MaxRange, Math.Max(MinRange, Position + offset))
-            Return old
-        End Function
         Public Sub [Step]() Implements IStepProgressor.Step
             Position = Math.Min(MaxRange, Position + StepValue)
-        End Sub
-        Public Sub Play(Optional ByVal startFrame As Integer = 0, Optional ByVal endFrame As Integer = -1, Optional ByVal repeat As Object = Nothing) Implements IAnimationProgressor.Play
-            Playing = True
         End Sub
         Public Sub [Stop]() Implements IAnimationProgressor.Stop
             Playing = False
@@ -541,8 +505,6 @@ Namespace ESRI.ArcGIS.esriSystem
         ReadOnly Property ProgressAnimation As IAnimationProgressor
         Property Visible As Boolean
         Sub StepProgressBar()
-        Sub ShowProgressBar(ByVal Message As String, ByVal min As Integer, ByVal max As Integer, ByVal stepValue As Integer, ByVal onePanel As Boolean)
-        Sub HideProgressBar()
     End Interface
 
     ''' <summary>The application's status bar as data (the map side hands it out).</summary>
@@ -575,24 +537,12 @@ Namespace ESRI.ArcGIS.esriSystem
         Public Sub StepProgressBar() Implements IStatusBar.StepProgressBar
             m_bar.Step()
         End Sub
-        Public Sub ShowProgressBar(ByVal Message As String, ByVal min As Integer, ByVal max As Integer, ByVal stepValue As Integer, ByVal onePanel As Boolean) Implements IStatusBar.ShowProgressBar
-            m_bar.Message = Message
-            m_bar.MinRange = min
-            m_bar.MaxRange = max
-            m_bar.StepValue = stepValue
-            m_bar.Position = min
-            m_bar.Show()
-        End Sub
-        Public Sub HideProgressBar() Implements IStatusBar.HideProgressBar
-            m_bar.Hide()
-        End Sub
     End Class
 
     Public Interface ITrackCancel
         Property CancelOnClick As Boolean
         Property CancelOnKeyPress As Boolean
         Property Progressor As IProgressor
-        Property CheckTime As Integer
         Function [Continue]() As Boolean
         Sub Cancel()
         Sub Reset()
@@ -620,8 +570,6 @@ Namespace ESRI.ArcGIS.esriSystem
 
     Public Interface IExtensionManagerAdmin
         Sub AddExtension(ByVal ExtensionCLSID As UID, ByRef initializationData As Object)
-        Sub StartupExtensions(ByVal componentCategory As UID, ByVal jitCategory As UID, ByRef initializationData As Object)
-        Sub ShutdownExtensions()
     End Interface
 
     ''' <summary>Holds extension objects, made from the class named by the UID (a type name or ProgId).</summary>
@@ -657,14 +605,6 @@ Namespace ESRI.ArcGIS.esriSystem
             Dim e As Object = Activator.CreateInstance(t)
             If TypeOf e Is IExtension Then DirectCast(e, IExtension).Startup(initializationData)
             m_ext.Add(e)
-        End Sub
-        Public Sub StartupExtensions(ByVal componentCategory As UID, ByVal jitCategory As UID, ByRef initializationData As Object) Implements IExtensionManagerAdmin.StartupExtensions
-        End Sub
-        Public Sub ShutdownExtensions() Implements IExtensionManagerAdmin.ShutdownExtensions
-            For Each e As Object In m_ext
-                If TypeOf e Is IExtension Then DirectCast(e, IExtension).Shutdown()
-            Next
-            m_ext.Clear()
         End Sub
     End Class
 
@@ -703,7 +643,6 @@ Namespace ESRI.ArcGIS.esriSystem
 
     Public Interface IZipArchive
         Sub CreateArchive(ByVal ArchiveName As String)
-        Sub OpenArchive(ByVal ArchiveName As String)
         Sub AddFile(ByVal FileName As String)
         Sub CloseArchive()
     End Interface
@@ -717,10 +656,6 @@ Namespace ESRI.ArcGIS.esriSystem
             m_name = ArchiveName
             m_files.Clear()
             If IO.File.Exists(ArchiveName) Then IO.File.Delete(ArchiveName)
-        End Sub
-        Public Sub OpenArchive(ByVal ArchiveName As String) Implements IZipArchive.OpenArchive
-            m_name = ArchiveName
-            m_files.Clear()
         End Sub
         Public Sub AddFile(ByVal FileName As String) Implements IZipArchive.AddFile
             If Not IO.File.Exists(FileName) Then Throw New IO.FileNotFoundException(FileName)
@@ -755,7 +690,6 @@ Namespace ESRI.ArcGIS.Display
         Public Property CancelOnClick As Boolean Implements esriSystem.ITrackCancel.CancelOnClick
         Public Property CancelOnKeyPress As Boolean Implements esriSystem.ITrackCancel.CancelOnKeyPress
         Public Property Progressor As esriSystem.IProgressor Implements esriSystem.ITrackCancel.Progressor
-        Public Property CheckTime As Integer Implements esriSystem.ITrackCancel.CheckTime
         Public Function [Continue]() As Boolean Implements esriSystem.ITrackCancel.Continue
             Return Not m_cancelled
         End Function
@@ -767,8 +701,5 @@ Namespace ESRI.ArcGIS.Display
         End Sub
     End Class
 
-    Public Class CancelTrackerClass
-        Inherits CancelTracker
-    End Class
 
 End Namespace

@@ -131,9 +131,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Property
     End Class
 
-    Public Class TinNodeClass
-        Inherits TinNode
-    End Class
 
     ''' <summary>Edge k of triangle t has index 3t + k; it runs from node k to node k+1 of the triangle.</summary>
     Public Class TinEdge
@@ -166,9 +163,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Property
     End Class
 
-    Public Class TinEdgeClass
-        Inherits TinEdge
-    End Class
 
     Public Class TinTriangle
         Inherits TinElementBase
@@ -194,21 +188,15 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Property UseTagValue As Boolean Implements ITinFeatureSeed.UseTagValue
     End Class
 
-    Public Class TinTriangleClass
-        Inherits TinTriangle
-    End Class
 
     Public Class TinValueFilter
         Implements ITinValueFilter
         Public Property ActiveBound As esriTinBoundType = esriTinBoundType.esriTinUniqueValue Implements ITinValueFilter.ActiveBound
         Public Property UniqueValue As Double Implements ITinValueFilter.UniqueValue
-        Public Property ValueMin As Double = Double.MinValue Implements ITinValueFilter.ValueMin
-        Public Property ValueMax As Double = Double.MaxValue Implements ITinValueFilter.ValueMax
         Friend Function Passes(ByVal tin As Tin, ByVal tri As Integer) As Boolean
             Dim tag = tin.TriTag(tri)
             Select Case ActiveBound
                 Case esriTinBoundType.esriTinUniqueValue : Return tag = UniqueValue
-                Case esriTinBoundType.esriTinValueRange : Return tag >= ValueMin AndAlso tag <= ValueMax
                 Case Else : Return tin.InsideData(tri)
             End Select
         End Function
@@ -452,17 +440,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             Get
                 Triangulate()
                 Return Tris.Count
-            End Get
-        End Property
-        Public ReadOnly Property NodeCount As Integer Implements ITinAdvanced.NodeCount
-            Get
-                Return Nodes.Count
-            End Get
-        End Property
-        Public ReadOnly Property EdgeCount As Integer Implements ITinAdvanced.EdgeCount
-            Get
-                Triangulate()
-                Return Tris.Count * 3
             End Get
         End Property
         Public ReadOnly Property ProcessCancelled As Boolean Implements ITinAdvanced.ProcessCancelled
@@ -838,9 +815,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Sub Delete() Implements IDataset.Delete
             If Folder IsNot Nothing AndAlso Directory.Exists(Folder) Then Directory.Delete(Folder, True)
         End Sub
-        Public Function CanRename() As Boolean Implements IDataset.CanRename
-            Return Folder IsNot Nothing
-        End Function
         Public Sub Rename(ByVal Name As String) Implements IDataset.Rename
             Dim target = IO.Path.Combine(IO.Path.GetDirectoryName(Folder), Name)
             Directory.Move(Folder, target)

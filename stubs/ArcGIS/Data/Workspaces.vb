@@ -237,9 +237,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Sub Delete() Implements IDataset.Delete
             If Directory.Exists(Root) Then Directory.Delete(Root, True)
         End Sub
-        Public Function CanRename() As Boolean Implements IDataset.CanRename
-            Return False
-        End Function
         Public Sub Rename(ByVal Name As String) Implements IDataset.Rename
             Throw New NotSupportedException("A workspace can't be renamed")
         End Sub
@@ -371,9 +368,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             Next
             Directory.Delete(Folder, True)
         End Sub
-        Public Function CanRename() As Boolean Implements IDataset.CanRename
-            Return False
-        End Function
         Public Sub Rename(ByVal Name As String) Implements IDataset.Rename
             Throw New NotSupportedException("A feature dataset can't be renamed here")
         End Sub
@@ -419,7 +413,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Implements IWorkspaceName, IName
         Public Property PathName As String Implements IWorkspaceName.PathName
         Public Property WorkspaceFactoryProgID As String Implements IWorkspaceName.WorkspaceFactoryProgID
-        Public Property NameString As String Implements IName.NameString
         Public ReadOnly Property WorkspaceFactory As IWorkspaceFactory Implements IWorkspaceName.WorkspaceFactory
             Get
                 Dim p = If(WorkspaceFactoryProgID, "").ToLowerInvariant()
@@ -435,15 +428,11 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
     End Class
 
-    Public Class WorkspaceNameClass
-        Inherits WorkspaceName
-    End Class
 
     Public Class DatasetName
         Implements IDatasetName, IName
         Public Property Name As String Implements IDatasetName.Name
         Public Property WorkspaceName As IWorkspaceName Implements IDatasetName.WorkspaceName
-        Public Property NameString As String Implements IName.NameString
         Friend ReadOnly Property FolderWorkspace As Workspace
             Get
                 Return DirectCast(DirectCast(WorkspaceName, IName).Open(), Workspace)
@@ -473,17 +462,8 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
     End Class
 
-    Public Class FeatureClassNameClass
-        Inherits FeatureClassName
-    End Class
 
-    Public Class TableName
-        Inherits DatasetName
-    End Class
 
-    Public Class TableNameClass
-        Inherits TableName
-    End Class
 
     '====================================================================== factories
 
@@ -598,17 +578,11 @@ Namespace ESRI.ArcGIS.DataSourcesFile
         Inherits ShapefileWorkspaceFactory
     End Class
 
-    Public Class TinWorkspaceFactoryClass
-        Inherits TinWorkspaceFactory
-    End Class
 
     Public Class ArcInfoWorkspaceFactory
         Inherits ShapefileWorkspaceFactory
     End Class
 
-    Public Class ArcInfoWorkspaceFactoryClass
-        Inherits ArcInfoWorkspaceFactory
-    End Class
 
 End Namespace
 

@@ -62,6 +62,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Sub
 
         Friend Shared Sub DeleteFiles(ByVal basePath As String)
+            EditSession.BeforeWrite(basePath)
             Forget(basePath)
             For Each ext In {".shp", ".shx", ".dbf", ".prj", ".cpg", ".fields", ".sbn", ".sbx", ".shp.xml"}
                 If File.Exists(basePath & ext) Then File.Delete(basePath & ext)
@@ -283,7 +284,27 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         '------------------------------------------------ saving
 
+        ''' <summary>Reads a table's files again into the copy every opener shares (after an edit is undone).</summary>
+        Friend Shared Sub Reload(ByVal basePath As String)
+            Dim t As Table = Nothing
+            SyncLock s_cache
+                Dim hit As Tuple(Of Table, DateTime) = Nothing
+                If s_cache.TryGetValue(basePath, hit) Then t = hit.Item1
+                s_cache.Remove(basePath)
+            End SyncLock
+            If t Is Nothing OrElse Not Exists(basePath) Then
+                If t IsNot Nothing Then t.RowStore.Clear()
+                Return
+            End If
+            Dim fresh = Load(t.Workspace, basePath)
+            t.FieldList = fresh.FieldList
+            t.RowStore = fresh.RowStore
+            t.NextOID = fresh.NextOID
+            Remember(t)
+        End Sub
+
         Friend Shared Sub Save(ByVal t As Table)
+            EditSession.BeforeWrite(t.BasePath)
             Directory.CreateDirectory(IO.Path.GetDirectoryName(t.BasePath))
             Dim fields = t.FieldList
             Dim dataIdx = fields.DataFieldIndexes()

@@ -20,7 +20,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Friend ReadOnly Root As String
         Friend ReadOnly Kind As WorkspaceKind
         Friend ReadOnly Factory As IWorkspaceFactory
-        Private m_editing As Boolean
 
         Friend Sub New(ByVal root As String, ByVal kind As WorkspaceKind, ByVal factory As IWorkspaceFactory)
             Me.Root = IO.Path.GetFullPath(root).TrimEnd(IO.Path.DirectorySeparatorChar)
@@ -176,21 +175,25 @@ Namespace ESRI.ArcGIS.Geodatabase
             Return New QueryDef() With {.Workspace = Me}
         End Function
 
-        '---- IWorkspaceEdit (changes are written as they are made; nothing is rolled back)
+        '---- IWorkspaceEdit: changes are written as they are made; the files as they were before
+        ' the session (or the operation) are kept so that they can be put back.
         Public Sub StartEditing(ByVal withUndoRedo As Boolean) Implements IWorkspaceEdit.StartEditing
-            m_editing = True
+            EditSession.Start(Root)
         End Sub
         Public Sub StopEditing(ByVal saveEdits As Boolean) Implements IWorkspaceEdit.StopEditing
-            m_editing = False
+            EditSession.Finish(Root, saveEdits)
         End Sub
         Public Sub StartEditOperation() Implements IWorkspaceEdit.StartEditOperation
+            EditSession.StartOperation(Root)
         End Sub
         Public Sub StopEditOperation() Implements IWorkspaceEdit.StopEditOperation
+            EditSession.StopOperation(Root, True)
         End Sub
         Public Sub AbortEditOperation() Implements IWorkspaceEdit.AbortEditOperation
+            EditSession.StopOperation(Root, False)
         End Sub
         Public Function IsBeingEdited() As Boolean Implements IWorkspaceEdit.IsBeingEdited
-            Return m_editing
+            Return EditSession.IsEditing(Root)
         End Function
 
         '---- IDataset
@@ -271,6 +274,81 @@ Namespace ESRI.ArcGIS.Geodatabase
             If Not Tin.IsTinFolder(d) Then Throw New DirectoryNotFoundException("TIN not found: " & Name & " in " & Root)
             Return Tin.Load(Me, d)
         End Function
+    End Class
+
+    ''' <summary>Edit sessions by workspace folder: the bytes of each table's files before its first
+    ''' change in the session and in the current operation.</summary>
+    Friend NotInheritable Class EditSession
+        Private Shared ReadOnly s_sessions As New Dictionary(Of String, EditSession)(StringComparer.OrdinalIgnoreCase)
+        Private ReadOnly m_before As New Dictionary(Of String, Dictionary(Of String, Byte()))(StringComparer.OrdinalIgnoreCase)
+        Private m_operation As Dictionary(Of String, Dictionary(Of String, Byte()))
+        Private Shared ReadOnly Exts As String() = {".shp", ".shx", ".dbf", ".prj", ".cpg", ".fields"}
+
+        Public Shared Sub Start(ByVal root As String)
+            SyncLock s_sessions
+                s_sessions(root) = New EditSession()
+            End SyncLock
+        End Sub
+        Public Shared Function IsEditing(ByVal root As String) As Boolean
+            SyncLock s_sessions
+                Return s_sessions.ContainsKey(root)
+            End SyncLock
+        End Function
+        Private Shared Function Find(ByVal basePath As String) As EditSession
+            SyncLock s_sessions
+                For Each kv In s_sessions
+                    If basePath.StartsWith(kv.Key & IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then Return kv.Value
+                Next
+            End SyncLock
+            Return Nothing
+        End Function
+        Private Shared Function Snapshot(ByVal basePath As String) As Dictionary(Of String, Byte())
+            Dim d As New Dictionary(Of String, Byte())
+            For Each ext In Exts
+                If File.Exists(basePath & ext) Then d(ext) = File.ReadAllBytes(basePath & ext)
+            Next
+            Return d
+        End Function
+        ''' <summary>Called before a table's files are written.</summary>
+        Public Shared Sub BeforeWrite(ByVal basePath As String)
+            Dim s = Find(basePath)
+            If s Is Nothing Then Return
+            If Not s.m_before.ContainsKey(basePath) Then s.m_before(basePath) = Snapshot(basePath)
+            If s.m_operation IsNot Nothing AndAlso Not s.m_operation.ContainsKey(basePath) Then s.m_operation(basePath) = Snapshot(basePath)
+        End Sub
+        Private Shared Sub Restore(ByVal saved As Dictionary(Of String, Dictionary(Of String, Byte())))
+            For Each kv In saved
+                For Each ext In Exts
+                    If File.Exists(kv.Key & ext) Then File.Delete(kv.Key & ext)
+                Next
+                For Each f In kv.Value
+                    File.WriteAllBytes(kv.Key & f.Key, f.Value)
+                Next
+                TableStore.Reload(kv.Key)
+            Next
+        End Sub
+        Public Shared Sub StartOperation(ByVal root As String)
+            SyncLock s_sessions
+                Dim s As EditSession = Nothing
+                If s_sessions.TryGetValue(root, s) Then s.m_operation = New Dictionary(Of String, Dictionary(Of String, Byte()))(StringComparer.OrdinalIgnoreCase)
+            End SyncLock
+        End Sub
+        Public Shared Sub StopOperation(ByVal root As String, ByVal keep As Boolean)
+            SyncLock s_sessions
+                Dim s As EditSession = Nothing
+                If Not s_sessions.TryGetValue(root, s) OrElse s.m_operation Is Nothing Then Return
+                If Not keep Then Restore(s.m_operation)
+                s.m_operation = Nothing
+            End SyncLock
+        End Sub
+        Public Shared Sub Finish(ByVal root As String, ByVal save As Boolean)
+            SyncLock s_sessions
+                Dim s As EditSession = Nothing
+                If Not s_sessions.TryGetValue(root, s) Then Return
+                s_sessions.Remove(root)
+                If Not save Then Restore(s.m_before)
+            End SyncLock
+        End Sub
     End Class
 
     ''' <summary>A feature dataset: a folder of feature classes inside a geodatabase folder.</summary>

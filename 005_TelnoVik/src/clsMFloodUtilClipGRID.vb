@@ -51,7 +51,7 @@ Public Class clsMFloodUtilClipGRID
     Private m_sHelpTopic As String
     Private m_err As String
     Private m_lErr As Integer
-    Private m_ApConfig As ESRI.APWR.ApUtilities.ApConfig
+    Private m_ApConfig As ESRI.APWR.ApFramework.ApConfig
     Private m_pLayer As ILayer
     Private m_pInputGDS As IGeoDataset
     Private m_pInputSurfGDS As IGeoDataset

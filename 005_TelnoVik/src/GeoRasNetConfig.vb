@@ -82,13 +82,13 @@ Public Class GeoRasNetConfig
 
     ''' <summary>
     ''' Loads the configuration once per session (again when bReload is True) through ReadXmlFile,
-    ''' with the application the framework's program manager holds when no command has set one.
+    ''' with the running application (AppRef) when no command has set one.
     ''' A node name given in sConfigNodeName is used in place of the one the file names.
     ''' </summary>
     Public Shared Sub initConfig(ByVal sXmlFileName As String, ByVal bReload As Boolean, Optional ByVal sPrefix As String = "Ap", _
                                  Optional ByVal iConfigType As Integer = 0, Optional ByVal sConfigNodeName As String = "")
         If bReload Then g_bXmlLoaded = False
-        If g_pApp Is Nothing AndAlso Not ApConfigWork.pApProgMgr Is Nothing Then g_pApp = ApConfigWork.pApProgMgr.pApp
+        If g_pApp Is Nothing Then g_pApp = New AppRef
         If Not g_bXmlLoaded AndAlso Not g_pApp Is Nothing Then g_bXmlLoaded = modConst.ReadXmlFile(g_pApp, sXmlFileName)
         If sConfigNodeName <> "" Then g_sConfigNodeName = sConfigNodeName
     End Sub

@@ -32,7 +32,6 @@ Module modGlobals
     Public Declare Function ShellExecute Lib "shell32.dll" Alias "ShellExecuteA" (ByVal hWnd As Integer, ByVal lpOperation As String, ByVal lpFile As String, ByVal lpParameters As String, ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
     Public Const SW_SHOWNORMAL As Integer = 1
 
-    'Global Application and Framework Variables
 
 
     'Global layer list and Field lists variable 
@@ -65,7 +64,6 @@ Module modGlobals
     Public g_pVelocityFC As IFeatureClass
     Public g_pIceFC As IFeatureClass
 
-    'Global tables 
 
 
 

@@ -156,7 +156,10 @@ Public Class MainForm
         m_layers.Items.Clear()
         Dim map As IMap = m_host.Document.FocusMap
         For i As Integer = 0 To map.LayerCount - 1
-            m_layers.Items.Add(New LayerItem(map.Layer(i)), map.Layer(i).Visible)
+            m_layers.Items.Add(New LayerItem(map.Layer(i)))
+        Next
+        For i As Integer = 0 To map.LayerCount - 1
+            m_layers.SetItemChecked(i, map.Layer(i).Visible)
         Next
         m_fillingLayers = False
     End Sub

@@ -25,10 +25,12 @@ Namespace ESRI.ArcGIS.GeoprocessingUI
         End Property
 
         ''' <summary>
-        ''' The tool of this name (such as "Dissolve_management" or "FloatToRaster"): a new object of
-        ''' the loaded geoprocessing tool class whose Name it is; Nothing if there is none.
+        ''' The tool of this name (such as "FloatToRaster", or "Dissolve_management" with its toolbox's
+        ''' alias): a new object of the loaded geoprocessing tool class whose Name it is; Nothing if
+        ''' there is none.
         ''' </summary>
         Public Function GetToolbyNameString(ByVal toolName As String) As IGPTool Implements IArcToolbox.GetToolbyNameString
+            Dim bare As String = If(toolName.Contains("_"), toolName.Substring(0, toolName.LastIndexOf("_"c)), toolName)
             For Each asm As System.Reflection.Assembly In AppDomain.CurrentDomain.GetAssemblies()
                 If asm.IsDynamic Then Continue For
                 Dim types As Type()
@@ -40,7 +42,7 @@ Namespace ESRI.ArcGIS.GeoprocessingUI
                 For Each t As Type In types
                     If t.IsAbstract OrElse Not GetType(IGPTool).IsAssignableFrom(t) OrElse t.GetConstructor(Type.EmptyTypes) Is Nothing Then Continue For
                     Dim tool As IGPTool = CType(Activator.CreateInstance(t), IGPTool)
-                    If String.Equals(tool.Name, toolName, StringComparison.OrdinalIgnoreCase) Then Return tool
+                    If String.Equals(tool.Name, toolName, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(tool.Name, bare, StringComparison.OrdinalIgnoreCase) Then Return tool
                 Next
             Next
             Return Nothing

@@ -233,7 +233,11 @@ Namespace ESRI.APWR.ApFramework
             Dim ownForm As Boolean = form Is Nothing
             If ownForm Then form = New ApForm()
             Try
-                form.Init(formParams, Me, processor)
+                Dim where As System.Drawing.Point = form.Init(formParams, Me, processor)
+                If Not where.IsEmpty Then
+                    form.StartPosition = FormStartPosition.Manual
+                    form.Location = where
+                End If
                 If ownForm Then form.Text = dParams.GetValueString(ApConfigWork.K_Title, form.Text)
                 processor.FillForm(form)
                 If Not form.BeforeDisplay(formParams) Then

@@ -269,7 +269,7 @@ Namespace Steema.TeeChart
     End Class
 
     Public Class Axis
-        Public Property Visible As Boolean = True
+        Friend Property Visible As Boolean = True
         Public ReadOnly Property Title As New AxisTitle()
         Public ReadOnly Property TicksInner As New Ticks()
         Public Property MinorTickCount As Integer = 3
@@ -301,8 +301,8 @@ Namespace Steema.TeeChart
         Public ReadOnly Property Pen As New Drawing.ChartPen()
         Public Property MarginBottom As Double = 4
         Public Property MarginLeft As Double = 3
-        Public Property MarginRight As Double = 3
-        Public Property MarginTop As Double = 4
+        Friend Property MarginRight As Double = 3
+        Friend Property MarginTop As Double = 4
     End Class
 
     Public Class Zoom
@@ -330,7 +330,6 @@ Namespace Steema.TeeChart.Drawing
     End Enum
 
     Public Class Bevel
-        Public Property ColorOne As Color = Color.White
         Public Property ColorTwo As Color = Color.Gray
         Public Property Inner As BevelStyles = BevelStyles.None
         Public Property Outer As BevelStyles = BevelStyles.Raised
@@ -339,7 +338,7 @@ Namespace Steema.TeeChart.Drawing
     Public Class ChartPen
         Public Property Color As Color = Color.Black
         Public Property Width As Integer = 1
-        Public Property Visible As Boolean = True
+        Friend Property Visible As Boolean = True
     End Class
 
     Public Class Gradient
@@ -386,7 +385,7 @@ Namespace Steema.TeeChart.Styles
             End Set
         End Property
 
-        Public ReadOnly Property Count As Integer
+        Friend ReadOnly Property Count As Integer
             Get
                 Return XValues.Count
             End Get
@@ -397,10 +396,6 @@ Namespace Steema.TeeChart.Styles
             XValues.Add(x) : YValues.Add(y) : Colors.Add(color)
             Refresh()
             Return XValues.Count - 1
-        End Function
-
-        Public Function Add(ByVal x As Double, ByVal y As Double) As Integer
-            Return Add(x, y, Color.Empty)
         End Function
 
         Public Sub Clear()
@@ -473,7 +468,7 @@ Namespace Steema.TeeChart.Styles
 
     Public Class SeriesMarks
         Public Property Style As MarksStyles = MarksStyles.Value
-        Public Property Visible As Boolean
+        Friend Property Visible As Boolean
     End Class
 
     Public Class SeriesPointer
@@ -482,7 +477,7 @@ Namespace Steema.TeeChart.Styles
         Public Property HorizSize As Integer = 4
         Public Property VertSize As Integer = 4
         Public Property Style As PointerStyles = PointerStyles.Rectangle
-        Public Property Visible As Boolean = True
+        Friend Property Visible As Boolean = True
     End Class
 
     ''' <summary>A marker at each point, in the pointer's style and size.</summary>

@@ -15,16 +15,14 @@ Namespace ESRI.APWR.ApFramework
         Public Property Number As Integer
         Public Property Message As String = ""
         Public Property Description As String = ""
-        Public Property Source As String = ""
 
         Public Sub New()
         End Sub
 
-        Public Sub New(ByVal number As Integer, ByVal description As String, Optional ByVal source As String = "")
+        Friend Sub New(ByVal number As Integer, ByVal description As String)
             Me.Number = number
             Me.Message = CStr(number)
             Me.Description = description
-            Me.Source = source
         End Sub
 
         ''' <summary>A framework error code (for example ApErrors 20003) read back as an error object.</summary>
@@ -55,12 +53,6 @@ Namespace ESRI.APWR.ApFramework
         Public Sub New(ByVal doc As XmlDocument)
             m_doc = doc
         End Sub
-
-        Public ReadOnly Property XmlDocument As XmlDocument
-            Get
-                Return m_doc
-            End Get
-        End Property
 
         ''' <summary>A new node of the configuration document (an element unless told), holding the text of vData when given.</summary>
         Public Function CreateNode(ByVal sName As String, Optional ByVal vData As Object = Nothing,
@@ -101,7 +93,7 @@ Namespace ESRI.APWR.ApFramework
         Friend Node As XmlNode
 
         ''' <summary>The field's name (its tag when no name is set).</summary>
-        Public ReadOnly Property FieldName As String
+        Friend ReadOnly Property FieldName As String
             Get
                 Return If(String.IsNullOrEmpty(Name), TagName, Name)
             End Get
@@ -208,7 +200,7 @@ Namespace ESRI.APWR.ApFramework
         Private m_node As XmlNode
 
         ''' <summary>The layer's dataset name (its tag when no name is set).</summary>
-        Public ReadOnly Property LayerName As String
+        Friend ReadOnly Property LayerName As String
             Get
                 Return If(String.IsNullOrEmpty(Name), TagName, Name)
             End Get

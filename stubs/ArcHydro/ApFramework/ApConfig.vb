@@ -19,7 +19,7 @@ Namespace ESRI.APWR.ApFramework
         Public Shared Property ProgDebugLevel As Integer
 
         ''' <summary>The log file: ApFramework.log in the temporary folder unless set.</summary>
-        Public Shared Property LogFile As String
+        Friend Shared Property LogFile As String
             Get
                 If String.IsNullOrEmpty(s_logFile) Then s_logFile = Path.Combine(Path.GetTempPath(), "ApFramework.log")
                 Return s_logFile

@@ -35,10 +35,6 @@ Namespace ApFramework9
             Return CStr(v)
         End Function
 
-        Public Function Exists(ByVal vKey As Object) As Boolean
-            Return vKey IsNot Nothing AndAlso m_values.ContainsKey(CStr(vKey))
-        End Function
-
         ''' <summary>The keys in the order added.</summary>
         Public ReadOnly Property ReturnKeys As Collection
             Get

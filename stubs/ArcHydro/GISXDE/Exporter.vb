@@ -148,9 +148,9 @@ Namespace ESRI.APWR.GISXDE.Exporter
 
     ''' <summary>One workspace of an export: its path, the datasets to write and, once prepared, the open workspace.</summary>
     Public Class GDEWSExport
-        Public Property Path As String = ""
-        Public ReadOnly Property DatasetNames As New List(Of String)
-        Public Property Workspace As IWorkspace
+        Friend Property Path As String = ""
+        Friend ReadOnly Property DatasetNames As New List(Of String)
+        Friend Property Workspace As IWorkspace
     End Class
 
 End Namespace

@@ -104,8 +104,8 @@ Namespace ESRI.APWR.GISXDE.ArcGISCommun.Workspaces.ConnectionParams
 
     ''' <summary>How to reach a geodatabase: its path (with extension).</summary>
     Public Class WSConnectionParams
-        Public ReadOnly Property Path As String
-        Public Sub New(ByVal path As String)
+        Friend ReadOnly Property Path As String
+        Friend Sub New(ByVal path As String)
             Me.Path = path
         End Sub
 

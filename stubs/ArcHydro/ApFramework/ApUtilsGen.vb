@@ -484,12 +484,14 @@ Namespace ESRI.APWR.ApFramework
                 extra.Add(MakeField(f))
             Next
             Dim geomType As esriGeometryType = If(def.ShapeType = esriGeometryType.esriGeometryNull, esriGeometryType.esriGeometryPolyline, def.ShapeType)
+            ' The 3D outputs (tags such as XSCutLines3D, Stream3d) take Z values.
+            Dim hasZ As Boolean = def.TagName.EndsWith("3D", StringComparison.OrdinalIgnoreCase) OrElse def.LayerName.EndsWith("3D", StringComparison.OrdinalIgnoreCase)
             If fds IsNot Nothing Then
                 Dim sr As ISpatialReference = If(pSR, CType(fds, IGeoDataset).SpatialReference)
-                Return fds.CreateFeatureClass(def.LayerName, NewFields(sOIDName, sShapeName, geomType, sr, extra), Nothing, Nothing, def.FeatureType, If(String.IsNullOrEmpty(sShapeName), "Shape", sShapeName), "")
+                Return fds.CreateFeatureClass(def.LayerName, NewFields(sOIDName, sShapeName, geomType, sr, extra, hasZ), Nothing, Nothing, def.FeatureType, If(String.IsNullOrEmpty(sShapeName), "Shape", sShapeName), "")
             End If
             If pSR Is Nothing AndAlso ApConfigWork.pApProgMgr.pMap IsNot Nothing Then pSR = ApConfigWork.pApProgMgr.pMap.SpatialReference
-            Return CType(pWorkspace, IFeatureWorkspace).CreateFeatureClass(def.LayerName, NewFields(sOIDName, sShapeName, geomType, pSR, extra), Nothing, Nothing, def.FeatureType, If(String.IsNullOrEmpty(sShapeName), "Shape", sShapeName), "")
+            Return CType(pWorkspace, IFeatureWorkspace).CreateFeatureClass(def.LayerName, NewFields(sOIDName, sShapeName, geomType, pSR, extra, hasZ), Nothing, Nothing, def.FeatureType, If(String.IsNullOrEmpty(sShapeName), "Shape", sShapeName), "")
         End Function
 
         ''' <summary>A copy of the feature class (its fields and features) in the feature dataset under the new name.</summary>

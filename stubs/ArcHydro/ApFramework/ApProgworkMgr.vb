@@ -229,7 +229,17 @@ Namespace ESRI.APWR.ApFramework
             Dim processor As New ApInputProcessor(Me, pApLayers, dParams)
             Dim form As ApForm = TryCast(dParams.GetValue(ApConfigWork.K_UserForm), ApForm)
             Dim formParams As dCollection = TryCast(dParams.GetValue(ApConfigWork.K_UserFormdParams), dCollection)
-            If formParams Is Nothing Then formParams = dParams
+            If formParams Is Nothing Then
+                formParams = dParams
+            Else
+                ' The dialog's own parameters also carry the command's title, help and map.
+                Dim values As Collection = dParams.ReturnValues
+                Dim i As Integer = 1
+                For Each key As String In dParams.ReturnKeys
+                    If key <> ApConfigWork.K_UserForm AndAlso key <> ApConfigWork.K_UserFormdParams AndAlso formParams.GetValue(key) Is Nothing Then formParams.Add(values(i), key)
+                    i += 1
+                Next
+            End If
             Dim ownForm As Boolean = form Is Nothing
             If ownForm Then form = New ApForm()
             Try

@@ -103,15 +103,6 @@ Namespace ESRI.APWR.ApFramework
             End Get
         End Property
 
-        ''' <summary>The number of input combo boxes the dialog has.</summary>
-        Friend Function InputCount() As Integer
-            Dim i As Integer = 0
-            While CboInputs(i) IsNot Nothing
-                i += 1
-            End While
-            Return i
-        End Function
-
         Private Shared Function FindNamed(ByVal parent As Control, ByVal name As String) As Control
             For Each c As Control In parent.Controls
                 If String.Equals(c.Name, name, StringComparison.OrdinalIgnoreCase) Then Return c
@@ -228,9 +219,9 @@ Namespace ESRI.APWR.ApFramework
             End Get
         End Property
 
-        ''' <summary>Lists the candidate layers of each input in its combo box (the one named like the definition selected, else the first) and the output names in the text boxes.</summary>
-        Friend Sub FillForm(ByVal form As ApForm)
-            If form.InputCount() = 0 AndAlso form.TxtOutputs.Length = 0 Then form.BuildOwnControls(m_inputs, m_outputs)
+        ''' <summary>Makes the framework's own dialog's controls (bOwnForm), then lists the candidate layers of each input in its combo box (the one named like the definition selected, else the first) and the output names in the text boxes.</summary>
+        Friend Sub FillForm(ByVal form As ApForm, ByVal bOwnForm As Boolean)
+            If bOwnForm Then form.BuildOwnControls(m_inputs, m_outputs)
             Dim map As ESRI.ArcGIS.Carto.IMap = Me.Map
             For i As Integer = 0 To m_inputs.Count - 1
                 Dim cbo As ComboBox = form.CboInputs(i)

@@ -249,7 +249,7 @@ Namespace ESRI.APWR.ApFramework
                     form.Location = where
                 End If
                 If ownForm Then form.Text = dParams.GetValueString(ApConfigWork.K_Title, form.Text)
-                processor.FillForm(form)
+                processor.FillForm(form, ownForm)
                 If Not form.BeforeDisplay(formParams) Then
                     result.Add(Nothing, "0")
                     result.Add(New ApError(ApConfigWork.ApErrors.apErrCancelled, ApError.DescriptionOf(20000)), "1")

@@ -208,7 +208,22 @@ notexist:
         Return bEsists
     End Function
 
+    ''' <summary>
+    ''' Classic import: the RAS GIS export is read into the RasResults feature dataset of the
+    ''' analysis geodatabase (output folder and geodatabase name as GetGeodatabase opens them),
+    ''' through the data exchange importer the XML import uses. The caller sets the spatial
+    ''' reference afterwards; it checks the result by opening the geodatabase.
+    ''' </summary>
     Public Shared Sub DoGenericImport()
+        Dim sGDB As String = GeoRasNetConfig.g_sOutDirFullName & GeoRasNetConfig.g_sGDBShortName.Substring(0, GeoRasNetConfig.g_sGDBShortName.Length - 4)
+        Dim pXMLReader As New XmlTextReader(GeoRasNetConfig.g_sRASOFileFullName)
+        pXMLReader.XmlResolver = Nothing
+        Try
+            Call New GISXDE.GXDE().newGDEImporter.Import(pXMLReader, New GISXDE.Importer.GeoRasFormat With {.FeatureDatasetName = "RasResults"}, _
+                GISXDE.ArcGISCommun.Workspaces.ConnectionParams.WSConnectionParamsFactory.getGDBWorkspaceConnection(sGDB))
+        Finally
+            pXMLReader.Close()
+        End Try
     End Sub
 
     Public Shared Function GetGenericXMLFile() As String

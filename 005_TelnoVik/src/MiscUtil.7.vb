@@ -663,8 +663,13 @@ Partial Public Class MiscUtil
         End Try
     End Function
 
+    ''' <summary>
+    ''' Deletes the rasters GetOutputRasterName named in the temp folder (prefix g_sRasterPrefix),
+    ''' left there by earlier projections for publishing.
+    ''' </summary>
     Public Shared Function DeleteTempRasters()
-
+        Dim pWS As IWorkspace = New RasterWorkspaceFactory().OpenFromFile(IO.Path.GetTempPath(), 0)
+        Return New ESRI.APWR.ApFramework.ApUtilsGen().Try2RemoveTempRasters(pWS, g_sRasterPrefix)
     End Function
 
 End Class

@@ -1468,7 +1468,7 @@ L0:
 
     Public Function TinToRaster(ByVal pTin As ITinAdvanced, ByVal eRastConvType As esriRasterizationType, ByVal sDir As String, ByVal sName As String, _
     ByVal ePixelType As rstPixelType, ByVal cellsize As Double, ByVal pExtent As IEnvelope, ByVal bPerm As Boolean) As IRasterDataset
-
+        Return tinUtil.TinToRaster(pTin, eRastConvType, sDir, sName, ePixelType, cellsize, pExtent, bPerm)
     End Function
 
 

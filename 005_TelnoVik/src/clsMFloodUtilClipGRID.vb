@@ -176,6 +176,8 @@ Public Class clsMFloodUtilClipGRID
                 End If
             End If
 
+            ClipGRIDWp(0, m_pApp)
+
 
         Catch ax As Exception
             ApConfigBasic.ShowMsg("ApCommand activation failure: " + ax.Message, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Warning", False, -1)
@@ -232,8 +234,51 @@ Public Class clsMFloodUtilClipGRID
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Takes the floodplain polygon, the floodplain GRID and the name of the clipped GRID in
+    ''' frmClipGRID, then runs ClipGRIDWk on them. Returns its result, or the error number.
+    ''' </summary>
     Public Function ClipGRIDWp(ByVal isilent As Integer, ByVal pApp As IApplication) As Integer
+        Dim sMsg As String
+        Const sTitle As String = "Clip GRID"
+        On Error GoTo errHandler
+        Call Init(pApp)
+        If ApConfigWork.pApProgMgr Is Nothing Then
+            MsgBox("ApFramework is not loaded, load the framework and try again!")
+            Exit Function
+        End If
 
+        ' Floodplain polygon and GRID in, the clipped GRID out (named in the output folder).
+        Dim pFormParams As ArrayList = MiscUtil.Layers2ArrayList("FloodPolygon,FloodplainGRID,ClippedGRID", "1,1,0", "0,0,8", "0,1,1", "4,0,0", "", "", _
+            "FloodPolygon,FloodplainGRID,ClippedGRID", "Floodplain Polygon, Floodplain GRID, Clipped Floodplain GRID", "FloodPolygon, FloodplainGRID, ClippedGRID")
+        Dim pParams As ArrayList = MiscUtil.Params2ArrayList(sTitle, GeoRasNetConfig.g_sHelpFileName, m_sHelpTopic, CStr(isilent), _
+            ApConfigWork.pApProgMgr.GetElementName(ApConfigWork.pApProgMgr.pMxDoc.FocusMap), ApConfig.ConfigNodeName(""))
+
+        Dim pcollection As dCollection = MiscUtil.GetApLayersByWrapper(ApConfigWork.pApProgMgr, pFormParams, pParams, New Collection, New frmClipGRID, Nothing)
+        If pcollection Is Nothing Then
+            sMsg = "Problem with input themes.  Operation cancelled!"
+            GeoRasNetConfig.ApErrorHandler(20001, sTitle, sMsg)
+            Return 20001
+        End If
+        ' Key "0" holds the layers; when it is Nothing, key "1" holds the error ("20000": cancelled).
+        Dim pApLayers As ApLayers = pcollection.GetValue(CStr(0))
+        If pApLayers Is Nothing Then
+            GeoRasNetConfig.g_oAppErr = pcollection.GetValue(CStr(1))
+            If Not GeoRasNetConfig.g_oAppErr Is Nothing AndAlso GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
+                MsgBox(Err.Description & " Problem with input themes.  Operation cancelled!", MsgBoxStyle.OkOnly, sTitle)
+            End If
+            Return 20000
+        End If
+
+        ClipGRIDWp = ClipGRIDWk(ApConfigWork.pApProgMgr, pApLayers, sTitle)
+        If isilent = 0 AndAlso ClipGRIDWp <> 0 AndAlso ClipGRIDWp <> 20000 AndAlso m_err <> "" Then
+            MsgBox(m_err, MsgBoxStyle.OkOnly, sTitle)
+        End If
+        Exit Function
+
+errHandler:
+        ClipGRIDWp = Err.Number
+        MsgBox(Err.Number & ", " & Err.Description, MsgBoxStyle.OkOnly, sTitle)
     End Function
 
     ''' <summary>

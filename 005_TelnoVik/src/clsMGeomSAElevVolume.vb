@@ -1319,8 +1319,14 @@ errHandler:
         Exit Function
     End Function
 
+    ''' <summary>
+    ''' Selects the triangles lying completely within the polygon, in place of any earlier
+    ''' selection, as the single-terrain path does before summing the partial volumes.
+    ''' </summary>
     Private Sub SelectTrianglesInPoly(ByVal pTin As ITinAdvanced, ByVal pPoly As IPolygon)
-
+        Dim pTinSel As ITinSelection = CType(pTin, ITinSelection)
+        pTinSel.ClearSelection(ESRI.ArcGIS.Geodatabase.esriTinElementType.esriTinTriangle)
+        pTinSel.SelectByArea(ESRI.ArcGIS.Geodatabase.esriTinElementType.esriTinTriangle, pPoly, True, True, ESRI.ArcGIS.Geodatabase.esriTinSelectionType.esriTinCompletelyWithin)
     End Sub
 
     ''' <summary>

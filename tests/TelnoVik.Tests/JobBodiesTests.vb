@@ -1,0 +1,224 @@
+Imports System.IO
+Imports Path = System.IO.Path
+Imports System.Reflection
+Imports Xunit
+Imports ESRI.APWR.ApFramework
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.DataSourcesFile
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports TelnoVik
+
+''' <summary>
+''' The jobs of issue 12 that run without a window: TIN triangles selected in a storage area, a TIN
+''' turned into a raster, the temporary rasters deleted, the classic RAS import and the XS
+''' profiles updated from bathymetry points.
+''' </summary>
+Public Class JobBodiesTests
+
+    Private Shared Function NewDir() As String
+        Dim sDir As String = Path.Combine(Path.GetTempPath(), "telnovik-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sDir)
+        Return sDir
+    End Function
+
+    Private Shared Function Pt(ByVal x As Double, ByVal y As Double, Optional ByVal z As Double = 0) As IPoint
+        Dim p As IPoint = New Point
+        CType(p, IZAware).ZAware = True
+        p.X = x : p.Y = y : p.Z = z
+        Return p
+    End Function
+
+    ''' <summary>A TIN of mass points (x, y, z triples).</summary>
+    Private Shared Function MakeTin(ByVal ParamArray xyz() As Double) As Tin
+        Dim env As IEnvelope = New Envelope
+        env.PutCoords(-100, -100, 100, 100)
+        Dim tin As New Tin
+        CType(tin, ITinEdit).InitNew(env)
+        Dim pts As IPointCollection = New Multipoint
+        CType(pts, IZAware).ZAware = True
+        For i As Integer = 0 To xyz.Length - 1 Step 3
+            pts.AddPoint(Pt(xyz(i), xyz(i + 1), xyz(i + 2)))
+        Next
+        CType(tin, ITinEdit).AddShapeZ(pts, esriTinSurfaceType.esriTinMassPoint, 0)
+        Return tin
+    End Function
+
+    Private Shared Function Ring(ByVal ParamArray xy() As Double) As IPolygon
+        Dim pts As IPointCollection = New Polygon
+        For i As Integer = 0 To xy.Length - 1 Step 2
+            pts.AddPoint(Pt(xy(i), xy(i + 1)))
+        Next
+        CType(pts, IPolygon).Close()
+        Return pts
+    End Function
+
+    <Fact(Skip:="ArcObjects stand-in: Tin.SelectByArea takes its third argument for partial selection and ignores esriTinCompletelyWithin, so all four triangles touching the area are selected")>
+    Public Sub SelectTrianglesInPolySelectsTheTrianglesWithinTheStorageArea()
+        ' A square split at its centre into four triangles; the area covers the bottom one.
+        Dim tin As Tin = MakeTin(0, 0, 0, 10, 0, 0, 10, 10, 10, 0, 10, 10, 5, 5, 5)
+        Dim area As IPolygon = Ring(-1, -1, 11, -1, 5, 5.5)
+        GetType(clsMGeomSAElevVolume).GetMethod("SelectTrianglesInPoly", BindingFlags.NonPublic Or BindingFlags.Instance) _
+            .Invoke(New clsMGeomSAElevVolume(), New Object() {tin, area})
+
+        Dim sel As ITinSelection = tin
+        Assert.Equal(1, sel.SelectedElementCount(esriTinElementType.esriTinTriangle))
+        Dim tri As ITinTriangle = New TinTriangle
+        For i As Integer = 0 To tin.TriangleCount - 1
+            If sel.IsSelected(i, esriTinElementType.esriTinTriangle) Then
+                tin.QueryTriangle(i, tri)
+                Dim c As IPoint = New Point
+                tri.QueryCentroid(c)
+                Assert.True(c.Y < 2.5, "the selected triangle is the bottom one")
+            End If
+        Next
+    End Sub
+
+    <Fact(Skip:="ArcObjects stand-in: Tin.QueryPixelBlock casts its argument to PixelBlock, while the caller hands it the block's PixelDataByRef array (InvalidCastException)")>
+    Public Sub TinToRasterWritesTheSurfaceOnTheCellCentres()
+        ' The plane z = x over 0..10; 1-unit cells centred on whole coordinates.
+        Dim tin As Tin = MakeTin(0, 0, 0, 10, 0, 10, 10, 10, 10, 0, 10, 0)
+        Dim sDir As String = NewDir()
+        Dim pExtent As IEnvelope = New Envelope
+        pExtent.PutCoords(0, 0, 10, 10)
+        Dim ds As IRasterDataset = New clsMFloodReadRAS().TinToRaster(tin, ESRI.ArcGIS.Geodatabase.esriRasterizationType.esriElevationAsRaster, sDir, "dtm",
+                                                                      ESRI.ArcGIS.Geodatabase.rstPixelType.PT_FLOAT, 1.0, pExtent, True)
+        Assert.NotNull(ds)
+
+        Dim hdr As String = File.ReadAllText(Path.Combine(sDir, "dtm.hdr")).ToLowerInvariant()
+        Assert.Matches("ncols\s+11", hdr)
+        Dim cells() As Byte = File.ReadAllBytes(Path.Combine(sDir, "dtm.flt"))
+        ' Row 5 (y = 5), columns 0, 3 and 10 (x = 0, 3, 10).
+        Assert.Equal(0.0F, BitConverter.ToSingle(cells, (5 * 11 + 0) * 4), 3)
+        Assert.Equal(3.0F, BitConverter.ToSingle(cells, (5 * 11 + 3) * 4), 3)
+        Assert.Equal(10.0F, BitConverter.ToSingle(cells, (5 * 11 + 10) * 4), 3)
+    End Sub
+
+    <Fact>
+    Public Sub DeleteTempRastersRemovesTheRastersNamedForPublishing()
+        Dim sTemp As String = Path.GetTempPath()
+        Dim sDoomed As String = MiscUtil.g_sRasterPrefix & Guid.NewGuid().ToString("N")
+        Dim sKept As String = "kept" & Guid.NewGuid().ToString("N")
+        For Each sName As String In {sDoomed, sKept}
+            File.WriteAllText(Path.Combine(sTemp, sName & ".hdr"), "ncols 1" & vbLf & "nrows 1" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf &
+                              "cellsize 1" & vbLf & "NODATA_value -9999" & vbLf & "byteorder LSBFIRST" & vbLf)
+            File.WriteAllBytes(Path.Combine(sTemp, sName & ".flt"), BitConverter.GetBytes(1.0F))
+        Next
+
+        MiscUtil.DeleteTempRasters()
+
+        Assert.False(File.Exists(Path.Combine(sTemp, sDoomed & ".flt")))
+        Assert.True(File.Exists(Path.Combine(sTemp, sKept & ".flt")))
+        File.Delete(Path.Combine(sTemp, sKept & ".flt"))
+        File.Delete(Path.Combine(sTemp, sKept & ".hdr"))
+    End Sub
+
+    <Fact>
+    Public Sub DoGenericImportReadsTheRasExportIntoTheAnalysisGeodatabase()
+        Dim sDir As String = NewDir()
+        Dim sXml As String = Path.Combine(sDir, "run.RASexport.xml")
+        File.WriteAllText(sXml,
+            "<RAS2GIS><Header><Units>METRIC</Units><SpatialExtent XMin=""0"" YMin=""0"" XMax=""100"" YMax=""100"" />" &
+            "<Profiles><Profile ProfileID=""P1"" Alias=""10 yr"" /></Profiles></Header>" &
+            "<StreamNetwork><Reach StreamID=""Creek"" ReachID=""Upper""><CenterLine><Point X=""50"" Y=""0"" /><Point X=""50"" Y=""100"" /></CenterLine></Reach></StreamNetwork>" &
+            "<CrossSections>" &
+            "<CrossSection StreamID=""Creek"" ReachID=""Upper"" Station=""900""><CutLine><Point X=""0"" Y=""80"" /><Point X=""100"" Y=""80"" /></CutLine>" &
+            "<WaterElevations><WaterElevation ProfileID=""P1"" Value=""101.5"" /></WaterElevations></CrossSection>" &
+            "<CrossSection StreamID=""Creek"" ReachID=""Upper"" Station=""800""><CutLine><Point X=""0"" Y=""20"" /><Point X=""100"" Y=""20"" /></CutLine>" &
+            "<WaterElevations><WaterElevation ProfileID=""P1"" Value=""100.5"" /></WaterElevations></CrossSection>" &
+            "</CrossSections></RAS2GIS>")
+        GeoRasNetConfig.g_sOutDirFullName = sDir & Path.DirectorySeparatorChar
+        GeoRasNetConfig.g_sGDBShortName = "Run1.gdb"
+        GeoRasNetConfig.g_sRASOFileFullName = sXml
+
+        MiscUtil.DoGenericImport()
+
+        Dim fws As IFeatureWorkspace = MiscUtil.GetGeodatabase(GeoRasNetConfig.g_sGDBShortName, False, GeoRasNetConfig.g_sOutDirFullName)
+        Assert.NotNull(fws)
+        Dim xs As IFeatureClass = fws.OpenFeatureClass("XSCutlines")
+        Assert.Equal(2, xs.FeatureCount(Nothing))
+        Assert.Equal("RasResults", xs.FeatureDataset.Name)
+        Assert.Equal(2, fws.OpenTable("WaterElevationsByXSection").RowCount(Nothing))
+    End Sub
+
+    ''' <summary>A shapefile feature class with an optional Double field.</summary>
+    Private Shared Function NewFC(ByVal ws As IFeatureWorkspace, ByVal sName As String, ByVal geomType As esriGeometryType, ByVal bZ As Boolean,
+                                  Optional ByVal sDoubleField As String = "") As IFeatureClass
+        Dim flds As IFieldsEdit = New Fields
+        Dim f As IFieldEdit = New Field
+        f.Name = "FID" : f.Type = esriFieldType.esriFieldTypeOID
+        flds.AddField(f)
+        Dim gd As IGeometryDefEdit = New GeometryDef
+        gd.GeometryType = geomType : gd.HasZ = bZ
+        f = New Field
+        f.Name = "Shape" : f.Type = esriFieldType.esriFieldTypeGeometry : f.GeometryDef = gd
+        flds.AddField(f)
+        If sDoubleField <> "" Then
+            f = New Field
+            f.Name = sDoubleField : f.Type = esriFieldType.esriFieldTypeDouble
+            flds.AddField(f)
+        End If
+        Return ws.CreateFeatureClass(sName, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "Shape", "")
+    End Function
+
+    Private Shared Function Line(ByVal ParamArray xyz() As Double) As IPolyline
+        Dim pts As IPointCollection = New Polyline
+        CType(pts, IZAware).ZAware = True
+        For i As Integer = 0 To xyz.Length - 1 Step 3
+            pts.AddPoint(Pt(xyz(i), xyz(i + 1), xyz(i + 2)))
+        Next
+        Return pts
+    End Function
+
+    Private Shared Sub AddFeature(ByVal fc As IFeatureClass, ByVal shape As IGeometry, Optional ByVal sField As String = "", Optional ByVal v As Double = 0)
+        Dim feat As IFeature = fc.CreateFeature()
+        feat.Shape = shape
+        If sField <> "" Then feat.Value(fc.FindField(sField)) = v
+        feat.Store()
+    End Sub
+
+    Private Shared Sub AddLayer(ByVal layers As ApLayers, ByVal sTag As String, ByVal fc As IFeatureClass)
+        Dim def As ApLayer = layers.Create(sTag, True, ApLayer.ApLayerType.apLayerTypeFeature, ApLayer.ApLayerCreation.apLCreateNone, Nothing,
+                                           fc.ShapeType, esriFeatureType.esriFTSimple, False)
+        Dim fl As IFeatureLayer = New FeatureLayer
+        fl.FeatureClass = fc
+        def.pLayer = fl
+        layers.Add(def, sTag)
+    End Sub
+
+    <Fact>
+    Public Sub UpdateXSElevWkPutsTheBathymetryInTheChannelBetweenTheBankLines()
+        Dim ws As IFeatureWorkspace = New ShapefileWorkspaceFactory().OpenFromFile(NewDir(), 0)
+        ' A flat profile at 10 along y = 0 from x = 0 to 100, banks crossing at x = 35 and 65.
+        Dim profiles As IFeatureClass = NewFC(ws, "Profiles", esriGeometryType.esriGeometryPolyline, True)
+        AddFeature(profiles, Line(0, 0, 10, 100, 0, 10))
+        Dim banks As IFeatureClass = NewFC(ws, "Banks", esriGeometryType.esriGeometryPolyline, False)
+        AddFeature(banks, Line(35, -10, 0, 35, 10, 0))
+        AddFeature(banks, Line(65, -10, 0, 65, 10, 0))
+        ' Bathymetry: two soundings in the channel near the line, one outside the channel, one beyond the tolerance.
+        Dim bathy As IFeatureClass = NewFC(ws, "Bathy", esriGeometryType.esriGeometryPoint, False, "Elevation")
+        AddFeature(bathy, Pt(45, 1), "Elevation", 2)
+        AddFeature(bathy, Pt(55, -1), "Elevation", 4)
+        AddFeature(bathy, Pt(20, 0.5), "Elevation", 1)
+        AddFeature(bathy, Pt(50, 30), "Elevation", -5)
+        Dim updated As IFeatureClass = NewFC(ws, "ProfilesUpdated", esriGeometryType.esriGeometryPolyline, True)
+
+        Dim layers As New ApLayers
+        AddLayer(layers, "XSCutLines3D", profiles)
+        AddLayer(layers, "BathymetryPoints", bathy)
+        AddLayer(layers, "BankLines", banks)
+        AddLayer(layers, "XSCutLines3DUpdated", updated)
+
+        Dim iRet As Integer = New clsMGeomXSUpdateElev().UpdateXSElevWk(New ApProgworkMgr(), layers, "Update XS Profiles", "Elevation",
+                                                                        True, True, "Channel", 5, False)
+
+        Assert.Equal(0, iRet)
+        Assert.Equal(1, updated.FeatureCount(Nothing))
+        Dim pts As IPointCollection = updated.GetFeature(updated.Search(Nothing, False).NextFeature().OID).Shape
+        Dim got As New List(Of String)
+        For i As Integer = 0 To pts.PointCount - 1
+            got.Add(String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.##},{1:0.##},{2:0.##}", pts.Point(i).X, pts.Point(i).Y, pts.Point(i).Z))
+        Next
+        Assert.Equal({"0,0,10", "35,0,10", "45,0,2", "55,0,4", "65,0,10", "100,0,10"}, got.ToArray())
+    End Sub
+End Class

@@ -2,6 +2,7 @@
 ' writes the feature classes and tables a control file names to XML, and transforms XML with an
 ' XSL style sheet. The control file (see the README):
 '   <GxDEControl ConfigNodeName="..."><WorkspaceDefinition Path="...gdb"><Dataset Name="XSCutlines"/>...
+'   or <Dataset Tag="XSCutLines"/>: the map's layer of that layer definition, from its own workspace.
 Imports System.IO
 Imports System.Xml
 Imports ESRI.APWR.GISXDE.Message
@@ -27,20 +28,57 @@ Namespace ESRI.APWR.GISXDE.Exporter
             End Get
         End Property
 
-        ''' <summary>Reads the control file: each WorkspaceDefinition (its Path) and the datasets named under it.</summary>
+        ''' <summary>
+        ''' Reads the control file: each WorkspaceDefinition (its Path) and the datasets named under
+        ''' it, by Name in that workspace or by Tag: the focus map's layer of that layer
+        ''' definition (TemplateView or MapViews of the configuration node ConfigNodeName), exported
+        ''' from its own workspace.
+        ''' </summary>
         Public Sub LoadConfigurationPath(ByVal sControlFile As String)
             m_exports.Clear()
             Dim doc As New XmlDocument()
             doc.XmlResolver = Nothing
             doc.Load(sControlFile)
+            Dim configNode As String = ESRI.APWR.ApFramework.ApConfig.ConfigNodeName("")
+            Dim cn As XmlNode = doc.SelectSingleNode("//@ConfigNodeName | //ConfigNodeName")
+            If cn IsNot Nothing AndAlso cn.InnerText.Trim() <> "" Then configNode = cn.InnerText.Trim()
             For Each wd As XmlElement In doc.SelectNodes("//WorkspaceDefinition")
-                Dim e As New GDEWSExport() With {.Path = wd.GetAttribute("Path")}
                 For Each ds As XmlElement In wd.SelectNodes("Dataset")
-                    e.DatasetNames.Add(ds.GetAttribute("Name"))
+                    If ds.HasAttribute("Tag") Then
+                        AddTagged(ds.GetAttribute("Tag"), configNode)
+                    Else
+                        ExportOf(wd.GetAttribute("Path")).DatasetNames.Add(ds.GetAttribute("Name"))
+                    End If
                 Next
-                m_exports.Add(e)
             Next
             m_messages.Add(GDEMessageType.gdemtMessage, m_exports.Count & " workspaces to export from " & sControlFile)
+        End Sub
+
+        Private Function ExportOf(ByVal path As String) As GDEWSExport
+            Dim e As GDEWSExport = m_exports.Find(Function(x) String.Equals(x.Path, path, StringComparison.OrdinalIgnoreCase))
+            If e Is Nothing Then
+                e = New GDEWSExport() With {.Path = path}
+                m_exports.Add(e)
+            End If
+            Return e
+        End Function
+
+        ''' <summary>Adds the feature class of the map layer a layer tag names, under its workspace.</summary>
+        Private Sub AddTagged(ByVal sTag As String, ByVal configNode As String)
+            Dim mgr As ESRI.APWR.ApFramework.ApProgworkMgr = ESRI.APWR.ApFramework.ApConfigWork.pApProgMgr
+            Dim root As String = "//FrameworkConfig/" & configNode
+            Dim def As ESRI.APWR.ApFramework.ApLayer = mgr.GetApLayerByTagName(sTag, "TagName", root & "/TemplateView/ApLayers/ApLayer | " & root & "/MapViews/MapView/ApLayers/ApLayer")
+            Dim name As String = If(def Is Nothing OrElse def.Name = "", sTag, def.Name)
+            Dim fl As ESRI.ArcGIS.Carto.IFeatureLayer = TryCast(mgr.pUtils.GetpLayerByName(mgr.pMap, name), ESRI.ArcGIS.Carto.IFeatureLayer)
+            If fl Is Nothing Then fl = mgr.pUtils.GetpLayerByDatasetName(mgr.pMap, name, "")
+            If fl Is Nothing OrElse fl.FeatureClass Is Nothing Then
+                m_messages.Add(GDEMessageType.gdemtError, "No layer of " & sTag & " (" & name & ") in the map.")
+                Return
+            End If
+            Dim ds As IDataset = CType(fl.FeatureClass, IDataset)
+            Dim e As GDEWSExport = ExportOf(ds.Workspace.PathName)
+            e.Workspace = ds.Workspace
+            e.DatasetNames.Add(ds.Name)
         End Sub
 
         ''' <summary>

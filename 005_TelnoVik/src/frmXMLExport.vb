@@ -42,9 +42,85 @@ Public Class frmXMLExport
         AddHandler Load, AddressOf frmXMLExport_Load
     End Sub
 
+    ''' <summary>
+    ''' The Classic export: the geometry the New export gathers (its RAS geometry XML, made beside
+    ''' the file and removed afterwards) written as the RAS GIS import text (spatial data format)
+    ''' to the file named in txtFileName: header counts, stream network (reach IDs, end nodes,
+    ''' centre line) and cross sections (river, reach, station, bank positions, reach lengths,
+    ''' cut line, and the surface line where the points carry elevations).
+    ''' </summary>
     Private Function ExportRasData_Classic() As Boolean
+        Dim sExportFile As String = Trim(txtFileName.Text)
+        Dim sOutputDir As String = System.IO.Path.GetDirectoryName(sExportFile)
+        Dim sXmlName As String = System.IO.Path.GetFileNameWithoutExtension(sExportFile) & "_RAS.xml"
+        Dim sdllPath As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
+        If Not ExportGDB2ESRIXML(sdllPath, sOutputDir, sXmlName) Then Return False
 
+        Try
+            Dim pDoc As New XmlDocument
+            pDoc.Load(System.IO.Path.Combine(sOutputDir, sXmlName))
+            Dim pReaches As XmlNodeList = pDoc.SelectNodes("/GIS2RAS/StreamNetwork/Reach")
+            Dim pSections As XmlNodeList = pDoc.SelectNodes("/GIS2RAS/CrossSections/CrossSection")
+            Using sw As New StreamWriter(sExportFile, False)
+                sw.WriteLine("BEGIN HEADER:")
+                sw.WriteLine("  NUMBER OF REACHES: " & pReaches.Count)
+                sw.WriteLine("  NUMBER OF CROSS-SECTIONS: " & pSections.Count)
+                sw.WriteLine("END HEADER:")
+                sw.WriteLine()
+                sw.WriteLine("BEGIN STREAM NETWORK:")
+                For Each pReach As XmlElement In pReaches
+                    sw.WriteLine("  REACH:")
+                    sw.WriteLine("    STREAM ID: " & pReach.GetAttribute("StreamID"))
+                    sw.WriteLine("    REACH ID: " & pReach.GetAttribute("ReachID"))
+                    sw.WriteLine("    FROM POINT: " & pReach.GetAttribute("FromNode"))
+                    sw.WriteLine("    TO POINT: " & pReach.GetAttribute("ToNode"))
+                    sw.WriteLine("    CENTERLINE:")
+                    WriteSDFPoints(sw, pReach.SelectNodes("CenterLine/Point"), True)
+                    sw.WriteLine("  END:")
+                Next
+                sw.WriteLine("END STREAM NETWORK:")
+                sw.WriteLine()
+                sw.WriteLine("BEGIN CROSS-SECTIONS:")
+                For Each pSection As XmlElement In pSections
+                    Dim pBanks As XmlElement = pSection.SelectSingleNode("BankPositions")
+                    Dim pLengths As XmlElement = pSection.SelectSingleNode("ReachLengths")
+                    Dim pPoints As XmlNodeList = pSection.SelectNodes("CutLine/Point")
+                    sw.WriteLine("  CROSS-SECTION:")
+                    sw.WriteLine("    STREAM ID: " & pSection.GetAttribute("StreamID"))
+                    sw.WriteLine("    REACH ID: " & pSection.GetAttribute("ReachID"))
+                    sw.WriteLine("    STATION: " & pSection.GetAttribute("Station"))
+                    If Not pBanks Is Nothing Then sw.WriteLine("    BANK POSITIONS: " & pBanks.GetAttribute("LeftBank") & ", " & pBanks.GetAttribute("RightBank"))
+                    If Not pLengths Is Nothing Then sw.WriteLine("    REACH LENGTHS: " & pLengths.GetAttribute("LeftOverbank") & ", " & pLengths.GetAttribute("Channel") & ", " & pLengths.GetAttribute("RightOverbank"))
+                    sw.WriteLine("    CUT LINE:")
+                    WriteSDFPoints(sw, pPoints, False)
+                    If pPoints.Count > 0 AndAlso CType(pPoints(0), XmlElement).HasAttribute("Z") Then
+                        sw.WriteLine("    SURFACE LINE:")
+                        WriteSDFPoints(sw, pPoints, True)
+                    End If
+                    sw.WriteLine("  END:")
+                Next
+                sw.WriteLine("END CROSS-SECTIONS:")
+            End Using
+            File.Delete(System.IO.Path.Combine(sOutputDir, sXmlName))
+            AddMessage("RAS GIS import file created: " & sExportFile)
+            Return True
+        Catch ex As Exception
+            MsgBox("Failed to create RAS GIS import file!" & vbLf & ex.Message, vbOKOnly, "TelnoVik")
+            AddMessage("Failed to create RAS GIS import file! " & ex.Message)
+            Return False
+        End Try
     End Function
+
+    ''' <summary>
+    ''' One "x, y" (or "x, y, z" where the point carries Z and bZ is set) line per point.
+    ''' </summary>
+    Private Sub WriteSDFPoints(ByVal sw As StreamWriter, ByVal pPoints As XmlNodeList, ByVal bZ As Boolean)
+        For Each pPoint As XmlElement In pPoints
+            Dim sLine As String = "      " & pPoint.GetAttribute("X") & ", " & pPoint.GetAttribute("Y")
+            If bZ AndAlso pPoint.HasAttribute("Z") Then sLine = sLine & ", " & pPoint.GetAttribute("Z")
+            sw.WriteLine(sLine)
+        Next
+    End Sub
 
     ''' <summary>
     ''' The New export: the geodatabase goes through ExportGDB2ESRIXML to the file named in

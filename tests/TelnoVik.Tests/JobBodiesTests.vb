@@ -3,7 +3,9 @@ Imports Path = System.IO.Path
 Imports System.Reflection
 Imports Xunit
 Imports ESRI.APWR.ApFramework
+Imports ESRI.ArcGIS.ArcMapUI
 Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
@@ -220,5 +222,49 @@ Public Class JobBodiesTests
             got.Add(String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.##},{1:0.##},{2:0.##}", pts.Point(i).X, pts.Point(i).Y, pts.Point(i).Z))
         Next
         Assert.Equal({"0,0,10", "35,0,10", "45,0,2", "55,0,4", "65,0,10", "100,0,10"}, got.ToArray())
+    End Sub
+    <Fact>
+    Public Sub ClipGRIDWpClipsTheFloodplainGridToThePolygon()
+        Dim sDir As String = NewDir()
+        File.WriteAllText(Path.Combine(sDir, "GARNEMEX-GeoRAS.xml"), "<FrameworkConfig><GeoRAS></GeoRAS></FrameworkConfig>")
+        ApConfig.AppPath = sDir & "\"
+        GeoRasNetConfig.g_bXmlLoaded = False
+        Dim app As IApplication = New AppRef()
+        Dim cmd As New clsMFloodUtilClipGRID()
+        cmd.OnCreate(app)
+        GeoRasNetConfig.g_sOutDirFullName = sDir
+
+        ' A 10 x 10 grid of ones from (0, 0) and the floodplain square (2, 2)-(6, 6).
+        File.WriteAllText(Path.Combine(sDir, "fpgrid.hdr"), "ncols 10" & vbLf & "nrows 10" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf &
+                          "cellsize 1" & vbLf & "NODATA_value -9999" & vbLf & "byteorder LSBFIRST" & vbLf)
+        Dim ones(399) As Byte
+        For i As Integer = 0 To 99
+            BitConverter.GetBytes(1.0F).CopyTo(ones, i * 4)
+        Next
+        File.WriteAllBytes(Path.Combine(sDir, "fpgrid.flt"), ones)
+        Dim ws As IFeatureWorkspace = New ShapefileWorkspaceFactory().OpenFromFile(sDir, 0)
+        Dim fp As IFeatureClass = NewFC(ws, "FloodPolygon", esriGeometryType.esriGeometryPolygon, False)
+        AddFeature(fp, Ring(2, 2, 2, 6, 6, 6, 6, 2))
+        Dim map As IMap = CType(app.Document, IMxDocument).FocusMap
+        Dim fl As IFeatureLayer = New FeatureLayer
+        fl.FeatureClass = fp
+        fl.Name = "FloodPolygon"
+        map.AddLayer(fl)
+        Dim rl As IRasterLayer = New RasterLayer
+        rl.CreateFromFilePath(Path.Combine(sDir, "fpgrid"))
+        rl.Name = "FloodplainGRID"
+        map.AddLayer(rl)
+
+        Assert.Equal(0, cmd.ClipGRIDWp(1, app))
+
+        ' The clipped GRID is saved in the output folder under the name given in the dialog.
+        Dim clipped() As String = Directory.GetFiles(sDir, "*.flt").Where(Function(f) Path.GetFileName(f) <> "fpgrid.flt").ToArray()
+        Assert.Single(clipped)
+        Dim cells() As Byte = File.ReadAllBytes(clipped(0))
+        Dim nInside As Integer = 0
+        For i As Integer = 0 To cells.Length - 1 Step 4
+            If BitConverter.ToSingle(cells, i) = 1.0F Then nInside += 1
+        Next
+        Assert.Equal(16, nInside)
     End Sub
 End Class

@@ -216,13 +216,46 @@ Public Class JobBodiesTests
 
         Assert.Equal(0, iRet)
         Assert.Equal(1, updated.FeatureCount(Nothing))
-        Dim pts As IPointCollection = updated.GetFeature(updated.Search(Nothing, False).NextFeature().OID).Shape
+        Assert.Equal({"0,0,10", "35,0,10", "45,0,2", "55,0,4", "65,0,10", "100,0,10"}, Vertices(updated))
+    End Sub
+
+    ''' <summary>The vertices of the first feature, as "x,y,z".</summary>
+    Private Shared Function Vertices(ByVal fc As IFeatureClass) As String()
+        Dim pts As IPointCollection = fc.Search(Nothing, False).NextFeature().Shape
         Dim got As New List(Of String)
         For i As Integer = 0 To pts.PointCount - 1
             got.Add(String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.##},{1:0.##},{2:0.##}", pts.Point(i).X, pts.Point(i).Y, pts.Point(i).Z))
         Next
-        Assert.Equal({"0,0,10", "35,0,10", "45,0,2", "55,0,4", "65,0,10", "100,0,10"}, got.ToArray())
+        Return got.ToArray()
+    End Function
+    <Fact>
+    Public Sub UpdateXSElevWkTakesTheBathymetryOfTheXSExtentsInsideTheBathymetryExtents()
+        Dim ws As IFeatureWorkspace = New ShapefileWorkspaceFactory().OpenFromFile(NewDir(), 0)
+        Dim profiles As IFeatureClass = NewFC(ws, "Profiles", esriGeometryType.esriGeometryPolyline, True)
+        AddFeature(profiles, Line(0, 0, 10, 100, 0, 10))
+        Dim bathyExt As IFeatureClass = NewFC(ws, "BathyExt", esriGeometryType.esriGeometryPolygon, False)
+        AddFeature(bathyExt, Ring(20, -5, 20, 5, 50, 5, 50, -5))
+        Dim xsExt As IFeatureClass = NewFC(ws, "XSExt", esriGeometryType.esriGeometryPolygon, False)
+        AddFeature(xsExt, Ring(-1, -3, -1, 3, 101, 3, 101, -3))
+        ' In the XS extent: two points inside the bathymetry extent, one beyond it; one point outside the XS extent.
+        Dim bathy As IFeatureClass = NewFC(ws, "Bathy", esriGeometryType.esriGeometryPoint, False, "Elevation")
+        AddFeature(bathy, Pt(30, 0), "Elevation", 3)
+        AddFeature(bathy, Pt(45, 2), "Elevation", 1)
+        AddFeature(bathy, Pt(70, 0), "Elevation", 9)
+        AddFeature(bathy, Pt(40, 4), "Elevation", -5)
+        Dim updated As IFeatureClass = NewFC(ws, "ProfilesUpdated", esriGeometryType.esriGeometryPolyline, True)
+        Dim layers As New ApLayers
+        AddLayer(layers, "XSCutLines3D", profiles)
+        AddLayer(layers, "BathymetryPoints", bathy)
+        AddLayer(layers, "BathymetryExtents", bathyExt)
+        AddLayer(layers, "XSExtents", xsExt)
+        AddLayer(layers, "XSCutLines3DUpdated", updated)
+
+        Assert.Equal(0, New clsMGeomXSUpdateElev().UpdateXSElevWk(New ApProgworkMgr(), layers, "Update XS Profiles", "Elevation", False, False, "", 0, False))
+
+        Assert.Equal({"0,0,10", "20,0,10", "30,0,3", "45,0,1", "50,0,10", "100,0,10"}, Vertices(updated))
     End Sub
+
     <Fact>
     Public Sub ClipGRIDWpClipsTheFloodplainGridToThePolygon()
         Dim sDir As String = NewDir()

@@ -25,11 +25,6 @@ Namespace ESRI.APWR.ApFramework
             Me.Description = description
         End Sub
 
-        ''' <summary>A framework error code (for example ApErrors 20003) read back as an error object.</summary>
-        Public Shared Widening Operator CType(ByVal code As ApConfigWork.ApErrors) As ApError
-            Return New ApError(CInt(code), DescriptionOf(CInt(code)))
-        End Operator
-
         Friend Shared Function DescriptionOf(ByVal code As Integer) As String
             Select Case code
                 Case 20000 : Return "Operation cancelled by the user."

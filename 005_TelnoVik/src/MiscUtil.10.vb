@@ -505,7 +505,7 @@ Partial Public Class MiscUtil
       ' The cursor is released in Finally on both success and failure. This frees the COM object
       ' at once instead of waiting for garbage collection.
       If Not pTabCursor Is Nothing Then
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(pTabCursor)
+        MiscUtil.ReleaseComObject(pTabCursor)
         pTabCursor = Nothing
       End If
     End Try

@@ -122,7 +122,7 @@ Partial Public Class MiscUtil
             End Try
         Finally
             If Cur IsNot Nothing Then
-                Marshal.ReleaseComObject(Cur)
+                MiscUtil.ReleaseComObject(Cur)
                 Cur = Nothing
             End If
 
@@ -634,7 +634,7 @@ Partial Public Class MiscUtil
             Return False
         Finally
             If Not pFCursor Is Nothing Then
-                Marshal.ReleaseComObject(pFCursor)
+                MiscUtil.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
             End If
             pFCursor = Nothing

@@ -421,7 +421,7 @@ Partial Public Class MiscUtil
             CheckHydroID = -99
         Finally
             If Not (pFCursor Is Nothing) Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+                MiscUtil.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
             End If
         End Try

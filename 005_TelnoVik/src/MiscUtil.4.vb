@@ -368,7 +368,7 @@ ErrHandler:
         GetFloodLayerNames = pLayerCol
         If Not pCursor Is Nothing Then
             ' The COM cursor is released explicitly rather than left for garbage collection.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
         Exit Function

@@ -552,7 +552,7 @@ errorhandler:
         Finally
             If Not Cur Is Nothing Then
                 ' The cursor is released here, so callers must not use it after this call.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Cur)
+                MiscUtil.ReleaseComObject(Cur)
                 Cur = Nothing
             End If
         End Try

@@ -520,7 +520,7 @@ L0:
             End While
 
             'Release the feature cursor object
-            If Not pFeatCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
+            If Not pFeatCursor Is Nothing Then MiscUtil.ReleaseComObject(pFeatCursor)
             ' Clearing the reference stops the Finally block from releasing the cursor a second
             ' time.
             pFeatCursor = Nothing
@@ -568,7 +568,7 @@ L0:
            vbCrLf & ex.ToString, MsgBoxStyle.OkOnly, "TelnoVik")
             UnionFloodPolygons = Nothing
         Finally
-            If Not pFeatCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
+            If Not pFeatCursor Is Nothing Then MiscUtil.ReleaseComObject(pFeatCursor)
         End Try
 
     End Function
@@ -602,7 +602,7 @@ L0:
             Return False
         Finally
             If pCursor IsNot Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                MiscUtil.ReleaseComObject(pCursor)
                 pCursor = Nothing
             End If
         End Try

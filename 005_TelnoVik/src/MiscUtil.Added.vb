@@ -6,6 +6,17 @@ Imports ESRI.ArcGIS.Geodatabase
 Partial Public Class MiscUtil
 
     ''' <summary>
+    ''' Releases a COM object's reference at once, as the callers do after each cursor and
+    ''' workspace; an object that is no COM object is left to the garbage collector (returns 0).
+    ''' </summary>
+    Public Shared Function ReleaseComObject(ByVal o As Object) As Integer
+        If o IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(o) Then
+            Return System.Runtime.InteropServices.Marshal.ReleaseComObject(o)
+        End If
+        Return 0
+    End Function
+
+    ''' <summary>
     ''' True when sFolder is a full path to an existing folder, or to a new one whose parent folder
     ''' exists (the analysis folder is created under it on OK), and the analysis name can name a
     ''' folder.

@@ -626,7 +626,7 @@ Partial Public NotInheritable Class PublishLayers
 
 
             If Not pFCursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+                MiscUtil.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
             End If
 
@@ -640,7 +640,7 @@ Partial Public NotInheritable Class PublishLayers
         Catch ex As Exception
         Finally
             If Not pFCursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+                MiscUtil.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
             End If
         End Try
@@ -795,7 +795,7 @@ Partial Public NotInheritable Class PublishLayers
         Catch ex As Exception
         Finally
             If Not pFCursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+                MiscUtil.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
             End If
         End Try
@@ -968,7 +968,7 @@ Partial Public NotInheritable Class PublishLayers
 
         Finally
             If Not pFCursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+                MiscUtil.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
             End If
         End Try
@@ -1414,7 +1414,7 @@ Partial Public NotInheritable Class PublishLayers
             MsgBox("Failed to export layer to KML:" & vbLf & ex.ToString, MsgBoxStyle.OkOnly + MsgBoxStyle.DefaultButton1, "TelnoVik")
         Finally
             If Not pFeatCursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
+                MiscUtil.ReleaseComObject(pFeatCursor)
                 pFeatCursor = Nothing
             End If
         End Try
@@ -1541,12 +1541,12 @@ Partial Public NotInheritable Class PublishLayers
             MsgBox(sInRaster & "  " & sOutRaster)
         Finally
             If Not pGPUtil Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(pGPUtil)
+                MiscUtil.ReleaseComObject(pGPUtil)
                 pGPUtil = Nothing
             End If
 
             If Not objGPDispatch Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(objGPDispatch)
+                MiscUtil.ReleaseComObject(objGPDispatch)
                 pGPUtil = Nothing
             End If
         End Try

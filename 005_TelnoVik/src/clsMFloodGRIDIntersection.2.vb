@@ -337,7 +337,7 @@ Partial Public Class clsMFloodGRIDIntersection
             Dim sProfileAlias As String
             sProfileAlias = pProfileRow.Value(GeoRasNetConfig.g_pProfileTable.Fields.FindField("Alias"))
             If Not wc Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(wc)
+                MiscUtil.ReleaseComObject(wc)
                 wc = Nothing
             End If
 
@@ -583,7 +583,7 @@ Partial Public Class clsMFloodGRIDIntersection
             ' Runs on every exit path, including the early Exit Function and Return statements, so
             ' the boundary cursor opened further down is always released.
             If Not (uc Is Nothing) Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(uc)
+                MiscUtil.ReleaseComObject(uc)
                 uc = Nothing
             End If
         End Try

@@ -131,7 +131,7 @@ Partial Public Class clsMFloodGRIDIntersection
             If pCursor1 IsNot Nothing Then
                 ' The cursor is released at once so the COM cursor does not hold the profile
                 ' table.
-                Runtime.InteropServices.Marshal.ReleaseComObject(pCursor1)
+                MiscUtil.ReleaseComObject(pCursor1)
                 pCursor1 = Nothing
             End If
 

@@ -233,7 +233,7 @@ Partial Public Class clsMFloodGRIDIntersection
         Finally
             ' Release the cursor so the tile feature class is not held after the run.
             If Not pCursor Is Nothing Then
-                Marshal.ReleaseComObject(pCursor)
+                MiscUtil.ReleaseComObject(pCursor)
                 pCursor = Nothing
             End If
             pCursor = Nothing
@@ -378,11 +378,11 @@ Partial Public Class clsMFloodGRIDIntersection
 
         Finally
             If Not pHydCursor Is Nothing Then
-                Marshal.ReleaseComObject(pHydCursor)
+                MiscUtil.ReleaseComObject(pHydCursor)
                 pHydCursor = Nothing
             End If
             If Not pCursor Is Nothing Then
-                Marshal.ReleaseComObject(pCursor)
+                MiscUtil.ReleaseComObject(pCursor)
                 pCursor = Nothing
             End If
             pFeature = Nothing
@@ -447,7 +447,7 @@ Partial Public Class clsMFloodGRIDIntersection
             Exit Function
         Finally
             If Not pCursor Is Nothing Then
-                Marshal.ReleaseComObject(pCursor)
+                MiscUtil.ReleaseComObject(pCursor)
                 pCursor = Nothing
             End If
         End Try
@@ -492,7 +492,7 @@ Partial Public Class clsMFloodGRIDIntersection
             MsgBox(ex.ToString, , m_sTitle)
         Finally
             If Not pCursor Is Nothing Then
-                Marshal.ReleaseComObject(pCursor)
+                MiscUtil.ReleaseComObject(pCursor)
                 pCursor = Nothing
             End If
         End Try

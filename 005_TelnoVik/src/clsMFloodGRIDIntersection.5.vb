@@ -275,7 +275,7 @@ Partial Public Class clsMFloodGRIDIntersection
             If Not pFeatCur Is Nothing Then
                 ' Finally also runs on the Exit Function inside the loop, so the cursor is
                 ' released on the early return as well.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCur)
+                MiscUtil.ReleaseComObject(pFeatCur)
                 pFeatCur = Nothing
             End If
         End Try

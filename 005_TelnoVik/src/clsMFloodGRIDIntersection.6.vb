@@ -113,7 +113,7 @@ Partial Public Class clsMFloodGRIDIntersection
             ' The cursor is released in Finally, so it is freed on the error paths as well as on
             ' success.
             If Not pSAFeatureCursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pSAFeatureCursor)
+                MiscUtil.ReleaseComObject(pSAFeatureCursor)
                 pSAFeatureCursor = Nothing
             End If
         End Try
@@ -205,7 +205,7 @@ Partial Public Class clsMFloodGRIDIntersection
             Return Nothing
         Finally
             If Not pSAFeatureCursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pSAFeatureCursor)
+                MiscUtil.ReleaseComObject(pSAFeatureCursor)
                 pSAFeatureCursor = Nothing
             End If
         End Try

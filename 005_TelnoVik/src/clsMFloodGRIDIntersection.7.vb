@@ -522,7 +522,7 @@ Partial Public Class clsMFloodGRIDIntersection
             ' The cursor is released before the new feature is created. The Finally block only
             ' releases it again if an exception came first.
             If Not pFCursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+                MiscUtil.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
             End If
 
@@ -554,7 +554,7 @@ Partial Public Class clsMFloodGRIDIntersection
             Exit Function
         Finally
             If Not pFCursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+                MiscUtil.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
             End If
         End Try

@@ -157,7 +157,7 @@ Partial Public Class clsMFloodGRIDIntersection
             Return Nothing
         Finally
             If Not pCursor Is Nothing Then
-                Marshal.ReleaseComObject(pCursor)
+                MiscUtil.ReleaseComObject(pCursor)
                 pCursor = Nothing
             End If
         End Try

@@ -536,7 +536,7 @@ Partial Public Class clsMFloodGRIDIntersection
             Return False
         Finally
             If Not pCurs Is Nothing Then
-                Marshal.ReleaseComObject(pCurs)
+                MiscUtil.ReleaseComObject(pCurs)
                 pCurs = Nothing
             End If
         End Try

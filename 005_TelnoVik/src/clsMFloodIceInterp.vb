@@ -1064,7 +1064,7 @@ ErrorHandler:
                 ' Releasing the cursor frees the COM object now instead of at garbage collection,
                 ' so the tile feature class is not held between profiles.
                 If Not pFCurTile Is Nothing Then
-                    Call System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCurTile)
+                    Call MiscUtil.ReleaseComObject(pFCurTile)
                     pFCurTile = Nothing
                 End If
 
@@ -1809,7 +1809,7 @@ ErrorHandler:
 
                 Dim pyTileRDS As IRasterDataset
                 pyTileRDS = pGDSTile
-                'could also use System.Runtime.InteropServices.Marshal.ReleaseComObject()
+                'could also use MiscUtil.ReleaseComObject()
                 Dim pyTileRstr As IRaster
                 pyTileRstr = pyTileRDS.CreateDefaultRaster
 
@@ -1839,7 +1839,7 @@ ErrorHandler:
             End While
 
             If Not pFCurTile Is Nothing Then
-                Call System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCurTile)
+                Call MiscUtil.ReleaseComObject(pFCurTile)
                 pFCurTile = Nothing
             End If
 
@@ -1988,7 +1988,7 @@ ErrorHandler:
             pRow = pCur.NextRow()
         End While
         If Not pCur Is Nothing Then
-            Call System.Runtime.InteropServices.Marshal.ReleaseComObject(pCur)
+            Call MiscUtil.ReleaseComObject(pCur)
             pCur = Nothing
         End If
 
@@ -1998,7 +1998,7 @@ ErrorHandler:
         Exit Function
 ErrorHandler:
         If Not pCur Is Nothing Then
-            Call System.Runtime.InteropServices.Marshal.ReleaseComObject(pCur)
+            Call MiscUtil.ReleaseComObject(pCur)
             pCur = Nothing
         End If
 

@@ -809,7 +809,7 @@ Errhand:
                 ' ArcObjects cursors are released explicitly rather than left to the garbage
                 ' collector.
                 If Not pFCursor Is Nothing Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+                    MiscUtil.ReleaseComObject(pFCursor)
                     pFCursor = Nothing
                 End If
 
@@ -968,7 +968,7 @@ TidyUpAndExit:
         End While
 
         If Not pCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
 
@@ -978,7 +978,7 @@ TidyUpAndExit:
         Exit Function
 Errhand:
         If Not pCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
         MsgBox(Err.Description)
@@ -1054,7 +1054,7 @@ Errhand:
 ' paths.
 Errhand:
         If Not pCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
         pNewElem = Nothing
@@ -1432,7 +1432,7 @@ TidyUpAndExit:
                 pFeature = pFCursor.NextFeature
             End While
             If Not pFCursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+                MiscUtil.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
             End If
             '5. Add file and transition nodes
@@ -1553,7 +1553,7 @@ TidyUpAndExit:
         End While
         GetProfileCollection = colProfiles
         If Not pCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
         pProfileRow = Nothing
@@ -1562,7 +1562,7 @@ TidyUpAndExit:
         Exit Function
 Errhand:
         If Not pCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
         Return Nothing
@@ -1599,13 +1599,13 @@ Errhand:
             End If
         End If
         If Not pCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
         Exit Function
 Errhand:
         If Not pCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
         GetWaterGRIDAlias = ""

@@ -799,7 +799,7 @@ L1:
             If Not pProCursor Is Nothing Then
                 ' The cursor is released right away instead of waiting for garbage collection, so
                 ' it no longer holds the table during the edits that follow.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pProCursor)
+                MiscUtil.ReleaseComObject(pProCursor)
                 pProCursor = Nothing
             End If
 
@@ -904,7 +904,7 @@ L1:
                 End While
 
                 If Not pFCur1 Is Nothing Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCur1)
+                    MiscUtil.ReleaseComObject(pFCur1)
                     pFCur1 = Nothing
                 End If
             Catch ex As Exception
@@ -932,7 +932,7 @@ L1:
                 ' changed. If no cut line has that OID, pXSF is Nothing and Store throws into the
                 ' outer Catch.
                 If Not pFCur Is Nothing Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCur)
+                    MiscUtil.ReleaseComObject(pFCur)
                     pFCur = Nothing
                 End If
 
@@ -947,7 +947,7 @@ L1:
                 pXSRow = pXSEvalCursor.NextRow  '3D w7 fix
             End While
             If Not pXSEvalCursor Is Nothing Then    '3D w7 fix
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pXSEvalCursor)
+                MiscUtil.ReleaseComObject(pXSEvalCursor)
                 pXSEvalCursor = Nothing
             End If
 
@@ -975,7 +975,7 @@ L1:
                     Dim pSAF As IFeature = pFCur.NextFeature
 
                     If Not pFCur Is Nothing Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCur)
+                        MiscUtil.ReleaseComObject(pFCur)
                         pFCur = Nothing
                     End If
 
@@ -989,7 +989,7 @@ L1:
                     pSARow = pSACursor.NextRow  '3D w7 fix
                 End While
                 If Not pSACursor Is Nothing Then    '3D w7 fix
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pSACursor)
+                    MiscUtil.ReleaseComObject(pSACursor)
                     pSACursor = Nothing
                 End If
             End If

@@ -1034,7 +1034,7 @@ ErrorHandler:
                         If Not pTileCursor Is Nothing Then
                             ' The cursor is released at once rather than left for garbage
                             ' collection to free.
-                            System.Runtime.InteropServices.Marshal.ReleaseComObject(pTileCursor)
+                            MiscUtil.ReleaseComObject(pTileCursor)
                             pTileCursor = Nothing
                         End If
 
@@ -1215,7 +1215,7 @@ ErrorHandler:
 
             'Release cursor
             If Not pProfCursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pProfCursor)
+                MiscUtil.ReleaseComObject(pProfCursor)
                 pProfCursor = Nothing
             End If
 
@@ -1226,7 +1226,7 @@ ErrorHandler:
             Exit Function
 ErrorHandler:
             If Not pProfCursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pProfCursor)
+                MiscUtil.ReleaseComObject(pProfCursor)
                 pProfCursor = Nothing
             End If
             MsgBox(Err.Description)
@@ -1325,7 +1325,7 @@ ErrorHandler:
 ErrorHandler:
             'Release cursor
         If Not pFeatureCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+            MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
 
@@ -1748,7 +1748,7 @@ ErrorHandler:
             End While
             'Release cursor
             If Not pTileCursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pTileCursor)
+                MiscUtil.ReleaseComObject(pTileCursor)
                 pTileCursor = Nothing
             End If
 
@@ -1884,7 +1884,7 @@ ErrorHandler:
         GetProfileCollection = pProfileCollection
 
         If Not pCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
         pRow = Nothing
@@ -1893,7 +1893,7 @@ ErrorHandler:
         Exit Function
 ErrorHandler:
         If Not pCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
         Return Nothing
@@ -1937,14 +1937,14 @@ ErrorHandler:
         End If
         'delete cursor irrespective of the alias field value found
         If Not pCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
 
         Exit Function
 ErrorHandler:
         If Not pCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
         GetWaterGRIDAlias = ""

@@ -325,7 +325,7 @@ Public Class clsMFloodTINIntersection
             Loop
 
             If Not (pFCur Is Nothing) Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCur)
+                MiscUtil.ReleaseComObject(pFCur)
                 pFCur = Nothing
             End If
 
@@ -349,7 +349,7 @@ Public Class clsMFloodTINIntersection
                 Loop
 
                 If Not (pSCurs Is Nothing) Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pSCurs)
+                    MiscUtil.ReleaseComObject(pSCurs)
                     pSCurs = Nothing
                 End If
             End If
@@ -1147,7 +1147,7 @@ Public Class clsMFloodTINIntersection
                     pRow.Value(pTable.Fields.FindField("Processed")) = 2
                     pRow.Store()
                     If Not (pCursor Is Nothing) Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                        MiscUtil.ReleaseComObject(pCursor)
                         pCursor = Nothing
                     End If
                 End If
@@ -1575,7 +1575,7 @@ Public Class clsMFloodTINIntersection
                     pRow.Value(pTable.Fields.FindField("Processed")) = 2
                     pRow.Store()
                     If Not (pCursor Is Nothing) Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                        MiscUtil.ReleaseComObject(pCursor)
                         pCursor = Nothing
                     End If
                 End If
@@ -1914,7 +1914,7 @@ errorHandler:
         Finally
             If Not (pCursor Is Nothing) Then
                 ' The search cursor is released here on every path, including errors.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                MiscUtil.ReleaseComObject(pCursor)
                 pCursor = Nothing
             End If
         End Try

@@ -858,7 +858,7 @@ ErrHandler:
                 ' The feature cursor is released explicitly so the tile feature class is not held
                 ' open by a pending COM reference.
                 If Not pFeatCur Is Nothing Then
-                    Marshal.ReleaseComObject(pFeatCur)
+                    MiscUtil.ReleaseComObject(pFeatCur)
                     pFeatCur = Nothing
                 End If
 
@@ -1006,7 +1006,7 @@ ErrHandler:
             pRow = pCursor.NextRow
         Loop
         If Not pCursor Is Nothing Then
-            Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
         ' The copied export, now holding the appended boundaries, is saved over the copy. The
@@ -1015,7 +1015,7 @@ ErrHandler:
         Exit Function
 ErrHandler:
         If Not pCursor Is Nothing Then
-            Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
         MsgBox(Err.Description)
@@ -1097,7 +1097,7 @@ ErrHandler:
 ' both the success and the error path.
 ErrHandler:
         If Not pFCursor Is Nothing Then
-            Marshal.ReleaseComObject(pFCursor)
+            MiscUtil.ReleaseComObject(pFCursor)
             pFCursor = Nothing
         End If
         pElement = Nothing
@@ -1504,7 +1504,7 @@ ErrHandler:
                 pFeat = pFeatCur.NextFeature
             Loop
             If Not pFeatCur Is Nothing Then
-                Marshal.ReleaseComObject(pFeatCur)
+                MiscUtil.ReleaseComObject(pFeatCur)
                 pFeatCur = Nothing
             End If
             oNode = oDOM.CreateElement("Files")
@@ -1625,7 +1625,7 @@ ErrHandler:
         Loop
         GetProfileCollection = pFCollection
         If Not pCursor Is Nothing Then
-            Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
         pRow = Nothing
@@ -1633,7 +1633,7 @@ ErrHandler:
         Exit Function
 ErrHandler:
         If Not pCursor Is Nothing Then
-            Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
         GetProfileCollection = Nothing
@@ -1670,13 +1670,13 @@ ErrHandler:
 
         End If
         If Not pCursor Is Nothing Then
-            Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
         Exit Function
 ErrHandler:
         If Not pCursor Is Nothing Then
-            Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
         GetWaterGRIDAlias = ""

@@ -407,7 +407,7 @@ Public Class clsMFloodWaterSurface
                 If Not pFcursor Is Nothing Then
                     ' The feature keeps its own reference, so releasing the cursor here does not
                     ' invalidate pFeature.
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pFcursor)
+                    MiscUtil.ReleaseComObject(pFcursor)
                     pFcursor = Nothing
                 End If
 

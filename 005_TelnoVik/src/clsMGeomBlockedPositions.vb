@@ -730,12 +730,12 @@ ErrHand:
         ' The cross-section cursor is released after each obstruction so open geodatabase cursors
         ' do not pile up over many obstructions. Setting it to Nothing keeps the later cleanup
         ' from releasing it again.
-        If Not pFeatureCur1 Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur1) : pFeatureCur1 = Nothing
+        If Not pFeatureCur1 Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCur1) : pFeatureCur1 = Nothing
         pFeature = pFeatureCur.NextFeature
       Loop
 
-      If Not pFeatureCur1 Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur1) : pFeatureCur1 = Nothing
-      If Not pFeatureCur Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur) : pFeatureCur = Nothing
+      If Not pFeatureCur1 Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCur1) : pFeatureCur1 = Nothing
+      If Not pFeatureCur Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCur) : pFeatureCur = Nothing
       m_pEditor.StopEditing(True)
       ' No handler ran on this path, so Err.Number is 0 here and the caller reports success.
       BlockedObsPositionsWk = Err.Number
@@ -747,8 +747,8 @@ ErrHand:
 ErrorHandler:
       GeoRasNetConfig.ApErrorHandler(20001, "BlockedObsPositionsWk", cSolveError)
 ErrHand:
-      If Not pFeatureCur1 Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur1) : pFeatureCur1 = Nothing
-      If Not pFeatureCur Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur) : pFeatureCur = Nothing
+      If Not pFeatureCur1 Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCur1) : pFeatureCur1 = Nothing
+      If Not pFeatureCur Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCur) : pFeatureCur = Nothing
 
       ' The caller treats 20000 as a silent cancel and any other nonzero value as a failure, for
       ' which it shows m_errMsg.
@@ -1212,14 +1212,14 @@ ErrHand:
             Next
             pXSFeature = pFeatureCur.NextFeature
           Loop
-          If Not pFeatureCur Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur) : pFeatureCur = Nothing
+          If Not pFeatureCur Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCur) : pFeatureCur = Nothing
           pFeature1 = pFeatureCur1.NextFeature
         Loop
-        If Not pFeatureCur1 Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur1) : pFeatureCur1 = Nothing
+        If Not pFeatureCur1 Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCur1) : pFeatureCur1 = Nothing
       Next
 
-      If Not pFeatureCur Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur) : pFeatureCur = Nothing
-      If Not pFeatureCur1 Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur1) : pFeatureCur1 = Nothing
+      If Not pFeatureCur Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCur) : pFeatureCur = Nothing
+      If Not pFeatureCur1 Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCur1) : pFeatureCur1 = Nothing
 
       m_pEditor.StopEditing(True)
       BlockedObsPositionsWk4TerrainTiles = Err.Number
@@ -1229,8 +1229,8 @@ ErrHand:
 ErrorHandler:
       GeoRasNetConfig.ApErrorHandler(20001, "BlockedObsPositionsWk", cSolveError)
 ErrHand:
-      If Not pFeatureCur Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur) : pFeatureCur = Nothing
-      If Not pFeatureCur1 Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur1) : pFeatureCur1 = Nothing
+      If Not pFeatureCur Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCur) : pFeatureCur = Nothing
+      If Not pFeatureCur1 Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCur1) : pFeatureCur1 = Nothing
 
       BlockedObsPositionsWk4TerrainTiles = Err.Number
       If Not pStepProg Is Nothing Then pStepProg.Hide()

@@ -630,7 +630,7 @@ ErrHandler:
             pFeat = pFCursor.NextFeature
         Loop
         If Not pFCursor Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+            MiscUtil.ReleaseComObject(pFCursor)
             pFCursor = Nothing
         End If
         ' Edits are saved before VerifyUniqueHydroID runs, so that check reads the stored
@@ -652,7 +652,7 @@ ErrMsgHandler:
         GeoRasNetConfig.ApErrorHandler(20003, "CalcBCElevationsWk", strMsg)
 ErrHandler:
         If Not pFCursor Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+            MiscUtil.ReleaseComObject(pFCursor)
             pFCursor = Nothing
         End If
         If Not m_pUniqueIDExt Is Nothing Then
@@ -970,7 +970,7 @@ ErrHandler:
             ' The bridge cursor is released for each tile so cursors do not build up across the
             ' tile loop.
             If Not pFCursor Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+                MiscUtil.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
             End If
 
@@ -988,7 +988,7 @@ ErrMsgHandler:
         GeoRasNetConfig.ApErrorHandler(20003, "CalcBCElevationsWk", strMsg)
 ErrHandler:
         If Not pFCursor Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+            MiscUtil.ReleaseComObject(pFCursor)
             pFCursor = Nothing
         End If
         If Not m_pUniqueIDExt Is Nothing Then

@@ -514,7 +514,7 @@ ChWp:
             ' The river cursor is released right after its first feature is read, so no cursor is
             ' held open across iterations.
             If Not pFeatCur2 Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCur2)
+                MiscUtil.ReleaseComObject(pFeatCur2)
                 pFeatCur2 = Nothing
             End If
 
@@ -538,11 +538,11 @@ ChWp:
         Loop
 
         If Not pFeatCur Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCur)
+            MiscUtil.ReleaseComObject(pFeatCur)
             pFeatCur = Nothing
         End If
         If Not pFeatCur2 Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCur2)
+            MiscUtil.ReleaseComObject(pFeatCur2)
             pFeatCur2 = Nothing
         End If
 
@@ -557,11 +557,11 @@ CheckErr:
         GeoRasNetConfig.ApErrorHandler(20001, "CalcBCRiverReachWk", sDebugInfo)
 ChWk:
         If Not pFeatCur Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCur)
+            MiscUtil.ReleaseComObject(pFeatCur)
             pFeatCur = Nothing
         End If
         If Not pFeatCur2 Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCur2)
+            MiscUtil.ReleaseComObject(pFeatCur2)
             pFeatCur2 = Nothing
         End If
         ' StopEditing is called only if a session is still open, because an error before

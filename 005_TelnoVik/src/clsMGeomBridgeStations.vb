@@ -515,7 +515,7 @@ L0:
             If Not xCursor Is Nothing Then
                 ' A new river cursor is opened for every bridge, so it is released on each pass.
                 ' The later release checks then find it Nothing.
-                Runtime.InteropServices.Marshal.ReleaseComObject(xCursor)
+                MiscUtil.ReleaseComObject(xCursor)
                 xCursor = Nothing
             End If
 
@@ -561,12 +561,12 @@ L0:
         Loop
 
         If Not xCalcBCStationsCursor Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(xCalcBCStationsCursor)
+            MiscUtil.ReleaseComObject(xCalcBCStationsCursor)
             xCalcBCStationsCursor = Nothing
         End If
 
         If Not xCursor Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(xCursor)
+            MiscUtil.ReleaseComObject(xCursor)
             xCursor = Nothing
         End If
 
@@ -587,12 +587,12 @@ L0:
 
 L1:
         If Not xCalcBCStationsCursor Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(xCalcBCStationsCursor)
+            MiscUtil.ReleaseComObject(xCalcBCStationsCursor)
             xCalcBCStationsCursor = Nothing
         End If
 
         If Not xCursor Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(xCursor)
+            MiscUtil.ReleaseComObject(xCursor)
             xCursor = Nothing
         End If
 

@@ -171,7 +171,7 @@ Public Class clsMGeomExtractGridTin
             MsgBox(ex.Message, vbOKOnly, m_sTitle)
             Return False
         Finally
-            If Not pCursor Is Nothing Then Marshal.ReleaseComObject(pCursor)
+            If Not pCursor Is Nothing Then MiscUtil.ReleaseComObject(pCursor)
         End Try
     End Function
 End Class

@@ -769,7 +769,7 @@ errHandler:
         ' The cursor is released explicitly before the edits are saved, rather than left for .NET
         ' garbage collection.
         If Not pFeatCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
+            MiscUtil.ReleaseComObject(pFeatCursor)
             pFeatCursor = Nothing
         End If
 
@@ -795,7 +795,7 @@ errHandler:
         GeoRasNetConfig.ApErrorHandler(20003, "CalcIWElevationsWk", sErrMsg)
 errHandlerC:
         If Not pFeatCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
+            MiscUtil.ReleaseComObject(pFeatCursor)
             pFeatCursor = Nothing
         End If
 
@@ -1193,13 +1193,13 @@ errHandlerC:
 
             ' A new cursor is opened for each tile, so each one is released before the next tile.
             If Not pFeatCursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
+                MiscUtil.ReleaseComObject(pFeatCursor)
                 pFeatCursor = Nothing
             End If
         Next tileCounter
         ' The tile cursor spans the whole tile loop and is released only after it.
         If Not pFCTilesCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCTilesCursor)
+            MiscUtil.ReleaseComObject(pFCTilesCursor)
             pFCTilesCursor = Nothing
         End If
         m_pEditor.StopEditing(True)
@@ -1220,7 +1220,7 @@ errHandler:
         GeoRasNetConfig.ApErrorHandler(20003, "CalcIWElevationsWk", sErrMsg)
 errHandlerC:
         If Not pFeatCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
+            MiscUtil.ReleaseComObject(pFeatCursor)
             pFeatCursor = Nothing
         End If
 

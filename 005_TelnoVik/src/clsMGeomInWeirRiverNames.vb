@@ -572,7 +572,7 @@ L0:
             pFC = featClassStreamsPb.Search(CType(pSFltr, IQueryFilter), False)
             pStrPb = pFC.NextFeature
             If Not pFC Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(pFC)
+                MiscUtil.ReleaseComObject(pFC)
                 pFC = Nothing
             End If
             ' Exactly one intersecting river is required. A single ambiguous structure aborts the
@@ -594,11 +594,11 @@ L0:
         Loop
 
         If Not pInlFeatCursor Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(pInlFeatCursor)
+            MiscUtil.ReleaseComObject(pInlFeatCursor)
             pInlFeatCursor = Nothing
         End If
         If Not pFC Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(pFC)
+            MiscUtil.ReleaseComObject(pFC)
             pFC = Nothing
         End If
         'stop the editing session
@@ -617,12 +617,12 @@ L0:
 ' hidden, and m_err is filled for the caller to display.
 L1:
         If Not pInlFeatCursor Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(pInlFeatCursor)
+            MiscUtil.ReleaseComObject(pInlFeatCursor)
             pInlFeatCursor = Nothing
         End If
 
         If Not pFC Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(pFC)
+            MiscUtil.ReleaseComObject(pFC)
             pFC = Nothing
         End If
         If m_pEditor.EditState = esriEditState.esriStateEditing Then

@@ -559,7 +559,7 @@ L0:
                                         ' further down does not release it a second time.
                                         pNewRiverFeat = pRiverFeatCur.NextFeature
                                         If Not pRiverFeatCur Is Nothing Then
-                                            Runtime.InteropServices.Marshal.ReleaseComObject(pRiverFeatCur)
+                                            MiscUtil.ReleaseComObject(pRiverFeatCur)
                                             pRiverFeatCur = Nothing
                                         End If
 
@@ -628,11 +628,11 @@ L0:
 
                                     ' release feature cursors
                                     If Not pFeatCur Is Nothing Then
-                                        Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCur)
+                                        MiscUtil.ReleaseComObject(pFeatCur)
                                         pFeatCur = Nothing
                                     End If
                                     If Not pRiverFeatCur Is Nothing Then
-                                        Runtime.InteropServices.Marshal.ReleaseComObject(pRiverFeatCur)
+                                        MiscUtil.ReleaseComObject(pRiverFeatCur)
                                         pRiverFeatCur = Nothing
                                     End If
 
@@ -663,11 +663,11 @@ L0:
 L1:
         'clean up only
         If Not pFeatCur Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCur)
+            MiscUtil.ReleaseComObject(pFeatCur)
             pFeatCur = Nothing
         End If
         If Not pRiverFeatCur Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(pRiverFeatCur)
+            MiscUtil.ReleaseComObject(pRiverFeatCur)
             pRiverFeatCur = Nothing
         End If
 

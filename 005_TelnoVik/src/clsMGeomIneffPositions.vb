@@ -852,7 +852,7 @@ ErrorHandler:
                 If Not pXSCursor Is Nothing Then
                     ' The cut line cursor is released after each polygon. Otherwise a new cursor
                     ' would pile up for every polygon in every tile.
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pXSCursor)
+                    MiscUtil.ReleaseComObject(pXSCursor)
                     pXSCursor = Nothing
                 End If
                 pIAPolyFeature = pIACursor.NextFeature
@@ -861,13 +861,13 @@ ErrorHandler:
             ' The polygon cursor is released per tile, before the next tile's search opens another
             ' one.
             If Not pIACursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pIACursor)
+                MiscUtil.ReleaseComObject(pIACursor)
                 pIACursor = Nothing
             End If
         Next lzz
 
         If Not pFtrCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFtrCursor)
+            MiscUtil.ReleaseComObject(pFtrCursor)
             pFtrCursor = Nothing
         End If
 
@@ -887,11 +887,11 @@ ErrorReport:
 
 ErrorHandler:
         If Not pXSCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pXSCursor)
+            MiscUtil.ReleaseComObject(pXSCursor)
             pXSCursor = Nothing
         End If
         If Not pIACursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pIACursor)
+            MiscUtil.ReleaseComObject(pIACursor)
             pIACursor = Nothing
         End If
         ' The return code set before jumping to ErrorReport is kept unless a runtime error is also
@@ -1394,11 +1394,11 @@ ErrorHandler:
         End While
 
         If Not pXSCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pXSCursor)
+            MiscUtil.ReleaseComObject(pXSCursor)
             pXSCursor = Nothing
         End If
         If Not pIACursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pIACursor)
+            MiscUtil.ReleaseComObject(pIACursor)
             pIACursor = Nothing
         End If
 
@@ -1418,11 +1418,11 @@ ErrorReport:
 
 ErrorHandler:
         If Not pXSCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pXSCursor)
+            MiscUtil.ReleaseComObject(pXSCursor)
             pXSCursor = Nothing
         End If
         If Not pIACursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pIACursor)
+            MiscUtil.ReleaseComObject(pIACursor)
             pIACursor = Nothing
         End If
         ' The return code set before jumping to ErrorReport is kept unless a runtime error is also

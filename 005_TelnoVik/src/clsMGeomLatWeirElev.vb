@@ -713,7 +713,7 @@ hell:
         If pLStrFCursor IsNot Nothing Then
             ' The cursor is released explicitly before the edits are saved, not left to the
             ' garbage collector.
-            Marshal.ReleaseComObject(pLStrFCursor)
+            MiscUtil.ReleaseComObject(pLStrFCursor)
             pLStrFCursor = Nothing
         End If
 
@@ -742,7 +742,7 @@ ErrHandler:
         GeoRasNetConfig.ApErrorHandler(20003, "CalcLWElevationsWk", sMsg)
 hell:
         If pLStrFCursor IsNot Nothing Then
-            Marshal.ReleaseComObject(pLStrFCursor)
+            MiscUtil.ReleaseComObject(pLStrFCursor)
             pLStrFCursor = Nothing
         End If
 
@@ -1128,13 +1128,13 @@ hell:
                 pSrcFeat = pLStrFCursor.NextFeature
             End While
             If pLStrFCursor IsNot Nothing Then
-                Marshal.ReleaseComObject(pLStrFCursor)
+                MiscUtil.ReleaseComObject(pLStrFCursor)
                 pLStrFCursor = Nothing
             End If
         Next
         ' The tile cursor is released only after every tile has been read.
         If pTileFeatCur IsNot Nothing Then
-            Marshal.ReleaseComObject(pTileFeatCur)
+            MiscUtil.ReleaseComObject(pTileFeatCur)
             pTileFeatCur = Nothing
         End If
 
@@ -1154,7 +1154,7 @@ ErrHandler:
         GeoRasNetConfig.ApErrorHandler(20003, "CalcLWElevationsWk", sMsg)
 hell:
         If pLStrFCursor IsNot Nothing Then
-            Marshal.ReleaseComObject(pLStrFCursor)
+            MiscUtil.ReleaseComObject(pLStrFCursor)
             pLStrFCursor = Nothing
         End If
 

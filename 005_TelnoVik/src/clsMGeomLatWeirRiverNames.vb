@@ -533,7 +533,7 @@ L0:
         If Not pLWFeatureCursor Is Nothing Then
             ' The cursor is released before the session is saved so it no longer holds the
             ' class.
-            Runtime.InteropServices.Marshal.ReleaseComObject(pLWFeatureCursor)
+            MiscUtil.ReleaseComObject(pLWFeatureCursor)
             pLWFeatureCursor = Nothing
         End If
         'Save edits
@@ -548,7 +548,7 @@ CalcLWRiverReachError:
         TelnoVik.GeoRasNetConfig.ApErrorHandler(20001, "CalcLWRiverReachWk", sErrorDescription)
 L1:
         If Not pLWFeatureCursor Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(pLWFeatureCursor)
+            MiscUtil.ReleaseComObject(pLWFeatureCursor)
             pLWFeatureCursor = Nothing
         End If
         ' Stopping without saving makes the run all-or-nothing: after an error or a cancel,

@@ -467,7 +467,7 @@ End Function
             ' is used. If no reach matches, the Shape read below raises an error and the run ends
             ' in L1 with all edits discarded.
             If Not pFeatureCursor Is Nothing Then
-                Marshal.ReleaseComObject(pFeatureCursor)
+                MiscUtil.ReleaseComObject(pFeatureCursor)
                 pFeatureCursor = Nothing
             End If
             ' pReach_Curve holds the structure shape here and is reused for the reach shape below.
@@ -494,11 +494,11 @@ End Function
         End While
 
         If Not pFeatureCursor1 Is Nothing Then
-            Marshal.ReleaseComObject(pFeatureCursor1)
+            MiscUtil.ReleaseComObject(pFeatureCursor1)
             pFeatureCursor1 = Nothing
         End If
         If Not pFeatureCursor Is Nothing Then
-            Marshal.ReleaseComObject(pFeatureCursor)
+            MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
         ' Stop editing and save edits
@@ -515,11 +515,11 @@ L0:
 L1:
         '************************************
         If Not pFeatureCursor1 Is Nothing Then
-            Marshal.ReleaseComObject(pFeatureCursor1)
+            MiscUtil.ReleaseComObject(pFeatureCursor1)
             pFeatureCursor1 = Nothing
         End If
         If Not pFeatureCursor Is Nothing Then
-            Marshal.ReleaseComObject(pFeatureCursor)
+            MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
         ' Edits are discarded, so a failed or cancelled run leaves no partial stations saved.

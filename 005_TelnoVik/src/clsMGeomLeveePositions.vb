@@ -805,7 +805,7 @@ ErrorHandler:
             ' The cut-line cursor is released after each levee, so no more than one is open at a
             ' time.
             If Not (pCurs Is Nothing) Then
-                ReleaseComObject(pCurs)
+                MiscUtil.ReleaseComObject(pCurs)
                 pCurs = Nothing
             End If
 
@@ -814,12 +814,12 @@ ErrorHandler:
         Loop
 
         If Not (pCurs Is Nothing) Then
-            ReleaseComObject(pCurs)
+            MiscUtil.ReleaseComObject(pCurs)
             pCurs = Nothing
         End If
 
         If Not (pCursor Is Nothing) Then
-            ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
 
@@ -838,12 +838,12 @@ ManualError:
         Call GeoRasNetConfig.ApErrorHandler(20001, "LeveePositionsWk", sResult)
 ErrorHandler:
         If Not (pCurs Is Nothing) Then
-            ReleaseComObject(pCurs)
+            MiscUtil.ReleaseComObject(pCurs)
             pCurs = Nothing
         End If
 
         If Not (pCursor Is Nothing) Then
-            ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
 
@@ -1359,7 +1359,7 @@ ErrorHandler:
                 ' The cut-line cursor is released after each levee, so no more than one is open at
                 ' a time.
                 If Not (pCurs Is Nothing) Then
-                    ReleaseComObject(pCurs)
+                    MiscUtil.ReleaseComObject(pCurs)
                     pCurs = Nothing
                 End If
 
@@ -1367,18 +1367,18 @@ ErrorHandler:
             End While
 
             If Not (pCurs Is Nothing) Then
-                ReleaseComObject(pCurs)
+                MiscUtil.ReleaseComObject(pCurs)
                 pCurs = Nothing
             End If
 
             ' The levee cursor is released after each tile, since the next tile opens a new one.
             If Not (pCursor Is Nothing) Then
-                ReleaseComObject(pCursor)
+                MiscUtil.ReleaseComObject(pCursor)
                 pCursor = Nothing
             End If
         Next
         If Not (pTerrainTileCursor Is Nothing) Then
-            ReleaseComObject(pTerrainTileCursor)
+            MiscUtil.ReleaseComObject(pTerrainTileCursor)
             pTerrainTileCursor = Nothing
         End If
 
@@ -1397,12 +1397,12 @@ ManualError:
 ErrorHandler:
 
         If Not (pCurs Is Nothing) Then
-            ReleaseComObject(pCurs)
+            MiscUtil.ReleaseComObject(pCurs)
             pCurs = Nothing
         End If
 
         If Not (pCursor Is Nothing) Then
-            ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
 

@@ -822,7 +822,7 @@ Exit_Proc:
                         Loop
 
                         If Not pFeatureCursor Is Nothing Then
-                            Call ReleaseComObject(pFeatureCursor)
+                            Call MiscUtil.ReleaseComObject(pFeatureCursor)
                             pFeatureCursor = Nothing
                         End If
 
@@ -943,17 +943,17 @@ Exit_Proc:
         End While
 
         If Not (pCursor Is Nothing) Then
-            Call ReleaseComObject(pCursor)
+            Call MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
 
         If Not (pInFCur Is Nothing) Then
-            Call ReleaseComObject(pInFCur)
+            Call MiscUtil.ReleaseComObject(pInFCur)
             pInFCur = Nothing
         End If
 
         If Not (pFeatureCursor Is Nothing) Then
-            Call ReleaseComObject(pFeatureCursor)
+            Call MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
 
@@ -982,17 +982,17 @@ ErrExit:
         GeoRasNetConfig.ApErrorHandler(20001, "ProfileCompletionWk", sMsg)
 errhandler:
         If Not (pCursor Is Nothing) Then
-            Call ReleaseComObject(pCursor)
+            Call MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
 
         If Not (pInFCur Is Nothing) Then
-            Call ReleaseComObject(pInFCur)
+            Call MiscUtil.ReleaseComObject(pInFCur)
             pInFCur = Nothing
         End If
 
         If Not (pFeatureCursor Is Nothing) Then
-            Call ReleaseComObject(pFeatureCursor)
+            Call MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
 
@@ -1493,7 +1493,7 @@ errhandler:
                             Loop
 
                             If Not pFeatureCursor Is Nothing Then
-                                Call ReleaseComObject(pFeatureCursor)
+                                Call MiscUtil.ReleaseComObject(pFeatureCursor)
                                 pFeatureCursor = Nothing
                             End If
 
@@ -1582,23 +1582,23 @@ errhandler:
             End While
 
             If Not (pCursor Is Nothing) Then
-                Call ReleaseComObject(pCursor)
+                Call MiscUtil.ReleaseComObject(pCursor)
                 pCursor = Nothing
             End If
 
             If Not pInFCur Is Nothing Then
-                Call ReleaseComObject(pInFCur)
+                Call MiscUtil.ReleaseComObject(pInFCur)
                 pInFCur = Nothing
             End If
 
             If Not pFeatureCursor Is Nothing Then
-                Call ReleaseComObject(pFeatureCursor)
+                Call MiscUtil.ReleaseComObject(pFeatureCursor)
                 pFeatureCursor = Nothing
             End If
         Next
 
         If Not pTerrainTilesFCursor Is Nothing Then
-            Call ReleaseComObject(pTerrainTilesFCursor)
+            Call MiscUtil.ReleaseComObject(pTerrainTilesFCursor)
             pTerrainTilesFCursor = Nothing
         End If
 
@@ -1623,17 +1623,17 @@ ErrExit:
         GeoRasNetConfig.ApErrorHandler(20001, "ProfileCompletionWk", sMsg)
 errhandler:
         If Not (pCursor Is Nothing) Then
-            Call ReleaseComObject(pCursor)
+            Call MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
 
         If Not (pInFCur Is Nothing) Then
-            Call ReleaseComObject(pInFCur)
+            Call MiscUtil.ReleaseComObject(pInFCur)
             pInFCur = Nothing
         End If
 
         If Not (pFeatureCursor Is Nothing) Then
-            Call ReleaseComObject(pFeatureCursor)
+            Call MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
 
@@ -1805,14 +1805,14 @@ ErrHandler:
             pFeat = pFCurs.NextFeature
         Loop
         If Not pFCurs Is Nothing Then
-            Call ReleaseComObject(pFCurs)
+            Call MiscUtil.ReleaseComObject(pFCurs)
             pFCurs = Nothing
         End If
         Exit Function
 
 ErrHandler:
         If Not pFCurs Is Nothing Then
-            Call ReleaseComObject(pFCurs)
+            Call MiscUtil.ReleaseComObject(pFCurs)
             pFCurs = Nothing
         End If
         CheckHydroID = -99

@@ -552,7 +552,7 @@ L0:
                 ' The cursor is released as soon as it is drained. The loop opens new land-use
                 ' cursors for every cut line and every segment, and each open cursor holds
                 ' geodatabase resources.
-                Marshal.ReleaseComObject(pFtrCursorLandUse)
+                MiscUtil.ReleaseComObject(pFtrCursorLandUse)
                 pFtrCursorLandUse = Nothing
             End If
 
@@ -692,7 +692,7 @@ L0:
                         pFtrCursorLandUse = pFtrCls.Search(pSpatFilter, False)
                         pFtrLU = pFtrCursorLandUse.NextFeature()
                         If Not pFtrCursorLandUse Is Nothing Then
-                            Marshal.ReleaseComObject(pFtrCursorLandUse)
+                            MiscUtil.ReleaseComObject(pFtrCursorLandUse)
                             pFtrCursorLandUse = Nothing
                         End If
 
@@ -745,24 +745,24 @@ L0:
                     End If ' check there is feature under the distypoints
                 End If
                 If Not pFtrCursorLandUse Is Nothing Then
-                    Marshal.ReleaseComObject(pFtrCursorLandUse)
+                    MiscUtil.ReleaseComObject(pFtrCursorLandUse)
                     pFtrCursorLandUse = Nothing
                 End If
             Next
 
             If Not pFtrCursorLandUse Is Nothing Then
-                Marshal.ReleaseComObject(pFtrCursorLandUse)
+                MiscUtil.ReleaseComObject(pFtrCursorLandUse)
                 pFtrCursorLandUse = Nothing
             End If
             pFtrXs = pFtrCursorXS.NextFeature()
         End While
 
         If Not pFtrCursorLandUse Is Nothing Then
-            Marshal.ReleaseComObject(pFtrCursorLandUse)
+            MiscUtil.ReleaseComObject(pFtrCursorLandUse)
             pFtrCursorLandUse = Nothing
         End If
         If Not pFtrCursorXS Is Nothing Then
-            Marshal.ReleaseComObject(pFtrCursorXS)
+            MiscUtil.ReleaseComObject(pFtrCursorXS)
             pFtrCursorXS = Nothing
         End If
 
@@ -782,11 +782,11 @@ L0:
 L1:
 
         If Not pFtrCursorLandUse Is Nothing Then
-            Marshal.ReleaseComObject(pFtrCursorLandUse)
+            MiscUtil.ReleaseComObject(pFtrCursorLandUse)
             pFtrCursorLandUse = Nothing
         End If
         If Not pFtrCursorXS Is Nothing Then
-            Marshal.ReleaseComObject(pFtrCursorXS)
+            MiscUtil.ReleaseComObject(pFtrCursorXS)
             pFtrCursorXS = Nothing
         End If
 
@@ -1047,7 +1047,7 @@ L1:
             End While
 
             If Not pFtrCursorLandUse Is Nothing Then
-                Marshal.ReleaseComObject(pFtrCursorLandUse)
+                MiscUtil.ReleaseComObject(pFtrCursorLandUse)
                 pFtrCursorLandUse = Nothing
             End If
 
@@ -1158,7 +1158,7 @@ L1:
                         pFtrCursorLandUse = pFtrCls.Search(pSpatFilter, False)
                         pFtrLU = pFtrCursorLandUse.NextFeature()
                         If Not pFtrCursorLandUse Is Nothing Then
-                            Marshal.ReleaseComObject(pFtrCursorLandUse)
+                            MiscUtil.ReleaseComObject(pFtrCursorLandUse)
                             pFtrCursorLandUse = Nothing
                         End If
 
@@ -1202,24 +1202,24 @@ L1:
                     End If 'fCntXS
                 End If 'dist
                 If Not pFtrCursorLandUse Is Nothing Then
-                    Marshal.ReleaseComObject(pFtrCursorLandUse)
+                    MiscUtil.ReleaseComObject(pFtrCursorLandUse)
                     pFtrCursorLandUse = Nothing
                 End If
             Next
 
             If Not pFtrCursorLandUse Is Nothing Then
-                Marshal.ReleaseComObject(pFtrCursorLandUse)
+                MiscUtil.ReleaseComObject(pFtrCursorLandUse)
                 pFtrCursorLandUse = Nothing
             End If
             pFtrXs = pFtrCursorXS.NextFeature()
         End While
 
         If Not pFtrCursorLandUse Is Nothing Then
-            Marshal.ReleaseComObject(pFtrCursorLandUse)
+            MiscUtil.ReleaseComObject(pFtrCursorLandUse)
             pFtrCursorLandUse = Nothing
         End If
         If Not pFtrCursorXS Is Nothing Then
-            Marshal.ReleaseComObject(pFtrCursorXS)
+            MiscUtil.ReleaseComObject(pFtrCursorXS)
             pFtrCursorXS = Nothing
         End If
 
@@ -1235,11 +1235,11 @@ L0:
 L1:
 
         If Not pFtrCursorLandUse Is Nothing Then
-            Marshal.ReleaseComObject(pFtrCursorLandUse)
+            MiscUtil.ReleaseComObject(pFtrCursorLandUse)
             pFtrCursorLandUse = Nothing
         End If
         If Not pFtrCursorXS Is Nothing Then
-            Marshal.ReleaseComObject(pFtrCursorXS)
+            MiscUtil.ReleaseComObject(pFtrCursorXS)
             pFtrCursorXS = Nothing
         End If
 

@@ -399,7 +399,7 @@ L0:
         Next pVal
 
         If Not pFeatureCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+            MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
         ' Success path: saves the edits. The error path below discards them instead.
@@ -416,7 +416,7 @@ L0:
         GeoRasNetConfig.ApErrorHandler(20001, "CalcMannLUTableWk", m_strMsg)
 L1:
         If Not pFeatureCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+            MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
         CalcMannLUTableWk = Err.Number

@@ -697,7 +697,7 @@ ErrHandler:
         If Not pFCursor Is Nothing Then
             ' The cursor is released at once rather than left to the garbage collector, so its
             ' hold on the input class ends before the session is saved.
-            Marshal.ReleaseComObject(pFCursor)
+            MiscUtil.ReleaseComObject(pFCursor)
             pFCursor = Nothing
         End If
 
@@ -720,7 +720,7 @@ ErrHandler:
         ApErrorHandler(20001, "CalcRiverElevationsWk", sErr)
 ErrCleanup:
         If Not pFCursor Is Nothing Then
-            Marshal.ReleaseComObject(pFCursor)
+            MiscUtil.ReleaseComObject(pFCursor)
             pFCursor = Nothing
         End If
         If m_pUniqueIDExt IsNot Nothing Then
@@ -1099,13 +1099,13 @@ ErrCleanup:
             ' A new input cursor is opened for every tile, so each is released before the next
             ' tile.
             If Not pFCursor Is Nothing Then
-                Marshal.ReleaseComObject(pFCursor)
+                MiscUtil.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
             End If
         Next
 
         If Not pThreeDTileFColl Is Nothing Then
-            Marshal.ReleaseComObject(pThreeDTileFColl)
+            MiscUtil.ReleaseComObject(pThreeDTileFColl)
             pThreeDTileFColl = Nothing
         End If
 
@@ -1123,7 +1123,7 @@ ErrHandler:
         ApErrorHandler(20001, "CalcRiverElevationsWk4TerrainTiles", sErr)
 ErrCleanup:
         If Not pFCursor Is Nothing Then
-            Marshal.ReleaseComObject(pFCursor)
+            MiscUtil.ReleaseComObject(pFCursor)
             pFCursor = Nothing
         End If
         If m_pUniqueIDExt IsNot Nothing Then

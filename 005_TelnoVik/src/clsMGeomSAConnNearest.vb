@@ -601,7 +601,7 @@ L0:
             ' The cursor is released every pass and set to Nothing. A connector with no match then
             ' never reuses an old cursor, and the cleanup after the loop never releases one twice.
             If Not pProperSACCursor Is Nothing Then
-                Marshal.ReleaseComObject(pProperSACCursor)
+                MiscUtil.ReleaseComObject(pProperSACCursor)
                 pProperSACCursor = Nothing
             End If
 
@@ -609,11 +609,11 @@ L0:
         Loop
 
         If Not pSACCursor Is Nothing Then
-            Marshal.ReleaseComObject(pSACCursor)
+            MiscUtil.ReleaseComObject(pSACCursor)
             pSACCursor = Nothing
         End If
         If Not pProperSACCursor Is Nothing Then
-            Marshal.ReleaseComObject(pProperSACCursor)
+            MiscUtil.ReleaseComObject(pProperSACCursor)
             pProperSACCursor = Nothing
         End If
 
@@ -629,11 +629,11 @@ L0:
         ApErrorHandler(20001, "AssignNearestSAWk", sErrMessage)
 L1:
         If Not pSACCursor Is Nothing Then
-            Marshal.ReleaseComObject(pSACCursor)
+            MiscUtil.ReleaseComObject(pSACCursor)
             pSACCursor = Nothing
         End If
         If Not pProperSACCursor Is Nothing Then
-            Marshal.ReleaseComObject(pProperSACCursor)
+            MiscUtil.ReleaseComObject(pProperSACCursor)
             pProperSACCursor = Nothing
         End If
         ' Unsaved edits are abandoned whenever the run ends on the error path.

@@ -672,7 +672,7 @@ err1:
 
         ' ReleaseComObject frees the cursor immediately instead of waiting for .NET garbage
         ' collection, before the session is saved.
-        If Not pFeatureCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor) : pFeatureCursor = Nothing
+        If Not pFeatureCursor Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCursor) : pFeatureCursor = Nothing
         m_pEditor.StopEditing(True)
 
         MiscUtil.ResetMapSelection(pSelSet, pFtrLayer, m_pMXDoc)
@@ -688,7 +688,7 @@ err1:
 err:
         GeoRasNetConfig.ApErrorHandler(20001, "CalcElevationRangeWk", errmsg)
 err1:
-        If Not pFeatureCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor) : pFeatureCursor = Nothing
+        If Not pFeatureCursor Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCursor) : pFeatureCursor = Nothing
         If m_pEditor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then m_pEditor.StopEditing(False)
 
         CalcElevationRangeWk = Err.Number
@@ -1008,11 +1008,11 @@ err1:
 
             ' Each tile's feature cursor is released before the next tile's search creates a
             ' new one.
-            If Not pFeatureCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor) : pFeatureCursor = Nothing
+            If Not pFeatureCursor Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCursor) : pFeatureCursor = Nothing
 
         Next ii
 
-        If Not pTilesFtrCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pTilesFtrCursor) : pTilesFtrCursor = Nothing
+        If Not pTilesFtrCursor Is Nothing Then MiscUtil.ReleaseComObject(pTilesFtrCursor) : pTilesFtrCursor = Nothing
         ' This single save commits the results of all tiles at once.
         m_pEditor.StopEditing(True)
 
@@ -1028,7 +1028,7 @@ err1:
 err:
         GeoRasNetConfig.ApErrorHandler(20001, "CalcElevationRangeWk4TerrainTiles", errmsg)
 err1:
-        If Not pFeatureCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor) : pFeatureCursor = Nothing
+        If Not pFeatureCursor Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCursor) : pFeatureCursor = Nothing
         If m_pEditor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then m_pEditor.StopEditing(False)
 
         CalcElevationRangeWk4TerrainTiles = Err.Number

@@ -803,7 +803,7 @@ errHandler:
         If Not (pCursor Is Nothing) Then
             ' Cursors are released explicitly on both the success path and the error path so
             ' their COM references do not outlive the run.
-            Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
 
@@ -828,7 +828,7 @@ errHandler:
 
         'Release the cursor
         If Not (pCursor Is Nothing) Then
-            Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
         If m_pEditor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
@@ -1266,14 +1266,14 @@ errHandler:
 
             'Release the cursor
             If Not (pFeatureCursor Is Nothing) Then
-                Marshal.ReleaseComObject(pFeatureCursor)
+                MiscUtil.ReleaseComObject(pFeatureCursor)
                 pFeatureCursor = Nothing
             End If
 
         Next
         'Release the cursor
         If Not (pTileCursor Is Nothing) Then
-            Marshal.ReleaseComObject(pTileCursor)
+            MiscUtil.ReleaseComObject(pTileCursor)
             pTileCursor = Nothing
         End If
 
@@ -1295,7 +1295,7 @@ errHandler:
 
         'Release the cursor
         If Not (pFeatureCursor Is Nothing) Then
-            Marshal.ReleaseComObject(pFeatureCursor)
+            MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
         If m_pEditor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then

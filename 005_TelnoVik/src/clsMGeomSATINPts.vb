@@ -698,7 +698,7 @@ ExitOperation:
         ' The cursor is released explicitly so the COM object does not stay alive until garbage
         ' collection.
         If Not pFeatureCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+            MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
 
@@ -719,7 +719,7 @@ CloseAndExit:
 
 CloseandResetSA:
         If Not pFeatureCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+            MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
         If m_pEditor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then m_pEditor.StopEditing(False)
@@ -1096,14 +1096,14 @@ CloseandResetSA:
                 pFeature = pFeatureCursor.NextFeature
             End While
             If Not pFeatureCursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+                MiscUtil.ReleaseComObject(pFeatureCursor)
                 pFeatureCursor = Nothing
             End If
             pTile = pTilecursor.NextFeature
         End While
 
         If Not pTilecursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pTilecursor)
+            MiscUtil.ReleaseComObject(pTilecursor)
             pTilecursor = Nothing
         End If
 
@@ -1122,7 +1122,7 @@ CloseAndExit:
 
 CloseandResetSA:
         If Not pFeatureCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+            MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
         If m_pEditor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then m_pEditor.StopEditing(False)

@@ -742,7 +742,7 @@ QuitWithErr:
             If Not pSearchCursor Is Nothing Then
                 ' The cursor is released explicitly, not left to garbage collection, before the
                 ' edits are saved.
-                Runtime.InteropServices.Marshal.ReleaseComObject(pSearchCursor)
+                MiscUtil.ReleaseComObject(pSearchCursor)
                 pSearchCursor = Nothing
             End If
 
@@ -769,7 +769,7 @@ DoCleanScript:
 
 ErrorHandler:
         If Not pSearchCursor Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(pSearchCursor)
+            MiscUtil.ReleaseComObject(pSearchCursor)
             pSearchCursor = Nothing
         End If
         If Not (m_pUniqueIDExt Is Nothing) Then
@@ -1067,12 +1067,12 @@ ErrorHandler:
                 Loop
                 ' Each tile's stream cursor is released before the next tile's search.
                 If Not pSearchCursor Is Nothing Then
-                    Runtime.InteropServices.Marshal.ReleaseComObject(pSearchCursor)
+                    MiscUtil.ReleaseComObject(pSearchCursor)
                     pSearchCursor = Nothing
                 End If
             Next j
             If Not pTerrainTileCursor Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(pTerrainTileCursor)
+                MiscUtil.ReleaseComObject(pTerrainTileCursor)
                 pTerrainTileCursor = Nothing
             End If
 
@@ -1095,7 +1095,7 @@ DoCleanScript:
 
 ErrorHandler:
         If Not pSearchCursor Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(pSearchCursor)
+            MiscUtil.ReleaseComObject(pSearchCursor)
             pSearchCursor = Nothing
         End If
         If Not (m_pUniqueIDExt Is Nothing) Then

@@ -662,11 +662,11 @@ L0:
         If Not pFeatureCursor Is Nothing Then
             ' The COM cursors are released explicitly rather than left to garbage collection, so
             ' they stop holding the geodatabase.
-            Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+            MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
         If Not pUpFeatureCursor Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(pUpFeatureCursor)
+            MiscUtil.ReleaseComObject(pUpFeatureCursor)
             pUpFeatureCursor = Nothing
         End If
         pStepProgressor.Hide()
@@ -683,11 +683,11 @@ L0:
 ' and drops the edits if a session is still open.
 L1:
         If Not pFeatureCursor Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+            MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
         If Not pUpFeatureCursor Is Nothing Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(pUpFeatureCursor)
+            MiscUtil.ReleaseComObject(pUpFeatureCursor)
             pUpFeatureCursor = Nothing
         End If
         Dim lErrTemp As Integer

@@ -795,11 +795,11 @@ nextfeature:
 
         ' The stream cursor is released before node rows are written.
         If Not pEnumFeature Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pEnumFeature)
+            MiscUtil.ReleaseComObject(pEnumFeature)
             pEnumFeature = Nothing
         End If
         If Not pTileCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pTileCursor)
+            MiscUtil.ReleaseComObject(pTileCursor)
             pTileCursor = Nothing
         End If
 
@@ -889,7 +889,7 @@ ErrorHandler:
 
         'Remember to release objects even when bailing with an error
         If Not pTileCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pTileCursor)
+            MiscUtil.ReleaseComObject(pTileCursor)
             pTileCursor = Nothing
         End If
 
@@ -1022,7 +1022,7 @@ ErrorHandler:
         GetRiverNodeElevation = z
         pGeoDataset = Nothing
         If Not pEnumFeature Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pEnumFeature)
+            MiscUtil.ReleaseComObject(pEnumFeature)
             pEnumFeature = Nothing
         End If
         pTileFeature = Nothing
@@ -1040,7 +1040,7 @@ ErrorHandler:
         m_lErr = -99
         pGeoDataset = Nothing
         If Not pEnumFeature Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pEnumFeature)
+            MiscUtil.ReleaseComObject(pEnumFeature)
             pEnumFeature = Nothing
         End If
         pEnumFeature = Nothing
@@ -1311,7 +1311,7 @@ ErrorHandler:
         Loop
 
         If Not pEnum Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pEnum)
+            MiscUtil.ReleaseComObject(pEnum)
             pEnum = Nothing
         End If
 
@@ -1319,7 +1319,7 @@ ErrorHandler:
         Exit Function
 ErrorHandler:
         If Not pEnum Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pEnum)
+            MiscUtil.ReleaseComObject(pEnum)
             pEnum = Nothing
         End If
 

@@ -301,7 +301,7 @@ Public NotInheritable Class clsMGeomTilePolygons
                 'Release 
                 If Not ENVELOPES Is Nothing Then
                     ' Releasing the cursor lets go of the shapefile before it is deleted below.
-                    Runtime.InteropServices.Marshal.ReleaseComObject(ENVELOPES)
+                    MiscUtil.ReleaseComObject(ENVELOPES)
                     ENVELOPES = Nothing
                 End If
 

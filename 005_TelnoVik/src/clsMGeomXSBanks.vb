@@ -559,7 +559,7 @@ Cleanup:
                 ' The per-cutline cursor is released after both points are read, before the next
                 ' cutline opens a new one.
                 If Not pFeatCursor Is Nothing Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
+                    MiscUtil.ReleaseComObject(pFeatCursor)
                     pFeatCursor = Nothing
                 End If
                 bR = MiscUtil.IsDataNull(pBPFeature, iPositionIndex)
@@ -640,7 +640,7 @@ Cleanup:
                     ' Released once both bank lines are read, so the next cutline's search starts
                     ' without this cursor open.
                     If Not pFeatCursor Is Nothing Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
+                        MiscUtil.ReleaseComObject(pFeatCursor)
                         pFeatCursor = Nothing
                     End If
 
@@ -692,11 +692,11 @@ Cleanup:
         End While
 
         If Not pFCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+            MiscUtil.ReleaseComObject(pFCursor)
             pFCursor = Nothing
         End If
         If Not pFeatCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
+            MiscUtil.ReleaseComObject(pFeatCursor)
             pFeatCursor = Nothing
         End If
 
@@ -714,11 +714,11 @@ ErrHandler:
 Cleanup:
 
         If Not pFCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+            MiscUtil.ReleaseComObject(pFCursor)
             pFCursor = Nothing
         End If
         If Not pFeatCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
+            MiscUtil.ReleaseComObject(pFeatCursor)
             pFeatCursor = Nothing
         End If
         CalcXSBankStationsWk = Err.Number
@@ -766,13 +766,13 @@ Cleanup:
             End If
         End While
         If Not pFeatCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
+            MiscUtil.ReleaseComObject(pFeatCursor)
             pFeatCursor = Nothing
         End If
         Exit Function
 ErrHandler:
         If Not pFeatCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor)
+            MiscUtil.ReleaseComObject(pFeatCursor)
             pFeatCursor = Nothing
         End If
         Return -99

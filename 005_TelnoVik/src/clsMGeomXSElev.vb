@@ -835,23 +835,23 @@ errHandler:
                 ' COM objects for each feature are released inside the loop, so large cutline
                 ' layers do not pile up runtime callable wrappers until the method ends.
                 If Not pFeature Is Nothing Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeature)
+                    MiscUtil.ReleaseComObject(pFeature)
                     pFeature = Nothing
                 End If
                 If Not pGeometry Is Nothing Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pGeometry)
+                    MiscUtil.ReleaseComObject(pGeometry)
                     pGeometry = Nothing
                 End If
                 If Not pNewGeometry Is Nothing Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pNewGeometry)
+                    MiscUtil.ReleaseComObject(pNewGeometry)
                     pNewGeometry = Nothing
                 End If
                 If Not pZAware Is Nothing Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pZAware)
+                    MiscUtil.ReleaseComObject(pZAware)
                     pZAware = Nothing
                 End If
                 If Not pNewFeature Is Nothing Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pNewFeature)
+                    MiscUtil.ReleaseComObject(pNewFeature)
                     pNewFeature = Nothing
                 End If
                 pFeature = pFeatureCur.NextFeature
@@ -859,59 +859,59 @@ errHandler:
             pFSurface = pSurface
 
             If Not pFeatureCur Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur)
+                MiscUtil.ReleaseComObject(pFeatureCur)
                 pFeatureCur = Nothing
             End If
             ' Surfaces, rasters and TINs are released at the end of each pass, so a tile's
             ' data is not held open while the next tile is processed. GC.Collect finalizes the
             ' released wrappers straight away.
             If Not pInputRfLayer Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pInputRfLayer)
+                MiscUtil.ReleaseComObject(pInputRfLayer)
                 pInputRfLayer = Nothing
                 System.GC.Collect()
             End If
 
             If Not pNewFeature Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pTileFeature)
+                MiscUtil.ReleaseComObject(pTileFeature)
                 pTileFeature = Nothing
                 System.GC.Collect()
             End If
 
             If Not prasterSurface Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(prasterSurface)
+                MiscUtil.ReleaseComObject(prasterSurface)
                 prasterSurface = Nothing
                 System.GC.Collect()
             End If
 
             If Not pRasterBands Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pRasterBands)
+                MiscUtil.ReleaseComObject(pRasterBands)
                 pRasterBands = Nothing
                 System.GC.Collect()
             End If
 
             If Not pFSurface Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFSurface)
+                MiscUtil.ReleaseComObject(pFSurface)
                 pFSurface = Nothing
                 System.GC.Collect()
             End If
             If Not pSurface Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pSurface)
+                MiscUtil.ReleaseComObject(pSurface)
                 pSurface = Nothing
                 System.GC.Collect()
             End If
 
             If Not m_pInputSurfGDS Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(m_pInputSurfGDS)
+                MiscUtil.ReleaseComObject(m_pInputSurfGDS)
                 m_pInputSurfGDS = Nothing
                 System.GC.Collect()
             End If
             If Not pTin Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pTin)
+                MiscUtil.ReleaseComObject(pTin)
                 pTin = Nothing
                 System.GC.Collect()
             End If
             If Not pSpatFilter Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pSpatFilter)
+                MiscUtil.ReleaseComObject(pSpatFilter)
                 pSpatFilter = Nothing
                 System.GC.Collect()
             End If
@@ -930,7 +930,7 @@ errHandler:
         Next lCounter
 
         If Not pTileFeatureCur Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pTileFeatureCur)
+            MiscUtil.ReleaseComObject(pTileFeatureCur)
             pTileFeatureCur = Nothing
         End If
         'end the edit session
@@ -960,7 +960,7 @@ errHandler:
         End If
 
         If Not pSelSet Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pSelSet)
+            MiscUtil.ReleaseComObject(pSelSet)
             pSelSet = Nothing
         End If
         GoTo errHandler2
@@ -974,11 +974,11 @@ errHandler:
 errHandler1:
 
         If Not pFeatureCur Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCur)
+            MiscUtil.ReleaseComObject(pFeatureCur)
             pFeatureCur = Nothing
         End If
         If Not pTileFeatureCur Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pTileFeatureCur)
+            MiscUtil.ReleaseComObject(pTileFeatureCur)
             pTileFeatureCur = Nothing
         End If
         If GeoRasNetConfig.g_bIsTiledPrePro Then
@@ -1004,7 +1004,7 @@ errHandler1:
 
 errHandler2:
         If Not pTileFeatureCur Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pTileFeatureCur)
+            MiscUtil.ReleaseComObject(pTileFeatureCur)
             pTileFeatureCur = Nothing
         End If
         pMouseCursor = Nothing

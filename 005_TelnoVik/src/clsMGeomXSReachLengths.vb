@@ -805,7 +805,7 @@ ErrHandler:
 
         Loop
         If Not pFeatureCursorTempXSLines Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject _
+            MiscUtil.ReleaseComObject _
                                         (pFeatureCursorTempXSLines)
 
             pFeatureCursorTempXSLines = Nothing
@@ -1122,7 +1122,7 @@ ErrHandler:
                 ' Released per cross-section so each spatial search cursor is freed before the
                 ' next one opens.
                 If Not pEnumFeature Is Nothing Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject _
+                    MiscUtil.ReleaseComObject _
                                                     (pEnumFeature)
                     pEnumFeature = Nothing
                 End If
@@ -1132,7 +1132,7 @@ ErrHandler:
             Loop
 
             If Not pCursor2 Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject _
+                MiscUtil.ReleaseComObject _
                                                 (pCursor2)
                 pCursor2 = Nothing
             End If
@@ -1158,7 +1158,7 @@ ErrHandler:
         pFirstFCChannelFeature = Nothing
 
         If Not pFeatureCursorTempXSLines Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject _
+            MiscUtil.ReleaseComObject _
                                         (pFeatureCursorTempXSLines)
 
             pFeatureCursorTempXSLines = Nothing
@@ -1178,13 +1178,13 @@ ErrorHandler:
         GeoRasNetConfig.ApErrorHandler(20001, "CalcXSReachLengthsWk", sMsg)
 CleanUp:
         If Not pFeatureCursorTempXSLines Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject _
+            MiscUtil.ReleaseComObject _
                                         (pFeatureCursorTempXSLines)
 
             pFeatureCursorTempXSLines = Nothing
         End If
         If Not pEnumFeature Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject _
+            MiscUtil.ReleaseComObject _
                                         (pEnumFeature)
             pEnumFeature = Nothing
         End If
@@ -1259,7 +1259,7 @@ CleanUp:
             pFeature = pCursor.NextFeature
         Loop
         If Not pCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject _
+            MiscUtil.ReleaseComObject _
                                         (pCursor)
             pCursor = Nothing
         End If
@@ -1267,7 +1267,7 @@ CleanUp:
 
 ErrorHandler:
         If Not pCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject _
+            MiscUtil.ReleaseComObject _
                                 (pCursor)
             pCursor = Nothing
         End If

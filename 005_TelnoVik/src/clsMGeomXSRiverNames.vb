@@ -501,7 +501,7 @@ UserErr:
                     pXSectionFeature.Store()
 
                     If Not pRiverCursor Is Nothing Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pRiverCursor)
+                        MiscUtil.ReleaseComObject(pRiverCursor)
                         pRiverCursor = Nothing
                     End If
 
@@ -510,7 +510,7 @@ UserErr:
                 End While
 
                 If Not pXSectionCursor Is Nothing Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pXSectionCursor)
+                    MiscUtil.ReleaseComObject(pXSectionCursor)
                     pXSectionCursor = Nothing
                 End If
 
@@ -529,11 +529,11 @@ GeoRasErr:
         Call GeoRasNetConfig.ApErrorHandler(20001, "CalcXSRiverReachWk", sMsg)
 UserErr:
         If Not pXSectionCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pXSectionCursor)
+            MiscUtil.ReleaseComObject(pXSectionCursor)
             pXSectionCursor = Nothing
         End If
         If Not pRiverCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pRiverCursor)
+            MiscUtil.ReleaseComObject(pRiverCursor)
             pRiverCursor = Nothing
         End If
 
@@ -582,7 +582,7 @@ UserErr:
         End While
 
         If Not pFeatureCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+            MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
 
@@ -590,7 +590,7 @@ UserErr:
 
 GeoRasErr:
         If Not pFeatureCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+            MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
 

@@ -538,14 +538,14 @@ ErrHandlerWp:
 
             'Release the Ptr to the features
             If Not pRiverCur Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pRiverCur)
+                MiscUtil.ReleaseComObject(pRiverCur)
                 pRiverCur = Nothing
             End If
 
             pNewFeat = pFeatCur.NextFeature
         Loop
         If Not pFeatCur Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCur)
+            MiscUtil.ReleaseComObject(pFeatCur)
             pFeatCur = Nothing
         End If
 

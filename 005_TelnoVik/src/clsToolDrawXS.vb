@@ -436,7 +436,7 @@ labelExit:
         End While
 
         If Not pFC Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFC)
+            MiscUtil.ReleaseComObject(pFC)
             pFC = Nothing
         End If
 
@@ -503,7 +503,7 @@ labelError:
         GeoRasNetConfig.ApErrorHandler(lErrNum, "DrawXSlineWk", sErr)
 labelExit:
         If Not pFC Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFC)
+            MiscUtil.ReleaseComObject(pFC)
             pFC = Nothing
         End If
 
@@ -612,7 +612,7 @@ labelExit:
             ' A new cursor is opened for each code, so each one is released before the next
             ' search.
             If Not pFeature Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeature)
+                MiscUtil.ReleaseComObject(pFeature)
                 pFeature = Nothing
             End If
 
@@ -671,7 +671,7 @@ labelExit:
 ' its own exit handler.
 errHandler:
         If Not pFeature Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeature)
+            MiscUtil.ReleaseComObject(pFeature)
             pFeature = Nothing
         End If
         MsgBox(Err.Description)

@@ -415,11 +415,11 @@ L0:
 					' Releasing the cursors frees their COM resources now instead of waiting for
 					' garbage collection.
 					If Not pxSectCursor Is Nothing Then
-						System.Runtime.InteropServices.Marshal.ReleaseComObject(pxSectCursor)
+						MiscUtil.ReleaseComObject(pxSectCursor)
 						pxSectCursor = Nothing
 					End If
 					If Not pCursor Is Nothing Then
-						System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+						MiscUtil.ReleaseComObject(pCursor)
 						pCursor = Nothing
 					End If
 
@@ -451,11 +451,11 @@ L0:
 L0:
 
 		If Not pxSectCursor Is Nothing Then
-			System.Runtime.InteropServices.Marshal.ReleaseComObject(pxSectCursor)
+			MiscUtil.ReleaseComObject(pxSectCursor)
 			pxSectCursor = Nothing
 		End If
 		If Not pCursor Is Nothing Then
-			System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+			MiscUtil.ReleaseComObject(pCursor)
 			pCursor = Nothing
 		End If
 

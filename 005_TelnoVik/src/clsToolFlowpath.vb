@@ -558,7 +558,7 @@ errHandler:
         ' the error path releases it again only if it is still set.
         pFeat = pCursor.NextFeature
         If Not pCursor Is Nothing Then
-            Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
 
@@ -657,7 +657,7 @@ Process_Exit:
 
 ErrHandler:
         If Not pCursor Is Nothing Then
-            Marshal.ReleaseComObject(pCursor)
+            MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
         End If
 

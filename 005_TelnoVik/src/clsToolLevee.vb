@@ -611,7 +611,7 @@ Error_Handler:
         pFeatCur = pFeatureClassTag.Search(pSpatialFilter, False)
         pFeat = pFeatCur.NextFeature
         If Not (pFeatCur Is Nothing) Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCur)
+            MiscUtil.ReleaseComObject(pFeatCur)
             pFeatCur = Nothing
         End If
 
@@ -726,7 +726,7 @@ Error_Processing:
         GeoRasNetConfig.ApErrorHandler(lStatusCode, "LeveeElevationWk", m_err)
 ErrorHandler:
         If Not (pFeatCur Is Nothing) Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCur)
+            MiscUtil.ReleaseComObject(pFeatCur)
             pFeatCur = Nothing
         End If
         If Not pSnapEnv Is Nothing Then

@@ -580,7 +580,7 @@ L0:
         ' The cursor is released before the variable is reused for the full-class scan. L1
         ' releases it again if an error occurs while it is open.
         If Not pFeatureCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+            MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
 
@@ -616,7 +616,7 @@ L0:
                 pFeature = pFeatureCursor.NextFeature
             End While
             If Not pFeatureCursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+                MiscUtil.ReleaseComObject(pFeatureCursor)
                 pFeatureCursor = Nothing
             End If
             Dim vKey As Object
@@ -686,7 +686,7 @@ L0:
 
 L1:
         If Not pFeatureCursor Is Nothing Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
+            MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
 

@@ -209,7 +209,7 @@ Public Class frmProfileSelect
             If Not pCursor Is Nothing Then
                 ' Releasing the cursor right away frees its hold on the table instead of waiting
                 ' for garbage collection.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                MiscUtil.ReleaseComObject(pCursor)
                 pCursor = Nothing
             End If
             pCursor = Nothing

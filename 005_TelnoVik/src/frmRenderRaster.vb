@@ -325,7 +325,7 @@ Public Class frmRenderRaster
         Finally
 
             If Not pLayer Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pLayer)
+                MiscUtil.ReleaseComObject(pLayer)
                 pLayer = Nothing
             End If
         End Try
@@ -357,7 +357,7 @@ Public Class frmRenderRaster
         Finally
 
             If Not pLayer Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pLayer)
+                MiscUtil.ReleaseComObject(pLayer)
                 pLayer = Nothing
             End If
         End Try

@@ -725,7 +725,7 @@ errHand:
             If Not gp Is Nothing Then
                 ' Releasing the COM object frees the geoprocessor right away rather than waiting
                 ' for garbage collection.
-                Marshal.ReleaseComObject(gp)
+                MiscUtil.ReleaseComObject(gp)
                 gp = Nothing
             End If
         End Try

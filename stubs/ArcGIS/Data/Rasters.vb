@@ -12,6 +12,7 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     ''' <summary>A single-band float grid. Row 0 is the top row; NoData cells hold NoData.</summary>
     Friend NotInheritable Class FloatGrid
+        Implements stdole.IUnknown ' what IRawPixels.AcquireCache hands out as the pixel cache
         Public ReadOnly NCols As Integer, NRows As Integer
         Public XLL As Double, YLL As Double, Cell As Double
         Public NoData As Single = -9999.0F
@@ -359,7 +360,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     '====================================================================== raster (in memory or over a dataset)
 
     Public Class RasterBand
-        Implements IRasterBand, IRawPixels, IRasterProps, IRasterBandCollection
+        Implements IRasterBand, IRawPixels, IRasterProps, IRasterBandCollection, IDataset, IGeoDataset
 
         Private ReadOnly m_holder As GridHolder
         Private ReadOnly m_dataset As RasterDataset
@@ -441,7 +442,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Sub
 
         '---- IRasterProps (of the band's grid)
-        Public Property Extent As IEnvelope Implements IRasterProps.Extent
+        Public Property Extent As IEnvelope Implements IRasterProps.Extent, IGeoDataset.Extent
             Get
                 Return Grid().Envelope()
             End Get
@@ -487,7 +488,7 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Grid().PixelType = value
             End Set
         End Property
-        Public Property SpatialReference As ISpatialReference Implements IRasterProps.SpatialReference
+        Public Property SpatialReference As ISpatialReference Implements IRasterProps.SpatialReference, IGeoDataset.SpatialReference
             Get
                 Return Grid().SpatialReference
             End Get
@@ -495,6 +496,54 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Grid().SpatialReference = value
             End Set
         End Property
+
+        '---- IDataset: the band as "Band_1" of its dataset
+        Public ReadOnly Property Name As String Implements IDataset.Name
+            Get
+                Return "Band_1"
+            End Get
+        End Property
+        Public Property BrowseName As String Implements IDataset.BrowseName
+            Get
+                Return Name
+            End Get
+            Set(ByVal value As String)
+            End Set
+        End Property
+        Public ReadOnly Property Category As String Implements IDataset.Category
+            Get
+                Return "Raster Band"
+            End Get
+        End Property
+        Public ReadOnly Property FullName As IName Implements IDataset.FullName
+            Get
+                Return If(m_dataset Is Nothing, Nothing, m_dataset.FullName)
+            End Get
+        End Property
+        Public ReadOnly Property Type As esriDatasetType Implements IDataset.Type
+            Get
+                Return esriDatasetType.esriDTRasterBand
+            End Get
+        End Property
+        Public ReadOnly Property Workspace As IWorkspace Implements IDataset.Workspace
+            Get
+                Return If(m_dataset Is Nothing, Nothing, m_dataset.Owner)
+            End Get
+        End Property
+        Public ReadOnly Property Subsets As IEnumDataset Implements IDataset.Subsets
+            Get
+                Return New EnumDataset(New List(Of IDataset))
+            End Get
+        End Property
+        Public Function CanDelete() As Boolean Implements IDataset.CanDelete
+            Return False
+        End Function
+        Public Sub Delete() Implements IDataset.Delete
+            Throw New NotSupportedException("A band is deleted with its dataset")
+        End Sub
+        Public Sub Rename(ByVal Name As String) Implements IDataset.Rename
+            Throw New NotSupportedException("A band can't be renamed")
+        End Sub
 
         Public ReadOnly Property Count As Integer Implements IRasterBandCollection.Count
             Get
@@ -647,7 +696,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     ''' <summary>A raster: a grid view of a dataset, or a grid made in memory by an operation.</summary>
     Public Class Raster
         Inherits GridHolder
-        Implements IRaster, IRasterProps, IRasterBandCollection, IGeoDataset, ISaveAs
+        Implements IRaster, IRasterProps, IRasterBandCollection, IGeoDataset, ISaveAs, IRasterDataset
 
         Private m_dataset As RasterDataset
         Private m_grid As FloatGrid
@@ -790,6 +839,21 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
         Public Function SaveAs(ByVal newName As String, ByVal outWorkspace As IWorkspace, ByVal Format As String) As IDataset Implements ISaveAs.SaveAs
             Return RasterFormats.SaveGrid(Grid(), newName, outWorkspace, Format)
+        End Function
+
+        '---- IRasterDataset: a raster made by an operation is also taken as its own dataset
+        Public ReadOnly Property CompleteName As String Implements IRasterDataset.CompleteName
+            Get
+                Return If(m_dataset Is Nothing, "", m_dataset.BasePath)
+            End Get
+        End Property
+        Public ReadOnly Property Format As String Implements IRasterDataset.Format
+            Get
+                Return If(m_dataset Is Nothing, "MEM", "GRID")
+            End Get
+        End Property
+        Public Function CreateDefaultRaster() As IRaster Implements IRasterDataset.CreateDefaultRaster
+            Return If(m_dataset Is Nothing, CType(Me, IRaster), New Raster(m_dataset))
         End Function
     End Class
 

@@ -703,17 +703,22 @@ Namespace ESRI.ArcGIS.Geodatabase
             Next
         End Sub
 
-        ''' <summary>Fills a pixel block with elevations at cell centres from the origin (the upper-left cell centre).</summary>
+        ''' <summary>
+        ''' Fills a pixel block, or in place the (column, row) array its PixelDataByRef gives, with
+        ''' elevations at cell centres from the origin (the upper-left cell centre); NodataValue off the surface.
+        ''' </summary>
         Public Sub QueryPixelBlock(ByVal xOrigin As Double, ByVal yOrigin As Double, ByVal xPixelInterval As Double, ByVal yPixelInterval As Double, ByVal Type As esriRasterizationType, ByVal NodataValue As Object, ByVal pixelBlock As Object) Implements ITinSurface.QueryPixelBlock
-            Dim pb = DirectCast(pixelBlock, PixelBlock)
-            Dim nd = RasterProps.FirstSingle(NodataValue)
-            For x As Integer = 0 To pb.Width - 1
-                For y As Integer = 0 To pb.Height - 1
+            Dim pb = TryCast(pixelBlock, PixelBlock)
+            Dim arr = TryCast(pixelBlock, System.Array)
+            Dim w = If(pb IsNot Nothing, pb.Width, arr.GetLength(0)), h = If(pb IsNot Nothing, pb.Height, arr.GetLength(1))
+            Dim elemType = If(arr Is Nothing, Nothing, arr.GetType().GetElementType())
+            For x As Integer = 0 To w - 1
+                For y As Integer = 0 To h - 1
                     Dim z = ZAt(xOrigin + x * xPixelInterval, yOrigin - y * yPixelInterval)
-                    If Double.IsNaN(z) Then
-                        pb.SetNoData(x, y)
+                    If pb IsNot Nothing Then
+                        If Double.IsNaN(z) Then pb.SetNoData(x, y) Else pb.SetVal(0, x, y, z)
                     Else
-                        pb.SetVal(0, x, y, z)
+                        arr.SetValue(Convert.ChangeType(If(Double.IsNaN(z), Convert.ToDouble(NodataValue, CultureInfo.InvariantCulture), z), elemType, CultureInfo.InvariantCulture), x, y)
                     End If
                 Next
             Next
@@ -748,7 +753,10 @@ Namespace ESRI.ArcGIS.Geodatabase
             Triangulate()
             Dim prep = NTS.Prepared.PreparedGeometryFactory.Prepare(GeometryConvert.ToNts(pArea))
             Dim s = Sel(elementType)
-            If selType = esriTinSelectionType.esriTinSelectionNew Then s.Clear()
+            ' Completely/partially within set the test and start a new selection.
+            If selType = esriTinSelectionType.esriTinCompletelyWithin Then bPartialAllowed = False
+            If selType = esriTinSelectionType.esriTinPartiallyWithin Then bPartialAllowed = True
+            If selType = esriTinSelectionType.esriTinSelectionNew OrElse selType >= esriTinSelectionType.esriTinCompletelyWithin Then s.Clear()
             Dim count = If(elementType = esriTinElementType.esriTinNode, Nodes.Count, If(elementType = esriTinElementType.esriTinEdge, Tris.Count * 3, Tris.Count))
             For i As Integer = 0 To count - 1
                 Dim g As NTS.Geometry

@@ -251,7 +251,7 @@ Public Class clsMGeomCreateFlowpaths
             Dim argsLayerSchema As Collection
             argsLayerSchema = New Collection
             With argsLayerSchema
-                .Add("Flowpaths, LineType, 0, 0, 2, 0, 0, LineType, LineType, LineType")
+                .Add("Flowpaths, LineType, 0, 4, 7, 0, 0, LineType, LineType, LineType")
             End With
 
             Dim apLayers_result As dCollection

@@ -169,7 +169,7 @@ Namespace ESRI.ArcGIS.Geodatabase
             NextOID = If(ws IsNot Nothing AndAlso ws.Kind = WorkspaceKind.Folder, 0, 1)
         End Sub
 
-        Friend ReadOnly Property TableName As String
+        Friend Overridable ReadOnly Property TableName As String
             Get
                 Return IO.Path.GetFileName(BasePath)
             End Get
@@ -182,7 +182,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Property
 
         ''' <summary>Writes the table's files (unless an insert cursor is buffering).</summary>
-        Friend Sub Persist()
+        Friend Overridable Sub Persist()
             If Buffering > 0 Then Return
             TableStore.Save(Me)
         End Sub
@@ -202,7 +202,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
 
         ''' <summary>Stores a row's values (adds the row if it is new).</summary>
-        Friend Sub PutRow(ByVal oid As Integer, ByVal values As Object())
+        Friend Overridable Sub PutRow(ByVal oid As Integer, ByVal values As Object())
             Dim v = CType(values.Clone(), Object())
             Dim si = FieldList.ShapeIndex
             If si >= 0 AndAlso v(si) IsNot Nothing AndAlso TypeOf v(si) Is IClone Then
@@ -358,7 +358,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Property
         Public ReadOnly Property Category As String Implements IDataset.Category
             Get
-                Return If(TypeOf Me Is FeatureClass, "Feature Class", "Table")
+                Return If(TypeOf Me Is RasterCatalog, "Raster Catalog", If(TypeOf Me Is FeatureClass, "Feature Class", "Table"))
             End Get
         End Property
         Public ReadOnly Property FullName As IName Implements IDataset.FullName
@@ -387,7 +387,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Function CanDelete() As Boolean Implements IDataset.CanDelete
             Return True
         End Function
-        Public Sub Delete() Implements IDataset.Delete
+        Public Overridable Sub Delete() Implements IDataset.Delete
             TableStore.DeleteFiles(BasePath)
             RowStore.Clear()
         End Sub

@@ -176,7 +176,7 @@ Namespace ESRI.ArcGIS.Geodatabase
                 End Using
             End If
 
-            Dim t As Table = If(isFC, New FeatureClass(), New Table())
+            Dim t As Table = If(isFC, If(RasterCatalog.IsCatalogTable(basePath), New RasterCatalog(), New FeatureClass()), New Table())
             t.Init(ws, basePath, fields, featureType)
             Dim shapeIdx = fields.ShapeIndex
             If shapeIdx >= 0 AndAlso fields.Field(shapeIdx).GeometryDef IsNot Nothing Then DirectCast(fields.Field(shapeIdx).GeometryDef, GeometryDef).SpatialReference = sr

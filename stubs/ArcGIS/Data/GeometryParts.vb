@@ -932,8 +932,8 @@ Namespace ESRI.ArcGIS.Geometry
     '====================================================================== spatial references
 
     ''' <summary>A spatial reference as a plain object: factory code, name, domain and units.</summary>
-    Public Class SpatialReferenceStandIn
-        Implements IProjectedCoordinateSystem, IGeographicCoordinateSystem, IUnknownCoordinateSystem, IESRISpatialReference, ESRI.ArcGIS.esriSystem.IClone
+    Public MustInherit Class SpatialReferenceStandIn
+        Implements ISpatialReference2, IESRISpatialReference, ESRI.ArcGIS.esriSystem.IClone
 
         Private ReadOnly m_code As Integer
         Friend ReadOnly Kind As String
@@ -941,11 +941,20 @@ Namespace ESRI.ArcGIS.Geometry
         Private m_xyUnits As Double = 1000, m_zUnits As Double = 1000, m_mUnits As Double = 1000
         Private m_falseZ As Double = -100000, m_falseM As Double = -100000
 
-        Public Sub New(ByVal code As Integer, ByVal name As String, ByVal kind As String)
+        Protected Sub New(ByVal code As Integer, ByVal name As String, ByVal kind As String)
             m_code = code
             Me.Name = name
             Me.Kind = kind
         End Sub
+
+        ''' <summary>A projected ("PCS"), geographic ("GCS") or unknown reference of this code and name.</summary>
+        Friend Shared Function Make(ByVal code As Integer, ByVal name As String, ByVal kind As String) As SpatialReferenceStandIn
+            Select Case kind
+                Case "PCS" : Return New ProjectedCoordinateSystem(code, name)
+                Case "GCS" : Return New GeographicCoordinateSystem(code, name)
+                Case Else : Return New UnknownCoordinateSystem()
+            End Select
+        End Function
 
         Public Property Name As String Implements ISpatialReference.Name
         Public ReadOnly Property FactoryCode As Integer Implements ISpatialReference.FactoryCode
@@ -953,15 +962,10 @@ Namespace ESRI.ArcGIS.Geometry
                 Return m_code
             End Get
         End Property
+        ''' <summary>No vertical coordinate system is carried: there is no Z unit.</summary>
         Public ReadOnly Property ZCoordinateUnit As ILinearUnit Implements ISpatialReference.ZCoordinateUnit
             Get
-                Return LinearUnitStandIn.ForName(Name)
-            End Get
-        End Property
-        Public ReadOnly Property CoordinateUnit As ILinearUnit Implements IProjectedCoordinateSystem.CoordinateUnit, IGeographicCoordinateSystem.CoordinateUnit
-            Get
-                If Kind = "GCS" Then Return New LinearUnitStandIn("Degree", Math.PI / 180 * 6378137.0)
-                Return LinearUnitStandIn.ForName(Name)
+                Return Nothing
             End Get
         End Property
         Public Function HasXYPrecision() As Boolean Implements ISpatialReference.HasXYPrecision
@@ -1002,15 +1006,50 @@ Namespace ESRI.ArcGIS.Geometry
 
         ''' <summary>Reads a reference back from a .prj text (name and EPSG code where given).</summary>
         Friend Shared Function FromWkt(ByVal wkt As String) As ISpatialReference
-            If String.IsNullOrWhiteSpace(wkt) Then Return New SpatialReferenceStandIn(0, "Unknown", "UNK")
+            If String.IsNullOrWhiteSpace(wkt) Then Return New UnknownCoordinateSystem()
             Dim kind As String = If(wkt.TrimStart().StartsWith("PROJCS", StringComparison.OrdinalIgnoreCase), "PCS", If(wkt.TrimStart().StartsWith("GEOGCS", StringComparison.OrdinalIgnoreCase), "GCS", "UNK"))
             Dim m = Text.RegularExpressions.Regex.Match(wkt, "^\s*\w+\[""([^""]*)""")
             Dim name As String = If(m.Success, m.Groups(1).Value, "Unknown")
             Dim code As Integer = 0
             Dim a = Text.RegularExpressions.Regex.Match(wkt, "AUTHORITY\[""EPSG"",""?(\d+)""?\]\]\s*$")
             If a.Success Then code = Integer.Parse(a.Groups(1).Value)
-            Return New SpatialReferenceStandIn(code, name, kind)
+            Return Make(code, name, kind)
         End Function
+    End Class
+
+    Public Class ProjectedCoordinateSystem
+        Inherits SpatialReferenceStandIn
+        Implements IProjectedCoordinateSystem
+        Friend Sub New(ByVal code As Integer, ByVal name As String)
+            MyBase.New(code, name, "PCS")
+        End Sub
+        ''' <summary>Feet where the name says so, else metres.</summary>
+        Public ReadOnly Property CoordinateUnit As ILinearUnit Implements IProjectedCoordinateSystem.CoordinateUnit
+            Get
+                Return LinearUnitStandIn.ForName(Name)
+            End Get
+        End Property
+    End Class
+
+    Public Class GeographicCoordinateSystem
+        Inherits SpatialReferenceStandIn
+        Implements IGeographicCoordinateSystem
+        Friend Sub New(ByVal code As Integer, ByVal name As String)
+            MyBase.New(code, name, "GCS")
+        End Sub
+        Public ReadOnly Property CoordinateUnit As ILinearUnit Implements IGeographicCoordinateSystem.CoordinateUnit
+            Get
+                Return New LinearUnitStandIn("Degree", Math.PI / 180 * 6378137.0)
+            End Get
+        End Property
+    End Class
+
+    Public Class UnknownCoordinateSystem
+        Inherits SpatialReferenceStandIn
+        Implements IUnknownCoordinateSystem
+        Public Sub New()
+            MyBase.New(0, "Unknown", "UNK")
+        End Sub
     End Class
 
     Friend NotInheritable Class LinearUnitStandIn
@@ -1050,15 +1089,19 @@ Namespace ESRI.ArcGIS.Geometry
             Return If(kind = "GCS", "GCS_", "PCS_") & code.ToString(Globalization.CultureInfo.InvariantCulture)
         End Function
 
+        Private Shared Function Make(ByVal code As Integer, ByVal name As String, ByVal kind As String) As ISpatialReference
+            Return SpatialReferenceStandIn.Make(code, name, kind)
+        End Function
+
         Public Function CreateProjectedCoordinateSystem(ByVal pcsType As Integer) As IProjectedCoordinateSystem Implements ISpatialReferenceFactory.CreateProjectedCoordinateSystem
-            Return New SpatialReferenceStandIn(pcsType, NameFor(pcsType, "PCS"), "PCS")
+            Return New ProjectedCoordinateSystem(pcsType, NameFor(pcsType, "PCS"))
         End Function
         Public Function CreateGeographicCoordinateSystem(ByVal gcsType As Integer) As IGeographicCoordinateSystem Implements ISpatialReferenceFactory.CreateGeographicCoordinateSystem
-            Return New SpatialReferenceStandIn(gcsType, NameFor(gcsType, "GCS"), "GCS")
+            Return New GeographicCoordinateSystem(gcsType, NameFor(gcsType, "GCS"))
         End Function
         Public Function CreateSpatialReference(ByVal spatialReferenceImpl As Integer) As ISpatialReference Implements ISpatialReferenceFactory2.CreateSpatialReference
             Dim kind As String = If(spatialReferenceImpl >= 4000 AndAlso spatialReferenceImpl < 5000, "GCS", "PCS")
-            Return New SpatialReferenceStandIn(spatialReferenceImpl, NameFor(spatialReferenceImpl, kind), kind)
+            Return Make(spatialReferenceImpl, NameFor(spatialReferenceImpl, kind), kind)
         End Function
     End Class
 

@@ -49,7 +49,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Shared Function OpenPath(ByVal catalogPath As String) As Object
             Dim p = IO.Path.GetFullPath(catalogPath.Trim().Trim(""""c))
             If Tin.IsTinFolder(p) Then Return Tin.Load(New Workspace(IO.Path.GetDirectoryName(p), WorkspaceKind.Folder, New ESRI.ArcGIS.DataSourcesFile.TinWorkspaceFactory()), p)
-            If RasterCatalog.IsCatalogFolder(p) Then Return New RasterCatalog(Split(p, Nothing), p)
+            If RasterCatalog.IsCatalogFolder(p) Then Return RasterCatalog.Open(Split(p, Nothing), p)
             If FeatureDataset.IsFeatureDatasetFolder(p) Then Return New FeatureDataset(Split(p, Nothing), p)
             Dim name As String = Nothing
             Dim ws = Split(p, name)
@@ -79,12 +79,12 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         ''' <summary>The catalog path of a dataset (for messages and results).</summary>
         Public Shared Function PathOf(ByVal o As Object) As String
+            If TypeOf o Is RasterCatalog Then Return DirectCast(o, RasterCatalog).Folder
             If TypeOf o Is Table Then Return DirectCast(o, Table).BasePath
             If TypeOf o Is RasterDataset Then Return DirectCast(o, RasterDataset).BasePath
             If TypeOf o Is Tin Then Return DirectCast(o, Tin).Folder
             If TypeOf o Is Workspace Then Return DirectCast(o, Workspace).Root
             If TypeOf o Is FeatureDataset Then Return DirectCast(o, FeatureDataset).Folder
-            If TypeOf o Is RasterCatalog Then Return DirectCast(o, RasterCatalog).Folder
             Return Convert.ToString(o, CultureInfo.InvariantCulture)
         End Function
 
@@ -454,9 +454,16 @@ Namespace ESRI.ArcGIS.DataManagementTools
         Public Property spatial_reference As Object
         Public Property raster_management_type As Object
         Friend Overrides Function Run(ByVal gp As ESRI.ArcGIS.Geoprocessor.Geoprocessor) As Object
-            Dim d = IO.Path.Combine(CStr(out_path), CStr(out_name))
-            If RasterCatalog.IsCatalogFolder(d) AndAlso Not gp.OverwriteOutput Then Throw New IOException("Output " & d & " already exists")
-            RasterCatalog.Create(d)
+            Dim d = IO.Path.GetFullPath(IO.Path.Combine(CStr(out_path), CStr(out_name)))
+            Dim ws = CatalogPaths.Split(d, Nothing)
+            If RasterCatalog.IsCatalogFolder(d) Then
+                If Not gp.OverwriteOutput Then Throw New IOException("Output " & d & " already exists")
+                RasterCatalog.Open(ws, d).Delete()
+            End If
+            Dim sr As ISpatialReference = Nothing
+            If TypeOf spatial_reference Is IGPSpatialReference Then sr = DirectCast(spatial_reference, IGPSpatialReference).SpatialReference
+            If sr Is Nothing AndAlso TypeOf raster_spatial_reference Is IGPCoordinateSystem Then sr = DirectCast(raster_spatial_reference, IGPCoordinateSystem).SpatialReference
+            RasterCatalog.Create(ws, d, sr)
             Return d
         End Function
     End Class
@@ -468,9 +475,7 @@ Namespace ESRI.ArcGIS.DataManagementTools
         Friend Overrides Function Run(ByVal gp As ESRI.ArcGIS.Geoprocessor.Geoprocessor) As Object
             Dim c = TryCast(CatalogPaths.Open(in_raster_catalog), RasterCatalog)
             If c Is Nothing Then Throw New ArgumentException("Not a raster catalog: " & CatalogPaths.PathOf(in_raster_catalog))
-            For Each b In c.Items()
-                FloatGrid.DeleteFiles(b)
-            Next
+            c.DeleteSearchedRows(If(where_clause Is Nothing, Nothing, New QueryFilter() With {.WhereClause = CStr(where_clause)}))
             Return c.Folder
         End Function
     End Class
@@ -488,11 +493,6 @@ Namespace ESRI.ArcGIS.DataManagementTools
                 For Each v In fc.RowStore.Values
                     Dim g = TryCast(v(si), IGeometry)
                     If g IsNot Nothing AndAlso Not g.IsEmpty Then sizes.Add(Math.Max(g.Envelope.Width, g.Envelope.Height))
-                Next
-            ElseIf TypeOf o Is RasterCatalog Then
-                For Each b In DirectCast(o, RasterCatalog).Items()
-                    Dim g = FloatGrid.Load(b)
-                    sizes.Add(Math.Max(g.NCols, g.NRows) * g.Cell)
                 Next
             Else
                 Throw New ArgumentException("Not a feature class or raster catalog")
@@ -517,6 +517,7 @@ Namespace ESRI.ArcGIS.ConversionTools
             Dim outDir = IO.Path.GetFullPath(CStr(Output_Geodatabase).Trim().Trim(""""c))
             If Not Directory.Exists(outDir) Then Throw New DirectoryNotFoundException("Output geodatabase " & outDir & " does not exist")
             Dim e = gp.ExtentEnv()
+            Dim catalog = If(RasterCatalog.IsCatalogFolder(outDir), RasterCatalog.Open(CatalogPaths.Split(outDir, Nothing), outDir), Nothing)
             For Each s In CStr(Input_Rasters).Split(";"c).Select(Function(x) x.Trim().Trim("'"c)).Where(Function(x) x <> "")
                 Dim g = CatalogPaths.GridOf(s).Copy()
                 If e IsNot Nothing Then
@@ -524,9 +525,20 @@ Namespace ESRI.ArcGIS.ConversionTools
                     r.Extent = e
                     g = r.Grid()
                 End If
-                CatalogPaths.SaveGrid(g, IO.Path.Combine(outDir, IO.Path.GetFileName(GridOps.RasterPath(s))), True)
+                Dim name = IO.Path.GetFileName(GridOps.RasterPath(s))
+                If catalog IsNot Nothing Then
+                    ' a catalog takes each grid as an item named like it
+                    Dim v = catalog.NewValues()
+                    v(catalog.NameFieldIndex) = name
+                    v(catalog.RasterFieldIndex) = New RasterValue() With {.Raster = New Raster(g)}
+                    catalog.PutRow(catalog.NewOID(), v)
+                Else
+                    CatalogPaths.SaveGrid(g, IO.Path.Combine(outDir, name), True)
+                End If
             Next
+            If catalog IsNot Nothing Then catalog.Persist()
             Return outDir
+
         End Function
     End Class
 
@@ -917,7 +929,9 @@ Namespace ESRI.ArcGIS.Geoprocessing
     End Class
 
     Public Class GPEnvironmentManager
-        Implements IGPEnvironmentManager
+        Implements IGPEnvironmentManager, IGeoProcessorSettings
+        Public Property OverwriteOutput As Boolean Implements IGeoProcessorSettings.OverwriteOutput
+        Public Property AddOutputsToMap As Boolean Implements IGeoProcessorSettings.AddOutputsToMap
         Friend ReadOnly Values As New Dictionary(Of String, GPEnvironment)(StringComparer.OrdinalIgnoreCase)
         Public Function FindEnvironment(ByVal Name As String) As IGPEnvironment Implements IGPEnvironmentManager.FindEnvironment
             If Not Values.ContainsKey(Name) Then Values(Name) = New GPEnvironment() With {.Name = Name}
@@ -929,6 +943,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Sub
         ''' <summary>The environments as a geoprocessor's settings.</summary>
         Friend Sub ApplyTo(ByVal gp As ESRI.ArcGIS.Geoprocessor.Geoprocessor)
+            gp.OverwriteOutput = gp.OverwriteOutput OrElse OverwriteOutput
             For Each kv In Values
                 If kv.Value.Value Is Nothing Then Continue For
                 Dim gv = TryCast(kv.Value.Value, GPValue)

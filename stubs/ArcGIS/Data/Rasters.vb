@@ -870,83 +870,116 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     '====================================================================== raster catalogs
 
-    ''' <summary>A raster catalog: a folder of grids with a marker file; each grid is one item.</summary>
+    ''' <summary>A raster catalog: a feature class of footprints ("catalog" in a folder marked
+    ''' rastercatalog.txt) with NAME and RASTER fields; each item's grid is kept in the folder and
+    ''' its RASTER value is the grid's path.</summary>
     Public Class RasterCatalog
-        Implements IRasterCatalog, IDataset
+        Inherits FeatureClass
+        Implements IRasterCatalog
 
         Private Const Marker As String = "rastercatalog.txt"
-        Friend ReadOnly Owner As Workspace
-        Friend ReadOnly Folder As String
+        Friend Const TableFile As String = "catalog"
 
-        Friend Sub New(ByVal ws As Workspace, ByVal folder As String)
-            Owner = ws : Me.Folder = folder
-        End Sub
+        Friend ReadOnly Property Folder As String
+            Get
+                Return IO.Path.GetDirectoryName(BasePath)
+            End Get
+        End Property
         Friend Shared Function IsCatalogFolder(ByVal d As String) As Boolean
             Return File.Exists(IO.Path.Combine(d, Marker))
         End Function
-        Friend Shared Sub Create(ByVal d As String)
+        Friend Shared Function IsCatalogTable(ByVal basePath As String) As Boolean
+            Return IO.Path.GetFileName(basePath) = TableFile AndAlso IsCatalogFolder(IO.Path.GetDirectoryName(basePath))
+        End Function
+
+        Friend Shared Function Create(ByVal ws As Workspace, ByVal d As String, ByVal sr As ISpatialReference) As RasterCatalog
             Directory.CreateDirectory(d)
             File.WriteAllText(IO.Path.Combine(d, Marker), "raster catalog")
-        End Sub
+            Dim fs As New Fields()
+            fs.AddField(New Field() With {.Name = "OBJECTID", .Type = esriFieldType.esriFieldTypeOID, .IsNullable = False})
+            fs.AddField(New Field() With {.Name = "Shape", .Type = esriFieldType.esriFieldTypeGeometry, .GeometryDef = New GeometryDef() With {.GeometryType = esriGeometryType.esriGeometryPolygon, .SpatialReference = sr}})
+            fs.AddField(New Field() With {.Name = "NAME", .Type = esriFieldType.esriFieldTypeString, .Length = 100})
+            fs.AddField(New Field() With {.Name = "RASTER", .Type = esriFieldType.esriFieldTypeRaster, .Length = 254})
+            Dim c As New RasterCatalog()
+            c.Init(ws, IO.Path.Combine(d, TableFile), fs, esriFeatureType.esriFTRasterCatalogItem)
+            TableStore.Create(c)
+            Return c
+        End Function
+
+        Friend Shared Function Open(ByVal ws As Workspace, ByVal d As String) As RasterCatalog
+            Return DirectCast(TableStore.Open(ws, IO.Path.Combine(d, TableFile)), RasterCatalog)
+        End Function
+
+        ''' <summary>The items' grids (base paths), in OID order.</summary>
         Friend Function Items() As List(Of String)
-            Return Directory.GetFiles(Folder, "*.flt").Select(Function(f) IO.Path.Combine(Folder, IO.Path.GetFileNameWithoutExtension(f))).OrderBy(Function(s) s).ToList()
+            Dim ri = RasterFieldIndex
+            Return RowStore.Values.Select(Function(v) TryCast(v(ri), String)).Where(Function(s) Not String.IsNullOrEmpty(s)).ToList()
         End Function
 
         Public ReadOnly Property NameFieldIndex As Integer Implements IRasterCatalog.NameFieldIndex
             Get
-                Return 2
+                Return FindField("NAME")
             End Get
         End Property
         Public ReadOnly Property RasterFieldIndex As Integer Implements IRasterCatalog.RasterFieldIndex
             Get
-                Return 3
+                Return FindField("RASTER")
             End Get
         End Property
-        Public ReadOnly Property Name As String Implements IDataset.Name
+
+        ''' <summary>A raster put in the RASTER field is written as a grid of the folder (named by
+        ''' NAME); a missing footprint becomes the grid's extent.</summary>
+        Friend Overrides Sub PutRow(ByVal oid As Integer, ByVal values As Object())
+            Dim ri = RasterFieldIndex
+            Dim v = values(ri)
+            Dim g As FloatGrid = Nothing
+            If TypeOf v Is RasterValue Then
+                Dim rv = DirectCast(v, RasterValue)
+                g = GridOps.GridOf(If(CObj(rv.Raster), rv.RasterDataset))
+            ElseIf TypeOf v Is GridHolder Then
+                g = GridOps.GridOf(v)
+            End If
+            If g IsNot Nothing Then
+                Dim ni = NameFieldIndex
+                Dim nm = If(values(ni) Is Nothing OrElse IsDBNull(values(ni)) OrElse CStr(values(ni)) = "", "item" & oid.ToString(CultureInfo.InvariantCulture), CStr(values(ni)))
+                Dim base = IO.Path.Combine(Folder, RasterDataset.StripRasterName(nm))
+                g.Save(base)
+                values(ri) = base
+                If values(ni) Is Nothing OrElse IsDBNull(values(ni)) Then values(ni) = nm
+                Dim si = FieldList.ShapeIndex
+                If values(si) Is Nothing OrElse IsDBNull(values(si)) OrElse DirectCast(values(si), IGeometry).IsEmpty Then
+                    Dim pg As New Polygon()
+                    pg.SetRectangle(g.Envelope())
+                    values(si) = pg
+                End If
+            End If
+            MyBase.PutRow(oid, values)
+        End Sub
+
+        ''' <summary>After the rows are written, grids no row names any more are removed.</summary>
+        Friend Overrides Sub Persist()
+            MyBase.Persist()
+            Dim keep = New HashSet(Of String)(Items().Select(Function(s) IO.Path.GetFullPath(s)), StringComparer.OrdinalIgnoreCase)
+            For Each f In Directory.GetFiles(Folder, "*.flt")
+                Dim b = IO.Path.Combine(Folder, IO.Path.GetFileNameWithoutExtension(f))
+                If Not keep.Contains(IO.Path.GetFullPath(b)) Then FloatGrid.DeleteFiles(b)
+            Next
+        End Sub
+
+        Friend Overrides ReadOnly Property TableName As String
             Get
                 Return IO.Path.GetFileName(Folder)
             End Get
         End Property
-        Public Property BrowseName As String Implements IDataset.BrowseName
-            Get
-                Return Name
-            End Get
-            Set(ByVal value As String)
-            End Set
-        End Property
-        Public ReadOnly Property Category As String Implements IDataset.Category
-            Get
-                Return "Raster Catalog"
-            End Get
-        End Property
-        Public ReadOnly Property FullName As IName Implements IDataset.FullName
-            Get
-                Return Nothing
-            End Get
-        End Property
-        Public ReadOnly Property Type As esriDatasetType Implements IDataset.Type
+        Public Overrides ReadOnly Property Type As esriDatasetType
             Get
                 Return esriDatasetType.esriDTRasterCatalog
             End Get
         End Property
-        Public ReadOnly Property Workspace As IWorkspace Implements IDataset.Workspace
-            Get
-                Return Owner
-            End Get
-        End Property
-        Public ReadOnly Property Subsets As IEnumDataset Implements IDataset.Subsets
-            Get
-                Return New EnumDataset(Items().Select(Function(b) CType(New RasterDataset(Owner, b), IDataset)).ToList())
-            End Get
-        End Property
-        Public Function CanDelete() As Boolean Implements IDataset.CanDelete
-            Return True
-        End Function
-        Public Sub Delete() Implements IDataset.Delete
-            Directory.Delete(Folder, True)
-        End Sub
-        Public Sub Rename(ByVal Name As String) Implements IDataset.Rename
-            Throw New NotSupportedException("A raster catalog can't be renamed here")
+        Public Overrides Sub Delete()
+            TableStore.Forget(BasePath)
+            RowStore.Clear()
+            If Directory.Exists(Folder) Then Directory.Delete(Folder, True)
         End Sub
     End Class
 

@@ -39,6 +39,7 @@ Namespace ESRI.ArcGIS.Geodatabase
             Dim n = StripName(name)
             Dim p = IO.Path.Combine(Root, n)
             If TableStore.Exists(p) Then Return p
+            If RasterCatalog.IsCatalogFolder(p) Then Return IO.Path.Combine(p, RasterCatalog.TableFile)
             If Kind = WorkspaceKind.Geodatabase Then
                 For Each d In Directory.GetDirectories(Root)
                     If FeatureDataset.IsFeatureDatasetFolder(d) AndAlso TableStore.Exists(IO.Path.Combine(d, n)) Then Return IO.Path.Combine(d, n)
@@ -112,7 +113,7 @@ Namespace ESRI.ArcGIS.Geodatabase
             End If
             If any OrElse type = esriDatasetType.esriDTRasterCatalog Then
                 For Each d In Directory.GetDirectories(folder).OrderBy(Function(s) s)
-                    If RasterCatalog.IsCatalogFolder(d) Then l.Add(New RasterCatalog(Me, d))
+                    If RasterCatalog.IsCatalogFolder(d) Then l.Add(RasterCatalog.Open(Me, d))
                 Next
             End If
             Return l
@@ -262,7 +263,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Function OpenRasterCatalog(ByVal Name As String) As IRasterCatalog Implements IRasterWorkspaceEx.OpenRasterCatalog
             Dim d = IO.Path.Combine(Root, Name)
             If Not RasterCatalog.IsCatalogFolder(d) Then Throw New DirectoryNotFoundException("Raster catalog not found: " & Name)
-            Return New RasterCatalog(Me, d)
+            Return RasterCatalog.Open(Me, d)
         End Function
 
         '---- TINs

@@ -525,7 +525,7 @@ Namespace ESRI.ArcGIS.Geometry
 
     Public Class Polyline
         Inherits CurveSet
-        Implements IPolyline
+        Implements IPolyline, ICurve2
 
         Public Overrides ReadOnly Property GeometryType As esriGeometryType
             Get

@@ -47,15 +47,15 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
 
         Public Shared Function OpenPath(ByVal catalogPath As String) As Object
-            Dim p = IO.Path.GetFullPath(catalogPath.Trim().Trim(""""c))
+            Dim p = PathCase.Fix(IO.Path.GetFullPath(catalogPath.Trim().Trim(""""c)))
             If Tin.IsTinFolder(p) Then Return Tin.Load(New Workspace(IO.Path.GetDirectoryName(p), WorkspaceKind.Folder, New ESRI.ArcGIS.DataSourcesFile.TinWorkspaceFactory()), p)
             If RasterCatalog.IsCatalogFolder(p) Then Return RasterCatalog.Open(Split(p, Nothing), p)
             If FeatureDataset.IsFeatureDatasetFolder(p) Then Return New FeatureDataset(Split(p, Nothing), p)
             Dim name As String = Nothing
             Dim ws = Split(p, name)
-            Dim grid = GridOps.RasterPath(p)
+            Dim grid = PathCase.FixBase(GridOps.RasterPath(p), ".flt")
             If File.Exists(grid & ".flt") Then Return New RasterDataset(ws, grid)
-            Dim base = IO.Path.Combine(IO.Path.GetDirectoryName(p), ESRI.ArcGIS.Geodatabase.Workspace.StripName(name))
+            Dim base = PathCase.FixBase(IO.Path.Combine(IO.Path.GetDirectoryName(p), ESRI.ArcGIS.Geodatabase.Workspace.StripName(name)), ".shp", ".dbf")
             If TableStore.Exists(base) Then Return ws.OpenTableAt(base, name)
             If Directory.Exists(p) Then
                 If p.EndsWith(".gdb", StringComparison.OrdinalIgnoreCase) OrElse p.EndsWith(".mdb", StringComparison.OrdinalIgnoreCase) Then Return New Workspace(p, WorkspaceKind.Geodatabase, New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactory())

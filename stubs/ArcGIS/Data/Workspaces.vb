@@ -22,7 +22,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Friend ReadOnly Factory As IWorkspaceFactory
 
         Friend Sub New(ByVal root As String, ByVal kind As WorkspaceKind, ByVal factory As IWorkspaceFactory)
-            Me.Root = IO.Path.GetFullPath(root).TrimEnd(IO.Path.DirectorySeparatorChar)
+            Me.Root = PathCase.Fix(IO.Path.GetFullPath(root).TrimEnd(IO.Path.DirectorySeparatorChar))
             Me.Kind = kind
             Me.Factory = factory
         End Sub
@@ -37,12 +37,14 @@ Namespace ESRI.ArcGIS.Geodatabase
         ''' <summary>Where a table or feature class of this name lives: the root, or a feature dataset folder.</summary>
         Friend Function FindBase(ByVal name As String) As String
             Dim n = StripName(name)
-            Dim p = IO.Path.Combine(Root, n)
+            Dim p = PathCase.FixBase(IO.Path.Combine(Root, n), ".shp", ".dbf")
             If TableStore.Exists(p) Then Return p
-            If RasterCatalog.IsCatalogFolder(p) Then Return IO.Path.Combine(p, RasterCatalog.TableFile)
-            If Kind = WorkspaceKind.Geodatabase Then
+            Dim cat = PathCase.Fix(IO.Path.Combine(Root, n))
+            If RasterCatalog.IsCatalogFolder(cat) Then Return IO.Path.Combine(cat, RasterCatalog.TableFile)
+            If Kind = WorkspaceKind.Geodatabase AndAlso Directory.Exists(Root) Then
                 For Each d In Directory.GetDirectories(Root)
-                    If FeatureDataset.IsFeatureDatasetFolder(d) AndAlso TableStore.Exists(IO.Path.Combine(d, n)) Then Return IO.Path.Combine(d, n)
+                    Dim b = PathCase.FixBase(IO.Path.Combine(d, n), ".shp", ".dbf")
+                    If FeatureDataset.IsFeatureDatasetFolder(d) AndAlso TableStore.Exists(b) Then Return b
                 Next
             End If
             Return Nothing
@@ -168,7 +170,7 @@ Namespace ESRI.ArcGIS.Geodatabase
             Return OpenTableAt(FindBase(Name), Name)
         End Function
         Public Function OpenFeatureDataset(ByVal Name As String) As IFeatureDataset Implements IFeatureWorkspace.OpenFeatureDataset
-            Dim d = IO.Path.Combine(Root, Name)
+            Dim d = PathCase.Fix(IO.Path.Combine(Root, Name))
             If Not FeatureDataset.IsFeatureDatasetFolder(d) Then Throw New DirectoryNotFoundException("Feature dataset not found: " & Name)
             Return New FeatureDataset(Me, d)
         End Function
@@ -247,7 +249,7 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         '---- rasters
         Public Function OpenRasterDataset(ByVal Name As String) As IRasterDataset Implements ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace.OpenRasterDataset
-            Dim base = IO.Path.Combine(Root, RasterDataset.StripRasterName(Name))
+            Dim base = PathCase.FixBase(IO.Path.Combine(Root, RasterDataset.StripRasterName(Name)), ".flt")
             If Not File.Exists(base & ".flt") Then Throw New FileNotFoundException("Raster dataset not found: " & Name & " in " & Root)
             Return New RasterDataset(Me, base)
         End Function
@@ -261,19 +263,50 @@ Namespace ESRI.ArcGIS.Geodatabase
             Return New RasterDataset(Me, base)
         End Function
         Public Function OpenRasterCatalog(ByVal Name As String) As IRasterCatalog Implements IRasterWorkspaceEx.OpenRasterCatalog
-            Dim d = IO.Path.Combine(Root, Name)
+            Dim d = PathCase.Fix(IO.Path.Combine(Root, Name))
             If Not RasterCatalog.IsCatalogFolder(d) Then Throw New DirectoryNotFoundException("Raster catalog not found: " & Name)
             Return RasterCatalog.Open(Me, d)
         End Function
 
         '---- TINs
         Public Function IsTin(ByVal Name As String) As Boolean Implements ESRI.ArcGIS.DataSourcesFile.ITinWorkspace.IsTin
-            Return Tin.IsTinFolder(IO.Path.Combine(Root, Name))
+            Return Tin.IsTinFolder(PathCase.Fix(IO.Path.Combine(Root, Name)))
         End Function
         Public Function OpenTin(ByVal Name As String) As ITin Implements ESRI.ArcGIS.DataSourcesFile.ITinWorkspace.OpenTin
-            Dim d = IO.Path.Combine(Root, Name)
+            Dim d = PathCase.Fix(IO.Path.Combine(Root, Name))
             If Not Tin.IsTinFolder(d) Then Throw New DirectoryNotFoundException("TIN not found: " & Name & " in " & Root)
             Return Tin.Load(Me, d)
+        End Function
+    End Class
+
+    ''' <summary>Paths as the code writes them may differ in case from the files (names are not
+    ''' case-sensitive where the code comes from): each part is matched without regard to case.</summary>
+    Friend NotInheritable Class PathCase
+        ''' <summary>The existing path that matches, or the path as given.</summary>
+        Public Shared Function Fix(ByVal p As String) As String
+            If String.IsNullOrEmpty(p) OrElse File.Exists(p) OrElse Directory.Exists(p) Then Return p
+            Dim parent = IO.Path.GetDirectoryName(p)
+            If String.IsNullOrEmpty(parent) Then Return p
+            Dim fixedParent = Fix(parent)
+            If Not Directory.Exists(fixedParent) Then Return p
+            Dim name = IO.Path.GetFileName(p)
+            For Each e In Directory.EnumerateFileSystemEntries(fixedParent)
+                If String.Equals(IO.Path.GetFileName(e), name, StringComparison.OrdinalIgnoreCase) Then Return e
+            Next
+            Return IO.Path.Combine(fixedParent, name)
+        End Function
+        ''' <summary>A base path (no extension) whose file with one of the extensions exists, matched without regard to case.</summary>
+        Public Shared Function FixBase(ByVal basePath As String, ParamArray exts As String()) As String
+            If exts.Any(Function(x) File.Exists(basePath & x)) Then Return basePath
+            Dim folder = Fix(IO.Path.GetDirectoryName(basePath))
+            Dim name = IO.Path.GetFileName(basePath)
+            If Not Directory.Exists(folder) Then Return basePath
+            For Each x In exts
+                For Each f In Directory.EnumerateFiles(folder)
+                    If String.Equals(IO.Path.GetFileName(f), name & x, StringComparison.OrdinalIgnoreCase) Then Return f.Substring(0, f.Length - x.Length)
+                Next
+            Next
+            Return IO.Path.Combine(folder, name)
         End Function
     End Class
 
@@ -354,7 +387,7 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     ''' <summary>A feature dataset: a folder of feature classes inside a geodatabase folder.</summary>
     Public Class FeatureDataset
-        Implements IFeatureDataset, IGeoDataset, IFeatureClassContainer
+        Implements IFeatureDataset, IGeoDataset, IFeatureClassContainer, IGeoDatasetSchemaEdit
 
         Private Const Marker As String = "featuredataset.prj"
         Friend ReadOnly Owner As Workspace
@@ -386,6 +419,18 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Return If(File.Exists(p), SpatialReferenceStandIn.FromWkt(File.ReadAllText(p)), Nothing)
             End Get
         End Property
+        Public ReadOnly Property CanAlterSpatialReference As Boolean Implements IGeoDatasetSchemaEdit.CanAlterSpatialReference
+            Get
+                Return True
+            End Get
+        End Property
+        ''' <summary>The dataset's reference and that of every feature class in it.</summary>
+        Public Sub AlterSpatialReference(ByVal spatialReference As ISpatialReference) Implements IGeoDatasetSchemaEdit.AlterSpatialReference
+            Create(Owner, Folder, spatialReference)
+            For Each d In Owner.ListDatasets(Folder, esriDatasetType.esriDTFeatureClass, False)
+                DirectCast(d, IGeoDatasetSchemaEdit).AlterSpatialReference(spatialReference)
+            Next
+        End Sub
         Public ReadOnly Property Extent As IEnvelope Implements IGeoDataset.Extent
             Get
                 Dim e As New Envelope()
@@ -585,7 +630,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Property
 
         Public Overridable Function IsWorkspace(ByVal fileName As String) As Boolean Implements IWorkspaceFactory.IsWorkspace
-            If String.IsNullOrEmpty(fileName) OrElse Not Directory.Exists(fileName) Then Return False
+            If String.IsNullOrEmpty(fileName) OrElse Not Directory.Exists(PathCase.Fix(fileName)) Then Return False
             If Extension <> "" Then Return fileName.TrimEnd("\"c, "/"c).EndsWith(Extension, StringComparison.OrdinalIgnoreCase)
             Return True
         End Function

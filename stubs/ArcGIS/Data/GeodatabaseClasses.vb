@@ -29,7 +29,16 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Property Scale As Integer Implements IField.Scale, IFieldEdit.Scale
         Public Property IsNullable As Boolean = True Implements IField.IsNullable, IFieldEdit.IsNullable
         Public Property Required As Boolean Implements IField.Required, IFieldEdit.Required
-        Public Property Editable As Boolean = True Implements IField.Editable, IFieldEdit.Editable
+        Private m_editable As Boolean = True
+        ''' <summary>As set, except that the OID field is never editable.</summary>
+        Public Property Editable As Boolean Implements IField.Editable, IFieldEdit.Editable
+            Get
+                Return m_editable AndAlso Type <> esriFieldType.esriFieldTypeOID
+            End Get
+            Set(ByVal value As Boolean)
+                m_editable = value
+            End Set
+        End Property
         Public Property GeometryDef As IGeometryDef Implements IField.GeometryDef, IFieldEdit.GeometryDef
 
         ''' <summary>The VB variant type of the field's values.</summary>
@@ -358,7 +367,9 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Property
         Public ReadOnly Property Category As String Implements IDataset.Category
             Get
-                Return If(TypeOf Me Is RasterCatalog, "Raster Catalog", If(TypeOf Me Is FeatureClass, "Feature Class", "Table"))
+                Dim kind = If(TypeOf Me Is RasterCatalog, "Raster Catalog", If(TypeOf Me Is FeatureClass, "Feature Class", "Table"))
+                If Workspace Is Nothing OrElse Workspace.Kind = WorkspaceKind.Folder Then Return If(TypeOf Me Is FeatureClass, "Shapefile " & kind, "dBASE Table")
+                Return If(Workspace.Root.EndsWith(".mdb", StringComparison.OrdinalIgnoreCase), "Personal", "File") & " Geodatabase " & kind
             End Get
         End Property
         Public ReadOnly Property FullName As IName Implements IDataset.FullName

@@ -80,7 +80,12 @@ Namespace ESRI.ArcGIS.Geodatabase
         ''' <summary>The catalog path of a dataset (for messages and results).</summary>
         Public Shared Function PathOf(ByVal o As Object) As String
             If TypeOf o Is RasterCatalog Then Return DirectCast(o, RasterCatalog).Folder
-            If TypeOf o Is Table Then Return DirectCast(o, Table).BasePath
+            If TypeOf o Is Table Then
+                ' a shapefile or dBase table is named with its extension, a geodatabase one without
+                Dim tb = DirectCast(o, Table)
+                If tb.Workspace IsNot Nothing AndAlso tb.Workspace.Kind = WorkspaceKind.Geodatabase Then Return tb.BasePath
+                Return tb.BasePath & If(TypeOf o Is FeatureClass, ".shp", ".dbf")
+            End If
             If TypeOf o Is RasterDataset Then Return DirectCast(o, RasterDataset).BasePath
             If TypeOf o Is Tin Then Return DirectCast(o, Tin).Folder
             If TypeOf o Is Workspace Then Return DirectCast(o, Workspace).Root
@@ -1061,6 +1066,18 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
     Public Class GPUtilitiesClass
         Inherits GPUtilities
+    End Class
+
+    ''' <summary>The name of a dataset known by its catalog path (TINs).</summary>
+    Friend NotInheritable Class CatalogPathName
+        Implements IName
+        Private ReadOnly m_path As String
+        Public Sub New(ByVal p As String)
+            m_path = p
+        End Sub
+        Public Function Open() As Object Implements IName.Open
+            Return CatalogPaths.OpenPath(m_path)
+        End Function
     End Class
 
     Public Class DataElement

@@ -799,7 +799,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Property
         Public ReadOnly Property FullName As IName Implements IDataset.FullName
             Get
-                Return Nothing
+                Return If(Folder Is Nothing, Nothing, New ESRI.ArcGIS.Geoprocessing.CatalogPathName(Folder))
             End Get
         End Property
         Public ReadOnly Property Type As esriDatasetType Implements IDataset.Type

@@ -87,13 +87,13 @@ Public Class ExtensionHost
         Return menus.Where(Function(id) Not subMenus.Contains(id)).ToList()
     End Function
 
-    ''' <summary>The items of a menu definition, in order.</summary>
+    ''' <summary>The items of a menu definition, in order; a position left empty is skipped, as ArcMap does.</summary>
     Public Shared Function Items(ByVal def As IMenuDef) As List(Of ItemDef)
         Dim result As New List(Of ItemDef)
         For i As Integer = 0 To def.ItemCount - 1
             Dim item As New ItemDef()
             def.GetItemInfo(i, item)
-            result.Add(item)
+            If item.ID <> "" Then result.Add(item)
         Next
         Return result
     End Function

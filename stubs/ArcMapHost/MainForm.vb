@@ -1,7 +1,8 @@
 ' Stand-in for ArcMap: the application window. The menu bar holds the extension's menus (built
 ' from its menu definitions), the Layers tab lists the focus map's layers with Add Data, the
-' Commands tab lists every command and tool of the extension's category as ArcMap's Customize
-' dialog does (double-click runs one), and the map view takes the current tool's mouse events.
+' Commands tab lists every command and tool of the extension's category and its other menus as
+' ArcMap's Customize dialog does (double-click runs one or opens the menu), and the map view
+' takes the current tool's mouse events.
 Imports ESRI.ArcGIS.ArcMapUI
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.esriSystem
@@ -11,6 +12,8 @@ Public Class MainForm
     Inherits Form
 
     Public Const Category As String = "GeoRasNet"
+    ''' <summary>The menus a user puts on ArcMap's menu bar from the Customize dialog; the extension's other menus stay in the Commands list.</summary>
+    Public Shared ReadOnly MenuBar As String() = {"TelnoVik.clsMenuGeometry", "TelnoVik.clsMenuFloodplainMapping", "TelnoVik.clsMenuHelp"}
 
     Private ReadOnly m_host As ExtensionHost
     Private ReadOnly m_menu As New MenuStrip()
@@ -66,7 +69,8 @@ Public Class MainForm
         m_host.Application.hWnd = Handle.ToInt32()
         m_split.SplitterDistance = 320
         For Each id As String In m_host.TopMenus()
-            m_menu.Items.Add(MenuItem(id))
+            Dim mi As ToolStripMenuItem = MenuItem(id)
+            If MenuBar.Contains(id) Then m_menu.Items.Add(mi) Else m_commands.Items.Add(New ListViewItem(New String() {mi.Text, "Menu", id}) With {.Tag = mi})
         Next
         For Each c As ICommand In m_host.Commands(Category)
             Dim it As New ListViewItem(New String() {c.Caption, If(TypeOf c Is ITool, "Tool", "Command"), ExtensionHost.ProgIdOf(c.GetType())}) With {.Tag = c}
@@ -137,7 +141,12 @@ Public Class MainForm
     End Sub
 
     Private Sub Commands_ItemActivate(ByVal sender As Object, ByVal e As EventArgs)
-        If m_commands.SelectedItems.Count = 1 Then Run(CType(m_commands.SelectedItems(0).Tag, ICommand))
+        If m_commands.SelectedItems.Count <> 1 Then Return
+        Dim menu As ToolStripMenuItem = TryCast(m_commands.SelectedItems(0).Tag, ToolStripMenuItem)
+        If menu Is Nothing Then Run(CType(m_commands.SelectedItems(0).Tag, ICommand)) : Return
+        Dim strip As New ContextMenuStrip()
+        strip.Items.Add(menu)
+        strip.Show(Cursor.Position)
     End Sub
 
     ''' <summary>Shows the document's focus map (it changes when the code activates another map).</summary>

@@ -2327,8 +2327,8 @@ L0:
                 pTField = pTargetFields.Field(j)
                 sTName = pTField.Name
                 ' The name comparison ignores case, so RiverCode and RIVERCODE are treated as the
-                ' same field.
-                If UCase(sSName) = UCase(sTName) Then
+                ' same field. A field that can't be edited (the object ID) is left to the target.
+                If UCase(sSName) = UCase(sTName) And pTField.Editable Then
                     pTargetRow.Value(j) = pSourceRow.Value(i)
                     Exit For
                 End If

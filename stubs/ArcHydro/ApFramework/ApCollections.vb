@@ -49,12 +49,22 @@ Namespace ESRI.APWR.ApFramework
             m_doc = doc
         End Sub
 
-        ''' <summary>A new node of the configuration document (an element unless told), holding the text of vData when given.</summary>
+        ''' <summary>
+        ''' A new node of the configuration document (an element unless told): a dCollection in vData
+        ''' gives its attributes (key = name), other data its text.
+        ''' </summary>
         Public Function CreateNode(ByVal sName As String, Optional ByVal vData As Object = Nothing,
                                    Optional ByVal nodeType As XmlNodeType = XmlNodeType.Element,
                                    Optional ByVal sNamespace As String = Nothing) As XmlNode
             Dim node As XmlNode = m_doc.CreateNode(nodeType, sName, If(sNamespace, ""))
-            If vData IsNot Nothing AndAlso Not IsDBNull(vData) Then node.InnerText = CStr(vData)
+            Dim attribs As ApFramework9.dCollection = TryCast(vData, ApFramework9.dCollection)
+            If attribs IsNot Nothing Then
+                For Each k As String In attribs.ReturnKeys
+                    CType(node, XmlElement).SetAttribute(k, attribs.GetValueString(k))
+                Next
+            ElseIf vData IsNot Nothing AndAlso Not IsDBNull(vData) Then
+                node.InnerText = CStr(vData)
+            End If
             Return node
         End Function
     End Class

@@ -1,0 +1,149 @@
+Imports System.IO
+Imports Path = System.IO.Path
+Imports System.Reflection
+Imports System.Xml
+Imports Xunit
+Imports ESRI.APWR.ApFramework
+Imports ESRI.ArcGIS.ArcMapUI
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Framework
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports TelnoVik
+
+''' <summary>
+''' The jobs of the "RAS Mapping" menu, each through its command's own work method, on the mapping
+''' example shipped with the host (the RAS export of 003's example over the terrain of the host's
+''' example), in a copy made for each test.
+''' </summary>
+<Collection("TelnoVik shared state")>
+Public Class MappingJobsTests
+
+    ''' <summary>Answers each message box the jobs show (no one clicks in a test) and keeps its text.</summary>
+    Private Class MessageBoxes
+        Implements IDisposable
+        Public ReadOnly Texts As New List(Of String)
+        Private WithEvents m_timer As New System.Windows.Forms.Timer With {.Interval = 100}
+
+        Public Sub New()
+            m_timer.Start()
+        End Sub
+
+        Private Sub Tick(ByVal sender As Object, ByVal e As EventArgs) Handles m_timer.Tick
+            For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToList()
+                If Not f.GetType().Name.Contains("MessageBox") Then Continue For
+                Dim fi As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                Texts.Add(f.Text & ": " & If(fi IsNot Nothing, CStr(fi.GetValue(f)), ""))
+                f.Close()
+            Next
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            m_timer.Dispose()
+        End Sub
+    End Class
+
+    ''' <summary>The folder of the mapping example, found above the test's own folder.</summary>
+    Private Shared Function ExampleDir() As String
+        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
+        While Not File.Exists(Path.Combine(d, "Hydraulics.sln"))
+            d = Path.GetDirectoryName(d.TrimEnd(Path.DirectorySeparatorChar))
+        End While
+        Return Path.Combine(d, "stubs", "ArcMapHost", "example")
+    End Function
+
+    ''' <summary>A copy of the example in a new folder.</summary>
+    Private Shared Function CopyExample() As String
+        Dim sDir As String = Path.Combine(Path.GetTempPath(), "telnovik-map-" & Guid.NewGuid().ToString("N"))
+        Dim src As String = ExampleDir()
+        For Each f As String In Directory.GetFiles(src, "*", SearchOption.AllDirectories)
+            Dim dst As String = Path.Combine(sDir, f.Substring(src.Length + 1))
+            Directory.CreateDirectory(Path.GetDirectoryName(dst))
+            File.Copy(f, dst)
+        Next
+        Return sDir
+    End Function
+
+    Private Shared Function Invoke(ByVal target As Object, ByVal sMethod As String, ParamArray args() As Object) As Object
+        Return target.GetType().GetMethod(sMethod, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(target, args)
+    End Function
+
+    ''' <summary>A member the project keeps Friend or Private (field or WithEvents property).</summary>
+    Private Shared Function Member(Of T)(ByVal target As Object, ByVal sName As String) As T
+        Const flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
+        Dim p As PropertyInfo = target.GetType().GetProperty(sName, flags)
+        If p IsNot Nothing Then Return CType(p.GetValue(target), T)
+        Return CType(target.GetType().GetField(sName, flags).GetValue(target), T)
+    End Function
+
+    ''' <summary>The host started on the example copy, the extension's configuration loaded afresh.</summary>
+    Private Shared Function StartHost(ByVal sDir As String) As ArcMapHost.ExtensionHost
+        ApConfig.AppPath = AppDomain.CurrentDomain.BaseDirectory
+        GeoRasNetConfig.g_bXmlLoaded = False
+        Return ArcMapHost.Program.StartHost(sDir)
+    End Function
+
+    ''' <summary>Layer Setup's work for a new analysis "Run1" over the example terrain grid.</summary>
+    Private Shared Function SetUp(ByVal sDir As String) As ArcMapHost.ExtensionHost
+        Dim host As ArcMapHost.ExtensionHost = StartHost(sDir)
+        Dim cmd As Object = host.CreateItem("TelnoVik.clsMFloodLayerSetup")
+        Dim form As New frmPostSetup()
+        Member(Of System.Windows.Forms.Control)(form, "txtCellSize").Text = "10"
+        cmd.GetType().GetProperty("m_pFrmPostSetup", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(cmd, form)
+        Invoke(cmd, "m_pFrmPostSetup_UpdatePSetupVars", False, True, "Run1", Path.Combine(sDir, "Creek.RASexport.xml"), False,
+               Path.Combine(sDir, "Terrain"), "Run1.gdb", "RasResults", Path.Combine(sDir, "Run1"), 10.0, "", False)
+        Return host
+    End Function
+
+    <Fact>
+    Public Sub LayerSetupRecordsANewAnalysisAndCopiesTheResultSettings()
+        Dim sDir As String = CopyExample()
+        Using boxes As New MessageBoxes()
+            SetUp(sDir)
+            Assert.True(boxes.Texts.Count = 0, String.Join(vbLf, boxes.Texts))
+        End Using
+        Assert.Equal(Path.Combine(sDir, "Run1") & "\", GeoRasNetConfig.g_sOutDirFullName)
+        Assert.Equal("Run1", GeoRasNetConfig.g_sAnalysisName)
+        Assert.Equal(10.0, GeoRasNetConfig.g_cellSize)
+        Dim rasOut As New XmlDocument()
+        rasOut.Load(Path.Combine(sDir, "Run1", "RasOutParms.xml"))
+        Assert.Equal("RasResults", rasOut.SelectSingleNode("//FeatureDataset/@Name").Value)
+        Dim analysis As XmlNode = ApConfigWork.pApProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName(""), "RASPostProcessSetup", "Analyses", "", "") _
+            .SelectSingleNode("Analysis[@Name='Run1']")
+        Assert.NotNull(analysis)
+        Assert.Equal("Run1.gdb", analysis.SelectSingleNode("MDBFileName").InnerText)
+    End Sub
+
+    ''' <summary>Import RAS Data's work (the XML import unless classic) after Layer Setup, on the focus map.</summary>
+    Private Shared Function Import(ByVal host As ArcMapHost.ExtensionHost, Optional ByVal bClassic As Boolean = False) As Object
+        Dim cmd As Object = host.CreateItem("TelnoVik.clsMFloodReadRAS")
+        Dim form As New frmXMLImport()
+        Member(Of System.Windows.Forms.RadioButton)(form, "radClassic").Checked = bClassic
+        cmd.GetType().GetProperty("m_form", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(cmd, form)
+        cmd.GetType().GetField("m_pMap", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(cmd, host.Document.FocusMap)
+        Invoke(cmd, "m_form_ImportRASData_Event")
+        Return cmd
+    End Function
+
+    Private Shared Function Gdb() As IFeatureWorkspace
+        Return MiscUtil.GetGeodatabase(GeoRasNetConfig.g_sGDBShortName, False, GeoRasNetConfig.g_sOutDirFullName)
+    End Function
+
+    <Fact>
+    Public Sub ImportRasDataBringsTheExportIntoRasResultsWithValueAndBankPoints()
+        Dim sDir As String = CopyExample()
+        Using boxes As New MessageBoxes()
+            Import(SetUp(sDir))
+            Assert.True(boxes.Texts.Count = 1 AndAlso boxes.Texts(0).Contains("successfully"), String.Join(vbLf, boxes.Texts))
+        End Using
+        Dim xs As IFeatureClass = Gdb().OpenFeatureClass("XSCutlines")
+        Assert.Equal(6, xs.FeatureCount(Nothing))
+        Dim f As IFeature = xs.GetFeature(1)
+        Assert.True(CDbl(f.Value(xs.FindField("P2"))) > CDbl(f.Value(xs.FindField("P1"))) + 0.5)
+        Dim vel As IFeatureClass = Gdb().OpenFeatureClass("Velocities")
+        Assert.Equal(6 * 7 * 2, vel.FeatureCount(Nothing))
+        Dim qf As IQueryFilter = New QueryFilter With {.WhereClause = "Profile = 'P1' AND ProfileM = 900 AND AlongF = 0.5"}
+        Assert.Equal(1.6, CDbl(vel.Search(qf, False).NextFeature().Value(vel.FindField("Velocity"))), 6)
+        Assert.Equal(12, Gdb().OpenFeatureClass("BankPoints").FeatureCount(Nothing))
+    End Sub
+End Class

@@ -169,6 +169,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Friend RowStore As New SortedDictionary(Of Integer, Object())
         Friend NextOID As Integer = 1
         Friend Buffering As Integer
+        Friend LastSaved As DateTime = DateTime.MinValue
 
         Friend Sub Init(ByVal ws As Workspace, ByVal basePath As String, ByVal fields As Fields, ByVal featureType As esriFeatureType)
             Me.Workspace = ws
@@ -192,8 +193,7 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         ''' <summary>Writes the table's files (unless an insert cursor is buffering).</summary>
         Friend Overridable Sub Persist()
-            If Buffering > 0 Then Return
-            TableStore.Save(Me)
+            TableStore.MarkDirty(Me)
         End Sub
 
         Friend Function NewOID() As Integer
@@ -694,11 +694,8 @@ Namespace ESRI.ArcGIS.Geodatabase
             DeleteRow()
         End Sub
         Public Sub Flush() Implements ICursor.Flush, IFeatureCursor.Flush
-            If m_mode = CursorMode.InsertBuffered Then
-                m_table.Buffering = Math.Max(0, m_table.Buffering - 1)
-                m_table.Persist()
-                m_table.Buffering += 1
-            End If
+            m_table.Persist()
+            TableStore.Flush(m_table)
         End Sub
         Protected Overrides Sub Finalize()
             If m_mode = CursorMode.InsertBuffered Then m_table.Buffering = Math.Max(0, m_table.Buffering - 1)

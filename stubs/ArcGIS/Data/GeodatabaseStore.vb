@@ -125,6 +125,8 @@ Namespace ESRI.ArcGIS.Geodatabase
         '------------------------------------------------ loading
 
         Private Shared Function Load(ByVal ws As Workspace, ByVal basePath As String) As Table
+            ' what is read from disk sees every change made so far
+            FlushAll(Nothing)
             Dim isFC = IsFeatureClass(basePath)
             Dim featureType As esriFeatureType = esriFeatureType.esriFTSimple
             Dim fields As Fields = ReadSide(basePath, featureType)
@@ -303,7 +305,58 @@ Namespace ESRI.ArcGIS.Geodatabase
             Remember(t)
         End Sub
 
+        '------------------------------------------------ writing behind
+
+        Private Shared ReadOnly s_dirty As New HashSet(Of Table)
+        Private Shared s_hooked As Boolean
+
+        ''' <summary>A table has changed: its files are written now, or (when it was written less
+        ''' than two seconds ago, or an insert cursor buffers) at the next flush point: a cursor's
+        ''' Flush, the end of an edit session or operation, a tool run, another table read from disk,
+        ''' the end of the process.</summary>
+        Friend Shared Sub MarkDirty(ByVal t As Table)
+            EditSession.BeforeWrite(t.BasePath)
+            SyncLock s_dirty
+                If Not s_hooked Then
+                    AddHandler AppDomain.CurrentDomain.ProcessExit, Sub(s, e) FlushAll(Nothing)
+                    AddHandler AppDomain.CurrentDomain.DomainUnload, Sub(s, e) FlushAll(Nothing)
+                    s_hooked = True
+                End If
+                If t.Buffering = 0 AndAlso (DateTime.UtcNow - t.LastSaved).TotalSeconds >= 2 Then
+                    Save(t)
+                Else
+                    s_dirty.Add(t)
+                End If
+            End SyncLock
+        End Sub
+
+        Friend Shared Sub Flush(ByVal t As Table)
+            SyncLock s_dirty
+                If s_dirty.Contains(t) Then Save(t)
+            End SyncLock
+        End Sub
+
+        ''' <summary>Writes every changed table (under a folder, when one is given).</summary>
+        Friend Shared Sub FlushAll(ByVal root As String)
+            SyncLock s_dirty
+                For Each t In s_dirty.ToList()
+                    If root Is Nothing OrElse t.BasePath.StartsWith(root & IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then Save(t)
+                Next
+            End SyncLock
+        End Sub
+
+        ''' <summary>Forgets the unwritten changes of a table (its files are put back).</summary>
+        Friend Shared Sub Discard(ByVal basePath As String)
+            SyncLock s_dirty
+                s_dirty.RemoveWhere(Function(t) String.Equals(t.BasePath, basePath, StringComparison.OrdinalIgnoreCase))
+            End SyncLock
+        End Sub
+
         Friend Shared Sub Save(ByVal t As Table)
+            SyncLock s_dirty
+                s_dirty.Remove(t)
+            End SyncLock
+            t.LastSaved = DateTime.UtcNow
             EditSession.BeforeWrite(t.BasePath)
             Directory.CreateDirectory(IO.Path.GetDirectoryName(t.BasePath))
             Dim fields = t.FieldList

@@ -244,8 +244,10 @@ Namespace ESRI.ArcGIS.Geoprocessor
             If tool Is Nothing Then Throw New ArgumentException("Not a tool of this geoprocessor")
             m_messages.Clear()
             m_messages.Add("Executing: " & tool.ToolName)
+            TableStore.FlushAll(Nothing)
             Try
                 Dim r = tool.Run(Me)
+                TableStore.FlushAll(Nothing)
                 m_messages.Add("Succeeded")
                 Return New GeoProcessorResult() With {.ReturnValue = r}
             Catch ex As Exception When Not TypeOf ex Is COMException

@@ -319,6 +319,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Private Shared ReadOnly Exts As String() = {".shp", ".shx", ".dbf", ".prj", ".cpg", ".fields"}
 
         Public Shared Sub Start(ByVal root As String)
+            TableStore.FlushAll(root)
             SyncLock s_sessions
                 s_sessions(root) = New EditSession()
             End SyncLock
@@ -352,6 +353,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Sub
         Private Shared Sub Restore(ByVal saved As Dictionary(Of String, Dictionary(Of String, Byte())))
             For Each kv In saved
+                TableStore.Discard(kv.Key)
                 For Each ext In Exts
                     If File.Exists(kv.Key & ext) Then File.Delete(kv.Key & ext)
                 Next
@@ -362,6 +364,7 @@ Namespace ESRI.ArcGIS.Geodatabase
             Next
         End Sub
         Public Shared Sub StartOperation(ByVal root As String)
+            TableStore.FlushAll(root)
             SyncLock s_sessions
                 Dim s As EditSession = Nothing
                 If s_sessions.TryGetValue(root, s) Then s.m_operation = New Dictionary(Of String, Dictionary(Of String, Byte()))(StringComparer.OrdinalIgnoreCase)
@@ -371,7 +374,7 @@ Namespace ESRI.ArcGIS.Geodatabase
             SyncLock s_sessions
                 Dim s As EditSession = Nothing
                 If Not s_sessions.TryGetValue(root, s) OrElse s.m_operation Is Nothing Then Return
-                If Not keep Then Restore(s.m_operation)
+                If keep Then TableStore.FlushAll(root) Else Restore(s.m_operation)
                 s.m_operation = Nothing
             End SyncLock
         End Sub
@@ -379,8 +382,8 @@ Namespace ESRI.ArcGIS.Geodatabase
             SyncLock s_sessions
                 Dim s As EditSession = Nothing
                 If Not s_sessions.TryGetValue(root, s) Then Return
+                If save Then TableStore.FlushAll(root) Else Restore(s.m_before)
                 s_sessions.Remove(root)
-                If Not save Then Restore(s.m_before)
             End SyncLock
         End Sub
     End Class

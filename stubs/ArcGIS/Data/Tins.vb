@@ -270,6 +270,8 @@ Namespace ESRI.ArcGIS.Geodatabase
         Private m_sr As ISpatialReference
         Private ReadOnly m_selection As New Dictionary(Of esriTinElementType, HashSet(Of Integer))
         Private m_nextTag As Integer = 1
+        Private m_index As NetTopologySuite.Index.Strtree.STRtree(Of Integer)
+        Private m_indexCount As Integer = -1
 
         Friend Shared Function IsTinFolder(ByVal d As String) As Boolean
             Return File.Exists(IO.Path.Combine(d, DataFile))
@@ -284,7 +286,7 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         Private Sub ReadFile(ByVal f As String)
             Dim inv = CultureInfo.InvariantCulture
-            Nodes.Clear() : NodeTag.Clear() : Tris.Clear() : TriTag.Clear() : InsideData.Clear() : m_edgeTypes.Clear()
+            Nodes.Clear() : NodeTag.Clear() : Tris.Clear() : TriTag.Clear() : InsideData.Clear() : m_edgeTypes.Clear() : m_index = Nothing
             For Each line In File.ReadAllLines(f)
                 Dim a = line.Split(" "c)
                 Select Case a(0)
@@ -324,12 +326,22 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Sub
 
         '---- building
-        ''' <summary>Triangulates all nodes (Delaunay) and marks hard lines, clips and tags.</summary>
+        ''' <summary>Triangulates the nodes: Delaunay, conforming to the hard and soft lines (points
+        ''' the lines need are added with Z taken along the line); then clips, tags and edge types.
+        ''' Tags and the data area of an earlier triangulation carry over to the triangles whose
+        ''' centres they held.</summary>
         Private Sub Triangulate()
             If Not m_dirty Then Return
             m_dirty = False
-            Dim oldTris = Tris.ToList(), oldTags = TriTag.ToList()
-            Tris.Clear() : TriTag.Clear() : InsideData.Clear()
+            m_index = Nothing
+            Dim oldGeoms = Enumerable.Range(0, Tris.Count).Select(Function(k) TriangleGeometry(k)).ToList()
+            Dim oldTags = TriTag.ToList(), oldInside = InsideData.ToList()
+            Dim oldEdges As New Dictionary(Of Tuple(Of Integer, Integer), esriTinEdgeType)
+            For Each kv In m_edgeTypes
+                Dim a = Tris(kv.Key \ 3)(kv.Key Mod 3), c = Tris(kv.Key \ 3)((kv.Key Mod 3 + 1) Mod 3)
+                oldEdges(Tuple.Create(Math.Min(a, c), Math.Max(a, c))) = kv.Value
+            Next
+            Tris.Clear() : TriTag.Clear() : InsideData.Clear() : m_edgeTypes.Clear()
             Dim distinct As New Dictionary(Of Tuple(Of Double, Double), Integer)
             Dim keep As New List(Of Integer)
             For i As Integer = 0 To Nodes.Count - 1
@@ -337,15 +349,55 @@ Namespace ESRI.ArcGIS.Geodatabase
                 If Not distinct.ContainsKey(k) Then distinct(k) = i : keep.Add(i)
             Next
             If keep.Count < 3 Then Return
-            Dim b As New NetTopologySuite.Triangulate.DelaunayTriangulationBuilder()
-            b.SetSites(keep.Select(Function(i) New NTS.Coordinate(Nodes(i).X, Nodes(i).Y)).ToList())
-            Dim triGeoms = b.GetTriangles(GeometryBase.Factory)
+            Dim f = GeometryBase.Factory
+            Dim sites = keep.Select(Function(i) New NTS.Coordinate(Nodes(i).X, Nodes(i).Y)).ToList()
+            Dim triGeoms As NTS.Geometry = Nothing
+            Dim lines = m_hardLines.Where(Function(h) Not h.Item1.SameXY(h.Item2)).Select(Function(h) f.CreateLineString({New NTS.Coordinate(h.Item1.X, h.Item1.Y), New NTS.Coordinate(h.Item2.X, h.Item2.Y)})).ToArray()
+            If lines.Length > 0 Then
+                Try
+                    Dim cb As New NetTopologySuite.Triangulate.ConformingDelaunayTriangulationBuilder()
+                    cb.SetSites(f.CreateMultiPointFromCoords(sites.ToArray()))
+                    cb.Constraints = f.CreateMultiLineString(lines)
+                    triGeoms = cb.GetTriangles(f)
+                Catch ex As Exception
+                    triGeoms = Nothing   ' the lines can't be honoured: plain Delaunay below
+                End Try
+            End If
+            If triGeoms Is Nothing Then
+                Dim b As New NetTopologySuite.Triangulate.DelaunayTriangulationBuilder()
+                b.SetSites(sites)
+                triGeoms = b.GetTriangles(f)
+            End If
             For i As Integer = 0 To triGeoms.NumGeometries - 1
                 Dim cs = triGeoms.GetGeometryN(i).Coordinates
-                Dim idx = cs.Take(3).Select(Function(c) distinct(Tuple.Create(c.X, c.Y))).ToArray()
+                Dim idx(2) As Integer
+                For k As Integer = 0 To 2
+                    Dim key = Tuple.Create(cs(k).X, cs(k).Y)
+                    If Not distinct.TryGetValue(key, idx(k)) Then
+                        idx(k) = Nodes.Count
+                        Nodes.Add(New Vtx(cs(k).X, cs(k).Y, ZOnLines(cs(k).X, cs(k).Y), Double.NaN))
+                        NodeTag.Add(0)
+                        distinct(key) = idx(k)
+                    End If
+                Next
                 Tris.Add(idx)
                 TriTag.Add(0)
                 InsideData.Add(True)
+            Next
+            Dim oldIndex As NetTopologySuite.Index.Strtree.STRtree(Of Integer) = Nothing
+            If oldGeoms.Count > 0 Then
+                oldIndex = New NetTopologySuite.Index.Strtree.STRtree(Of Integer)()
+                For k As Integer = 0 To oldGeoms.Count - 1
+                    oldIndex.Insert(oldGeoms(k).EnvelopeInternal, k)
+                Next
+            End If
+            For t As Integer = 0 To Tris.Count - 1
+                Dim cen = CentroidOf(t)
+                If oldIndex IsNot Nothing Then
+                    For Each k In oldIndex.Query(cen.EnvelopeInternal)
+                        If oldGeoms(k).Covers(cen) Then TriTag(t) = oldTags(k) : InsideData(t) = oldInside(k) : Exit For
+                    Next
+                End If
             Next
             For Each clip In m_clips
                 Dim prep = NTS.Prepared.PreparedGeometryFactory.Prepare(clip)
@@ -353,14 +405,29 @@ Namespace ESRI.ArcGIS.Geodatabase
                     If Not prep.Covers(CentroidOf(t)) Then InsideData(t) = False
                 Next
             Next
-            m_edgeTypes.Clear()
-            For Each hl In m_hardLines
-                For e As Integer = 0 To Tris.Count * 3 - 1
-                    Dim a = Nodes(Tris(e \ 3)(e Mod 3)), c = Nodes(Tris(e \ 3)((e Mod 3 + 1) Mod 3))
-                    If OnSegment(a, hl.Item1, hl.Item2) AndAlso OnSegment(c, hl.Item1, hl.Item2) Then m_edgeTypes(e) = hl.Item3
+            For e As Integer = 0 To Tris.Count * 3 - 1
+                Dim ia = Tris(e \ 3)(e Mod 3), ic = Tris(e \ 3)((e Mod 3 + 1) Mod 3)
+                Dim old As esriTinEdgeType
+                If oldEdges.TryGetValue(Tuple.Create(Math.Min(ia, ic), Math.Max(ia, ic)), old) Then m_edgeTypes(e) = old
+                Dim a = Nodes(ia), c = Nodes(ic)
+                For Each hl In m_hardLines
+                    If OnSegment(a, hl.Item1, hl.Item2) AndAlso OnSegment(c, hl.Item1, hl.Item2) Then m_edgeTypes(e) = hl.Item3 : Exit For
                 Next
             Next
         End Sub
+
+        ''' <summary>Z at a point on one of the lines added (NaN when on none).</summary>
+        Private Function ZOnLines(ByVal x As Double, ByVal y As Double) As Double
+            Dim p As New Vtx(x, y, Double.NaN, Double.NaN)
+            For Each hl In m_hardLines
+                If OnSegment(p, hl.Item1, hl.Item2) Then
+                    Dim l2 = (hl.Item2.X - hl.Item1.X) ^ 2 + (hl.Item2.Y - hl.Item1.Y) ^ 2
+                    Dim tt = If(l2 > 0, ((x - hl.Item1.X) * (hl.Item2.X - hl.Item1.X) + (y - hl.Item1.Y) * (hl.Item2.Y - hl.Item1.Y)) / l2, 0)
+                    Return hl.Item1.Z + (hl.Item2.Z - hl.Item1.Z) * tt
+                End If
+            Next
+            Return Double.NaN
+        End Function
 
         Private Shared Function OnSegment(ByVal p As Vtx, ByVal a As Vtx, ByVal b As Vtx) As Boolean
             Dim l = Math.Sqrt((b.X - a.X) ^ 2 + (b.Y - a.Y) ^ 2)
@@ -545,7 +612,7 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         '---- ITinEdit
         Public Sub InitNew(ByVal pExtent As IEnvelope) Implements ITinEdit.InitNew
-            Nodes.Clear() : NodeTag.Clear() : Tris.Clear() : TriTag.Clear() : InsideData.Clear()
+            Nodes.Clear() : NodeTag.Clear() : Tris.Clear() : TriTag.Clear() : InsideData.Clear() : m_index = Nothing
             m_hardLines.Clear() : m_clips.Clear() : m_edgeTypes.Clear()
             m_extent = pExtent
             If pExtent IsNot Nothing Then m_sr = pExtent.SpatialReference
@@ -646,7 +713,18 @@ Namespace ESRI.ArcGIS.Geodatabase
         ''' <summary>Z on the triangle holding (x, y) (inside the data area), NaN elsewhere.</summary>
         Friend Overrides Function ZAt(ByVal x As Double, ByVal y As Double) As Double
             Triangulate()
-            For t As Integer = 0 To Tris.Count - 1
+            If m_index Is Nothing OrElse m_indexCount <> Tris.Count Then
+                m_index = New NetTopologySuite.Index.Strtree.STRtree(Of Integer)()
+                For k As Integer = 0 To Tris.Count - 1
+                    Dim e As New NTS.Envelope()
+                    For Each n In Tris(k)
+                        e.ExpandToInclude(Nodes(n).X, Nodes(n).Y)
+                    Next
+                    m_index.Insert(e, k)
+                Next
+                m_indexCount = Tris.Count
+            End If
+            For Each t In m_index.Query(New NTS.Envelope(x, x, y, y))
                 If Not InsideData(t) Then Continue For
                 Dim a = Nodes(Tris(t)(0)), b = Nodes(Tris(t)(1)), c = Nodes(Tris(t)(2))
                 Dim d = (b.Y - c.Y) * (a.X - c.X) + (c.X - b.X) * (a.Y - c.Y)

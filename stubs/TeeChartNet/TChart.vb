@@ -22,7 +22,7 @@ Namespace Steema.TeeChart
         Public Sub New()
             m_series = New SeriesCollection(Me)
             m_chart = New Chart(Me)
-            SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.ResizeRedraw Or ControlStyles.UserPaint, True)
+            SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.ResizeRedraw Or ControlStyles.UserPaint Or ControlStyles.SupportsTransparentBackColor, True)
         End Sub
 
         Public ReadOnly Property Aspect As Aspect

@@ -197,7 +197,7 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     Public Class RasterDataset
         Inherits GridHolder
-        Implements IRasterDataset, IDataset, IGeoDataset, IRasterBandCollection, ISaveAs
+        Implements IRasterDataset, IDataset, IGeoDataset, IRasterBandCollection, ISaveAs, IGeoDatasetSchemaEdit
 
         Friend ReadOnly Owner As Workspace
         Friend ReadOnly BasePath As String
@@ -258,6 +258,18 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Return Grid().SpatialReference
             End Get
         End Property
+
+        Public ReadOnly Property CanAlterSpatialReference As Boolean Implements IGeoDatasetSchemaEdit.CanAlterSpatialReference
+            Get
+                Return True
+            End Get
+        End Property
+        ''' <summary>The grid takes the reference (its .prj is written); cells stay as they are.</summary>
+        Public Sub AlterSpatialReference(ByVal spatialReference As ISpatialReference) Implements IGeoDatasetSchemaEdit.AlterSpatialReference
+            Dim g = Grid()
+            g.SpatialReference = spatialReference
+            SaveGrid(g)
+        End Sub
 
         Public ReadOnly Property Count As Integer Implements IRasterBandCollection.Count
             Get

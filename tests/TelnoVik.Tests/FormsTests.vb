@@ -11,8 +11,8 @@ Public Class FormsTests
 
     <Fact>
     Public Sub EveryFormIsConstructedWithItsResources()
-        ' frmGridTiles takes the focus map of the application its command hands on (clsMGeomExtractGridTin).
-        GeoRasNetConfig.g_pApp = ArcMapHost.Program.StartHost("").Application
+        ' frmGridTiles takes the focus map of the running application, which its command hands on (clsMGeomExtractGridTin).
+        GeoRasNetConfig.g_pApp = New ESRI.ArcGIS.Framework.AppRef()
         Dim forms As List(Of Type) = GetType(GeoRasNetConfig).Assembly.GetTypes().Where(Function(t) GetType(Form).IsAssignableFrom(t) AndAlso Not t.IsAbstract).ToList()
         Dim failures As New List(Of String)
         For Each t As Type In forms

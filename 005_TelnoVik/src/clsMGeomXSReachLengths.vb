@@ -866,9 +866,9 @@ ErrHandler:
 
             pRow = pCursor2.NextRow
 
-            pFirstFCLeftFeature = New FeatureClass
-            pFirstFCRightFeature = New FeatureClass
-            pFirstFCChannelFeature = New FeatureClass
+            pFirstFCLeftFeature = Nothing
+            pFirstFCRightFeature = Nothing
+            pFirstFCChannelFeature = Nothing
 
             ' Travel totals and carried distances restart for each river so no river inherits
             ' another's lengths.
@@ -1145,10 +1145,6 @@ ErrHandler:
             pFirstFCLeftFeature = Nothing
             pFirstFCRightFeature = Nothing
             pFirstFCChannelFeature = Nothing
-
-            pFirstFCLeftFeature = New FeatureClass
-            pFirstFCRightFeature = New FeatureClass
-            pFirstFCChannelFeature = New FeatureClass
 
 
         Next

@@ -127,7 +127,8 @@ Public Class GeometryJobsATests
     End Sub
 
     ''' <summary>The preprocessing terrain options in the configuration: a single TIN or grid.</summary>
-    Private Shared Sub SetTerrain(ByVal bTIN As Boolean)
+    Private Shared Sub SetTerrain(ByVal host As ArcMapHost.ExtensionHost, ByVal bTIN As Boolean)
+        host.CreateItem("TelnoVik.clsMGeomLayerSetup")
         ApConfigWork.pApProgMgr.GetFunctionNode(ApConfig.ConfigNodeName(""), "RASPreProcessSetup").InnerXml =
             "<IsTerrainTiled>False</IsTerrainTiled><IsTIN>" & bTIN & "</IsTIN>"
     End Sub
@@ -164,7 +165,7 @@ Public Class GeometryJobsATests
     Public Sub StreamElevationsMakeTheProfilesFromTheGrid()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         Dim cmd As Object = host.CreateItem("TelnoVik.clsMGeomStreamElev")
-        SetTerrain(False)
+        SetTerrain(host, False)
         Using boxes As New MessageBoxes()
             Assert.Equal(0, cmd.CalcRiverElevationsWp(1, host.Application))
             Assert.Empty(boxes.Texts)
@@ -182,12 +183,102 @@ Public Class GeometryJobsATests
     Public Sub StreamAllToolsRunOnTheTin()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         Dim cmd As Object = host.CreateItem("TelnoVik.clsMGeomStreamAll")
-        SetTerrain(True)
+        SetTerrain(host, True)
         Using boxes As New MessageBoxes()
             cmd.StreamAllWp(1, host.Application)
             Assert.Equal({"All Stream Tools: Batch process on stream centerline tools completed successfully!"}, boxes.Texts)
         End Using
         Assert.Equal({600.0, 300.0}, Values(FC(host, "River"), "ToSta").Select(Function(v) CDbl(v)).ToArray())
         Assert.Equal(2, FC(host, "River3D").FeatureCount(Nothing))
+    End Sub
+
+    ''' <summary>Runs a job's Wp silently (isilent 1) and returns its result; no message box may come up.</summary>
+    Private Shared Function RunSilent(ByVal host As ArcMapHost.ExtensionHost, ByVal sProgId As String, ByVal sWp As String) As Object
+        Dim cmd As Object = host.CreateItem(sProgId)
+        Using boxes As New MessageBoxes()
+            Dim r As Object = Invoke(cmd, sWp, 1, host.Application)
+            Assert.True(boxes.Texts.Count = 0, String.Join(vbLf, boxes.Texts))
+            Return r
+        End Using
+    End Function
+
+    Private Shared Function Doubles(ByVal fc As IFeatureClass, ByVal sField As String) As Double()
+        Return Values(fc, sField).Select(Function(v) Math.Round(CDbl(v), 2)).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub XSRiverAndReachNamesComeFromTheStreamCrossed()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Assert.Equal(0, RunSilent(host, "TelnoVik.clsMGeomXSRiverNames", "CalcXSRiverReachIDWp"))
+        Assert.Equal({"Creek", "Creek", "Creek", "Creek", "Creek", "Creek"}, Values(FC(host, "XSCutLines"), "RiverCode").Select(Function(v) CStr(v)).ToArray())
+        Assert.Equal({"Upper", "Upper", "Upper", "Lower", "Lower", "Lower"}, Values(FC(host, "XSCutLines"), "ReachCode").Select(Function(v) CStr(v)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub XSStationsAreTheRiverStationsAtTheCrossings()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        RunSilent(host, "TelnoVik.clsMGeomStreamLengths", "CalcLengthStationsWp")
+        Assert.Equal(0, RunSilent(host, "TelnoVik.clsMGeomXSStations", "CalcXSStationsWp"))
+        Assert.Equal({555.0, 455.0, 355.0, 245.0, 145.0, 45.0}, Doubles(FC(host, "XSCutLines"), "ProfileM"))
+    End Sub
+
+    <Fact>
+    Public Sub XSBankStationsAreTheFractionsAtTheBankLines()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Assert.Equal(0, RunSilent(host, "TelnoVik.clsMGeomXSBanks", "CalcXSBankStationsWp"))
+        Assert.Equal({0.4, 0.4, 0.4, 0.4, 0.4, 0.4}, Doubles(FC(host, "XSCutLines"), "LeftBank"))
+        Assert.Equal({0.6, 0.6, 0.6, 0.6, 0.6, 0.6}, Doubles(FC(host, "XSCutLines"), "RightBank"))
+    End Sub
+
+    <Fact>
+    Public Sub XSReachLengthsFollowTheFlowPathsDownstream()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        RunSilent(host, "TelnoVik.clsMGeomXSRiverNames", "CalcXSRiverReachIDWp")
+        RunSilent(host, "TelnoVik.clsMGeomStreamLengths", "CalcLengthStationsWp")
+        RunSilent(host, "TelnoVik.clsMGeomXSStations", "CalcXSStationsWp")
+        Assert.Equal(0, RunSilent(host, "TelnoVik.clsMGeomXSReachLengths", "CalcXSReachLengthsWp"))
+        Dim xs As IFeatureClass = FC(host, "XSCutLines")
+        ' To the next cut line downstream (across the junction too); the last one to the flow path's end.
+        Assert.Equal({100.0, 100.0, 110.0, 100.0, 100.0, 45.0}, Doubles(xs, "ChLength"))
+        ' The left flow path (Y 2265) meets the skewed cut lines 8.57 m upstream of the channel's crossing.
+        Assert.Equal({91.43, 108.57, 110.0, 91.43, 108.57, 45.0}, Doubles(xs, "LLength"))
+    End Sub
+
+    <Fact>
+    Public Sub XSElevationsMakeTheProfilesAndUpdateElevationsTakesTheBathymetry()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        SetTerrain(host, False)
+        Assert.Equal(0, RunSilent(host, "TelnoVik.clsMGeomXSElev", "CalcXSElevationsWp"))
+        Dim xs3d As IFeatureClass = FC(host, "XSCutLines3D")
+        Assert.Equal(6, xs3d.FeatureCount(Nothing))
+        Dim pts As IPointCollection = xs3d.GetFeature(1).Shape
+        ' Cut line X 1045: the valley wall at its north end, the channel bed (99 + 0.003 * 555) at the stream.
+        Assert.Equal(107.305, pts.Point(0).Z, 1)
+        Dim bed As IPoint = Enumerable.Range(0, pts.PointCount).Select(Function(i) pts.Point(i)).First(Function(p) Math.Abs(p.Y - 2205) < 0.01)
+        Assert.Equal(100.665, bed.Z, 1)
+
+        Assert.Equal(0, RunSilent(host, "TelnoVik.clsMGeomXSUpdateElev", "UpdateXSElevWp"))
+        Dim upd As IFeatureClass = FC(host, "XSCutLines3DUpdated")
+        Assert.Equal(6, upd.FeatureCount(Nothing))
+        ' Between the bank lines the bathymetry (0.5 m below the terrain); outside them the terrain.
+        pts = upd.GetFeature(1).Shape
+        bed = Enumerable.Range(0, pts.PointCount).Select(Function(i) pts.Point(i)).First(Function(p) Math.Abs(p.Y - 2205) < 0.01)
+        Assert.Equal(100.165, bed.Z, 1)
+        Assert.Equal(107.305, pts.Point(0).Z, 1)
+    End Sub
+
+    <Fact>
+    Public Sub XSAllToolsRunOnTheTin()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        SetTerrain(host, True)
+        RunSilent(host, "TelnoVik.clsMGeomStreamLengths", "CalcLengthStationsWp")
+        Dim cmd As Object = host.CreateItem("TelnoVik.clsMGeomXSAll")
+        Using boxes As New MessageBoxes()
+            cmd.XSAllWp(1, host.Application)
+            Assert.Equal({"All XS Cut Line Tools: Batch process on XS cut line tools completed successfully!"}, boxes.Texts)
+        End Using
+        Dim xs As IFeatureClass = FC(host, "XSCutLines")
+        Assert.Equal({555.0, 455.0, 355.0, 245.0, 145.0, 45.0}, Doubles(xs, "ProfileM"))
+        Assert.Equal(6, FC(host, "XSCutLines3D").FeatureCount(Nothing))
     End Sub
 End Class

@@ -484,8 +484,8 @@ Namespace ESRI.APWR.ApFramework
                 extra.Add(MakeField(f))
             Next
             Dim geomType As esriGeometryType = If(def.ShapeType = esriGeometryType.esriGeometryNull, esriGeometryType.esriGeometryPolyline, def.ShapeType)
-            ' The 3D outputs (tags such as XSCutLines3D, Stream3d) take Z values.
-            Dim hasZ As Boolean = def.TagName.EndsWith("3D", StringComparison.OrdinalIgnoreCase) OrElse def.LayerName.EndsWith("3D", StringComparison.OrdinalIgnoreCase)
+            ' The 3D outputs (tags such as XSCutLines3D, Stream3d, XSCutLines3DUpdated) take Z values.
+            Dim hasZ As Boolean = def.TagName.IndexOf("3D", StringComparison.OrdinalIgnoreCase) >= 0 OrElse def.LayerName.IndexOf("3D", StringComparison.OrdinalIgnoreCase) >= 0
             If fds IsNot Nothing Then
                 Dim sr As ISpatialReference = If(pSR, CType(fds, IGeoDataset).SpatialReference)
                 Return fds.CreateFeatureClass(def.LayerName, NewFields(sOIDName, sShapeName, geomType, sr, extra, hasZ), Nothing, Nothing, def.FeatureType, If(String.IsNullOrEmpty(sShapeName), "Shape", sShapeName), "")

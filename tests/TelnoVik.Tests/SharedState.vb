@@ -1,0 +1,5 @@
+Imports Xunit
+
+' The extension keeps its configuration, application and document in Shared state, so its tests
+' run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>

@@ -19,7 +19,10 @@ Imports TelnoVik
 <Collection("TelnoVik shared state")>
 Public Class MappingJobsTests
 
-    ''' <summary>Answers each message box the jobs show (no one clicks in a test) and keeps its text.</summary>
+    ''' <summary>
+    ''' Answers each message box the jobs show (no one clicks in a test) and keeps its text; a profile
+    ''' selection dialog gets all its profiles selected and OK.
+    ''' </summary>
     Private Class MessageBoxes
         Implements IDisposable
         Public ReadOnly Texts As New List(Of String)
@@ -31,7 +34,14 @@ Public Class MappingJobsTests
 
         Private Sub Tick(ByVal sender As Object, ByVal e As EventArgs) Handles m_timer.Tick
             For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToList()
-                If Not f.GetType().Name.Contains("MessageBox") Then Continue For
+                If TypeOf f Is frmProfileSelect AndAlso f.Visible Then
+                    Dim lst As System.Windows.Forms.ListBox = Member(Of System.Windows.Forms.ListBox)(f, "lstProfiles")
+                    For i As Integer = 0 To lst.Items.Count - 1
+                        lst.SetSelected(i, True)
+                    Next
+                    Member(Of System.Windows.Forms.Button)(f, "cmdOK").PerformClick()
+                End If
+                If Not f.GetType().FullName.StartsWith("System.Windows.Forms.MessageBox") Then Continue For
                 Dim fi As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                 Texts.Add(f.Text & ": " & If(fi IsNot Nothing, CStr(fi.GetValue(f)), ""))
                 f.Close()
@@ -91,7 +101,7 @@ Public Class MappingJobsTests
         Member(Of System.Windows.Forms.Control)(form, "txtCellSize").Text = "10"
         cmd.GetType().GetProperty("m_pFrmPostSetup", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(cmd, form)
         Invoke(cmd, "m_pFrmPostSetup_UpdatePSetupVars", False, True, "Run1", Path.Combine(sDir, "Creek.RASexport.xml"), False,
-               Path.Combine(sDir, "Terrain"), "Run1.gdb", "RasResults", Path.Combine(sDir, "Run1"), 10.0, "", False)
+               sDir & "\Terrain", "Run1.gdb", "RasResults", Path.Combine(sDir, "Run1"), 10.0, "", False)
         Return host
     End Function
 
@@ -146,4 +156,62 @@ Public Class MappingJobsTests
         Assert.Equal(1.6, CDbl(vel.Search(qf, False).NextFeature().Value(vel.FindField("Velocity"))), 6)
         Assert.Equal(12, Gdb().OpenFeatureClass("BankPoints").FeatureCount(Nothing))
     End Sub
+
+    ''' <summary>The command of this ProgID clicked (its work asks for the profiles), message boxes answered.</summary>
+    Private Shared Function Click(ByVal host As ArcMapHost.ExtensionHost, ByVal sProgId As String) As List(Of String)
+        Using boxes As New MessageBoxes()
+            CType(host.CreateItem(sProgId), ESRI.ArcGIS.SystemUI.ICommand).OnClick()
+            Return boxes.Texts
+        End Using
+    End Function
+
+    ''' <summary>Layer Setup and Import RAS Data on a copy of the example.</summary>
+    Private Shared Function Imported() As ArcMapHost.ExtensionHost
+        Using boxes As New MessageBoxes()
+            Dim host As ArcMapHost.ExtensionHost = SetUp(CopyExample())
+            Import(host)
+            Return host
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub WaterSurfaceMakesATinPerProfileAndMarksItProcessed()
+        Dim host As ArcMapHost.ExtensionHost = Imported()
+        Dim msgs As List(Of String) = Click(host, "TelnoVik.clsMFloodWaterSurface")
+        Assert.True(msgs.Count = 0, String.Join(vbLf, msgs))
+        For Each sProfile As String In {"P1", "P2"}
+            Dim tin As ITinAdvanced = New Tin
+            tin.Init(Path.Combine(GeoRasNetConfig.g_sOutDirFullName, "t" & sProfile))
+            Assert.True(tin.TriangleCount > 0)
+        Next
+        Dim profiles As ITable = Gdb().OpenTable("ProfileDefinition")
+        Assert.Equal(2, profiles.RowCount(New QueryFilter With {.WhereClause = "Processed = 1"}))
+    End Sub
+
+    <Fact>
+    Public Sub FloodplainWithGridsGivesDepthGridsAndBoundaries()
+        Dim host As ArcMapHost.ExtensionHost = Imported()
+        Click(host, "TelnoVik.clsMFloodWaterSurface")
+        Dim msgs As List(Of String) = Click(host, "TelnoVik.clsMFloodGRIDIntersection")
+        Assert.True(msgs.Count = 1 AndAlso msgs(0).Contains("completed successfully"), String.Join(vbLf, msgs))
+        For Each sProfile As String In {"P1", "P2"}
+            Dim sGrid As String = Path.Combine(GeoRasNetConfig.g_sOutDirFullName, "d" & sProfile & ".flt")
+            Assert.True(Cell(sGrid, 1145, 2205) > 0.5, "deep in the channel")
+            Assert.Equal(-9999.0F, Cell(sGrid, 1145, 2330))
+            Assert.True(Gdb().OpenFeatureClass("b" & sProfile).FeatureCount(Nothing) > 0)
+        Next
+    End Sub
+
+    ''' <summary>The value of a GridFloat grid's cell holding the point.</summary>
+    Private Shared Function Cell(ByVal sFlt As String, ByVal x As Double, ByVal y As Double) As Single
+        Dim hdr As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase)
+        For Each sLine As String In File.ReadAllLines(Path.ChangeExtension(sFlt, ".hdr"))
+            Dim parts() As String = sLine.Split(New Char() {" "c, ChrW(9)}, StringSplitOptions.RemoveEmptyEntries)
+            Dim v As Double
+            If parts.Length = 2 AndAlso Double.TryParse(parts(1), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, v) Then hdr(parts(0)) = v
+        Next
+        Dim col As Integer = CInt(Math.Floor((x - hdr("xllcorner")) / hdr("cellsize")))
+        Dim row As Integer = CInt(hdr("nrows")) - 1 - CInt(Math.Floor((y - hdr("yllcorner")) / hdr("cellsize")))
+        Return BitConverter.ToSingle(File.ReadAllBytes(sFlt), (row * CInt(hdr("ncols")) + col) * 4)
+    End Function
 End Class

@@ -21,8 +21,8 @@ Namespace ESRI.APWR.GISXDE.Importer
     ''' <summary>
     ''' Imports a RAS export into the feature dataset: XSCutlines (cut lines with RiverCode,
     ''' ReachCode, ProfileM = station, LeftBank/RightBank fractions, HydroID), River2D (reach
-    ''' centre lines), BoundingPolygons (one feature whose rings enclose the cut lines of each
-    ''' reach, joined to the next reach downstream), and the tables ProfileDefinition (Profile,
+    ''' centre lines), BoundingPolygons (one feature per profile, HydroID and Profile, whose rings
+    ''' enclose the cut lines of each reach, joined to the next reach downstream), and the tables ProfileDefinition (Profile,
     ''' Alias, Description, Processed), WaterElevationsByXSection (XSOID, Profile, Elevation) and,
     ''' for each kind of values the export holds, VelocityData, IceThicknessData, ShearStressData
     ''' or StreamPowerData (RiverCode, ReachCode, ProfileM, Profile, AlongF and the value).
@@ -84,7 +84,7 @@ Namespace ESRI.APWR.GISXDE.Importer
                 {Fld("HydroID", esriFieldType.esriFieldTypeInteger), Fld("RiverCode", esriFieldType.esriFieldTypeString, 16),
                  Fld("ReachCode", esriFieldType.esriFieldTypeString, 16)})
             Dim boundFC As IFeatureClass = FeatureClass(utils, fds, "BoundingPolygons", esriGeometryType.esriGeometryPolygon,
-                {Fld("HydroID", esriFieldType.esriFieldTypeInteger)})
+                {Fld("HydroID", esriFieldType.esriFieldTypeInteger), Fld("Profile", esriFieldType.esriFieldTypeString, 32)})
             Dim profTable As ITable = Table(utils, fws, "ProfileDefinition",
                 {Fld("Profile", esriFieldType.esriFieldTypeString, 32), Fld("Alias", esriFieldType.esriFieldTypeString, 64),
                  Fld("Description", esriFieldType.esriFieldTypeString, 64), Fld("Processed", esriFieldType.esriFieldTypeSmallInteger)})
@@ -94,10 +94,12 @@ Namespace ESRI.APWR.GISXDE.Importer
 
             ' Profiles.
             Dim nProfiles As Integer = 0
+            Dim profileIDs As New List(Of String)
             For Each p As XmlElement In root.SelectNodes("Header/Profiles/Profile")
                 Dim id As String = p.GetAttribute("ProfileID")
                 Dim aliasName As String = If(p.HasAttribute("Alias"), p.GetAttribute("Alias"), id)
                 StoreRow(profTable, {"Profile", id, "Alias", aliasName, "Description", aliasName, "Processed", 0})
+                profileIDs.Add(id)
                 nProfiles += 1
             Next
             m_messages.Add(GDEMessageType.gdemtMessage, nProfiles & " profiles imported to ProfileDefinition.")
@@ -177,8 +179,11 @@ Namespace ESRI.APWR.GISXDE.Importer
                 rings.Add(ring)
             Next
             If rings.Count > 0 Then
-                StoreFeature(boundFC, MakePolygon(rings, sr), {"HydroID", 1}, Nothing)
-                m_messages.Add(GDEMessageType.gdemtMessage, "Bounding polygon of " & rings.Count & " reaches imported to BoundingPolygons.")
+                ' One feature per profile (the same rings): the commands take a profile's by its Profile.
+                For i As Integer = 0 To profileIDs.Count - 1
+                    StoreFeature(boundFC, MakePolygon(rings, sr), {"HydroID", i + 1, "Profile", profileIDs(i)}, Nothing)
+                Next
+                m_messages.Add(GDEMessageType.gdemtMessage, "Bounding polygon of " & rings.Count & " reaches imported to BoundingPolygons for each profile.")
             End If
             Return Not m_messages.HasErrors
         End Function

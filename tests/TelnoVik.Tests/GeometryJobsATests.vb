@@ -45,7 +45,7 @@ Public Class GeometryJobsATests
 
         Private Sub Tick(ByVal sender As Object, ByVal e As EventArgs) Handles m_timer.Tick
             For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToList()
-                If Not f.GetType().Name.Contains("MessageBox") Then Continue For
+                If Not f.GetType().FullName.StartsWith("System.Windows.Forms.MessageBox") Then Continue For
                 Dim fi As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                 Texts.Add(f.Text & ": " & If(fi IsNot Nothing, CStr(fi.GetValue(f)), ""))
                 f.Close()
@@ -193,10 +193,10 @@ Public Class GeometryJobsATests
     End Sub
 
     ''' <summary>Runs a job's Wp silently (isilent 1) and returns its result; no message box may come up.</summary>
-    Private Shared Function RunSilent(ByVal host As ArcMapHost.ExtensionHost, ByVal sProgId As String, ByVal sWp As String) As Object
+    Private Shared Function RunSilent(ByVal host As ArcMapHost.ExtensionHost, ByVal sProgId As String, ByVal sWp As String, Optional ByVal bAppArg As Boolean = True) As Object
         Dim cmd As Object = host.CreateItem(sProgId)
         Using boxes As New MessageBoxes()
-            Dim r As Object = Invoke(cmd, sWp, 1, host.Application)
+            Dim r As Object = If(bAppArg, Invoke(cmd, sWp, 1, host.Application), Invoke(cmd, sWp, 1))
             Assert.True(boxes.Texts.Count = 0, String.Join(vbLf, boxes.Texts))
             Return r
         End Using
@@ -280,5 +280,45 @@ Public Class GeometryJobsATests
         Dim xs As IFeatureClass = FC(host, "XSCutLines")
         Assert.Equal({555.0, 455.0, 355.0, 245.0, 145.0, 45.0}, Doubles(xs, "ProfileM"))
         Assert.Equal(6, FC(host, "XSCutLines3D").FeatureCount(Nothing))
+    End Sub
+
+    ''' <summary>A standalone table of the focus map by name.</summary>
+    Private Shared Function Table(ByVal host As ArcMapHost.ExtensionHost, ByVal sName As String) As ITable
+        Dim tables As IStandaloneTableCollection = host.Document.FocusMap
+        For i As Integer = 0 To tables.StandaloneTableCount - 1
+            If CType(tables.StandaloneTable(i).Table, IDataset).Name = sName Then Return tables.StandaloneTable(i).Table
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>Runs a command whose work method needs the state its OnClick sets; returns the message boxes it showed.</summary>
+    Private Shared Function Click(ByVal host As ArcMapHost.ExtensionHost, ByVal sProgId As String) As List(Of String)
+        Dim cmd As Object = host.CreateItem(sProgId)
+        Using boxes As New MessageBoxes()
+            cmd.OnClick()
+            Return boxes.Texts
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub ManningsNLandUseTableAndExtractedValues()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Assert.Equal({"Create LU-Manning Table: LU-Manning table created successfully!"}, Click(host, "TelnoVik.clsMGeomMannLUTable"))
+        Dim lu As ITable = Table(host, "LUManning")
+        Assert.Equal(4, lu.RowCount(Nothing))
+
+        Assert.Equal({"Extract N Values: N values extracted successfully!"}, Click(host, "TelnoVik.clsMGeomMannExtractn"))
+        ' Cut line 101 runs north to south: pasture, channel from 0.4, forest from 0.6.
+        Dim mann As ITable = Table(host, "Manning")
+        Dim filter As IQueryFilter = New QueryFilter With {.WhereClause = "XS2DID = 101"}
+        Dim rows As New List(Of Double())
+        Dim cur As ICursor = mann.Search(filter, False)
+        Dim row As IRow = cur.NextRow()
+        While row IsNot Nothing
+            rows.Add({Math.Round(CDbl(row.Value(mann.FindField("Fraction"))), 3), Math.Round(CDbl(row.Value(mann.FindField("N_Value"))), 3)})
+            row = cur.NextRow()
+        End While
+        Assert.Equal({0.0, 0.4, 0.6}, rows.Select(Function(r) r(0)).OrderBy(Function(f) f).ToArray())
+        Assert.Equal({0.045, 0.035, 0.1}, rows.OrderBy(Function(r) r(0)).Select(Function(r) r(1)).ToArray())
     End Sub
 End Class

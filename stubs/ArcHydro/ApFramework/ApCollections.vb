@@ -242,6 +242,14 @@ Namespace ESRI.APWR.ApFramework
             End Select
         End Function
 
+        ''' <summary>Takes the fields of the configuration's definition of this tag that the command's own list lacks, and writes back to that definition when it has none of its own.</summary>
+        Friend Sub TakeRecorded(ByVal recorded As ApLayer)
+            For Each f As ApField In recorded.Fields.Values
+                If Fields.GetApFieldByTagName(f.TagName) Is Nothing Then Fields.Add(f, f.TagName)
+            Next
+            If m_node Is Nothing Then m_node = recorded.m_node
+        End Sub
+
         Friend Function CopyDefinition() As ApLayer
             Dim c As ApLayer = DirectCast(MemberwiseClone(), ApLayer)
             c.pLayer = Nothing

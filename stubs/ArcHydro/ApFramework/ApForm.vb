@@ -194,7 +194,11 @@ Namespace ESRI.APWR.ApFramework
             m_mgr = mgr
             m_layers = If(layers, New ApLayers())
             m_params = params
+            ' The map views' and the template's definitions of a tag add the fields the command does not list.
+            Dim root As String = "//FrameworkConfig/" & ApConfig.ConfigNodeName("")
             For Each l As ApLayer In m_layers.Values
+                Dim recorded As ApLayer = mgr.GetApLayerByTagName(l.TagName, "TagName", root & "/MapViews/MapView/ApLayers/ApLayer | " & root & "/TemplateView/ApLayers/ApLayer")
+                If recorded IsNot Nothing Then l.TakeRecorded(recorded)
                 If l.ForInput Then m_inputs.Add(l) Else m_outputs.Add(l)
             Next
         End Sub
@@ -242,7 +246,8 @@ Namespace ESRI.APWR.ApFramework
             Next
             Dim outs As TextBox() = form.TxtOutputs
             For j As Integer = 0 To Math.Min(outs.Length, m_outputs.Count) - 1
-                If outs(j).Text = "" Then outs(j).Text = m_outputs(j).LayerName
+                ' Empty, or the designer's placeholder (the control's own name): the definition's name.
+                If outs(j).Text = "" OrElse outs(j).Text = outs(j).Name Then outs(j).Text = m_outputs(j).LayerName
             Next
         End Sub
 

@@ -2091,7 +2091,8 @@ ErrorHandler:
         ' with no time limit. In that case Shell returns zero, not a process ID, so nothing here
         ' shows whether the interpolation worked. Callers find out by checking for the expected
         ' .flt output afterwards.
-        nResp = Shell(sParamStr, AppWinStyle.NormalFocus, True)
+        ' The command line goes to the system as it is: its paths take the platform's separator.
+        nResp = Shell(sParamStr.Replace("\", IO.Path.DirectorySeparatorChar), AppWinStyle.NormalFocus, True)
         WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Interpolation completed...")
         Return True
 ErrorHandler:

@@ -1633,7 +1633,8 @@ Errhand:
         ' Shell waits for the interpolator to exit because Wait is True and the timeout is
         ' INFINITE (-1), so the UI thread blocks until the run finishes. The returned value is not
         ' inspected. Success is judged afterwards by whether the expected .flt output exists.
-        iExcodeOut = Shell(sFullTransitionExeFileName, AppWinStyle.NormalFocus, True, INFINITE)
+        ' The command line goes to the system as it is: its paths take the platform's separator.
+        iExcodeOut = Shell(sFullTransitionExeFileName.Replace("\", IO.Path.DirectorySeparatorChar), AppWinStyle.NormalFocus, True, INFINITE)
 
         MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Interpolation completed...")
         Return True

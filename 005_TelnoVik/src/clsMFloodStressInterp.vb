@@ -1981,7 +1981,8 @@ ErrorHandler:
         MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Parameters file being used is located at: " & sParamsXML)
         ' Wait = True with an INFINITE timeout blocks ArcMap until the interpolator exits, so its
         ' output files are complete before they are looked for.
-        ret = Shell(RunStreamParameterInterp, AppWinStyle.NormalFocus, True, INFINITE)
+        ' The command line goes to the system as it is: its paths take the platform's separator.
+        ret = Shell(RunStreamParameterInterp.Replace("\", IO.Path.DirectorySeparatorChar), AppWinStyle.NormalFocus, True, INFINITE)
         MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Interpolation completed...")
 
         InterpolateData = True

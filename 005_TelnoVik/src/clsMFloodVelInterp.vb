@@ -1705,7 +1705,8 @@ ErrHandler:
         ' Shell with Wait set to True and a timeout of -1 blocks until the interpolator exits. Its
         ' return value is only a process ID, so success here means the process ran and finished.
         ' Whether it produced output is judged afterwards by checking for the expected .flt files.
-        iRet = Shell(sInterpolator, AppWinStyle.NormalFocus, True, INFINITE)
+        ' The command line goes to the system as it is: its paths take the platform's separator.
+        iRet = Shell(sInterpolator.Replace("\", IO.Path.DirectorySeparatorChar), AppWinStyle.NormalFocus, True, INFINITE)
         MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Interpolation completed...")
         InterpolateData = True
         Exit Function

@@ -214,4 +214,23 @@ Public Class MappingJobsTests
         Dim row As Integer = CInt(hdr("nrows")) - 1 - CInt(Math.Floor((y - hdr("yllcorner")) / hdr("cellsize")))
         Return BitConverter.ToSingle(File.ReadAllBytes(sFlt), (row * CInt(hdr("ncols")) + col) * 4)
     End Function
+
+    <Fact>
+    Public Sub VelocityMappingRunsTheInterpolatorAndAddsTheGrids()
+        Dim host As ArcMapHost.ExtensionHost = Imported()
+        Click(host, "TelnoVik.clsMFloodWaterSurface")
+        Click(host, "TelnoVik.clsMFloodGRIDIntersection")
+        Dim msgs As List(Of String) = Click(host, "TelnoVik.clsMFloodVelInterp")
+        Assert.True(msgs.Count = 1 AndAlso msgs(0).Contains("completed successfully"), String.Join(vbLf, msgs))
+        ' Cross section 900 of profile P1 (x = 1045): 1.6 at mid-section (y = 2205), dry beyond the floodplain.
+        Dim sVel As String = Path.Combine(GeoRasNetConfig.g_sOutDirFullName, "velP1.flt")
+        Assert.Equal(1.6, Cell(sVel, 1045, 2205), 1)
+        Assert.Equal(-9999.0F, Cell(sVel, 1045, 2335))
+        Assert.True(Cell(Path.Combine(GeoRasNetConfig.g_sOutDirFullName, "vP2.flt"), 1045, 2205) > Cell(sVel, 1045, 2205))
+        Dim names As New List(Of String)
+        For i As Integer = 0 To host.Document.FocusMap.LayerCount - 1
+            names.Add(host.Document.FocusMap.Layer(i).Name)
+        Next
+        Assert.Contains("v 10 yr", names)
+    End Sub
 End Class

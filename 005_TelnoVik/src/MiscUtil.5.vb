@@ -146,10 +146,10 @@ Partial Public Class MiscUtil
                                 Dim sFromColor As String = System.Drawing.Color.Magenta.Name
                                 Dim sToColor As String = System.Drawing.Color.DarkMagenta.Name
 
-                                ' The Stress and Power layers use fixed field names and reuse the
-                                ' velocity marker size. Their feature classes must contain these
-                                ' fields.
-                                CreateClassBreakRenderer("ShearStressData", pGeoFLyr, pTable, pFlyr.FeatureClass.ShapeType, numDesiredClasses, sFromColor, sToColor, esriSimpleMarkerStyle.esriSMSCircle, iVelocityMarkerSize)
+                                ' The Stress and Power layers use fixed field names (the value
+                                ' fields the import copies onto their points) and reuse the
+                                ' velocity marker size.
+                                CreateClassBreakRenderer("ShearStres", pGeoFLyr, pTable, pFlyr.FeatureClass.ShapeType, numDesiredClasses, sFromColor, sToColor, esriSimpleMarkerStyle.esriSMSCircle, iVelocityMarkerSize)
                                 Call tinUtil.ExpandLayer(pLayer, False)
                             Case "Power"
                                 Dim sFromColor As String = System.Drawing.Color.Cyan.Name

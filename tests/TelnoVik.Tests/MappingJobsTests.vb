@@ -154,6 +154,9 @@ Public Class MappingJobsTests
         Assert.Equal(6 * 7 * 2, vel.FeatureCount(Nothing))
         Dim qf As IQueryFilter = New QueryFilter With {.WhereClause = "Profile = 'P1' AND ProfileM = 900 AND AlongF = 0.5"}
         Assert.Equal(1.6, CDbl(vel.Search(qf, False).NextFeature().Value(vel.FindField("Velocity"))), 6)
+        For Each sPoints As String In {"IceThickness", "Stress", "Power"}
+            Assert.Equal(6 * 3 * 2, Gdb().OpenFeatureClass(sPoints).FeatureCount(Nothing))
+        Next
         Assert.Equal(12, Gdb().OpenFeatureClass("BankPoints").FeatureCount(Nothing))
     End Sub
 
@@ -215,11 +218,17 @@ Public Class MappingJobsTests
         Return BitConverter.ToSingle(File.ReadAllBytes(sFlt), (row * CInt(hdr("ncols")) + col) * 4)
     End Function
 
-    <Fact>
-    Public Sub VelocityMappingRunsTheInterpolatorAndAddsTheGrids()
+    ''' <summary>Imported, water surfaces made and floodplains delineated with grids.</summary>
+    Private Shared Function Delineated() As ArcMapHost.ExtensionHost
         Dim host As ArcMapHost.ExtensionHost = Imported()
         Click(host, "TelnoVik.clsMFloodWaterSurface")
         Click(host, "TelnoVik.clsMFloodGRIDIntersection")
+        Return host
+    End Function
+
+    <Fact>
+    Public Sub VelocityMappingRunsTheInterpolatorAndAddsTheGrids()
+        Dim host As ArcMapHost.ExtensionHost = Delineated()
         Dim msgs As List(Of String) = Click(host, "TelnoVik.clsMFloodVelInterp")
         Assert.True(msgs.Count = 1 AndAlso msgs(0).Contains("completed successfully"), String.Join(vbLf, msgs))
         ' Cross section 900 of profile P1 (x = 1045): 1.6 at mid-section (y = 2205), dry beyond the floodplain.
@@ -232,5 +241,18 @@ Public Class MappingJobsTests
             names.Add(host.Document.FocusMap.Layer(i).Name)
         Next
         Assert.Contains("v 10 yr", names)
+    End Sub
+
+    <Theory>
+    <InlineData("TelnoVik.clsMFloodIceInterp", "iceP1.flt", 0.3)>
+    <InlineData("TelnoVik.clsMFloodStressInterp", "shearP1.flt", 5.12)>
+    <InlineData("TelnoVik.clsMFloodPowerInterp", "powerP1.flt", 8.192)>
+    Public Sub IceShearAndPowerMappingRunTheInterpolator(ByVal sProgId As String, ByVal sGrid As String, ByVal dMidSection900 As Double)
+        Dim host As ArcMapHost.ExtensionHost = Delineated()
+        Dim msgs As List(Of String) = Click(host, sProgId)
+        Assert.True(msgs.Count = 1 AndAlso msgs(0).Contains("successfully"), String.Join(vbLf, msgs))
+        Dim sFlt As String = Path.Combine(GeoRasNetConfig.g_sOutDirFullName, sGrid)
+        Assert.Equal(dMidSection900, Cell(sFlt, 1045, 2205), 1)
+        Assert.Equal(-9999.0F, Cell(sFlt, 1045, 2335))
     End Sub
 End Class

@@ -325,8 +325,10 @@ Namespace ESRI.ArcGIS.Geometry
             Fill(Project(p.X, p.Y, a, d, r, extension), nearest)
         End Sub
 
+        ''' <summary>Each part runs the other way; the parts of a polyline also swap order (its from
+        ''' and to points change places), a polygon's rings keep theirs.</summary>
         Public Sub ReverseOrientation() Implements ICurve.ReverseOrientation
-            m_parts.Reverse()
+            If Not ClosedParts Then m_parts.Reverse()
             For Each p In m_parts
                 p.Reverse()
             Next

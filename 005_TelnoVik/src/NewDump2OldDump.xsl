@@ -7,15 +7,16 @@
     GIS2RAS/CrossSections/CrossSection (StreamID, ReachID, Station)/CutLine/Point,
       BankPositions (LeftBank, RightBank), ReachLengths (LeftOverbank, Channel, RightOverbank)
   A dataset is known by its fields: stream centre lines hold FromNode, cut lines ProfileM; their 3D
-  copies (Riv2DID, XS2DID: the HydroID of the 2D feature) give the shape, with elevations, while
-  the 2D feature gives the attributes. Points keep every coordinate the exporter wrote.
+  copies (Riv2DID, XS2DID: the HydroID of the 2D feature, beside copies of the 2D fields) give the
+  shape, with elevations, while the 2D feature gives the attributes. Points keep every coordinate
+  the exporter wrote.
 -->
 <xsl:stylesheet version="1.0" xmlns:xsl="http://www.w3.org/1999/XSL/Transform">
   <xsl:output method="xml" indent="yes" encoding="utf-8" />
 
-  <xsl:variable name="streams2d" select="//Dataset[Fields/Field/@Name='FromNode'][Fields/Field/@Name='RiverCode']/Records/Record" />
+  <xsl:variable name="streams2d" select="//Dataset[Fields/Field/@Name='FromNode'][Fields/Field/@Name='RiverCode'][not(Fields/Field/@Name='Riv2DID')]/Records/Record" />
   <xsl:variable name="streams3d" select="//Dataset[Fields/Field/@Name='Riv2DID']/Records/Record" />
-  <xsl:variable name="xs2d" select="//Dataset[Fields/Field/@Name='ProfileM'][Fields/Field/@Name='RiverCode']/Records/Record" />
+  <xsl:variable name="xs2d" select="//Dataset[Fields/Field/@Name='ProfileM'][Fields/Field/@Name='RiverCode'][not(Fields/Field/@Name='XS2DID')]/Records/Record" />
   <xsl:variable name="xs3d" select="//Dataset[Fields/Field/@Name='XS2DID']/Records/Record" />
 
   <xsl:template match="/">

@@ -321,4 +321,31 @@ Public Class GeometryJobsATests
         Assert.Equal({0.0, 0.4, 0.6}, rows.Select(Function(r) r(0)).OrderBy(Function(f) f).ToArray())
         Assert.Equal({0.045, 0.035, 0.1}, rows.OrderBy(Function(r) r(0)).Select(Function(r) r(1)).ToArray())
     End Sub
+
+    <Fact>
+    Public Sub ExportRasDataWritesTheGeometryWithElevations()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        SetTerrain(host, False)
+        Using boxes As New MessageBoxes()
+            host.CreateItem("TelnoVik.clsMGeomStreamAll").StreamAllWp(1, host.Application)
+            host.CreateItem("TelnoVik.clsMGeomXSAll").XSAllWp(1, host.Application)
+        End Using
+        Dim sOut As String = Path.Combine(Path.GetTempPath(), "telnovik-geo-" & Guid.NewGuid().ToString("N") & ".RASimport.xml")
+        Dim form As New frmXMLExport()
+        form.Controls.Find("txtFileName", True)(0).Text = sOut
+
+        Using boxes As New MessageBoxes()
+            Assert.True(CBool(Invoke(form, "ExportRasData_Updated")))
+            Assert.Empty(boxes.Texts)
+        End Using
+
+        Dim doc As New Xml.XmlDocument()
+        doc.Load(sOut)
+        Assert.Equal(2, doc.SelectNodes("/GIS2RAS/StreamNetwork/Reach").Count)
+        Dim xs As Xml.XmlNodeList = doc.SelectNodes("/GIS2RAS/CrossSections/CrossSection")
+        Assert.Equal({"555", "455", "355", "245", "145", "45"}, xs.Cast(Of Xml.XmlElement)().Select(Function(e) e.GetAttribute("Station")).ToArray())
+        ' The cut line's points carry the terrain's elevations (the channel bed at the stream).
+        Dim bed As Xml.XmlElement = xs(0).SelectSingleNode("CutLine/Point[@Y='2205']")
+        Assert.Equal(100.665, CDbl(bed.GetAttribute("Z")), 1)
+    End Sub
 End Class

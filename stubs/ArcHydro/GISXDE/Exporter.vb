@@ -2,6 +2,7 @@
 ' writes the feature classes and tables a control file names to XML, and transforms XML with an
 ' XSL style sheet. The control file (see the README):
 '   <GxDEControl ConfigNodeName="..."><WorkspaceDefinition Path="...gdb"><Dataset Name="XSCutlines"/>...
+'   (an empty Path: the focus map's layer of that name, from its own workspace)
 '   or <Dataset Tag="XSCutLines"/>: the map's layer of that layer definition, from its own workspace.
 Imports System.IO
 Imports System.Xml
@@ -46,6 +47,8 @@ Namespace ESRI.APWR.GISXDE.Exporter
                 For Each ds As XmlElement In wd.SelectNodes("Dataset")
                     If ds.HasAttribute("Tag") Then
                         AddTagged(ds.GetAttribute("Tag"), configNode)
+                    ElseIf wd.GetAttribute("Path").Trim() = "" Then
+                        AddMapLayer(ds.GetAttribute("Name"), ds.GetAttribute("Name"))
                     Else
                         ExportOf(wd.GetAttribute("Path")).DatasetNames.Add(ds.GetAttribute("Name"))
                     End If
@@ -68,11 +71,16 @@ Namespace ESRI.APWR.GISXDE.Exporter
             Dim mgr As ESRI.APWR.ApFramework.ApProgworkMgr = ESRI.APWR.ApFramework.ApConfigWork.pApProgMgr
             Dim root As String = "//FrameworkConfig/" & configNode
             Dim def As ESRI.APWR.ApFramework.ApLayer = mgr.GetApLayerByTagName(sTag, "TagName", root & "/TemplateView/ApLayers/ApLayer | " & root & "/MapViews/MapView/ApLayers/ApLayer")
-            Dim name As String = If(def Is Nothing OrElse def.Name = "", sTag, def.Name)
+            AddMapLayer(If(def Is Nothing OrElse def.Name = "", sTag, def.Name), sTag)
+        End Sub
+
+        ''' <summary>Adds the feature class of the focus map's layer of this name (layer or dataset name), under its workspace.</summary>
+        Private Sub AddMapLayer(ByVal name As String, ByVal sWhat As String)
+            Dim mgr As ESRI.APWR.ApFramework.ApProgworkMgr = ESRI.APWR.ApFramework.ApConfigWork.pApProgMgr
             Dim fl As ESRI.ArcGIS.Carto.IFeatureLayer = TryCast(mgr.pUtils.GetpLayerByName(mgr.pMap, name), ESRI.ArcGIS.Carto.IFeatureLayer)
             If fl Is Nothing Then fl = mgr.pUtils.GetpLayerByDatasetName(mgr.pMap, name, "")
             If fl Is Nothing OrElse fl.FeatureClass Is Nothing Then
-                m_messages.Add(GDEMessageType.gdemtError, "No layer of " & sTag & " (" & name & ") in the map.")
+                m_messages.Add(GDEMessageType.gdemtError, "No layer of " & sWhat & " (" & name & ") in the map.")
                 Return
             End If
             Dim ds As IDataset = CType(fl.FeatureClass, IDataset)
@@ -129,15 +137,15 @@ Namespace ESRI.APWR.GISXDE.Exporter
             Dim row As IRow = cursor.NextRow()
             While row IsNot Nothing
                 w.WriteStartElement("Record")
+                ' The attributes first, then the shape (an element).
                 For i As Integer = 0 To t.Fields.FieldCount - 1
                     Dim f As IField = t.Fields.Field(i)
                     Dim v As Object = row.Value(i)
-                    If v Is Nothing OrElse IsDBNull(v) Then Continue For
-                    If f.Type = esriFieldType.esriFieldTypeGeometry Then
-                        WriteShape(w, f.Name, TryCast(v, IGeometry))
-                    Else
-                        w.WriteAttributeString(f.Name, Convert.ToString(v, Globalization.CultureInfo.InvariantCulture))
-                    End If
+                    If v Is Nothing OrElse IsDBNull(v) OrElse f.Type = esriFieldType.esriFieldTypeGeometry Then Continue For
+                    w.WriteAttributeString(f.Name, Convert.ToString(v, Globalization.CultureInfo.InvariantCulture))
+                Next
+                For i As Integer = 0 To t.Fields.FieldCount - 1
+                    If t.Fields.Field(i).Type = esriFieldType.esriFieldTypeGeometry Then WriteShape(w, t.Fields.Field(i).Name, TryCast(row.Value(i), IGeometry))
                 Next
                 w.WriteEndElement()
                 row = cursor.NextRow()
@@ -172,6 +180,8 @@ Namespace ESRI.APWR.GISXDE.Exporter
             w.WriteStartElement("Point")
             w.WriteAttributeString("X", p.X.ToString("R", Globalization.CultureInfo.InvariantCulture))
             w.WriteAttributeString("Y", p.Y.ToString("R", Globalization.CultureInfo.InvariantCulture))
+            Dim za As IZAware = TryCast(p, IZAware)
+            If za IsNot Nothing AndAlso za.ZAware AndAlso Not Double.IsNaN(p.Z) Then w.WriteAttributeString("Z", p.Z.ToString("R", Globalization.CultureInfo.InvariantCulture))
             w.WriteEndElement()
         End Sub
 

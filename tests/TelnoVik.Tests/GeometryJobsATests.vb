@@ -348,4 +348,60 @@ Public Class GeometryJobsATests
         Dim bed As Xml.XmlElement = xs(0).SelectSingleNode("CutLine/Point[@Y='2205']")
         Assert.Equal(100.665, CDbl(bed.GetAttribute("Z")), 1)
     End Sub
+
+    ''' <summary>Adds a two-point line to the feature class.</summary>
+    Private Shared Sub AddLine(ByVal fc As IFeatureClass, ByVal x1 As Double, ByVal y1 As Double, ByVal x2 As Double, ByVal y2 As Double, ByVal sField As String, ByVal value As Object)
+        Dim pc As IPointCollection = New Polyline
+        Dim p1 As IPoint = New Point, p2 As IPoint = New Point
+        p1.PutCoords(x1, y1) : p2.PutCoords(x2, y2)
+        pc.AddPoint(p1) : pc.AddPoint(p2)
+        Dim f As IFeature = fc.CreateFeature()
+        f.Shape = pc
+        f.Value(fc.FindField(sField)) = value
+        f.Store()
+    End Sub
+
+    <Fact>
+    Public Sub XSRiverNamesTakeOnlyTheSelectedCutLinesAndStopAtOneCrossingNoStream()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Dim map As IMap = host.Document.FocusMap
+        Dim xsLayer As IFeatureLayer = Enumerable.Range(0, map.LayerCount).Select(Function(i) map.Layer(i)).OfType(Of IFeatureLayer)().First(Function(l) l.Name = "XSCutLines")
+        Dim xs As IFeatureClass = xsLayer.FeatureClass
+        ' With cut line 4 selected, only it is named.
+        Dim sel As IFeatureSelection = xsLayer
+        sel.SelectionSet.Add(4)
+        RunSilent(host, "TelnoVik.clsMGeomXSRiverNames", "CalcXSRiverReachIDWp")
+        Assert.Equal({"", "", "", "Lower", "", ""}, Values(xs, "ReachCode").Select(Function(v) Convert.ToString(v)).ToArray())
+
+        ' A cut line crossing no stream stops the job, and the names given before it are discarded.
+        sel.Clear()
+        AddLine(xs, 1100, 2390, 1200, 2390, "HydroID", 107)
+        Dim cmd As Object = host.CreateItem("TelnoVik.clsMGeomXSRiverNames")
+        Using boxes As New MessageBoxes()
+            Invoke(cmd, "CalcXSRiverReachIDWp", 1, host.Application)
+            Assert.Equal({"TelnoVik: Problem with cross-section OID  7" & vbLf & "Terminating task"}, boxes.Texts)
+        End Using
+        Assert.Equal({"", "", "", "Lower", "", "", ""}, Values(xs, "ReachCode").Select(Function(v) Convert.ToString(v)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ATributaryJoinsTheJunctionNodeAndIsStationedFromItsOwnMouth()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Dim river As IFeatureClass = FC(host, "River")
+        ' A tributary flowing south into the junction of Upper and Lower.
+        AddLine(river, 1300, 2390, 1300, 2205, "HydroID", 3)
+        Dim trib As IFeature = river.GetFeature(3)
+        trib.Value(river.FindField("RiverCode")) = "Trib"
+        trib.Value(river.FindField("ReachCode")) = "T1"
+        trib.Store()
+
+        RunSilent(host, "TelnoVik.clsMGeomStreamTopology", "GenerateFNodeTNodeWp")
+        RunSilent(host, "TelnoVik.clsMGeomStreamLengths", "CalcLengthStationsWp")
+
+        Dim toNodes As List(Of Object) = Values(river, "ToNode"), fromNodes As List(Of Object) = Values(river, "FromNode")
+        Assert.Equal(toNodes(0), toNodes(2))
+        Assert.Equal(toNodes(0), fromNodes(1))
+        Assert.Equal({300.0, 0.0, 0.0}, Doubles(river, "FromSta"))
+        Assert.Equal({600.0, 300.0, 185.0}, Doubles(river, "ToSta"))
+    End Sub
 End Class

@@ -33,6 +33,9 @@ Public Class GeometryJobsATests
         Return sDir
     End Function
 
+    ''' <summary>The folder of the example copy the host was last started on.</summary>
+    Private Shared m_sDir As String
+
     ''' <summary>Answers each message box the jobs show (no one clicks in a test) and keeps its text.</summary>
     Private Class MessageBoxes
         Implements IDisposable
@@ -60,6 +63,7 @@ Public Class GeometryJobsATests
     ''' <summary>The host started on a copy of the example (without its layers if asked), the extension's configuration loaded afresh.</summary>
     Private Shared Function StartHost(Optional ByVal bNoLayers As Boolean = False) As ArcMapHost.ExtensionHost
         Dim sDir As String = CopyExample()
+        m_sDir = sDir
         If bNoLayers Then Directory.Delete(Path.Combine(sDir, "example.gdb"), True)
         ApConfig.AppPath = AppDomain.CurrentDomain.BaseDirectory
         GeoRasNetConfig.g_bXmlLoaded = False
@@ -403,5 +407,45 @@ Public Class GeometryJobsATests
         Assert.Equal(toNodes(0), fromNodes(1))
         Assert.Equal({300.0, 0.0, 0.0}, Doubles(river, "FromSta"))
         Assert.Equal({600.0, 300.0, 185.0}, Doubles(river, "ToSta"))
+    End Sub
+
+    <Fact>
+    Public Sub StreamProfilesOnTerrainTilesTakeEachTilesSurface()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        host.CreateItem("TelnoVik.clsMGeomLayerSetup")
+        ApConfigWork.pApProgMgr.GetFunctionNode(ApConfig.ConfigNodeName(""), "RASPreProcessSetup").InnerXml = "<IsTerrainTiled>True</IsTerrainTiled><IsTIN>False</IsTIN>"
+        ' West half the grid (type 0), east half the TIN (type 1), both of the example folder.
+        Dim tiles As IFeatureClass = FC(host, "TerrainTiles")
+        For Each t In {New Object() {1000.0, 1300.0, 0, "Terrain"}, New Object() {1300.0, 1600.0, 1, "TerrainTIN"}}
+            Dim ring As IPointCollection = New Polygon
+            For Each xy In {({t(0), 2000.0}), ({t(0), 2400.0}), ({t(1), 2400.0}), ({t(1), 2000.0})}
+                Dim p As IPoint = New Point
+                p.PutCoords(CDbl(xy(0)), CDbl(xy(1)))
+                ring.AddPoint(p)
+            Next
+            CType(ring, IPolygon).Close()
+            Dim f As IFeature = tiles.CreateFeature()
+            f.Shape = ring
+            f.Value(tiles.FindField("TerrainType")) = t(2)
+            f.Value(tiles.FindField("TileName")) = t(3)
+            f.Value(tiles.FindField("TileDirectory")) = m_sDir
+            f.Store()
+        Next
+
+        ' The Elevations command refuses tiled terrain; the all-tools command takes it.
+        Assert.Equal(-1, RunSilent(host, "TelnoVik.clsMGeomStreamElev", "CalcRiverElevationsWp"))
+        Using boxes As New MessageBoxes()
+            host.CreateItem("TelnoVik.clsMGeomStreamAll").StreamAllWp(1, host.Application)
+            Assert.Equal({"All Stream Tools: Batch process on stream centerline tools completed successfully!"}, boxes.Texts)
+        End Using
+
+        Dim river3d As IFeatureClass = FC(host, "River3D")
+        Assert.Equal(2, river3d.FeatureCount(Nothing))
+        For Each oid As Integer In {1, 2}
+            Dim pts As IPointCollection = river3d.GetFeature(oid).Shape
+            For i As Integer = 0 To pts.PointCount - 1
+                Assert.InRange(pts.Point(i).Z, 99 + 0.003 * (1600 - pts.Point(i).X) - 0.3, 99 + 0.003 * (1600 - pts.Point(i).X) + 0.3)
+            Next
+        Next
     End Sub
 End Class

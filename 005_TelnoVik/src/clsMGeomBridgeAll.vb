@@ -323,12 +323,15 @@ ErrHandler:
 
         With args
             ' The first token of each entry names a layer and must match a name in sNamesLayers.
+            .Add("Stream2d, HydroID, 1, 1, 8, 0, 0, HydroID, HydroID, HydroID")
+            .Add("Bridges, HydroID, 1, 1, 8, 0, 0, HydroID, HydroID, HydroID")
             .Add("Stream2d, RiverCode, 1, 4, 16, 0, 0, RiverCode, River, RiverCode")
             .Add("Stream2d, ReachCode, 1, 4, 16, 0, 0, ReachCode, Reach, ReachCode")
             .Add("Bridges, RiverCode, 0, 4, 16, 0, 0, RiverCode, River, RiverCode")
             .Add("Bridges, ReachCode, 0, 4, 16, 0, 0, ReachCode, Reach, ReachCode")
 
             .Add("Stream2d, ToSta, 1, 2, 13, 4, 1, ToSta, ToSta, ToSta")
+            .Add("Stream2d, FromSta, 1, 2, 13, 4, 1, FromSta, FromSta, FromSta")
             .Add("Bridges, ProfileM, 0, 2, 13, 4, 0, ProfileM, Station, ProfileM")
             'for structures
             .Add("Bridges3D, BC2DID, 0, 1, 8, 1, 0, BC2DID, BC2DID, BC2DID")

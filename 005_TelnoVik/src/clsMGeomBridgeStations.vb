@@ -210,6 +210,7 @@ L0:
         xColFieldNames = New Collection
         xColFieldNames.Add("Stream2d, HydroID, 1, 1, 8, 0, 0, HydroID, HydroID, HydroID") ' required key field
         xColFieldNames.Add("Stream2d, ToSta, 1, 2, 13, 4, 1, ToSta, ToSta, ToSta")
+        xColFieldNames.Add("Stream2d, FromSta, 1, 2, 13, 4, 1, FromSta, FromSta, FromSta")
         xColFieldNames.Add("Bridges, HydroID, 1, 1, 8, 0, 0, HydroID, HydroID, HydroID") ' required key field
         ' ProfileM on Bridges is the field that receives the computed station.
         xColFieldNames.Add("Bridges, ProfileM, 0, 2, 13, 4, 0, ProfileM, Station, ProfileM")

@@ -298,11 +298,14 @@ ErrorHandler:         MsgBox(Err.Number & ", " & Err.Description)
 		
 		' Each entry starts with a theme name from sInputThemeNames, then a field name. A
 		' theme missing from that list cannot be matched.
+		oFormParams.Add("Stream2d, HydroID, 1, 1, 8, 0, 0, HydroID, HydroID, HydroID")
+		oFormParams.Add("InlineStructures, HydroID, 1, 1, 8, 0, 0, HydroID, HydroID, HydroID")
 		oFormParams.Add("Stream2d, RiverCode, 1, 4, 16, 0, 0, RiverCode, River, RiverCode")
 		oFormParams.Add("Stream2d, ReachCode, 1, 4, 16, 0, 0, ReachCode, Reach, ReachCode")
 		oFormParams.Add("InlineStructures, RiverCode, 0, 4, 16, 0, 0, RiverCode, River, RiverCode")
 		oFormParams.Add("InlineStructures, ReachCode, 0, 4, 16, 0, 0, ReachCode, Reach, ReachCode")
 		oFormParams.Add("Stream2d, ToSta, 1, 2, 13, 4, 1, ToSta, ToSta, ToSta")
+		oFormParams.Add("Stream2d, FromSta, 1, 2, 13, 4, 1, FromSta, FromSta, FromSta")
 		oFormParams.Add("InlineStructures, ProfileM, 0, 2, 13, 4, 0, ProfileM, Station, ProfileM")
 		oFormParams.Add("InlineStructures3D, IS2DID, 0, 1, 8, 1, 0, IS2DID, IS2DID, IS2DID")
 		

@@ -609,9 +609,9 @@ err1:
                 pGeoDataset = pTinLayer.Dataset
                 pTin2 = pGeoDataset
                 pTinSel = pTin2
-                pTinSel.SelectByArea(CType(0, esriTinElementType), pFeature.Shape, False, True, CType(0, esriTinSelectionType))
-                pEnumNode = pTinSel.GetSelection(CType(0, esriTinElementType))
-                iSelectedElementCnt = pTinSel.SelectedElementCount(CType(0, esriTinElementType))
+                pTinSel.SelectByArea(esriTinElementType.esriTinNode, pFeature.Shape, False, True, CType(0, esriTinSelectionType))
+                pEnumNode = pTinSel.GetSelection(esriTinElementType.esriTinNode)
+                iSelectedElementCnt = pTinSel.SelectedElementCount(esriTinElementType.esriTinNode)
 
                 If iSelectedElementCnt > 0 Then
                     pNode2 = New TinNode
@@ -953,9 +953,9 @@ err1:
                     Dim pNode2 As ITinNode
 
                     pTinSel = pTin2
-                    pTinSel.SelectByArea(CType(0, esriTinElementType), pFeature.Shape, False, True, CType(0, esriTinSelectionType))
-                    pEnumNode = pTinSel.GetSelection(CType(0, esriTinElementType))
-                    iSelectedElementCnt = pTinSel.SelectedElementCount(CType(0, esriTinElementType))
+                    pTinSel.SelectByArea(esriTinElementType.esriTinNode, pFeature.Shape, False, True, CType(0, esriTinSelectionType))
+                    pEnumNode = pTinSel.GetSelection(esriTinElementType.esriTinNode)
+                    iSelectedElementCnt = pTinSel.SelectedElementCount(esriTinElementType.esriTinNode)
 
                     If iSelectedElementCnt > 0 Then
                         pNode2 = New TinNode

@@ -693,7 +693,7 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     Public Interface ITinSelection
         Sub ClearSelection(ByVal elementType As esriTinElementType)
-        Function GetSelection(ByVal elementType As esriTinElementType) As ILongArray
+        Function GetSelection(ByVal elementType As esriTinElementType) As Object
         Function IsSelected(ByVal Index As Integer, ByVal elementType As esriTinElementType) As Boolean
         Sub SetSelected(ByVal Index As Integer, ByVal elementType As esriTinElementType, ByVal bSelect As Boolean)
         Function SelectedElementCount(ByVal elementType As esriTinElementType) As Integer

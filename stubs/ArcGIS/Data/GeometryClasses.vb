@@ -150,8 +150,16 @@ Namespace ESRI.ArcGIS.Geometry
         End Function
 
         Public Function Intersect(ByVal other As IGeometry, ByVal resultDimension As esriGeometryDimension) As IGeometry Implements ITopologicalOperator.Intersect
-            Dim r = NetTopologySuite.Operation.OverlayNG.OverlayNGRobust.Overlay(ToNts(), GeometryConvert.ToNts(other), NetTopologySuite.Operation.Overlay.SpatialFunction.Intersection)
-            If resultDimension = esriGeometryDimension.esriGeometry0Dimension AndAlso Dimension = esriGeometryDimension.esriGeometry1Dimension AndAlso GeometryConvert.DimOf(other) >= esriGeometryDimension.esriGeometry1Dimension Then
+            Dim a = ToNts(), b = GeometryConvert.ToNts(other)
+            Dim dims = {Dimension, GeometryConvert.DimOf(other)}
+            Dim bLinePoly = resultDimension = esriGeometryDimension.esriGeometry0Dimension AndAlso
+                dims.Contains(esriGeometryDimension.esriGeometry1Dimension) AndAlso dims.Contains(esriGeometryDimension.esriGeometry2Dimension)
+            ' a line and a polygon meet in points where the line crosses or runs along the polygon's boundary
+            If bLinePoly Then
+                If Dimension = esriGeometryDimension.esriGeometry2Dimension Then a = a.Boundary Else b = b.Boundary
+            End If
+            Dim r = NetTopologySuite.Operation.OverlayNG.OverlayNGRobust.Overlay(a, b, NetTopologySuite.Operation.Overlay.SpatialFunction.Intersection)
+            If resultDimension = esriGeometryDimension.esriGeometry0Dimension AndAlso (bLinePoly OrElse Dimension = esriGeometryDimension.esriGeometry1Dimension AndAlso GeometryConvert.DimOf(other) >= esriGeometryDimension.esriGeometry1Dimension) Then
                 ' points where lines cross: the line intersection's own points plus the ends of shared stretches
                 Dim pts As New List(Of NTS.Geometry)
                 For i As Integer = 0 To r.NumGeometries - 1

@@ -109,6 +109,8 @@ Namespace ESRI.ArcGIS.Geometry
         '---- IGeometryCollection
         Public ReadOnly Property GeometryCount As Integer Implements IGeometryCollection.GeometryCount
             Get
+                ' a multipoint's geometries are its points (PartGeometry)
+                If TypeOf Me Is Multipoint Then Return PointCount
                 Return m_parts.Count
             End Get
         End Property

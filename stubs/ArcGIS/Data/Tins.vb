@@ -206,6 +206,26 @@ Namespace ESRI.ArcGIS.Geodatabase
         Inherits TinValueFilter
     End Class
 
+    Friend NotInheritable Class EnumTinNode
+        Implements IEnumTinNode
+        Private ReadOnly m_tin As Tin
+        Private ReadOnly m_nodes As List(Of Integer)
+        Private m_pos As Integer
+        Friend Sub New(ByVal t As Tin, ByVal nodes As List(Of Integer))
+            m_tin = t : m_nodes = nodes
+        End Sub
+        ''' <summary>Sets the node to the next one, or empties it past the last.</summary>
+        Public Sub QueryNext(ByVal pNode As ITinNode) Implements IEnumTinNode.QueryNext
+            Dim n = DirectCast(pNode, TinNode)
+            If m_pos >= m_nodes.Count Then n.SetTo(m_tin, -1) : Return
+            n.SetTo(m_tin, m_nodes(m_pos))
+            m_pos += 1
+        End Sub
+        Public Sub Reset() Implements IEnumTinNode.Reset
+            m_pos = 0
+        End Sub
+    End Class
+
     Friend NotInheritable Class EnumTinTriangle
         Implements IEnumTinTriangle, ITinPolygon
         Private ReadOnly m_tin As Tin
@@ -810,9 +830,13 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Sub ClearSelection(ByVal elementType As esriTinElementType) Implements ITinSelection.ClearSelection
             Sel(elementType).Clear()
         End Sub
-        Public Function GetSelection(ByVal elementType As esriTinElementType) As ILongArray Implements ITinSelection.GetSelection
+        ''' <summary>An enumerator of the selected nodes or triangles (IEnumTinNode, IEnumTinTriangle); edges as their indices.</summary>
+        Public Function GetSelection(ByVal elementType As esriTinElementType) As Object Implements ITinSelection.GetSelection
+            Dim ids = Sel(elementType).OrderBy(Function(k) k).ToList()
+            If elementType = esriTinElementType.esriTinNode Then Return New EnumTinNode(Me, ids)
+            If elementType = esriTinElementType.esriTinTriangle Then Return New EnumTinTriangle(Me, ids)
             Dim a As New LongArray()
-            For Each i In Sel(elementType).OrderBy(Function(k) k)
+            For Each i In ids
                 a.Add(i)
             Next
             Return a

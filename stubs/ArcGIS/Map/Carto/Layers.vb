@@ -428,7 +428,7 @@ Namespace ESRI.ArcGIS.Carto
     <ProgId("esriCarto.RasterLayer")>
     Public Class RasterLayer
         Inherits LayerBase
-        Implements IRasterLayer, IDataLayer
+        Implements IRasterLayer, IDataLayer, IDataset
 
         Private m_raster As IRaster
         Private m_path As String = ""
@@ -496,6 +496,57 @@ Namespace ESRI.ArcGIS.Carto
                 Return TryCast(m_raster, IGeoDataset)
             End Get
         End Property
+
+        '---- IDataset: the raster dataset the layer shows
+        Private Function DatasetOf() As IDataset
+            Dim bands As ESRI.ArcGIS.DataSourcesRaster.IRasterBandCollection = TryCast(m_raster, ESRI.ArcGIS.DataSourcesRaster.IRasterBandCollection)
+            If bands Is Nothing OrElse bands.Count = 0 Then Return Nothing
+            Return TryCast(bands.Item(0).RasterDataset, IDataset)
+        End Function
+        Private ReadOnly Property DatasetName As String Implements IDataset.Name
+            Get
+                Return If(DatasetOf() Is Nothing, Name, DatasetOf().Name)
+            End Get
+        End Property
+        Private Property DatasetBrowseName As String Implements IDataset.BrowseName
+            Get
+                Return DatasetName
+            End Get
+            Set(ByVal value As String)
+            End Set
+        End Property
+        Private ReadOnly Property Category As String Implements IDataset.Category
+            Get
+                Return "Raster Dataset"
+            End Get
+        End Property
+        Private ReadOnly Property FullName As ESRI.ArcGIS.esriSystem.IName Implements IDataset.FullName
+            Get
+                Return If(DatasetOf() Is Nothing, Nothing, DatasetOf().FullName)
+            End Get
+        End Property
+        Private ReadOnly Property DatasetType As esriDatasetType Implements IDataset.Type
+            Get
+                Return esriDatasetType.esriDTRasterDataset
+            End Get
+        End Property
+        Private ReadOnly Property Workspace As IWorkspace Implements IDataset.Workspace
+            Get
+                Return If(DatasetOf() Is Nothing, Nothing, DatasetOf().Workspace)
+            End Get
+        End Property
+        Private ReadOnly Property Subsets As IEnumDataset Implements IDataset.Subsets
+            Get
+                Return Nothing
+            End Get
+        End Property
+        Private Function CanDelete() As Boolean Implements IDataset.CanDelete
+            Return False
+        End Function
+        Private Sub Delete() Implements IDataset.Delete
+        End Sub
+        Private Sub Rename(ByVal sName As String) Implements IDataset.Rename
+        End Sub
     End Class
 
     Public Class RasterLayerClass

@@ -1,0 +1,440 @@
+Imports System.IO
+Imports Path = System.IO.Path
+Imports System.Reflection
+Imports Xunit
+Imports ESRI.APWR.ApFramework
+Imports ESRI.ArcGIS.ArcMapUI
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Display
+Imports ESRI.ArcGIS.Framework
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports ESRI.ArcGIS.SystemUI
+Imports System.Windows.Forms
+Imports Point = ESRI.ArcGIS.Geometry.Point
+Imports Timer = System.Windows.Forms.Timer
+Imports TelnoVik
+
+''' <summary>
+''' The "RAS Geometry" jobs of levees, ineffective areas, blocked obstructions, structures, storage
+''' areas and their connections, terrain tiles and utilities, and the editing tools, each run as the
+''' host runs it (a command's OnClick, a tool's mouse events in pixels of the map view) on a copy of
+''' the host's example.
+''' </summary>
+<Collection("TelnoVik shared state")>
+Public Class GeometryJobsBTests
+
+    ''' <summary>
+    ''' Answers what the jobs show while they wait (no one clicks in a test): each message box is
+    ''' closed and its text kept; a form of a type given an answer gets it (fields set, its own OK
+    ''' handler called) once it is shown.
+    ''' </summary>
+    Private Class Dialogs
+        Implements IDisposable
+        Public ReadOnly Texts As New List(Of String)
+        Private ReadOnly m_answers As New Dictionary(Of String, Action(Of Form))
+        Private ReadOnly m_seen As New HashSet(Of Form)
+        Private WithEvents m_timer As New Timer With {.Interval = 100}
+
+        Public Sub New()
+            m_timer.Start()
+        End Sub
+
+        Public Sub Answer(ByVal sFormType As String, ByVal answer As Action(Of Form))
+            m_answers(sFormType) = answer
+        End Sub
+
+        Private Sub Tick(ByVal sender As Object, ByVal e As EventArgs) Handles m_timer.Tick
+            For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                If f.GetType().Name.Contains("MessageBox") Then
+                    If m_seen.Add(f) Then
+                        Dim fi As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                        Texts.Add(f.Text & ": " & If(fi IsNot Nothing, CStr(fi.GetValue(f)), ""))
+                    End If
+                    f.Close()
+                ElseIf f.Visible AndAlso m_answers.ContainsKey(f.GetType().Name) Then
+                    m_answers(f.GetType().Name)(f)
+                End If
+            Next
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            m_timer.Dispose()
+        End Sub
+    End Class
+
+    ''' <summary>Calls a form's own handler, as its button would.</summary>
+    Private Shared Sub Press(ByVal f As Form, ByVal sHandler As String)
+        f.GetType().GetMethod(sHandler, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(f, New Object() {f, EventArgs.Empty})
+    End Sub
+
+    Private Shared Function Ctl(ByVal f As Form, ByVal sName As String) As Control
+        Return f.Controls.Find(sName, True).First()
+    End Function
+
+    ''' <summary>The host started on a copy of the example (configuration loaded afresh), the terrain the grid or the TIN.</summary>
+    Private Shared Function StartHost(Optional ByVal bTin As Boolean = False) As ArcMapHost.ExtensionHost
+        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
+        While Not File.Exists(Path.Combine(d, "Hydraulics.sln"))
+            d = Path.GetDirectoryName(d.TrimEnd(Path.DirectorySeparatorChar))
+        End While
+        Dim src As String = Path.Combine(d, "stubs", "ArcMapHost", "example")
+        Dim sDir As String = Path.Combine(Path.GetTempPath(), "telnovik-geo-" & Guid.NewGuid().ToString("N"), "example")
+        For Each f As String In Directory.GetFiles(src, "*", SearchOption.AllDirectories)
+            Dim dst As String = Path.Combine(sDir, f.Substring(src.Length + 1))
+            Directory.CreateDirectory(Path.GetDirectoryName(dst))
+            File.Copy(f, dst)
+        Next
+        ApConfig.AppPath = AppDomain.CurrentDomain.BaseDirectory
+        GeoRasNetConfig.g_bXmlLoaded = False
+        Dim host As ArcMapHost.ExtensionHost = ArcMapHost.Program.StartHost(sDir)
+        host.CreateItem("TelnoVik.clsMGeomLeveePositions")
+        ' The terrain options as Layer Setup records them.
+        Dim setup As Xml.XmlNode = ApConfigWork.pApProgMgr.GetFunctionNode(ApConfig.ConfigNodeName(""), "RASPreProcessSetup")
+        For Each sParam As String In {"IsTerrainTiled", "IsTIN"}
+            Dim n As Xml.XmlNode = setup.SelectSingleNode(sParam)
+            If n Is Nothing Then n = setup.AppendChild(setup.OwnerDocument.CreateElement(sParam))
+            n.InnerText = If(sParam = "IsTIN" AndAlso bTin, "True", "False")
+        Next
+        Return host
+    End Function
+
+    ''' <summary>Runs a command of the extension as its menu item does.</summary>
+    Private Shared Sub Click(ByVal host As ArcMapHost.ExtensionHost, ByVal sClass As String)
+        CType(host.CreateItem("TelnoVik." & sClass), ICommand).OnClick()
+    End Sub
+
+    ''' <summary>The table of the focus map's layer or stand-alone table of that name.</summary>
+    Private Shared Function Table(ByVal host As ArcMapHost.ExtensionHost, ByVal sName As String) As ITable
+        Dim map As IMap = host.Document.FocusMap
+        For i As Integer = 0 To map.LayerCount - 1
+            If String.Equals(map.Layer(i).Name, sName, StringComparison.OrdinalIgnoreCase) Then Return CType(CType(map.Layer(i), IFeatureLayer).FeatureClass, ITable)
+        Next
+        Dim tables As IStandaloneTableCollection = map
+        For i As Integer = 0 To tables.StandaloneTableCount - 1
+            If String.Equals(tables.StandaloneTable(i).Name, sName, StringComparison.OrdinalIgnoreCase) Then Return tables.StandaloneTable(i).Table
+        Next
+        Throw New ArgumentException(sName & " is not in the map")
+    End Function
+
+    ''' <summary>The rows of a layer or table of the map.</summary>
+    Private Shared Function Rows(ByVal host As ArcMapHost.ExtensionHost, ByVal sName As String) As List(Of IRow)
+        Dim result As New List(Of IRow)
+        Dim cur As ICursor = Table(host, sName).Search(Nothing, False)
+        Dim r As IRow = cur.NextRow()
+        While r IsNot Nothing
+            result.Add(r)
+            r = cur.NextRow()
+        End While
+        Return result
+    End Function
+
+    Private Shared Function V(ByVal r As IRow, ByVal sField As String) As Object
+        Dim i As Integer = r.Fields.FindField(sField)
+        Assert.True(i >= 0, sField)
+        Return r.Value(i)
+    End Function
+
+    ''' <summary>Stores a new feature of this shape in a layer of the map.</summary>
+    Private Shared Sub AddFeature(ByVal host As ArcMapHost.ExtensionHost, ByVal sLayer As String, ByVal shape As IGeometry)
+        Dim f As IFeature = CType(Table(host, sLayer), IFeatureClass).CreateFeature()
+        f.Shape = shape
+        f.Store()
+    End Sub
+
+    Private Shared Function Line(ByVal ParamArray xy() As Double) As IPolyline
+        Dim pts As IPointCollection = New Polyline
+        For i As Integer = 0 To xy.Length - 1 Step 2
+            Dim p As IPoint = New Point
+            p.PutCoords(xy(i), xy(i + 1))
+            pts.AddPoint(p)
+        Next
+        Return CType(pts, IPolyline)
+    End Function
+
+    Private Shared Function Box(ByVal x0 As Double, ByVal y0 As Double, ByVal x1 As Double, ByVal y1 As Double) As IPolygon
+        Dim pts As IPointCollection = CType(Line(x0, y0, x0, y1, x1, y1, x1, y0, x0, y0), IPointCollection)
+        Dim poly As IPointCollection = New Polygon
+        poly.AddPointCollection(pts)
+        CType(poly, IPolygon).Close()
+        Return CType(poly, IPolygon)
+    End Function
+
+    ''' <summary>All Z values of a layer's shapes, which must be set.</summary>
+    Private Shared Function Zs(ByVal host As ArcMapHost.ExtensionHost, ByVal sLayer As String) As List(Of Double)
+        Dim result As New List(Of Double)
+        For Each r As IRow In Rows(host, sLayer)
+            Dim pts As IPointCollection = CType(CType(r, IFeature).Shape, IPointCollection)
+            For i As Integer = 0 To pts.PointCount - 1
+                result.Add(pts.Point(i).Z)
+            Next
+        Next
+        Return result
+    End Function
+
+    ''' <summary>Each message told of success.</summary>
+    Private Shared Sub AllSucceeded(ByVal d As Dialogs, ByVal n As Integer)
+        Assert.Equal(n, d.Texts.Count)
+        Assert.All(d.Texts, Sub(t) Assert.Contains("successfully", t))
+    End Sub
+
+    ' Terrain of the example: 99.0 to 112.3.
+    Private Const ZMin As Double = 99, ZMax As Double = 112.3
+
+    <Fact>
+    Public Sub LeveeProfileCompletionAndPositionsGiveTheLeveeAtTheCrossSections()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using d As New Dialogs()
+            Click(host, "clsMGeomLeveeProfile")
+            Click(host, "clsMGeomLeveePositions")
+            AllSucceeded(d, 2)
+        End Using
+        Assert.Single(Rows(host, "Levees3D"))
+        Assert.All(Zs(host, "Levees3D"), Sub(z) Assert.InRange(z, ZMin, ZMax))
+        ' The levee (x 1320 to 1520 along y 2290) crosses the cut lines at x 1355 and near x 1440.
+        Dim pos As List(Of IRow) = Rows(host, "LeveePositions")
+        Assert.Equal({104, 105}, pos.Select(Function(r) CInt(V(r, "XS2DID"))).OrderBy(Function(i) i))
+        Assert.All(pos, Sub(r)
+                            Assert.Equal(55 / 280, CDbl(V(r, "Fraction")), 2)
+                            Assert.InRange(CDbl(V(r, "Elevation")), ZMin, ZMax)
+                        End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub AllLeveeToolsCompleteTheProfileAndThePositions()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using d As New Dialogs()
+            Click(host, "clsMGeomLeveeAll")
+            AllSucceeded(d, 1)
+        End Using
+        Assert.Equal(2, Rows(host, "LeveePositions").Count)
+    End Sub
+
+    <Fact>
+    Public Sub IneffectivePositionsAreTheCutLineStretchInsideTheArea()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using d As New Dialogs()
+            Click(host, "clsMGeomIneffPositions")
+            AllSucceeded(d, 1)
+        End Using
+        ' Area y 2090..2170 on the cut line x 1355 from y 2345 down to 2065 (280 long).
+        Dim r As IRow = Assert.Single(Rows(host, "IneffectivePositions"))
+        Assert.Equal(104, CInt(V(r, "XS2DID")))
+        Assert.Equal(301, CInt(V(r, "IA2DID")))
+        Assert.Equal(175 / 280, CDbl(V(r, "BegFrac")), 4)
+        Assert.Equal(255 / 280, CDbl(V(r, "EndFrac")), 4)
+        Assert.InRange(CDbl(V(r, "BegElev")), ZMin, ZMax)
+    End Sub
+
+    <Fact>
+    Public Sub BlockedObstructionPositionsAreTheCutLineStretchInsideTheObstruction()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using d As New Dialogs()
+            Click(host, "clsMGeomBlockedPositions")
+            AllSucceeded(d, 1)
+        End Using
+        ' Obstruction y 2300..2320 on the cut line x 1245 from y 2345 down.
+        Dim r As IRow = Assert.Single(Rows(host, "BlockedPositions"))
+        Assert.Equal(103, CInt(V(r, "XS2DID")))
+        Assert.Equal(401, CInt(V(r, "BO2DID")))
+        Assert.Equal(25 / 280, CDbl(V(r, "BegFrac")), 4)
+        Assert.Equal(45 / 280, CDbl(V(r, "EndFrac")), 4)
+    End Sub
+
+    ''' <summary>River and reach names, stations and 3D profiles of a kind of structure, one command each, after the stream stations.</summary>
+    <Theory>
+    <InlineData("Bridge", "Bridges", "BC2DID", "Lower", 200)>
+    <InlineData("InWeir", "InlineStructures", "IS2DID", "Upper", 400)>
+    <InlineData("LatWeir", "LateralStructures", "LS2DID", "Lower", 140)>
+    Public Sub StructureNamesStationsAndElevations(ByVal sKind As String, ByVal sLayer As String, ByVal s2DID As String, ByVal sReach As String, ByVal dStation As Double)
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using d As New Dialogs()
+            Click(host, "clsMGeomStreamLengths")
+            Click(host, "clsMGeom" & sKind & "RiverNames")
+            Click(host, "clsMGeom" & sKind & "Stations")
+            Click(host, "clsMGeom" & sKind & "Elev")
+            AllSucceeded(d, 4)
+        End Using
+        Dim r As IRow = Assert.Single(Rows(host, sLayer))
+        Assert.Equal("Creek", V(r, "RiverCode"))
+        Assert.Equal(sReach, V(r, "ReachCode"))
+        Assert.Equal(dStation, CDbl(V(r, "ProfileM")), 3)
+        Dim r3 As IRow = Assert.Single(Rows(host, sLayer & "3D"))
+        Assert.Equal(V(r, "HydroID"), V(r3, s2DID))
+        Assert.All(Zs(host, sLayer & "3D"), Sub(z) Assert.InRange(z, ZMin, ZMax))
+    End Sub
+
+    <Theory>
+    <InlineData("Bridge", "Bridges")>
+    <InlineData("InWeir", "InlineStructures")>
+    <InlineData("LatWeir", "LateralStructures")>
+    Public Sub AllStructureToolsFillNamesStationsAndProfiles(ByVal sKind As String, ByVal sLayer As String)
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using d As New Dialogs()
+            Click(host, "clsMGeomStreamLengths")
+            Click(host, "clsMGeom" & sKind & "All")
+            AllSucceeded(d, 2)
+        End Using
+        Dim r As IRow = Assert.Single(Rows(host, sLayer))
+        Assert.Equal("Creek", V(r, "RiverCode"))
+        Assert.InRange(CDbl(V(r, "ProfileM")), 0, 600)
+        Assert.Single(Rows(host, sLayer & "3D"))
+    End Sub
+
+    <Fact>
+    Public Sub StorageAreaElevationRangeIsTheTerrainRangeInside()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using d As New Dialogs()
+            Click(host, "clsMGeomSAElevRange")
+            AllSucceeded(d, 1)
+        End Using
+        Assert.All(Rows(host, "StorArea"), Sub(r)
+                                                 Assert.InRange(CDbl(V(r, "MinElev")), ZMin, ZMax)
+                                                 Assert.InRange(CDbl(V(r, "MaxElev")), CDbl(V(r, "MinElev")) + 1, ZMax)
+                                             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub StorageAreaElevationVolumeGrowsWithElevation()
+        Dim host As ArcMapHost.ExtensionHost = StartHost(bTin:=True)
+        Using d As New Dialogs()
+            Click(host, "clsMGeomSAElevRange")
+            Click(host, "clsMGeomSAElevVolume")
+            AllSucceeded(d, 2)
+        End Using
+        Dim ev As List(Of IRow) = Rows(host, "ElevVol")
+        Dim sa As IRow = Rows(host, "StorArea").First()
+        Dim curve As List(Of IRow) = ev.Where(Function(r) V(r, "SAID").Equals(V(sa, "HydroID"))).ToList()
+        Assert.True(curve.Count > 2)
+        For i As Integer = 1 To curve.Count - 1
+            Assert.True(CDbl(V(curve(i), "Elevation")) > CDbl(V(curve(i - 1), "Elevation")))
+            Assert.True(CDbl(V(curve(i), "Volume")) >= CDbl(V(curve(i - 1), "Volume")))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub StorageAreaTinPointsAreTheBoundaryAndTheNodesInside()
+        Dim host As ArcMapHost.ExtensionHost = StartHost(bTin:=True)
+        Using d As New Dialogs()
+            Click(host, "clsMGeomSATINPts")
+            Assert.Contains(d.Texts, Function(t) t.Contains("Terrain points successfully extracted"))
+        End Using
+        Dim pts As List(Of IRow) = Rows(host, "StoragePts")
+        Assert.True(pts.Count > 10)
+        Assert.All(pts, Sub(r) Assert.InRange(CDbl(V(r, "Elevation")), ZMin, ZMax))
+    End Sub
+
+    <Fact>
+    Public Sub AllStorageAreaToolsGiveRangeAndVolumes()
+        Dim host As ArcMapHost.ExtensionHost = StartHost(bTin:=True)
+        Using d As New Dialogs()
+            Click(host, "clsMGeomSAAll")
+            Assert.Contains(d.Texts, Function(t) t.Contains("completed successfully"))
+        End Using
+        Assert.All(Rows(host, "StorArea"), Sub(r) Assert.InRange(CDbl(V(r, "MinElev")), ZMin, ZMax))
+        Assert.NotEmpty(Rows(host, "EV"))
+    End Sub
+
+    ''' <summary>The connection laid as a weir line between the two storage areas (north 801, south 802), west to east.</summary>
+    Private Shared Sub LayConnectionBetweenTheAreas(ByVal host As ArcMapHost.ExtensionHost)
+        Dim f As IFeature = CType(Rows(host, "SAConnections").First(), IFeature)
+        f.Shape = Line(1450, 2200, 1570, 2200)
+        f.Store()
+    End Sub
+
+    <Fact>
+    Public Sub NearestStorageAreasAreThoseOnEitherSideOfTheConnection()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        LayConnectionBetweenTheAreas(host)
+        Using d As New Dialogs()
+            Click(host, "clsMGeomSAConnNearest")
+            AllSucceeded(d, 1)
+        End Using
+        Dim r As IRow = Assert.Single(Rows(host, "SAConnections"))
+        Assert.Equal(802, CInt(V(r, "USSA")))
+        Assert.Equal(801, CInt(V(r, "DSSA")))
+    End Sub
+
+    <Fact>
+    Public Sub StorageAreaConnectionProfileFollowsTheTerrain()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using d As New Dialogs()
+            Click(host, "clsMGeomSAConnElev")
+            AllSucceeded(d, 1)
+        End Using
+        Assert.Equal(901, CInt(V(Assert.Single(Rows(host, "SAConnections3D")), "SAC2DID")))
+        Assert.All(Zs(host, "SAConnections3D"), Sub(z) Assert.InRange(z, ZMin, ZMax))
+    End Sub
+
+    <Fact>
+    Public Sub AllStorageAreaConnectionToolsGiveAreasAndProfile()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        LayConnectionBetweenTheAreas(host)
+        Using d As New Dialogs()
+            Click(host, "clsMGeomSAConnAll")
+            AllSucceeded(d, 1)
+        End Using
+        Assert.Equal(801, CInt(V(Assert.Single(Rows(host, "SAConnections")), "DSSA")))
+        Assert.Single(Rows(host, "SAConnections3D"))
+    End Sub
+
+    <Fact>
+    Public Sub TilePolygonsSplitTheTerrainAtTheSplitLine()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        AddFeature(host, "TerrainLine", Line(1300, 1990, 1300, 2410))
+        Using d As New Dialogs()
+            d.Answer("frmTilePolygons", Sub(f)
+                                            CType(Ctl(f, "cboSplitLine"), ComboBox).SelectedItem = "TerrainLine"
+                                            CType(Ctl(f, "cboTerrainTile"), ComboBox).SelectedItem = "TerrainTiles"
+                                            CType(Ctl(f, "cboTerrain"), ComboBox).SelectedItem = "TerrainTIN"
+                                            Press(f, "cmdOK_Click")
+                                        End Sub)
+            Click(host, "clsMGeomTilePolygons")
+            AllSucceeded(d, 1)
+        End Using
+        ' Two tiles, west and east of x 1300, each a little wider than its half for the buffer.
+        Dim tiles As List(Of IRow) = Rows(host, "TerrainTiles")
+        Assert.Equal(2, tiles.Count)
+        Assert.All(tiles, Sub(r) Assert.InRange(CType(CType(r, IFeature).Shape, IArea).Area, 300 * 400, 400 * 400))
+    End Sub
+
+    <Fact>
+    Public Sub ExtractTerrainTilesCutsATinPerTile()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        AddFeature(host, "TerrainTiles", Box(1000, 2000, 1310, 2400))
+        AddFeature(host, "TerrainTiles", Box(1290, 2000, 1600, 2400))
+        Dim sLocation As String = Path.Combine(Path.GetTempPath(), "telnovik-geo-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sLocation)
+        Using d As New Dialogs()
+            d.Answer("frmGridTiles", Sub(f)
+                                         CType(Ctl(f, "cboLocTiles"), ComboBox).SelectedItem = "TerrainTiles"
+                                         CType(Ctl(f, "cboTerrain"), ComboBox).SelectedItem = "TerrainTIN"
+                                         Ctl(f, "txtLocation").Text = sLocation
+                                         Ctl(f, "txtDirName").Text = "tiles"
+                                         Press(f, "cmdOK_Click")
+                                     End Sub)
+            Click(host, "clsMGeomExtractGridTin")
+            AllSucceeded(d, 1)
+        End Using
+        Assert.All(Rows(host, "TerrainTiles"), Sub(r)
+                                                     Assert.Equal(Path.Combine(sLocation, "tiles"), V(r, "TileDirectory"))
+                                                     Assert.True(File.Exists(Path.Combine(sLocation, "tiles", CStr(V(r, "TileName")), "tin.txt")))
+                                                     Assert.Equal(1, CInt(V(r, "TerrainType")))
+                                                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub FlipReversesTheSelectedCutLines()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Dim map As IMap = host.Document.FocusMap
+        Dim xs As ILayer = Enumerable.Range(0, map.LayerCount).Select(Function(i) map.Layer(i)).First(Function(l) l.Name = "XSCutLines")
+        CType(xs, IFeatureSelection).SelectionSet.Add(1)
+        Using d As New Dialogs()
+            Click(host, "clsToolFlipXSCutlines")
+            Assert.Equal("", String.Join("|", d.Texts))
+        End Using
+        Dim cutLines As List(Of IRow) = Rows(host, "XSCutLines")
+        Assert.Equal(2065, CType(CType(cutLines(0), IFeature).Shape, IPolyline).FromPoint.Y, 3)
+        Assert.Equal(2345, CType(CType(cutLines(1), IFeature).Shape, IPolyline).FromPoint.Y, 3)
+    End Sub
+End Class

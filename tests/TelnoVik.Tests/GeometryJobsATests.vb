@@ -351,6 +351,18 @@ Public Class GeometryJobsATests
         ' The cut line's points carry the terrain's elevations (the channel bed at the stream).
         Dim bed As Xml.XmlElement = xs(0).SelectSingleNode("CutLine/Point[@Y='2205']")
         Assert.Equal(100.665, CDbl(bed.GetAttribute("Z")), 1)
+
+        ' The Classic option writes the same geometry as the RAS GIS import text.
+        Dim sSdf As String = Path.ChangeExtension(sOut, ".sdf")
+        form.Controls.Find("txtFileName", True)(0).Text = sSdf
+        Using boxes As New MessageBoxes()
+            Assert.True(CBool(Invoke(form, "ExportRasData_Classic")))
+            Assert.Empty(boxes.Texts)
+        End Using
+        Dim sdf As String = File.ReadAllText(sSdf)
+        Assert.Contains("NUMBER OF REACHES: 2", sdf)
+        Assert.Contains("NUMBER OF CROSS-SECTIONS: 6", sdf)
+        Assert.Equal(6, sdf.Split({"SURFACE LINE:"}, StringSplitOptions.None).Length - 1)
     End Sub
 
     ''' <summary>Adds a two-point line to the feature class.</summary>

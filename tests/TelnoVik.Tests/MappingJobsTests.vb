@@ -48,8 +48,12 @@ Public Class MappingJobsTests
             Next
         End Sub
 
+        ''' <summary>Stops answering; the job's windows left open (message logs, hidden dialogs) are closed.</summary>
         Public Sub Dispose() Implements IDisposable.Dispose
             m_timer.Dispose()
+            For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToList()
+                If f.GetType().Assembly Is GetType(frmProfileSelect).Assembly Then f.Dispose()
+            Next
         End Sub
     End Class
 
@@ -94,14 +98,14 @@ Public Class MappingJobsTests
     End Function
 
     ''' <summary>Layer Setup's work for a new analysis "Run1" over the example terrain grid.</summary>
-    Private Shared Function SetUp(ByVal sDir As String) As ArcMapHost.ExtensionHost
+    Private Shared Function SetUp(ByVal sDir As String, Optional ByVal bTin As Boolean = False) As ArcMapHost.ExtensionHost
         Dim host As ArcMapHost.ExtensionHost = StartHost(sDir)
         Dim cmd As Object = host.CreateItem("TelnoVik.clsMFloodLayerSetup")
         Dim form As New frmPostSetup()
         Member(Of System.Windows.Forms.Control)(form, "txtCellSize").Text = "10"
         cmd.GetType().GetProperty("m_pFrmPostSetup", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(cmd, form)
-        Invoke(cmd, "m_pFrmPostSetup_UpdatePSetupVars", False, True, "Run1", Path.Combine(sDir, "Creek.RASexport.xml"), False,
-               sDir & "\Terrain", "Run1.gdb", "RasResults", Path.Combine(sDir, "Run1"), 10.0, "", False)
+        Invoke(cmd, "m_pFrmPostSetup_UpdatePSetupVars", False, True, "Run1", Path.Combine(sDir, "Creek.RASexport.xml"), bTin,
+               sDir & If(bTin, "\TerrainTIN", "\Terrain"), "Run1.gdb", "RasResults", Path.Combine(sDir, "Run1"), 10.0, "", False)
         Return host
     End Function
 
@@ -169,9 +173,9 @@ Public Class MappingJobsTests
     End Function
 
     ''' <summary>Layer Setup and Import RAS Data on a copy of the example.</summary>
-    Private Shared Function Imported() As ArcMapHost.ExtensionHost
+    Private Shared Function Imported(Optional ByVal bTin As Boolean = False) As ArcMapHost.ExtensionHost
         Using boxes As New MessageBoxes()
-            Dim host As ArcMapHost.ExtensionHost = SetUp(CopyExample())
+            Dim host As ArcMapHost.ExtensionHost = SetUp(CopyExample(), bTin)
             Import(host)
             Return host
         End Using
@@ -254,5 +258,24 @@ Public Class MappingJobsTests
         Dim sFlt As String = Path.Combine(GeoRasNetConfig.g_sOutDirFullName, sGrid)
         Assert.Equal(dMidSection900, Cell(sFlt, 1045, 2205), 1)
         Assert.Equal(-9999.0F, Cell(sFlt, 1045, 2335))
+    End Sub
+
+    <Fact>
+    Public Sub FloodplainWithTinsGivesBoundaries()
+        Dim host As ArcMapHost.ExtensionHost
+        Using boxes As New MessageBoxes()
+            host = SetUp(CopyExample(), True)
+            Import(host)
+            Assert.True(boxes.Texts.Count = 1, String.Join(vbLf, boxes.Texts))
+        End Using
+        Click(host, "TelnoVik.clsMFloodWaterSurface")
+        Dim msgs As List(Of String) = Click(host, "TelnoVik.clsMFloodTINIntersection")
+        Assert.True(msgs.Count = 1 AndAlso msgs(0).Contains("successfully"), String.Join(vbLf, msgs))
+        For Each sProfile As String In {"P1", "P2"}
+            Dim fc As IFeatureClass = Gdb().OpenFeatureClass("b" & sProfile)
+            Assert.True(fc.FeatureCount(Nothing) > 0)
+            Assert.Equal(0, fc.FeatureCount(New QueryFilter With {.WhereClause = "CODE <> 1"}))
+        Next
+        Assert.Equal(2, Gdb().OpenTable("ProfileDefinition").RowCount(New QueryFilter With {.WhereClause = "Processed = 2"}))
     End Sub
 End Class

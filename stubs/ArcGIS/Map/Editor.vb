@@ -115,6 +115,8 @@ Namespace ESRI.ArcGIS.Editor
 
         Public Sub StartEditing(ByVal workspace As IWorkspace) Implements IEditor.StartEditing
             If workspace Is Nothing Then Throw New ArgumentNullException(NameOf(workspace))
+            ' The session already open on this workspace goes on; one on another workspace is an error.
+            If m_workspace IsNot Nothing AndAlso String.Equals(m_workspace.PathName, workspace.PathName, StringComparison.OrdinalIgnoreCase) Then Return
             If m_workspace IsNot Nothing Then Throw New InvalidOperationException("An edit session is already open.")
             CType(workspace, IWorkspaceEdit).StartEditing(True)
             m_workspace = workspace

@@ -278,4 +278,63 @@ Public Class MappingJobsTests
         Next
         Assert.Equal(2, Gdb().OpenTable("ProfileDefinition").RowCount(New QueryFilter With {.WhereClause = "Processed = 2"}))
     End Sub
+
+    Private Shared Sub SetField(ByVal target As Object, ByVal sName As String, ByVal value As Object)
+        target.GetType().GetField(sName, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(target, value)
+    End Sub
+
+    Private Shared Function LayerNamed(ByVal map As IMap, ByVal sName As String) As ILayer
+        For i As Integer = 0 To map.LayerCount - 1
+            If map.Layer(i).Name = sName Then Return map.Layer(i)
+        Next
+        Return Nothing
+    End Function
+
+    <Fact>
+    Public Sub RasterSymbologyGivesEveryChosenGridTheSourceLayersRenderer()
+        Dim host As ArcMapHost.ExtensionHost = Delineated()
+        Click(host, "TelnoVik.clsMFloodVelInterp")
+        Dim map As IMap = host.Document.FocusMap
+        CType(LayerNamed(map, "v 100 yr"), IRasterLayer).Renderer = New RasterStretchColorRampRenderer()
+        Dim cmd As Object = host.CreateItem("TelnoVik.ApplyRasterSymbology")
+        SetField(cmd, "m_pMap", map)
+        SetField(cmd, "m_pMXDoc", host.Document)
+        Dim form As New frmRenderRaster() With {.NewRasterClassification = False, .SourceRasterLayer = "v 10 yr", .NumOfClasses = 5,
+                                                .GridCollection = New Hashtable From {{0, "v 100 yr"}}}
+        Using boxes As New MessageBoxes()
+            Assert.True(CBool(Invoke(cmd, "ApplyExistingSymbology", form)), String.Join(vbLf, boxes.Texts))
+        End Using
+        Assert.Same(CType(LayerNamed(map, "v 10 yr"), IRasterLayer).Renderer, CType(LayerNamed(map, "v 100 yr"), IRasterLayer).Renderer)
+    End Sub
+
+    <Fact>
+    Public Sub BankPointsAreTheCutLinesBankFractions()
+        Dim host As ArcMapHost.ExtensionHost = Imported()
+        Dim banks As IFeatureClass = Gdb().OpenFeatureClass("BankPoints")
+        CType(banks, ITable).DeleteSearchedRows(Nothing)
+        Dim msgs As List(Of String) = Click(host, "TelnoVik.clsMFloodCreateBanks")
+        Assert.True(msgs.Count = 0, String.Join(vbLf, msgs))
+        Assert.Equal(12, banks.FeatureCount(Nothing))
+        ' Cross section 900 runs from (1045, 2345) to (1045, 2065): banks at 0.4 and 0.6 of it.
+        Dim qf As IQueryFilter = New QueryFilter With {.WhereClause = "BankPosition = 0.4"}
+        Dim ys As New List(Of Double)
+        Dim cur As IFeatureCursor = banks.Search(qf, False)
+        Dim f As IFeature = cur.NextFeature()
+        While f IsNot Nothing
+            ys.Add(Math.Round(CType(f.Shape, IPoint).Y, 3))
+            f = cur.NextFeature()
+        End While
+        Assert.Contains(2233.0, ys)
+    End Sub
+
+    <Fact>
+    Public Sub SedimentMappingAndAnimationTellTheyAreNotThere()
+        Dim host As ArcMapHost.ExtensionHost = StartHost(CopyExample())
+        Dim sLog As String = Path.Combine(Path.GetTempPath(), "ApFramework.log")
+        Dim lBefore As Long = If(File.Exists(sLog), New FileInfo(sLog).Length, 0)
+        Assert.Empty(Click(host, "TelnoVik.clsMFloodSedimentMapping"))
+        Assert.Contains("Sediment Mapping", File.ReadAllText(sLog).Substring(CInt(lBefore)))
+        Dim msgs As List(Of String) = Click(host, "TelnoVik.CleanTempDirectory")
+        Assert.True(msgs.Count = 1 AndAlso msgs(0).Contains("deprecated"), String.Join(vbLf, msgs))
+    End Sub
 End Class

@@ -333,7 +333,7 @@ L0:
             sDisplayNames = "XS Cut Lines,Terrain TIN"
             sDescriptions = "XSCutLines,TerrainTin"
         Else
-            sCutLines = "0,4"
+            sCutLines = "0,1"
             sBankPoints = "3,7"
             sReturnValues = ""
             sReturnCheckboxes = "False,False"

@@ -437,4 +437,131 @@ Public Class GeometryJobsBTests
         Assert.Equal(2065, CType(CType(cutLines(0), IFeature).Shape, IPolyline).FromPoint.Y, 3)
         Assert.Equal(2345, CType(CType(cutLines(1), IFeature).Shape, IPolyline).FromPoint.Y, 3)
     End Sub
+
+    ''' <summary>
+    ''' A tool made current as the host's map view does: the view (600 by 400 pixels) shows the
+    ''' whole map; the tool gets its OnClick, then a left click at the pixel of this map point.
+    ''' </summary>
+    Private Shared Function ClickTool(ByVal host As ArcMapHost.ExtensionHost, ByVal sClass As String, ByVal x As Double, ByVal y As Double) As Object
+        Dim view As IActiveView = CType(host.Document.FocusMap, IActiveView)
+        Dim t As IDisplayTransformation = view.ScreenDisplay.DisplayTransformation
+        t.DeviceFrame = New ESRI.ArcGIS.esriSystem.tagRECT With {.left = 0, .top = 0, .right = 600, .bottom = 400}
+        view.Extent = view.FullExtent
+        Dim p As IPoint = New Point
+        p.PutCoords(x, y)
+        Dim px, py As Integer
+        t.FromMapPoint(p, px, py)
+        Dim tool As Object = host.CreateItem("TelnoVik." & sClass)
+        CType(tool, ICommand).OnClick()
+        CType(tool, ITool).OnMouseMove(0, 0, px, py)
+        CType(tool, ITool).OnMouseDown(1, 0, px, py)
+        CType(tool, ITool).OnMouseUp(1, 0, px, py)
+        Return tool
+    End Function
+
+    ''' <summary>Runs work inside a message loop, as the host's window runs the commands.</summary>
+    Private Shared Sub InMessageLoop(ByVal work As Action)
+        Dim ctx As New ApplicationContext()
+        Dim err As Exception = Nothing
+        Dim start As New Timer With {.Interval = 10}
+        AddHandler start.Tick, Sub()
+                                   start.Stop()
+                                   Try
+                                       work()
+                                   Catch ex As Exception
+                                       err = ex
+                                   End Try
+                                   ctx.ExitThread()
+                               End Sub
+        start.Start()
+        Application.Run(ctx)
+        start.Dispose()
+        If err IsNot Nothing Then Throw New Exception(err.Message, err)
+    End Sub
+
+    <Fact>
+    Public Sub DrawXSToolLaysCutLinesAcrossTheStream()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        CType(Table(host, "XSCutLines"), ITable).DeleteSearchedRows(Nothing)
+        Using d As New Dialogs()
+            ' Its dialog (an ApForm) asks for the spacing and width of the cut lines.
+            d.Answer("frmCreateCross", Sub(f)
+                                           Ctl(f, "txtInter").Text = "100"
+                                           Ctl(f, "txtWidth").Text = "200"
+                                           Press(f, "cmdOK_Click")
+                                       End Sub)
+            InMessageLoop(Sub() CType(ClickTool(host, "clsToolDrawXS", 1100, 2205), ITool).OnKeyDown(27, 0))
+            Assert.Empty(d.Texts)
+        End Using
+        Dim lines As List(Of IRow) = Rows(host, "XSCutLines")
+        Assert.True(lines.Count > 2)
+        ' Each cut line reaches across the stream (y 2205) on both sides.
+        Assert.All(lines, Sub(r) Assert.InRange(2205.0, CType(r, IFeature).Shape.Envelope.YMin + 1, CType(r, IFeature).Shape.Envelope.YMax - 1))
+    End Sub
+
+    <Fact>
+    Public Sub FlowpathToolSetsTheLineTypeOfTheClickedPath()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using d As New Dialogs()
+            d.Answer("frmFlowpath", Sub(f)
+                                        CType(Ctl(f, "cboLineType"), ComboBox).Text = "Right"
+                                        Press(f, "cmdOK_Click")
+                                    End Sub)
+            ClickTool(host, "clsToolFlowpath", 1200, 2265)
+            Assert.Empty(d.Texts)
+        End Using
+        Assert.Equal({"Right", "Channel", "Right"}, Rows(host, "Flowpaths").Select(Function(r) CStr(V(r, "LineType"))))
+    End Sub
+
+    <Fact>
+    Public Sub RiverReachIDToolRenamesTheClickedReach()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using d As New Dialogs()
+            d.Answer("frmRiverReachCode", Sub(f)
+                                              Ctl(f, "txtReachCode").Text = "Middle"
+                                              Press(f, "cmdOK_Click")
+                                          End Sub)
+            ClickTool(host, "clsToolRiverReachID", 1450, 2205.5)
+            Assert.Empty(d.Texts)
+        End Using
+        Assert.Equal({"Upper", "Middle"}, Rows(host, "River").Select(Function(r) CStr(V(r, "ReachCode"))))
+    End Sub
+
+    <Fact>
+    Public Sub LeveeToolAddsALeveePointWithTheGivenElevation()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using d As New Dialogs()
+            d.Answer("frmLevee", Sub(f)
+                                     Assert.InRange(CDbl(Ctl(f, "txtTerrainElev").Text), ZMin, ZMax)
+                                     Ctl(f, "txtElevation").Text = "111.5"
+                                     Press(f, "cmdOK_Click")
+                                 End Sub)
+            ClickTool(host, "clsToolLevee", 1420, 2290)
+            Assert.Empty(d.Texts)
+        End Using
+        Dim r As IRow = Assert.Single(Rows(host, "LeveePoints"))
+        Assert.Equal(501, CInt(V(r, "LeveeID")))
+        Assert.Equal(111.5, CDbl(V(r, "Elevation")), 3)
+        Assert.Equal(100, CDbl(V(r, "ProfileM")), 0)
+    End Sub
+
+    <Fact>
+    Public Sub XSProfileToolPlotsTheClickedCutLine()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Dim tool As Object
+        Using d As New Dialogs()
+            tool = ClickTool(host, "clsToolXSProfile", 1245, 2200)
+            Assert.Empty(d.Texts)
+        End Using
+        Dim win As Form = CType(tool.GetType().GetProperty("m_frmProfileWin").GetValue(tool), Form)
+        Dim line As Object = win.GetType().GetProperty("FastLine1", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(win)
+        Dim xs As List(Of Double) = CType(line.GetType().GetField("XValues", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(line), List(Of Double))
+        Dim zs As List(Of Double) = CType(line.GetType().GetField("YValues", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(line), List(Of Double))
+        Assert.True(win.Visible)
+        ' The station runs along the 280-long cut line; elevations come from the terrain.
+        Assert.True(xs.Count > 2)
+        Assert.InRange(xs.Max(), 270, 281)
+        Assert.All(zs, Sub(z) Assert.InRange(z, ZMin, ZMax))
+        win.Close()
+    End Sub
 End Class

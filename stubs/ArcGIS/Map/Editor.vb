@@ -143,7 +143,8 @@ Namespace ESRI.ArcGIS.Editor
 
         ''' <summary>Ends the edit operation (menuText names it in the undo list).</summary>
         Public Sub StopOperation(ByVal menuText As String) Implements IEditor.StopOperation
-            If Not m_inOperation Then Throw New InvalidOperationException("No edit operation is open.")
+            ' With no operation open there is nothing to close (edits stay in the session).
+            If Not m_inOperation Then Return
             CType(m_workspace, IWorkspaceEdit).StopEditOperation()
             m_inOperation = False
         End Sub

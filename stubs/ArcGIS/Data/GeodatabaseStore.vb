@@ -15,7 +15,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     Friend NotInheritable Class TableStore
 
         ''' <summary>Open tables by full path (without extension), so that every opener shares one copy.</summary>
-        Private Shared ReadOnly s_cache As New Dictionary(Of String, Tuple(Of Table, DateTime))(StringComparer.OrdinalIgnoreCase)
+        Private Shared ReadOnly s_cache As New Dictionary(Of String, Tuple(Of Table, String))(StringComparer.OrdinalIgnoreCase)
 
         Friend Shared Function DataFile(ByVal basePath As String) As String
             If File.Exists(basePath & ".shp") Then Return basePath & ".shp"
@@ -30,14 +30,18 @@ Namespace ESRI.ArcGIS.Geodatabase
             Return File.Exists(basePath & ".shp")
         End Function
 
-        Friend Shared Function Stamp(ByVal basePath As String) As DateTime
+        ''' <summary>What tells a table's files apart from others put in their place: the data
+        ''' file's time and the sizes of the files.</summary>
+        Friend Shared Function Stamp(ByVal basePath As String) As String
             Dim f = DataFile(basePath)
-            Return If(File.Exists(f), File.GetLastWriteTimeUtc(f), DateTime.MinValue)
+            If Not File.Exists(f) Then Return ""
+            Dim sizes = String.Join("/", {".shp", ".dbf", ".fields"}.Select(Function(x) If(File.Exists(basePath & x), New FileInfo(basePath & x).Length, -1L).ToString(CultureInfo.InvariantCulture)))
+            Return File.GetLastWriteTimeUtc(f).Ticks.ToString(CultureInfo.InvariantCulture) & "|" & sizes
         End Function
 
         Friend Shared Function Open(ByVal ws As Workspace, ByVal basePath As String) As Table
             SyncLock s_cache
-                Dim hit As Tuple(Of Table, DateTime) = Nothing
+                Dim hit As Tuple(Of Table, String) = Nothing
                 If s_cache.TryGetValue(basePath, hit) Then
                     If Exists(basePath) AndAlso Stamp(basePath) = hit.Item2 Then Return hit.Item1
                     s_cache.Remove(basePath)
@@ -63,6 +67,7 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         Friend Shared Sub DeleteFiles(ByVal basePath As String)
             EditSession.BeforeWrite(basePath)
+            Discard(basePath)
             Forget(basePath)
             For Each ext In {".shp", ".shx", ".dbf", ".prj", ".cpg", ".fields", ".sbn", ".sbx", ".shp.xml"}
                 If File.Exists(basePath & ext) Then File.Delete(basePath & ext)
@@ -290,7 +295,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Friend Shared Sub Reload(ByVal basePath As String)
             Dim t As Table = Nothing
             SyncLock s_cache
-                Dim hit As Tuple(Of Table, DateTime) = Nothing
+                Dim hit As Tuple(Of Table, String) = Nothing
                 If s_cache.TryGetValue(basePath, hit) Then t = hit.Item1
                 s_cache.Remove(basePath)
             End SyncLock
@@ -332,7 +337,9 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         Friend Shared Sub Flush(ByVal t As Table)
             SyncLock s_dirty
-                If s_dirty.Contains(t) Then Save(t)
+                If s_dirty.Contains(t) Then
+                    If t.LastSaved <> DateTime.MinValue AndAlso Not Exists(t.BasePath) Then s_dirty.Remove(t) Else Save(t)
+                End If
             End SyncLock
         End Sub
 
@@ -340,7 +347,10 @@ Namespace ESRI.ArcGIS.Geodatabase
         Friend Shared Sub FlushAll(ByVal root As String)
             SyncLock s_dirty
                 For Each t In s_dirty.ToList()
-                    If root Is Nothing OrElse t.BasePath.StartsWith(root & IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then Save(t)
+                    If root IsNot Nothing AndAlso Not t.BasePath.StartsWith(root & IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then Continue For
+                    ' files deleted from outside since they were written are not brought back
+                    If t.LastSaved <> DateTime.MinValue AndAlso Not Exists(t.BasePath) Then s_dirty.Remove(t) : Continue For
+                    Save(t)
                 Next
             End SyncLock
         End Sub

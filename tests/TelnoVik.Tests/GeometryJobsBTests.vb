@@ -564,4 +564,15 @@ Public Class GeometryJobsBTests
         Assert.All(zs, Sub(z) Assert.InRange(z, ZMin, ZMax))
         win.Close()
     End Sub
+
+    <Fact>
+    Public Sub IneffectivePositionsStopAtAnAreaWithoutHydroID()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        AddFeature(host, "InEffAreas", Box(1230, 2250, 1260, 2280))
+        Using d As New Dialogs()
+            Click(host, "clsMGeomIneffPositions")
+            Assert.Contains("HydroID for ineffective area feature OID 2 is null.", Assert.Single(d.Texts))
+        End Using
+        Assert.Empty(Rows(host, "IneffectivePositions"))
+    End Sub
 End Class

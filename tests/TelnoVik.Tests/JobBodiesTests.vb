@@ -55,7 +55,7 @@ Public Class JobBodiesTests
         Return pts
     End Function
 
-    <Fact(Skip:="ArcObjects stand-in: Tin.SelectByArea takes its third argument for partial selection and ignores esriTinCompletelyWithin, so all four triangles touching the area are selected")>
+    <Fact>
     Public Sub SelectTrianglesInPolySelectsTheTrianglesWithinTheStorageArea()
         ' A square split at its centre into four triangles; the area covers the bottom one.
         Dim tin As Tin = MakeTin(0, 0, 0, 10, 0, 0, 10, 10, 10, 0, 10, 10, 5, 5, 5)
@@ -76,7 +76,7 @@ Public Class JobBodiesTests
         Next
     End Sub
 
-    <Fact(Skip:="ArcObjects stand-in: Tin.QueryPixelBlock casts its argument to PixelBlock, while the caller hands it the block's PixelDataByRef array (InvalidCastException)")>
+    <Fact>
     Public Sub TinToRasterWritesTheSurfaceOnTheCellCentres()
         ' The plane z = x over 0..10; 1-unit cells centred on whole coordinates.
         Dim tin As Tin = MakeTin(0, 0, 0, 10, 0, 10, 10, 10, 10, 0, 10, 0)

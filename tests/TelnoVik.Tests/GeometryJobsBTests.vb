@@ -73,7 +73,7 @@ Public Class GeometryJobsBTests
     End Function
 
     ''' <summary>The host started on a copy of the example (configuration loaded afresh), the terrain the grid or the TIN.</summary>
-    Private Shared Function StartHost(Optional ByVal bTin As Boolean = False) As ArcMapHost.ExtensionHost
+    Private Shared Function StartHost(Optional ByVal bTin As Boolean = False, Optional ByVal bTiled As Boolean = False) As ArcMapHost.ExtensionHost
         Dim d As String = AppDomain.CurrentDomain.BaseDirectory
         While Not File.Exists(Path.Combine(d, "Hydraulics.sln"))
             d = Path.GetDirectoryName(d.TrimEnd(Path.DirectorySeparatorChar))
@@ -94,7 +94,7 @@ Public Class GeometryJobsBTests
         For Each sParam As String In {"IsTerrainTiled", "IsTIN"}
             Dim n As Xml.XmlNode = setup.SelectSingleNode(sParam)
             If n Is Nothing Then n = setup.AppendChild(setup.OwnerDocument.CreateElement(sParam))
-            n.InnerText = If(sParam = "IsTIN" AndAlso bTin, "True", "False")
+            n.InnerText = If(If(sParam = "IsTIN", bTin, bTiled), "True", "False")
         Next
         Return host
     End Function
@@ -574,5 +574,34 @@ Public Class GeometryJobsBTests
             Assert.Contains("HydroID for ineffective area feature OID 2 is null.", Assert.Single(d.Texts))
         End Using
         Assert.Empty(Rows(host, "IneffectivePositions"))
+    End Sub
+
+    <Fact>
+    Public Sub ProfilesAndPositionsOnTinTilesTakeTheTilesSurfaces()
+        Dim host As ArcMapHost.ExtensionHost = StartHost(bTin:=True)
+        AddFeature(host, "TerrainTiles", Box(1000, 2000, 1310, 2400))
+        AddFeature(host, "TerrainTiles", Box(1290, 2000, 1600, 2400))
+        Dim sLocation As String = Path.Combine(Path.GetTempPath(), "telnovik-geo-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sLocation)
+        Using d As New Dialogs()
+            d.Answer("frmGridTiles", Sub(f)
+                                         CType(Ctl(f, "cboLocTiles"), ComboBox).SelectedItem = "TerrainTiles"
+                                         CType(Ctl(f, "cboTerrain"), ComboBox).SelectedItem = "TerrainTIN"
+                                         Ctl(f, "txtLocation").Text = sLocation
+                                         Ctl(f, "txtDirName").Text = "tiles"
+                                         Press(f, "cmdOK_Click")
+                                     End Sub)
+            Click(host, "clsMGeomExtractGridTin")
+            ApConfigWork.pApProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName(""), "RASPreProcessSetup", "IsTerrainTiled").InnerText = "True"
+            Click(host, "clsMGeomSAConnElev")
+            Click(host, "clsMGeomIneffPositions")
+            AllSucceeded(d, 3)
+        End Using
+        ' The connection runs over both tiles.
+        Assert.Single(Rows(host, "SAConnections3D"))
+        Assert.All(Zs(host, "SAConnections3D"), Sub(z) Assert.InRange(z, ZMin, ZMax))
+        Dim r As IRow = Assert.Single(Rows(host, "IneffectivePositions"))
+        Assert.Equal(175 / 280, CDbl(V(r, "BegFrac")), 4)
+        Assert.InRange(CDbl(V(r, "EndElev")), ZMin, ZMax)
     End Sub
 End Class

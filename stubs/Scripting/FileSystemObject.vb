@@ -18,8 +18,10 @@ Namespace Scripting
             Return File.Exists(Native(FileSpec))
         End Function
 
+        ''' <summary>A GRID raster is a folder under ArcGIS; the ArcObjects stand-in keeps it as a GridFloat
+        ''' pair (name.flt, name.hdr) instead, so that pair counts as the folder.</summary>
         Public Function FolderExists(ByVal FolderSpec As String) As Boolean
-            Return Directory.Exists(Native(FolderSpec))
+            Return Directory.Exists(Native(FolderSpec)) OrElse File.Exists(Native(FolderSpec) & ".hdr")
         End Function
 
         ''' <summary>The folder part of a path ("" at a root or with no folder); a root keeps its separator ("C:\", "/").</summary>

@@ -26,6 +26,9 @@ Public Class MappingJobsTests
     Private Class MessageBoxes
         Implements IDisposable
         Public ReadOnly Texts As New List(Of String)
+        ''' <summary>How a dialog of a type is answered (once) when it shows.</summary>
+        Public ReadOnly Answers As New Dictionary(Of Type, Action(Of System.Windows.Forms.Form))
+        Private ReadOnly m_answered As New HashSet(Of System.Windows.Forms.Form)
         Private WithEvents m_timer As New System.Windows.Forms.Timer With {.Interval = 100}
 
         Public Sub New()
@@ -34,6 +37,7 @@ Public Class MappingJobsTests
 
         Private Sub Tick(ByVal sender As Object, ByVal e As EventArgs) Handles m_timer.Tick
             For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToList()
+                If Answers.ContainsKey(f.GetType()) AndAlso f.Visible AndAlso m_answered.Add(f) Then Answers(f.GetType())(f)
                 If TypeOf f Is frmProfileSelect AndAlso f.Visible Then
                     Dim lst As System.Windows.Forms.ListBox = Member(Of System.Windows.Forms.ListBox)(f, "lstProfiles")
                     For i As Integer = 0 To lst.Items.Count - 1
@@ -165,8 +169,10 @@ Public Class MappingJobsTests
     End Sub
 
     ''' <summary>The command of this ProgID clicked (its work asks for the profiles), message boxes answered.</summary>
-    Private Shared Function Click(ByVal host As ArcMapHost.ExtensionHost, ByVal sProgId As String) As List(Of String)
+    Private Shared Function Click(ByVal host As ArcMapHost.ExtensionHost, ByVal sProgId As String,
+                                  Optional ByVal dialog As Type = Nothing, Optional ByVal answer As Action(Of System.Windows.Forms.Form) = Nothing) As List(Of String)
         Using boxes As New MessageBoxes()
+            If dialog IsNot Nothing Then boxes.Answers(dialog) = answer
             CType(host.CreateItem(sProgId), ESRI.ArcGIS.SystemUI.ICommand).OnClick()
             Return boxes.Texts
         End Using
@@ -336,5 +342,48 @@ Public Class MappingJobsTests
         Assert.Contains("Sediment Mapping", File.ReadAllText(sLog).Substring(CInt(lBefore)))
         Dim msgs As List(Of String) = Click(host, "TelnoVik.CleanTempDirectory")
         Assert.True(msgs.Count = 1 AndAlso msgs(0).Contains("deprecated"), String.Join(vbLf, msgs))
+    End Sub
+
+    Private Shared Function AnalysisNames() As List(Of String)
+        Dim names As New List(Of String)
+        For Each n As XmlNode In ApConfigWork.pApProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName(""), "RASPostProcessSetup", "Analyses", "", "").ChildNodes
+            names.Add(n.Attributes.GetNamedItem("Name").Value)
+        Next
+        Return names
+    End Function
+
+    <Fact(Skip:="Copy Analysis: the run through the dialog's OK does not return (the test host stops answering); not yet traced")>
+    Public Sub CopyAnalysisCopiesTheGeodatabaseUnderANewAnalysis()
+        Dim host As ArcMapHost.ExtensionHost = Imported()
+        Dim sNewDir As String = Path.Combine(Path.GetDirectoryName(GeoRasNetConfig.g_sOutDirFullName.TrimEnd("\"c)), "Run2")
+        Dim msgs As List(Of String) = Click(host, "TelnoVik.clsMFloodCopyAnalysis", GetType(frmCopyAnalysis),
+            Sub(f)
+                Member(Of System.Windows.Forms.ComboBox)(f, "comboAnalysis").SelectedItem = "Run1"
+                Member(Of System.Windows.Forms.Control)(f, "txtNewAnalysisDesc").Text = "Run2"
+                Member(Of System.Windows.Forms.Control)(f, "txtOutDirName").Text = sNewDir
+                Member(Of System.Windows.Forms.Control)(f, "txtGDBName").Text = "Run2.gdb"
+                Member(Of System.Windows.Forms.Button)(f, "cmdOK").PerformClick()
+            End Sub)
+        Assert.True(msgs.Count = 0, String.Join(vbLf, msgs))
+        Assert.Contains("Run2", AnalysisNames())
+        Assert.Equal("Run2", GeoRasNetConfig.g_sAnalysisName)
+        Assert.Equal(6, Gdb().OpenFeatureClass("XSCutlines").FeatureCount(Nothing))
+        Assert.StartsWith(sNewDir, GeoRasNetConfig.g_sOutDirFullName)
+    End Sub
+
+    <Fact>
+    Public Sub RemoveAnalysisDropsTheAnalysisAndItsMap()
+        Dim host As ArcMapHost.ExtensionHost = Imported()
+        Dim msgs As List(Of String) = Click(host, "TelnoVik.clsMFlooddUtilRemoveAnalysis", GetType(frmRemoveAnalysis),
+            Sub(f)
+                Dim lst As System.Windows.Forms.CheckedListBox = Member(Of System.Windows.Forms.CheckedListBox)(f, "lstAnalysis")
+                lst.SetItemChecked(lst.Items.IndexOf("Run1"), True)
+                Member(Of System.Windows.Forms.Button)(f, "cmdOK").PerformClick()
+            End Sub)
+        Assert.True(msgs.Count = 0, String.Join(vbLf, msgs))
+        Assert.DoesNotContain("Run1", AnalysisNames())
+        For i As Integer = 0 To host.Document.Maps.Count - 1
+            Assert.NotEqual("Run1", host.Document.Maps.Item(i).Name)
+        Next
     End Sub
 End Class

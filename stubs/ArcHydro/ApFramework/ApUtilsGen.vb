@@ -45,12 +45,13 @@ Namespace ESRI.APWR.ApFramework
             Return Nothing
         End Function
 
-        ''' <summary>Adds a new map of this name to the document and returns it.</summary>
+        ''' <summary>Adds a new map (data frame) of this name to the document, its frame to the page layout, and returns it.</summary>
         Public Function AddNewMap(ByVal pMxDoc As ESRI.ArcGIS.ArcMapUI.IMxDocument, ByVal sName As String) As IMap
             Dim maps As IMaps = pMxDoc.Maps
             Dim map As IMap = maps.Create()
             map.Name = sName
             maps.Add(map)
+            CType(pMxDoc.PageLayout, IGraphicsContainer).AddElement(New MapFrame() With {.Map = map}, 0)
             Return map
         End Function
 

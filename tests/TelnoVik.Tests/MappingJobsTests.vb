@@ -386,4 +386,16 @@ Public Class MappingJobsTests
             Assert.NotEqual("Run1", host.Document.Maps.Item(i).Name)
         Next
     End Sub
+
+    <Fact>
+    Public Sub ClassicImportBringsTheExportIntoTheAnalysis()
+        Dim host As ArcMapHost.ExtensionHost
+        Using boxes As New MessageBoxes()
+            host = SetUp(CopyExample())
+            Import(host, True)
+            Assert.True(boxes.Texts.Count = 0, String.Join(vbLf, boxes.Texts))
+        End Using
+        Assert.Equal(6, Gdb().OpenFeatureClass("XSCutlines").FeatureCount(Nothing))
+        Assert.Equal(12, Gdb().OpenFeatureClass("BankPoints").FeatureCount(Nothing))
+    End Sub
 End Class

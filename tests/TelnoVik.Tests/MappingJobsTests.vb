@@ -37,7 +37,11 @@ Public Class MappingJobsTests
 
         Private Sub Tick(ByVal sender As Object, ByVal e As EventArgs) Handles m_timer.Tick
             For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToList()
-                If Answers.ContainsKey(f.GetType()) AndAlso f.Visible AndAlso m_answered.Add(f) Then Answers(f.GetType())(f)
+                ' Answered after this tick, so that a message box the answer opens is closed by the next one.
+                If Answers.ContainsKey(f.GetType()) AndAlso f.Visible AndAlso m_answered.Add(f) Then
+                    Dim answer As Action(Of System.Windows.Forms.Form) = Answers(f.GetType())
+                    f.BeginInvoke(New System.Windows.Forms.MethodInvoker(Sub() answer(f)))
+                End If
                 If TypeOf f Is frmProfileSelect AndAlso f.Visible Then
                     Dim lst As System.Windows.Forms.ListBox = Member(Of System.Windows.Forms.ListBox)(f, "lstProfiles")
                     For i As Integer = 0 To lst.Items.Count - 1
@@ -352,7 +356,7 @@ Public Class MappingJobsTests
         Return names
     End Function
 
-    <Fact(Skip:="Copy Analysis: the run through the dialog's OK does not return (the test host stops answering); not yet traced")>
+    <Fact>
     Public Sub CopyAnalysisCopiesTheGeodatabaseUnderANewAnalysis()
         Dim host As ArcMapHost.ExtensionHost = Imported()
         Dim sNewDir As String = Path.Combine(Path.GetDirectoryName(GeoRasNetConfig.g_sOutDirFullName.TrimEnd("\"c)), "Run2")
@@ -364,7 +368,7 @@ Public Class MappingJobsTests
                 Member(Of System.Windows.Forms.Control)(f, "txtGDBName").Text = "Run2.gdb"
                 Member(Of System.Windows.Forms.Button)(f, "cmdOK").PerformClick()
             End Sub)
-        Assert.True(msgs.Count = 0, String.Join(vbLf, msgs))
+        Assert.True(msgs.Count = 1 AndAlso msgs(0).Contains("Analysis files copied"), String.Join(vbLf, msgs))
         Assert.Contains("Run2", AnalysisNames())
         Assert.Equal("Run2", GeoRasNetConfig.g_sAnalysisName)
         Assert.Equal(6, Gdb().OpenFeatureClass("XSCutlines").FeatureCount(Nothing))

@@ -503,16 +503,16 @@ Partial Public Class MiscUtil
     End Function
 
     ''' <summary>
-    ''' Splits at the last "\": "C:\data\grids\dem10" gives workspace "C:\data\grids" and grid
-    ''' "dem10". Returns only the X mean cell size. The result is 0 when the folder is not a raster
-    ''' workspace, or on error after a message. A path without "\" makes Left fail and ends in that
-    ''' error path.
+    ''' Splits at the last directory separator: "C:\data\grids\dem10" gives workspace "C:\data\grids"
+    ''' and grid "dem10". Returns only the X mean cell size. The result is 0 when the folder is not a
+    ''' raster workspace, or on error after a message. A path without a separator makes Left fail and
+    ''' ends in that error path.
     ''' </summary>
     Public Shared Function GetGridCellSize(ByVal sGridFullName As String) As Double
 
         Try
             Dim intPoint As Integer
-            intPoint = InStrRev(sGridFullName, "\")
+            intPoint = InStrRev(sGridFullName, IO.Path.DirectorySeparatorChar)
             Dim gridPath As String
             gridPath = Left(sGridFullName, intPoint - 1)
             Dim gridName As String

@@ -304,10 +304,10 @@ Partial Public Class MiscUtil
             Dim pRWSF As IRasterWorkspace
             Dim pGRASTER_FOLDER As String
             Dim pGRASTER_FILE As String
-            ' g_sTINFullName holds the grid's full path here, split at the last backslash. For
-            ' example, "folder\dem" gives folder "folder" and name "dem". A path with no backslash
-            ' makes nLen 0, so Left gets -1 and execution jumps to the error handler.
-            Dim nLen As Integer = InStrRev(GeoRasNetConfig.g_sTINFullName, "\")
+            ' g_sTINFullName holds the grid's full path here, split at the last directory separator.
+            ' For example, "folder\dem" gives folder "folder" and name "dem". A path with no
+            ' separator makes nLen 0, so Left gets -1 and execution jumps to the error handler.
+            Dim nLen As Integer = InStrRev(GeoRasNetConfig.g_sTINFullName, IO.Path.DirectorySeparatorChar)
             pGRASTER_FOLDER = Microsoft.VisualBasic.Left(GeoRasNetConfig.g_sTINFullName, nLen - 1)
             pGRASTER_FILE = Microsoft.VisualBasic.Right(GeoRasNetConfig.g_sTINFullName, Len(GeoRasNetConfig.g_sTINFullName) - nLen)
             pWSF = New RasterWorkspaceFactory

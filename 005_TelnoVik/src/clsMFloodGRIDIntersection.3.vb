@@ -425,10 +425,10 @@ Partial Public Class clsMFloodGRIDIntersection
 
             Else
 
-                ' The path is split at the last backslash, e.g. C:\data\dem gives workspace
-                ' C:\data and grid dem. With no backslash, Left receives -1 and the catch returns
-                ' Nothing.
-                nPathPos = InStrRev(GeoRasNetConfig.g_sTINFullName, "\")
+                ' The path is split at the last directory separator, e.g. C:\data\dem gives
+                ' workspace C:\data and grid dem. With no separator, Left receives -1 and the
+                ' catch returns Nothing.
+                nPathPos = InStrRev(GeoRasNetConfig.g_sTINFullName, IO.Path.DirectorySeparatorChar)
                 sWorkspaceName = Left(GeoRasNetConfig.g_sTINFullName, nPathPos - 1)
                 sGridName = Right(GeoRasNetConfig.g_sTINFullName, Len(GeoRasNetConfig.g_sTINFullName) - nPathPos)
 

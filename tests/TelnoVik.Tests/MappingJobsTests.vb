@@ -113,7 +113,7 @@ Public Class MappingJobsTests
         Member(Of System.Windows.Forms.Control)(form, "txtCellSize").Text = "10"
         cmd.GetType().GetProperty("m_pFrmPostSetup", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(cmd, form)
         Invoke(cmd, "m_pFrmPostSetup_UpdatePSetupVars", False, True, "Run1", Path.Combine(sDir, "Creek.RASexport.xml"), bTin,
-               sDir & If(bTin, "\TerrainTIN", "\Terrain"), "Run1.gdb", "RasResults", Path.Combine(sDir, "Run1"), 10.0, "", False)
+               Path.Combine(sDir, If(bTin, "TerrainTIN", "Terrain")), "Run1.gdb", "RasResults", Path.Combine(sDir, "Run1"), 10.0, "", False)
         Return host
     End Function
 

@@ -41,8 +41,11 @@ Public Class GeometryJobsATests
         Implements IDisposable
         Public ReadOnly Texts As New List(Of String)
         Private WithEvents m_timer As New System.Windows.Forms.Timer With {.Interval = 100}
+        Private ReadOnly m_answer As System.Windows.Forms.DialogResult
 
-        Public Sub New()
+        ''' <summary>Each box is closed with this answer (No by default: a Yes/No/Cancel question gets No, other boxes just close).</summary>
+        Public Sub New(Optional ByVal answer As System.Windows.Forms.DialogResult = System.Windows.Forms.DialogResult.No)
+            m_answer = answer
             m_timer.Start()
         End Sub
 
@@ -51,7 +54,7 @@ Public Class GeometryJobsATests
                 If Not f.GetType().FullName.StartsWith("System.Windows.Forms.MessageBox") Then Continue For
                 Dim fi As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
                 Texts.Add(f.Text & ": " & If(fi IsNot Nothing, CStr(fi.GetValue(f)), ""))
-                f.Close()
+                f.DialogResult = m_answer
             Next
         End Sub
 
@@ -128,6 +131,24 @@ Public Class GeometryJobsATests
         Next
         Assert.True(FC(host, "XSCutLines").FindField("RightBank") > 0)
         Assert.Equal(esriFieldType.esriFieldTypeString, FC(host, "Flowpaths").Fields.Field(FC(host, "Flowpaths").FindField("LineType")).Type)
+    End Sub
+
+    <Fact>
+    Public Sub CreateFlowPathsCopiesTheStreamCenterlineOnceItIsSetUp()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using boxes As New MessageBoxes()
+            Assert.Equal(0, host.CreateItem("TelnoVik.clsMGeomStreamTopology").GenerateFNodeTNodeWp(1, host.Application))
+        End Using
+        Dim nBefore As Integer = FC(host, "Flowpaths").FeatureCount(Nothing)
+
+        Using boxes As New MessageBoxes(System.Windows.Forms.DialogResult.Yes)
+            host.CreateItem("TelnoVik.clsMGeomCreateFlowpaths").OnClick()
+            Assert.Contains(boxes.Texts, Function(t) t.Contains("copy the existing stream"))
+        End Using
+
+        Dim lineTypes As List(Of Object) = Values(FC(host, "Flowpaths"), "LineType")
+        Assert.Equal(nBefore + FC(host, "River").FeatureCount(Nothing), lineTypes.Count)
+        Assert.All(lineTypes.Skip(nBefore), Sub(v) Assert.Equal("Channel", CStr(v)))
     End Sub
 
     ''' <summary>The preprocessing terrain options in the configuration: a single TIN or grid.</summary>

@@ -341,6 +341,7 @@ Namespace ESRI.APWR.ApFramework
                     Return Fail("Output " & def.LayerName & " could not be created: " & ex.Message)
                 End Try
             Next
+            m_mgr.RecordLayers(map, m_layers.Values)
             Return 0
         End Function
 

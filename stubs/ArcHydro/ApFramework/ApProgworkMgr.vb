@@ -191,6 +191,38 @@ Namespace ESRI.APWR.ApFramework
             Return mv
         End Function
 
+        ''' <summary>
+        ''' Records the layers a dialog resolved under the map's MapView (Name attribute: the map's
+        ''' name), one ApLayer a tag with the chosen layer's Name, so a command can ask for a tag that
+        ''' was set up in the map.
+        ''' </summary>
+        Friend Sub RecordLayers(ByVal pMap As ESRI.ArcGIS.Carto.IMap, ByVal layers As IEnumerable(Of ApLayer))
+            Dim mvs As XmlNode = GetMapViewsNode("")
+            If mvs Is Nothing OrElse pMap Is Nothing Then Return
+            Dim mv As XmlNode = Nothing
+            For Each n As XmlNode In mvs.SelectNodes("MapView")
+                If String.Equals(ApLayer.GetChild(n, "Name", ""), GetElementName(pMap), StringComparison.OrdinalIgnoreCase) Then mv = n : Exit For
+            Next
+            If mv Is Nothing Then
+                mv = mvs.AppendChild(m_doc.CreateElement("MapView"))
+                mv.Attributes.Append(m_doc.CreateAttribute("Name")).Value = GetElementName(pMap)
+            End If
+            Dim apls As XmlNode = If(mv.SelectSingleNode("ApLayers"), mv.AppendChild(m_doc.CreateElement("ApLayers")))
+            For Each l As ApLayer In layers
+                Dim sName As String = If(l.pLayer IsNot Nothing, l.pLayer.Name, If(l.pTable IsNot Nothing, CType(l.pTable, ESRI.ArcGIS.Geodatabase.IDataset).Name, ""))
+                If sName = "" Then Continue For
+                Dim apl As XmlNode = Nothing
+                For Each n As XmlNode In apls.SelectNodes("ApLayer")
+                    If String.Equals(ApLayer.GetChild(n, "TagName", ""), l.TagName, StringComparison.OrdinalIgnoreCase) Then apl = n : Exit For
+                Next
+                If apl Is Nothing Then
+                    apl = apls.AppendChild(m_doc.CreateElement("ApLayer"))
+                    ApLayer.SetChild(apl, "TagName", l.TagName)
+                End If
+                ApLayer.SetChild(apl, "Name", sName)
+            Next
+        End Sub
+
         ''' <summary>The name the framework keeps a map under: the map's name.</summary>
         Public Function GetElementName(ByVal pMap As ESRI.ArcGIS.Carto.IMap) As String
             If pMap Is Nothing Then Return ""

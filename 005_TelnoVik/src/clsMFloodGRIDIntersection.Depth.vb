@@ -87,6 +87,9 @@ Partial Public Class clsMFloodGRIDIntersection
             lTileHydroID = -1 : lTileName = -1 : lTileDir = -1 : lTerrainType = -1
             GetFieldIndexes4TileLayer(GeoRasNetConfig.g_pTerrainTileFC, lTileHydroID, lTileName, lTileDir, lTerrainType)
             If lTileHydroID < 0 OrElse lTileName < 0 OrElse lTileDir < 0 OrElse lTerrainType < 0 Then Return Nothing
+            ' The bounding polygons and the analysis map's storage areas, as the single-terrain run takes them.
+            m_pBP = GeoRasNetConfig.g_pBoundaryFC
+            m_pSA = GetStorageAreaFC(ApConfigWork.pApProgMgr.pUtils.GetMapByName(m_pMXDoc, GeoRasNetConfig.g_sAnalysisName), "StorageAreas")
 
             Dim pMathOp As IMathOp = New RasterMathOps
             Dim pLogicalOp As ILogicalOp = New RasterMathOps
@@ -123,7 +126,7 @@ Partial Public Class clsMFloodGRIDIntersection
                 Dim pWSGDS As IGeoDataset = ConvertWSTin2GridTile(pTile, m_pApp, lHydroID, GeoRasNetConfig.g_sOutDirFullName, sProfileName, _
                                                                   GeoRasNetConfig.g_cellSize, True, pTile.Extent, pTerrainRD)
                 If pWSGDS Is Nothing Then Return Nothing
-                pWSGDS = GetCombinedWaterSurface4Tile(pTile, m_pMaskFC, pWSGDS, m_pSA, m_pBP)
+                If Not m_pSA Is Nothing Then pWSGDS = GetCombinedWaterSurface4Tile(pTile, m_pMaskFC, pWSGDS, m_pSA, m_pBP)
                 If pWSGDS Is Nothing Then Return Nothing
 
                 ' The tile clipped to the bounding polygon is the mask of every operator.

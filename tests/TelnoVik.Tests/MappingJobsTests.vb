@@ -105,15 +105,19 @@ Public Class MappingJobsTests
         Return ArcMapHost.Program.StartHost(sDir)
     End Function
 
-    ''' <summary>Layer Setup's work for a new analysis "Run1" over the example terrain grid.</summary>
-    Private Shared Function SetUp(ByVal sDir As String, Optional ByVal bTin As Boolean = False) As ArcMapHost.ExtensionHost
-        Dim host As ArcMapHost.ExtensionHost = StartHost(sDir)
+    ''' <summary>
+    ''' Layer Setup's work for a new analysis "Run1" over the example terrain grid, its TIN, or (given
+    ''' the host whose TerrainTiles hold the tiles) the terrain tiles.
+    ''' </summary>
+    Private Shared Function SetUp(ByVal sDir As String, Optional ByVal bTin As Boolean = False, Optional ByVal tiled As ArcMapHost.ExtensionHost = Nothing) As ArcMapHost.ExtensionHost
+        Dim host As ArcMapHost.ExtensionHost = If(tiled, StartHost(sDir))
+        Dim sTiles As String = If(tiled Is Nothing, "", Path.Combine(sDir, "example.gdb", "Layers", "TerrainTiles"))
         Dim cmd As Object = host.CreateItem("TelnoVik.clsMFloodLayerSetup")
         Dim form As New frmPostSetup()
         Member(Of System.Windows.Forms.Control)(form, "txtCellSize").Text = "10"
         cmd.GetType().GetProperty("m_pFrmPostSetup", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(cmd, form)
         Invoke(cmd, "m_pFrmPostSetup_UpdatePSetupVars", False, True, "Run1", Path.Combine(sDir, "Creek.RASexport.xml"), bTin,
-               Path.Combine(sDir, If(bTin, "TerrainTIN", "Terrain")), "Run1.gdb", "RasResults", Path.Combine(sDir, "Run1"), 10.0, "", False)
+               If(tiled Is Nothing, Path.Combine(sDir, If(bTin, "TerrainTIN", "Terrain")), ""), "Run1.gdb", "RasResults", Path.Combine(sDir, "Run1"), 10.0, sTiles, tiled IsNot Nothing)
         Return host
     End Function
 
@@ -182,10 +186,42 @@ Public Class MappingJobsTests
         End Using
     End Function
 
-    ''' <summary>Layer Setup and Import RAS Data on a copy of the example.</summary>
-    Private Shared Function Imported(Optional ByVal bTin As Boolean = False) As ArcMapHost.ExtensionHost
+    ''' <summary>
+    ''' The host on a copy of the example, its terrain cut by Extract Terrain Tiles into two GRID
+    ''' tiles (HydroIDs 1 and 2, west and east of x 1300) in the folder "tiles".
+    ''' </summary>
+    Private Shared Function Tiled(ByVal sDir As String) As ArcMapHost.ExtensionHost
+        Dim host As ArcMapHost.ExtensionHost = StartHost(sDir)
+        Dim tiles As IFeatureClass = CType(LayerNamed(host.Document.FocusMap, "TerrainTiles"), IFeatureLayer).FeatureClass
+        For Each x As Double() In {New Double() {1000, 1300}, New Double() {1300, 1600}}
+            Dim ring As IPointCollection = New Polygon
+            For Each xy As Double() In {New Double() {x(0), 2000}, New Double() {x(0), 2400}, New Double() {x(1), 2400}, New Double() {x(1), 2000}}
+                Dim p As IPoint = New Point
+                p.PutCoords(xy(0), xy(1))
+                ring.AddPoint(p)
+            Next
+            CType(ring, IPolygon).Close()
+            Dim f As IFeature = tiles.CreateFeature()
+            f.Shape = CType(ring, IGeometry)
+            f.Value(tiles.FindField("HydroID")) = If(x(0) = 1000, 1, 2)
+            f.Store()
+        Next
+        Click(host, "TelnoVik.clsMGeomExtractGridTin", GetType(frmGridTiles),
+            Sub(f)
+                Member(Of System.Windows.Forms.ComboBox)(f, "cboLocTiles").SelectedItem = "TerrainTiles"
+                Member(Of System.Windows.Forms.ComboBox)(f, "cboTerrain").SelectedItem = "Terrain"
+                Member(Of System.Windows.Forms.Control)(f, "txtLocation").Text = sDir
+                Member(Of System.Windows.Forms.Control)(f, "txtDirName").Text = "tiles"
+                Member(Of System.Windows.Forms.Button)(f, "cmdOK").PerformClick()
+            End Sub)
+        Return host
+    End Function
+
+    ''' <summary>Layer Setup and Import RAS Data on a copy of the example (on its terrain tiles if tiled).</summary>
+    Private Shared Function Imported(Optional ByVal bTin As Boolean = False, Optional ByVal bTiled As Boolean = False) As ArcMapHost.ExtensionHost
         Using boxes As New MessageBoxes()
-            Dim host As ArcMapHost.ExtensionHost = SetUp(CopyExample(), bTin)
+            Dim sDir As String = CopyExample()
+            Dim host As ArcMapHost.ExtensionHost = SetUp(sDir, bTin, If(bTiled, Tiled(sDir), Nothing))
             Import(host)
             Return host
         End Using
@@ -205,21 +241,35 @@ Public Class MappingJobsTests
         Assert.Equal(2, profiles.RowCount(New QueryFilter With {.WhereClause = "Processed = 1"}))
     End Sub
 
-    <Fact>
-    Public Sub FloodplainWithGridsGivesDepthGridsAndBoundaries()
-        Dim host As ArcMapHost.ExtensionHost = Imported()
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub FloodplainWithGridsGivesDepthGridsAndBoundaries(ByVal bTiled As Boolean)
+        Dim host As ArcMapHost.ExtensionHost = Imported(bTiled:=bTiled)
         Click(host, "TelnoVik.clsMFloodWaterSurface")
         Dim msgs As List(Of String) = Click(host, "TelnoVik.clsMFloodGRIDIntersection")
         Assert.True(msgs.Count = 1 AndAlso msgs(0).Contains("completed successfully"), String.Join(vbLf, msgs))
         For Each sProfile As String In {"P1", "P2"}
-            Dim sGrid As String = Path.Combine(GeoRasNetConfig.g_sOutDirFullName, "d" & sProfile & ".flt")
-            Assert.True(Cell(sGrid, 1145, 2205) > 0.5, "deep in the channel")
-            Assert.Equal(-9999.0F, Cell(sGrid, 1145, 2330))
+            Assert.True(Depth(sProfile, 1145, 2205) > 0.5, "deep in the channel (west tile)")
+            Assert.True(Depth(sProfile, 1445, 2205) > 0.5, "deep in the channel (east tile)")
+            Assert.Equal(-9999.0F, Depth(sProfile, 1145, 2330))
             Assert.True(Gdb().OpenFeatureClass("b" & sProfile).FeatureCount(Nothing) > 0)
         Next
     End Sub
 
-    ''' <summary>The value of a GridFloat grid's cell holding the point.</summary>
+    ''' <summary>
+    ''' The depth at a point: of the grid d&lt;profile&gt;, or on tiled terrain of the items of the
+    ''' raster catalog d&lt;profile&gt; (one grid a tile), NoData where none holds it.
+    ''' </summary>
+    Private Shared Function Depth(ByVal sProfile As String, ByVal x As Double, ByVal y As Double) As Single
+        Dim sCatalog As String = Path.Combine(GeoRasNetConfig.g_sOutDirFullName, GeoRasNetConfig.g_sGDBShortName, "d" & sProfile)
+        If Not Directory.Exists(sCatalog) Then Return Cell(Path.Combine(GeoRasNetConfig.g_sOutDirFullName, "d" & sProfile & ".flt"), x, y)
+        Dim sItems() As String = Directory.GetFiles(sCatalog, "*.flt")
+        Assert.Equal(2, sItems.Length)
+        Return sItems.Select(Function(sFlt) Cell(sFlt, x, y)).Max()
+    End Function
+
+    ''' <summary>The value of a GridFloat grid's cell holding the point (NoData outside the grid).</summary>
     Private Shared Function Cell(ByVal sFlt As String, ByVal x As Double, ByVal y As Double) As Single
         Dim hdr As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase)
         For Each sLine As String In File.ReadAllLines(Path.ChangeExtension(sFlt, ".hdr"))
@@ -229,6 +279,7 @@ Public Class MappingJobsTests
         Next
         Dim col As Integer = CInt(Math.Floor((x - hdr("xllcorner")) / hdr("cellsize")))
         Dim row As Integer = CInt(hdr("nrows")) - 1 - CInt(Math.Floor((y - hdr("yllcorner")) / hdr("cellsize")))
+        If col < 0 OrElse col >= hdr("ncols") OrElse row < 0 OrElse row >= hdr("nrows") Then Return CSng(hdr("NODATA_value"))
         Return BitConverter.ToSingle(File.ReadAllBytes(sFlt), (row * CInt(hdr("ncols")) + col) * 4)
     End Function
 

@@ -189,14 +189,16 @@ Namespace ESRI.ArcGIS.Carto
         End Property
     End Class
 
-    ''' <summary>A raster renderer's raster; Update checks that there is one.</summary>
+    ''' <summary>
+    ''' A raster renderer's raster: none for the renderers of a raster catalog layer, which draw each
+    ''' item's raster; Update checks the settings (nothing is drawn here).
+    ''' </summary>
     Public MustInherit Class RasterRendererBase
         Implements IRasterRenderer
 
         Public Property Raster As IRaster Implements IRasterRenderer.Raster
 
         Public Overridable Sub Update() Implements IRasterRenderer.Update
-            If Raster Is Nothing Then Throw New InvalidOperationException("The renderer has no raster.")
         End Sub
     End Class
 

@@ -206,6 +206,7 @@ Partial Public NotInheritable Class PublishLayers
             If Trim(sFileName) = "" Then
                 sFileName = "C:\Temp"
             End If
+            m_sFileLocation = sFileName
             ' Only the hashtable values are read, as layer names; Hashtable enumeration order is
             ' unspecified, so layers are exported in no fixed order.
             Dim pE As IDictionaryEnumerator = m_pLayerHashtable.GetEnumerator
@@ -1096,11 +1097,12 @@ Partial Public NotInheritable Class PublishLayers
 
                     ' The symbol's packed RGB goes straight to hex without being split into
                     ' channels, so its digits are used as the KML colour after the alpha.
-                    sFillColor = Right(Hex(pFillColor.RGB), 6)
-                    sLineColor = Right(Hex(pLineColor.RGB), 6)
-                    ' Hex drops leading zeros, so a four or two digit result is padded back to six
-                    ' before the alpha is prefixed. The alpha here is ccTransparency ("FF",
-                    ' opaque), not the layer's transparency.
+                    sFillColor = Right("00000" & Hex(pFillColor.RGB), 6)
+                    sLineColor = Right("00000" & Hex(pLineColor.RGB), 6)
+                    ' Hex drops leading zeros, so the digits are padded back to six with zeros
+                    ' (the project's Right gives Nothing for a shorter text) before the alpha is
+                    ' prefixed. The alpha here is ccTransparency ("FF", opaque), not the layer's
+                    ' transparency.
                     Select Case Len(sFillColor)
                         Case Is = 6
                             sFillColor = ccTransparency & sFillColor
@@ -1273,8 +1275,8 @@ Partial Public NotInheritable Class PublishLayers
                     pFillColor = pFillSymb.Color
                     pLineColor = pFillSymb.Outline.Color
 
-                    sFillColor = Right(Hex(pFillColor.RGB), 6)
-                    sLineColor = Right(Hex(pLineColor.RGB), 6)
+                    sFillColor = Right("00000" & Hex(pFillColor.RGB), 6)
+                    sLineColor = Right("00000" & Hex(pLineColor.RGB), 6)
                     Select Case Len(sFillColor)
                         Case Is = 6
                             sFillColor = ccTransparency & sFillColor

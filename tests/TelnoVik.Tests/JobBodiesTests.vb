@@ -300,4 +300,98 @@ Public Class JobBodiesTests
         Next
         Assert.Equal(16, nInside)
     End Sub
+
+    ''' <summary>The KML (XML) or image entry of a KMZ, read through System.IO.Compression (late bound: the test project does not reference it).</summary>
+    Private Shared Function KmzEntry(Of T)(ByVal sKmz As String, ByVal sEntry As String, ByVal read As Func(Of Stream, T)) As T
+        Using zip As IDisposable = Type.GetType("System.IO.Compression.ZipFile, System.IO.Compression.FileSystem, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089") _
+                .GetMethod("OpenRead").Invoke(Nothing, New Object() {sKmz})
+            Using s As Stream = CObj(zip).GetEntry(sEntry).Open()
+                Return read(s)
+            End Using
+        End Using
+    End Function
+
+    Private Shared Function XY(ByVal x As Double, ByVal y As Double) As String
+        Return String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.00},{1:0.00}", x, y)
+    End Function
+
+    <Fact>
+    Public Sub PublishLayersWritesAKmzOfEachLayerWithItsFeaturesCoordinates()
+        Dim src As String = AppDomain.CurrentDomain.BaseDirectory
+        While Not File.Exists(Path.Combine(src, "Hydraulics.sln"))
+            src = Path.GetDirectoryName(src.TrimEnd(Path.DirectorySeparatorChar))
+        End While
+        src = Path.Combine(src, "stubs", "ArcMapHost", "example")
+        Dim sDir As String = NewDir()
+        For Each f As String In Directory.GetFiles(src, "*", SearchOption.AllDirectories)
+            Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(sDir, f.Substring(src.Length + 1))))
+            File.Copy(f, Path.Combine(sDir, f.Substring(src.Length + 1)))
+        Next
+        ApConfig.AppPath = AppDomain.CurrentDomain.BaseDirectory
+        GeoRasNetConfig.g_bXmlLoaded = False
+        Dim host As ArcMapHost.ExtensionHost = ArcMapHost.Program.StartHost(sDir)
+        Dim map As IMap = host.Document.FocusMap
+        Dim layers As New Dictionary(Of String, ILayer)
+        For i As Integer = 0 To map.LayerCount - 1
+            layers(map.Layer(i).Name) = map.Layer(i)
+        Next
+        ' Land use drawn in two classes of Manning's n (black outlines), as the symbology commands draw layers.
+        Dim classes As IClassBreaksRenderer = New ClassBreaksRenderer
+        classes.Field = "N_Value" : classes.BreakCount = 2 : classes.MinimumBreak = 0.035 : classes.Break(0) = 0.05 : classes.Break(1) = 0.1
+        For k As Integer = 0 To 1
+            classes.Symbol(k) = New ESRI.ArcGIS.Display.SimpleFillSymbol()
+            classes.Label(k) = "n" & k
+        Next
+        CType(layers("LandUse"), IGeoFeatureLayer).Renderer = classes
+
+        ' What the form hands in: the checked layer names and the folder.
+        Dim cmd As Object = host.CreateItem("TelnoVik.PublishLayers")
+        Dim sOut As String = Path.Combine(sDir, "kmz")
+        Directory.CreateDirectory(sOut)
+        Using form As New frmLayers()
+            Const flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+            CType(GetType(frmLayers).GetProperty("txtLocation", flags).GetValue(form), System.Windows.Forms.TextBox).Text = sOut
+            cmd.GetType().GetProperty("m_pForm", flags).SetValue(cmd, form)
+            cmd.GetType().GetMethod("m_pForm_SelectedLayers", flags).Invoke(cmd, New Object() {New Hashtable From {{0, "BathymetryPoints"}, {1, "River"}, {2, "StorArea"}, {3, "LandUse"}, {4, "Terrain"}}})
+        End Using
+
+        ' The coordinates of each layer's KML are its features' vertices (the example has no projection).
+        For Each sLayer As String In {"BathymetryPoints", "River", "StorArea", "LandUse"}
+            Dim want As New List(Of String)
+            Dim cur As IFeatureCursor = CType(layers(sLayer), IFeatureLayer).FeatureClass.Search(Nothing, False)
+            Dim feat As IFeature = cur.NextFeature()
+            While feat IsNot Nothing
+                Dim pts As IPointCollection = If(TypeOf feat.Shape Is IPoint, Nothing, CType(feat.Shape, IPointCollection))
+                If pts Is Nothing Then want.Add(XY(CType(feat.Shape, IPoint).X, CType(feat.Shape, IPoint).Y))
+                For k As Integer = 0 To If(pts Is Nothing, -1, pts.PointCount - 1)
+                    want.Add(XY(pts.Point(k).X, pts.Point(k).Y))
+                Next
+                feat = cur.NextFeature()
+            End While
+            Dim kml As XDocument = KmzEntry(Path.Combine(sOut, sLayer & ".kmz"), sLayer & ".kml", Function(st) XDocument.Load(st))
+            Dim got As List(Of String) = kml.Descendants().Where(Function(e) e.Name.LocalName = "coordinates") _
+                .SelectMany(Function(e) e.Value.Split({" "c, vbLf(0), vbCr(0), vbTab(0)}, StringSplitOptions.RemoveEmptyEntries)) _
+                .Select(Function(t) t.Split({","c}, StringSplitOptions.RemoveEmptyEntries)) _
+                .Select(Function(v) XY(Double.Parse(v(0), Globalization.CultureInfo.InvariantCulture), Double.Parse(v(1), Globalization.CultureInfo.InvariantCulture))).ToList()
+            Assert.NotEmpty(want)
+            Assert.Equal(want.OrderBy(Function(t) t), got.OrderBy(Function(t) t))
+            If sLayer = "LandUse" Then
+                ' One placemark per class, outlined in opaque black (aabbggrr).
+                Assert.Equal({"n0", "n1"}, kml.Descendants().Where(Function(e) e.Name.LocalName = "Placemark").Select(Function(e) e.Elements().First().Value))
+                Assert.All(kml.Descendants().Where(Function(e) e.Name.LocalName = "LineStyle"), Sub(e) Assert.Equal("FF000000", e.Elements().First().Value))
+            End If
+        Next
+
+        ' The raster: an image of it laid over its extent.
+        Dim kmlT As XDocument = KmzEntry(Path.Combine(sOut, "Terrain.kmz"), "Terrain.kml", Function(st) XDocument.Load(st))
+        Dim ext As IEnvelope = CType(layers("Terrain"), IGeoDataset).Extent
+        Assert.Equal({ext.YMax, ext.YMin, ext.XMax, ext.XMin}, kmlT.Descendants().Where(Function(e) e.Name.LocalName = "LatLonBox").Elements().Select(Function(e) CDbl(e.Value)))
+        Dim opaque As Integer = KmzEntry(Path.Combine(sOut, "Terrain.kmz"), "Terrain.bmp",
+            Function(st)
+                Using bmp As New System.Drawing.Bitmap(st)
+                    Return Enumerable.Range(0, bmp.Width).Count(Function(x) bmp.GetPixel(x, bmp.Height \ 2).A = 255)
+                End Using
+            End Function)
+        Assert.True(opaque > 0, "the terrain is drawn in the image")
+    End Sub
 End Class

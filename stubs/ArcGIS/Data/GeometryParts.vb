@@ -1012,7 +1012,7 @@ Namespace ESRI.ArcGIS.Geometry
         Friend Shared Function FromWkt(ByVal wkt As String) As ISpatialReference
             If String.IsNullOrWhiteSpace(wkt) Then Return New UnknownCoordinateSystem()
             Dim kind As String = If(wkt.TrimStart().StartsWith("PROJCS", StringComparison.OrdinalIgnoreCase), "PCS", If(wkt.TrimStart().StartsWith("GEOGCS", StringComparison.OrdinalIgnoreCase), "GCS", "UNK"))
-            Dim m = Text.RegularExpressions.Regex.Match(wkt, "^\s*\w+\[""([^""]*)""")
+            Dim m = Text.RegularExpressions.Regex.Match(wkt, "^\s*\w+\[[""']([^""']*)[""']")
             Dim name As String = If(m.Success, m.Groups(1).Value, "Unknown")
             Dim code As Integer = 0
             Dim a = Text.RegularExpressions.Regex.Match(wkt, "AUTHORITY\[""EPSG"",""?(\d+)""?\]\]\s*$")

@@ -34,7 +34,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         ''' <summary>A dataset from a path, a dataset, or a layer (anything with a FeatureClass, Raster or Dataset).</summary>
         Public Shared Function Open(ByVal v As Object) As Object
             If v Is Nothing Then Throw New ArgumentNullException("input", "No input dataset")
-            If TypeOf v Is IDataset OrElse TypeOf v Is IRaster OrElse TypeOf v Is IRasterBand Then Return v
+            If (TypeOf v Is IDataset AndAlso Not TypeOf v Is ESRI.ArcGIS.Carto.IFeatureLayer) OrElse TypeOf v Is IRaster OrElse TypeOf v Is IRasterBand Then Return v
             If TypeOf v Is String Then Return OpenPath(CStr(v))
             For Each prop In {"FeatureClass", "Raster", "Dataset", "Table"}
                 Dim pi = v.GetType().GetProperty(prop)
@@ -1117,6 +1117,17 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
         Public Function TinRaster_3d(ByVal in_tin As Object, ByVal out_raster As Object, Optional ByVal data_type As Object = Nothing, Optional ByVal method As Object = Nothing, Optional ByVal sample_distance As Object = Nothing, Optional ByVal z_factor As Object = Nothing) As Object
             Return TinRaster(in_tin, out_raster, data_type, method, sample_distance, z_factor)
+        End Function
+
+        ''' <summary>
+        ''' Projects a raster to the output coordinate system (its text before any ";" domains). There is no
+        ''' projection engine here: as a geometry's Project, the cells keep their lattice and values
+        ''' (what any resampling gives on the same lattice) and the copy takes the new reference.
+        ''' </summary>
+        Public Function ProjectRaster(ByVal in_raster As Object, ByVal out_raster As Object, ByVal out_coor_system As Object, Optional ByVal resampling_type As Object = Nothing, Optional ByVal cell_size As Object = Nothing) As Object
+            Dim g = CatalogPaths.GridOf(in_raster).Copy()
+            g.SpatialReference = SpatialReferenceStandIn.FromWkt(CStr(out_coor_system).Split(";"c)(0))
+            Return New ESRI.ArcGIS.Geoprocessor.GeoProcessorResult() With {.ReturnValue = CatalogPaths.PathOf(CatalogPaths.SaveGrid(g, CStr(out_raster), OverwriteOutput))}
         End Function
 
         ''' <summary>Dissolves features on a field: one (multipart) feature per value.</summary>

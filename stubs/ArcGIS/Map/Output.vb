@@ -1,5 +1,5 @@
 ' Stand-in for ArcObjects (ESRI.ArcGIS.Output): exporting a view to an image file. The image
-' has the asked pixel size and resolution and is blank (white): nothing is drawn into it.
+' has the asked pixel size and resolution, white until the view's Output draws into it.
 Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports ESRI.ArcGIS.Geometry
@@ -23,6 +23,7 @@ Namespace ESRI.ArcGIS.Output
         Implements IExport
 
         Private Shared s_nextHandle As Integer = 1
+        Private Shared ReadOnly s_bitmaps As New Dictionary(Of Integer, Bitmap)
         Private m_bitmap As Bitmap
         Private m_handle As Integer
 
@@ -43,6 +44,9 @@ Namespace ESRI.ArcGIS.Output
                 g.Clear(Color.White)
             End Using
             m_handle = Threading.Interlocked.Increment(s_nextHandle)
+            SyncLock s_bitmaps
+                s_bitmaps(m_handle) = m_bitmap
+            End SyncLock
             Return m_handle
         End Function
 
@@ -52,7 +56,19 @@ Namespace ESRI.ArcGIS.Output
             m_bitmap.Save(ExportFileName, Format)
         End Sub
 
+        ''' <summary>The image a StartExporting handle stands for (Nothing for any other handle).</summary>
+        Friend Shared Function BitmapOf(ByVal hDC As Integer) As Bitmap
+            Dim b As Bitmap = Nothing
+            SyncLock s_bitmaps
+                s_bitmaps.TryGetValue(hDC, b)
+            End SyncLock
+            Return b
+        End Function
+
         Public Sub Cleanup() Implements IExport.Cleanup
+            SyncLock s_bitmaps
+                s_bitmaps.Remove(m_handle)
+            End SyncLock
             If m_bitmap IsNot Nothing Then m_bitmap.Dispose()
             m_bitmap = Nothing
             m_handle = 0

@@ -231,7 +231,7 @@ Namespace ESRI.ArcGIS.Carto
     <ProgId("esriCarto.FeatureLayer")>
     Public Class FeatureLayer
         Inherits LayerBase
-        Implements IGeoFeatureLayer, IFeatureSelection, IDataLayer, IDisplayRelationshipClass, IIdentify, ITable
+        Implements IGeoFeatureLayer, IFeatureSelection, IDataLayer, IDisplayRelationshipClass, IIdentify, ITable, IDataset
 
         Private m_featureClass As IFeatureClass
         Private ReadOnly m_selected As New List(Of Integer)
@@ -416,6 +416,58 @@ Namespace ESRI.ArcGIS.Carto
         Public Function [Select](ByVal QueryFilter As IQueryFilter, ByVal selType As esriSelectionType, ByVal selOption As esriSelectionOption, ByVal selectionContainer As IWorkspace) As ISelectionSet Implements ITable.Select
             Return Tbl.Select(QueryFilter, selType, selOption, selectionContainer)
         End Function
+
+        '---- IDataset: the feature class the layer shows
+        Private ReadOnly Property Ds As IDataset
+            Get
+                Return CType(m_featureClass, IDataset)
+            End Get
+        End Property
+        Private ReadOnly Property DsName As String Implements IDataset.Name
+            Get
+                Return Ds.Name
+            End Get
+        End Property
+        Private Property DsBrowseName As String Implements IDataset.BrowseName
+            Get
+                Return Ds.BrowseName
+            End Get
+            Set(ByVal value As String)
+                Ds.BrowseName = value
+            End Set
+        End Property
+        Private ReadOnly Property DsCategory As String Implements IDataset.Category
+            Get
+                Return Ds.Category
+            End Get
+        End Property
+        Private ReadOnly Property DsFullName As ESRI.ArcGIS.esriSystem.IName Implements IDataset.FullName
+            Get
+                Return Ds.FullName
+            End Get
+        End Property
+        Private ReadOnly Property DsType As esriDatasetType Implements IDataset.Type
+            Get
+                Return Ds.Type
+            End Get
+        End Property
+        Private ReadOnly Property DsWorkspace As IWorkspace Implements IDataset.Workspace
+            Get
+                Return Ds.Workspace
+            End Get
+        End Property
+        Private ReadOnly Property DsSubsets As IEnumDataset Implements IDataset.Subsets
+            Get
+                Return Ds.Subsets
+            End Get
+        End Property
+        Private Function DsCanDelete() As Boolean Implements IDataset.CanDelete
+            Return False
+        End Function
+        Private Sub DsDelete() Implements IDataset.Delete
+        End Sub
+        Private Sub DsRename(ByVal sName As String) Implements IDataset.Rename
+        End Sub
     End Class
 
     Public Class FeatureLayerClass

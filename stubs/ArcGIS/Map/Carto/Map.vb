@@ -1,6 +1,7 @@
 ' Stand-in for ArcObjects (ESRI.ArcGIS.Carto): maps with their layers, selection, spatial
 ' reference and graphics, the page layout, and the active view's extent and screen display.
-' Nothing is drawn: Refresh and PartialRefresh raise an event for a host that draws.
+' Nothing is drawn on screen: Refresh and PartialRefresh raise an event for a host that draws;
+' Output draws the raster layers into an export's image.
 Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.Display
 Imports ESRI.ArcGIS.esriSystem
@@ -160,12 +161,42 @@ Namespace ESRI.ArcGIS.Carto
             RaiseEvent ViewRefreshed(Me, New ViewRefreshEventArgs(phase, data, envelope))
         End Sub
 
-        ''' <summary>Draws the view into a device context: here nothing is drawn; the arguments are checked.</summary>
+        ''' <summary>
+        ''' Draws the view into a device context (an export's handle): the visible bounds fill the pixel
+        ''' bounds, and the focus map's visible raster layers are drawn bottom layer first, each cell
+        ''' value stretched in grey from its minimum (black) to its maximum (white); NoData cells and
+        ''' other layers are not drawn.
+        ''' </summary>
         Public Sub Output(ByVal hDC As Integer, ByVal dpi As Integer, ByRef pixelBounds As tagRECT, ByVal visibleBounds As IEnvelope, ByVal trackCancel As ITrackCancel) Implements IActiveView.Output
             If dpi <= 0 Then Throw New ArgumentException("The resolution must be positive.", NameOf(dpi))
             If pixelBounds.right <= pixelBounds.left OrElse pixelBounds.bottom <= pixelBounds.top Then
                 Throw New ArgumentException("The pixel bounds are empty.", NameOf(pixelBounds))
             End If
+            Dim bmp As Drawing.Bitmap = ESRI.ArcGIS.Output.ExportBase.BitmapOf(hDC)
+            If bmp Is Nothing OrElse visibleBounds Is Nothing OrElse visibleBounds.IsEmpty OrElse FocusMap Is Nothing Then Return
+            Dim w As Integer = pixelBounds.right - pixelBounds.left, h As Integer = pixelBounds.bottom - pixelBounds.top
+            For i As Integer = FocusMap.LayerCount - 1 To 0 Step -1
+                Dim rl As IRasterLayer = TryCast(FocusMap.Layer(i), IRasterLayer)
+                If rl Is Nothing OrElse Not rl.Visible Then Continue For
+                Dim g = GridOps.GridOf(rl.Raster)
+                If g Is Nothing Then Continue For
+                Dim lo As Double = Double.MaxValue, hi As Double = Double.MinValue
+                For r As Integer = 0 To g.NRows - 1
+                    For c As Integer = 0 To g.NCols - 1
+                        If Not g.IsNoData(r, c) Then lo = Math.Min(lo, g.Data(r, c)) : hi = Math.Max(hi, g.Data(r, c))
+                    Next
+                Next
+                If lo > hi Then Continue For
+                For py As Integer = Math.Max(0, pixelBounds.top) To Math.Min(bmp.Height, pixelBounds.bottom) - 1
+                    For px As Integer = Math.Max(0, pixelBounds.left) To Math.Min(bmp.Width, pixelBounds.right) - 1
+                        Dim v As Double = g.ValueAt(visibleBounds.XMin + (px - pixelBounds.left + 0.5) * visibleBounds.Width / w,
+                                                    visibleBounds.YMax - (py - pixelBounds.top + 0.5) * visibleBounds.Height / h)
+                        If Double.IsNaN(v) Then Continue For
+                        Dim grey As Integer = If(hi > lo, CInt(Math.Round(255 * (v - lo) / (hi - lo))), 128)
+                        bmp.SetPixel(px, py, Drawing.Color.FromArgb(grey, grey, grey))
+                    Next
+                Next
+            Next
         End Sub
     End Class
 

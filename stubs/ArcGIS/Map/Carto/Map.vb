@@ -163,9 +163,9 @@ Namespace ESRI.ArcGIS.Carto
 
         ''' <summary>
         ''' Draws the view into a device context (an export's handle): the visible bounds fill the pixel
-        ''' bounds, and the focus map's visible raster layers are drawn bottom layer first, each cell
-        ''' value stretched in grey from its minimum (black) to its maximum (white); NoData cells and
-        ''' other layers are not drawn.
+        ''' bounds, and the focus map's visible raster and TIN layers are drawn bottom layer first, each
+        ''' cell value or surface Z stretched in grey from its lowest (black) to its highest (white) in
+        ''' the image; NoData, places off a TIN and other layers are not drawn.
         ''' </summary>
         Public Sub Output(ByVal hDC As Integer, ByVal dpi As Integer, ByRef pixelBounds As tagRECT, ByVal visibleBounds As IEnvelope, ByVal trackCancel As ITrackCancel) Implements IActiveView.Output
             If dpi <= 0 Then Throw New ArgumentException("The resolution must be positive.", NameOf(dpi))
@@ -175,24 +175,34 @@ Namespace ESRI.ArcGIS.Carto
             Dim bmp As Drawing.Bitmap = ESRI.ArcGIS.Output.ExportBase.BitmapOf(hDC)
             If bmp Is Nothing OrElse visibleBounds Is Nothing OrElse visibleBounds.IsEmpty OrElse FocusMap Is Nothing Then Return
             Dim w As Integer = pixelBounds.right - pixelBounds.left, h As Integer = pixelBounds.bottom - pixelBounds.top
+            Dim x0 As Integer = Math.Max(0, pixelBounds.left), x1 As Integer = Math.Min(bmp.Width, pixelBounds.right) - 1
+            Dim y0 As Integer = Math.Max(0, pixelBounds.top), y1 As Integer = Math.Min(bmp.Height, pixelBounds.bottom) - 1
             For i As Integer = FocusMap.LayerCount - 1 To 0 Step -1
-                Dim rl As IRasterLayer = TryCast(FocusMap.Layer(i), IRasterLayer)
-                If rl Is Nothing OrElse Not rl.Visible Then Continue For
-                Dim g = GridOps.GridOf(rl.Raster)
-                If g Is Nothing Then Continue For
+                Dim lyr As ILayer = FocusMap.Layer(i)
+                If Not lyr.Visible Then Continue For
+                Dim valueAt As Func(Of Double, Double, Double) = Nothing
+                If TypeOf lyr Is IRasterLayer Then
+                    Dim g = GridOps.GridOf(CType(lyr, IRasterLayer).Raster)
+                    If g IsNot Nothing Then valueAt = AddressOf g.ValueAt
+                ElseIf TypeOf lyr Is ITinLayer AndAlso TypeOf CType(lyr, ITinLayer).Dataset Is SurfaceBase Then
+                    valueAt = AddressOf CType(CType(lyr, ITinLayer).Dataset, SurfaceBase).Z
+                End If
+                If valueAt Is Nothing OrElse x1 < x0 OrElse y1 < y0 Then Continue For
+                Dim v(x1 - x0, y1 - y0) As Double
                 Dim lo As Double = Double.MaxValue, hi As Double = Double.MinValue
-                For r As Integer = 0 To g.NRows - 1
-                    For c As Integer = 0 To g.NCols - 1
-                        If Not g.IsNoData(r, c) Then lo = Math.Min(lo, g.Data(r, c)) : hi = Math.Max(hi, g.Data(r, c))
+                For py As Integer = y0 To y1
+                    For px As Integer = x0 To x1
+                        Dim z As Double = valueAt(visibleBounds.XMin + (px - pixelBounds.left + 0.5) * visibleBounds.Width / w,
+                                                  visibleBounds.YMax - (py - pixelBounds.top + 0.5) * visibleBounds.Height / h)
+                        v(px - x0, py - y0) = z
+                        If Not Double.IsNaN(z) Then lo = Math.Min(lo, z) : hi = Math.Max(hi, z)
                     Next
                 Next
-                If lo > hi Then Continue For
-                For py As Integer = Math.Max(0, pixelBounds.top) To Math.Min(bmp.Height, pixelBounds.bottom) - 1
-                    For px As Integer = Math.Max(0, pixelBounds.left) To Math.Min(bmp.Width, pixelBounds.right) - 1
-                        Dim v As Double = g.ValueAt(visibleBounds.XMin + (px - pixelBounds.left + 0.5) * visibleBounds.Width / w,
-                                                    visibleBounds.YMax - (py - pixelBounds.top + 0.5) * visibleBounds.Height / h)
-                        If Double.IsNaN(v) Then Continue For
-                        Dim grey As Integer = If(hi > lo, CInt(Math.Round(255 * (v - lo) / (hi - lo))), 128)
+                For py As Integer = y0 To y1
+                    For px As Integer = x0 To x1
+                        Dim z As Double = v(px - x0, py - y0)
+                        If Double.IsNaN(z) Then Continue For
+                        Dim grey As Integer = If(hi > lo, CInt(Math.Round(255 * (z - lo) / (hi - lo))), 128)
                         bmp.SetPixel(px, py, Drawing.Color.FromArgb(grey, grey, grey))
                     Next
                 Next

@@ -1022,7 +1022,7 @@ ErrorHandler:
 
                         sIceGrid = ccIce & sProfileName & "_" & CStr(nPolyID) & ".flt"
                         sVelName_tile = "d" & sProfileName & "_" & CStr(nPolyID)
-                        pRasterDataset = ApConfigWork.apProgMgr.pUtils.OpenRasterDataset(sVelName_tile, FixDirectoryName(GeoRasNetConfig.g_sOutDirFullName) & sProfileName, Nothing)
+                        pRasterDataset = ApConfigWork.apProgMgr.pUtils.OpenRasterDataset(sIceGrid, FixDirectoryName(GeoRasNetConfig.g_sOutDirFullName) & sProfileName, Nothing)
                         Dim pGeoDataset As IGeoDataset
                         pGeoDataset = pRasterDataset
                         Dim pRaster As IRaster

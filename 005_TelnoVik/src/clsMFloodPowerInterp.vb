@@ -775,13 +775,13 @@ Errhand:
                         Dim sCFile As String
                         Dim pRWs As ESRI.ArcGIS.Geodatabase.IWorkspace
                         ' The raster passed to AddRaster2RasterCatalogUpdated below is pRD. It is
-                        ' read from <outdir>\<profile> under the name "d" & profile & "_" & tile
-                        ' ID, e.g. d3_12. If that dataset cannot be opened, CreateDefaultRaster
+                        ' the interpolator's tile grid read from <outdir>\<profile>, e.g.
+                        ' power3_12.flt. If that dataset cannot be opened, CreateDefaultRaster
                         ' raises and the outer Catch ends the run.
                         pRWs = ESRI.APWR.ApFramework.ApConfigWork.apProgMgr.pUtils.OpenRasterWorkspace(GeoRasNetConfig.g_sOutDirFullName & sProfile)
                         sCFile = ccPower & sProfile & "_" & iTileID & ".flt"
                         sNameF = "d" & sProfile & "_" & iTileID
-                        pRDS = ESRI.APWR.ApFramework.ApConfigWork.apProgMgr.pUtils.OpenRasterDataset(sNameF, MiscUtil.FixDirectoryName(GeoRasNetConfig.g_sOutDirFullName) & sProfile)
+                        pRDS = ESRI.APWR.ApFramework.ApConfigWork.apProgMgr.pUtils.OpenRasterDataset(sCFile, MiscUtil.FixDirectoryName(GeoRasNetConfig.g_sOutDirFullName) & sProfile)
                         ipgds = pRDS
                         pRD = pRDS.CreateDefaultRaster
                         '*******************End testing raster catalog pyramid for tiles portion*************************

@@ -996,11 +996,11 @@ ErrorHandler:
                                 Dim pDestWS As IWorkspace = ApConfigWork.apProgMgr.pUtils.OpenRasterWorkspace(GeoRasNetConfig.g_sOutDirFullName & sProfile)
                                 Dim sInputRaster As String = ccShearStress & sProfile & "_" & CStr(nIndexID) & ".flt"
                                 Dim sOutRastername As String = "d" & sProfile & "_" & CStr(nIndexID)
-                                ' Opens the tile raster d<profile>_<index> from the profile's
-                                ' subfolder, and this is the raster inserted into the catalog
-                                ' below. A missing dataset raises an error that ends the whole
-                                ' tiled run.
-                                Dim pTileRasDS As IRasterDataset = ApConfigWork.apProgMgr.pUtils.OpenRasterDataset(sOutRastername, MiscUtil.FixDirectoryName(GeoRasNetConfig.g_sOutDirFullName) & sProfile, Nothing)
+                                ' Opens the interpolator's tile grid shear<profile>_<index>.flt
+                                ' from the profile's subfolder, and this is the raster inserted into
+                                ' the catalog below. A missing dataset raises an error that ends the
+                                ' whole tiled run.
+                                Dim pTileRasDS As IRasterDataset = ApConfigWork.apProgMgr.pUtils.OpenRasterDataset(sInputRaster, MiscUtil.FixDirectoryName(GeoRasNetConfig.g_sOutDirFullName) & sProfile, Nothing)
                                 Dim pTileGeoData As IGeoDataset = pTileRasDS
                                 Dim pTileRaster As ESRI.ArcGIS.Geodatabase.IRaster = pTileRasDS.CreateDefaultRaster()
 

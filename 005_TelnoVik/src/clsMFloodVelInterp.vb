@@ -826,7 +826,7 @@ ErrHandler:
                         Dim pWorkspace As IWorkspace = ApConfigWork.apProgMgr.pUtils.OpenRasterWorkspace(GeoRasNetConfig.g_sOutDirFullName & sLayerName)
                         Dim rasname2 As String = ccVel + sLayerName & "_" & tileVal & ".flt"
                         Dim dir2 As String = "d" & sLayerName & "_" & tileVal
-                        Dim pRD1 As IRasterDataset = ApConfigWork.apProgMgr.pUtils.OpenRasterDataset(dir2, MiscUtil.FixDirectoryName(GeoRasNetConfig.g_sOutDirFullName) & sLayerName, Nothing)
+                        Dim pRD1 As IRasterDataset = ApConfigWork.apProgMgr.pUtils.OpenRasterDataset(rasname2, MiscUtil.FixDirectoryName(GeoRasNetConfig.g_sOutDirFullName) & sLayerName, Nothing)
                         Dim pGDS3 As IGeoDataset = CType(pRD1, IGeoDataset)
                         Dim pRaster1 As IRaster = pRD1.CreateDefaultRaster()
                         pRD = MiscUtil.Float2GridGP(m_pApp, velGridTilePath, waterGridNameVel, GeoRasNetConfig.g_sOutDirFullName)

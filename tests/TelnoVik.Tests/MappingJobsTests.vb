@@ -250,20 +250,20 @@ Public Class MappingJobsTests
         Dim msgs As List(Of String) = Click(host, "TelnoVik.clsMFloodGRIDIntersection")
         Assert.True(msgs.Count = 1 AndAlso msgs(0).Contains("completed successfully"), String.Join(vbLf, msgs))
         For Each sProfile As String In {"P1", "P2"}
-            Assert.True(Depth(sProfile, 1145, 2205) > 0.5, "deep in the channel (west tile)")
-            Assert.True(Depth(sProfile, 1445, 2205) > 0.5, "deep in the channel (east tile)")
-            Assert.Equal(-9999.0F, Depth(sProfile, 1145, 2330))
+            Assert.True(Gridded("d" & sProfile, 1145, 2205) > 0.5, "deep in the channel (west tile)")
+            Assert.True(Gridded("d" & sProfile, 1445, 2205) > 0.5, "deep in the channel (east tile)")
+            Assert.Equal(-9999.0F, Gridded("d" & sProfile, 1145, 2330))
             Assert.True(Gdb().OpenFeatureClass("b" & sProfile).FeatureCount(Nothing) > 0)
         Next
     End Sub
 
     ''' <summary>
-    ''' The depth at a point: of the grid d&lt;profile&gt;, or on tiled terrain of the items of the
-    ''' raster catalog d&lt;profile&gt; (one grid a tile), NoData where none holds it.
+    ''' The value at a point of the grid of this name (d&lt;profile&gt;, v&lt;profile&gt;...), or on tiled
+    ''' terrain of the items of the raster catalog of this name (one grid a tile), NoData where none holds it.
     ''' </summary>
-    Private Shared Function Depth(ByVal sProfile As String, ByVal x As Double, ByVal y As Double) As Single
-        Dim sCatalog As String = Path.Combine(GeoRasNetConfig.g_sOutDirFullName, GeoRasNetConfig.g_sGDBShortName, "d" & sProfile)
-        If Not Directory.Exists(sCatalog) Then Return Cell(Path.Combine(GeoRasNetConfig.g_sOutDirFullName, "d" & sProfile & ".flt"), x, y)
+    Private Shared Function Gridded(ByVal sGrid As String, ByVal x As Double, ByVal y As Double) As Single
+        Dim sCatalog As String = Path.Combine(GeoRasNetConfig.g_sOutDirFullName, GeoRasNetConfig.g_sGDBShortName, sGrid)
+        If Not Directory.Exists(sCatalog) Then Return Cell(Path.Combine(GeoRasNetConfig.g_sOutDirFullName, sGrid & ".flt"), x, y)
         Dim sItems() As String = Directory.GetFiles(sCatalog, "*.flt")
         Assert.Equal(2, sItems.Length)
         Return sItems.Select(Function(sFlt) Cell(sFlt, x, y)).Max()
@@ -283,24 +283,27 @@ Public Class MappingJobsTests
         Return BitConverter.ToSingle(File.ReadAllBytes(sFlt), (row * CInt(hdr("ncols")) + col) * 4)
     End Function
 
-    ''' <summary>Imported, water surfaces made and floodplains delineated with grids.</summary>
-    Private Shared Function Delineated() As ArcMapHost.ExtensionHost
-        Dim host As ArcMapHost.ExtensionHost = Imported()
+    ''' <summary>Imported, water surfaces made and floodplains delineated with grids (on terrain tiles if tiled).</summary>
+    Private Shared Function Delineated(Optional ByVal bTiled As Boolean = False) As ArcMapHost.ExtensionHost
+        Dim host As ArcMapHost.ExtensionHost = Imported(bTiled:=bTiled)
         Click(host, "TelnoVik.clsMFloodWaterSurface")
         Click(host, "TelnoVik.clsMFloodGRIDIntersection")
         Return host
     End Function
 
-    <Fact>
-    Public Sub VelocityMappingRunsTheInterpolatorAndAddsTheGrids()
-        Dim host As ArcMapHost.ExtensionHost = Delineated()
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub VelocityMappingRunsTheInterpolatorAndAddsTheGrids(ByVal bTiled As Boolean)
+        Dim host As ArcMapHost.ExtensionHost = Delineated(bTiled)
         Dim msgs As List(Of String) = Click(host, "TelnoVik.clsMFloodVelInterp")
         Assert.True(msgs.Count = 1 AndAlso msgs(0).Contains("completed successfully"), String.Join(vbLf, msgs))
-        ' Cross section 900 of profile P1 (x = 1045): 1.6 at mid-section (y = 2205), dry beyond the floodplain.
-        Dim sVel As String = Path.Combine(GeoRasNetConfig.g_sOutDirFullName, "velP1.flt")
-        Assert.Equal(1.6, Cell(sVel, 1045, 2205), 1)
-        Assert.Equal(-9999.0F, Cell(sVel, 1045, 2335))
-        Assert.True(Cell(Path.Combine(GeoRasNetConfig.g_sOutDirFullName, "vP2.flt"), 1045, 2205) > Cell(sVel, 1045, 2205))
+        ' Cross section 900 of profile P1 (x = 1045): 1.6 at mid-section (y = 2205), dry beyond the floodplain;
+        ' on tiled terrain the items of the catalog vP1 (one a tile) hold them, and the east tile is wet too.
+        Assert.Equal(1.6, Gridded("vP1", 1045, 2205), 1)
+        Assert.Equal(-9999.0F, Gridded("vP1", 1045, 2335))
+        Assert.True(Gridded("vP2", 1045, 2205) > Gridded("vP1", 1045, 2205))
+        Assert.True(Gridded("vP1", 1445, 2205) > 0)
         Dim names As New List(Of String)
         For i As Integer = 0 To host.Document.FocusMap.LayerCount - 1
             names.Add(host.Document.FocusMap.Layer(i).Name)
@@ -309,16 +312,19 @@ Public Class MappingJobsTests
     End Sub
 
     <Theory>
-    <InlineData("TelnoVik.clsMFloodIceInterp", "iceP1.flt", 0.3)>
-    <InlineData("TelnoVik.clsMFloodStressInterp", "shearP1.flt", 5.12)>
-    <InlineData("TelnoVik.clsMFloodPowerInterp", "powerP1.flt", 8.192)>
-    Public Sub IceShearAndPowerMappingRunTheInterpolator(ByVal sProgId As String, ByVal sGrid As String, ByVal dMidSection900 As Double)
-        Dim host As ArcMapHost.ExtensionHost = Delineated()
+    <InlineData("TelnoVik.clsMFloodIceInterp", "iP1", 0.3, False)>
+    <InlineData("TelnoVik.clsMFloodStressInterp", "sP1", 5.12, False)>
+    <InlineData("TelnoVik.clsMFloodPowerInterp", "pP1", 8.192, False)>
+    <InlineData("TelnoVik.clsMFloodIceInterp", "iP1", 0.3, True)>
+    <InlineData("TelnoVik.clsMFloodStressInterp", "sP1", 5.12, True)>
+    <InlineData("TelnoVik.clsMFloodPowerInterp", "pP1", 8.192, True)>
+    Public Sub IceShearAndPowerMappingRunTheInterpolator(ByVal sProgId As String, ByVal sGrid As String, ByVal dMidSection900 As Double, ByVal bTiled As Boolean)
+        Dim host As ArcMapHost.ExtensionHost = Delineated(bTiled)
         Dim msgs As List(Of String) = Click(host, sProgId)
         Assert.True(msgs.Count = 1 AndAlso msgs(0).Contains("successfully"), String.Join(vbLf, msgs))
-        Dim sFlt As String = Path.Combine(GeoRasNetConfig.g_sOutDirFullName, sGrid)
-        Assert.Equal(dMidSection900, Cell(sFlt, 1045, 2205), 1)
-        Assert.Equal(-9999.0F, Cell(sFlt, 1045, 2335))
+        Assert.Equal(dMidSection900, Gridded(sGrid, 1045, 2205), 1)
+        Assert.Equal(-9999.0F, Gridded(sGrid, 1045, 2335))
+        Assert.True(Gridded(sGrid, 1445, 2205) > 0)
     End Sub
 
     <Fact>

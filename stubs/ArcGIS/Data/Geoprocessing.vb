@@ -564,21 +564,45 @@ End Namespace
 
 Namespace ESRI.ArcGIS.SpatialAnalystTools
 
-    ''' <summary>Cells of the raster inside the mask (a raster's data cells or a feature class's polygons).</summary>
+    ''' <summary>Cells of the raster inside the mask (a raster's data cells or a feature class's polygons),
+    ''' over the input's cells that the mask's extent reaches.</summary>
     Public Class ExtractByMask
         Inherits GPToolBase
         Public Property in_raster As Object
         Public Property in_mask_data As Object
         Public Property out_raster As Object
         Friend Overrides Function Run(ByVal gp As ESRI.ArcGIS.Geoprocessor.Geoprocessor) As Object
-            Dim g = CatalogPaths.GridOf(in_raster).Copy()
+            Dim src = CatalogPaths.GridOf(in_raster)
             Dim m = CatalogPaths.Open(in_mask_data)
-            Dim inside As Boolean(,)
+            Dim area As NTS.Geometry = Nothing
+            Dim mg As FloatGrid = Nothing
+            Dim ext As IEnvelope
             If TypeOf m Is FeatureClass Then
-                inside = GridOps.InsideMask(g, CatalogPaths.UnionOf(DirectCast(m, FeatureClass)))
+                area = CatalogPaths.UnionOf(DirectCast(m, FeatureClass))
+                Dim e = area.EnvelopeInternal
+                ext = New Envelope()
+                ext.PutCoords(e.MinX, e.MinY, e.MaxX, e.MaxY)
             Else
-                Dim mg = GridOps.GridOf(m)
+                mg = GridOps.GridOf(m)
                 If mg Is Nothing Then Throw New ArgumentException("The mask is neither a raster nor a feature class")
+                ext = mg.Envelope()
+            End If
+            ' The input's cells within the mask's extent (all of them where the two do not meet).
+            Dim c0 = Math.Max(0, CInt(Math.Floor((ext.XMin - src.XLL) / src.Cell + 0.000001)))
+            Dim c1 = Math.Min(src.NCols, CInt(Math.Ceiling((ext.XMax - src.XLL) / src.Cell - 0.000001)))
+            Dim r0 = Math.Max(0, CInt(Math.Floor((src.YMax - ext.YMax) / src.Cell + 0.000001)))
+            Dim r1 = Math.Min(src.NRows, CInt(Math.Ceiling((src.YMax - ext.YMin) / src.Cell - 0.000001)))
+            If c1 <= c0 OrElse r1 <= r0 Then c0 = 0 : c1 = src.NCols : r0 = 0 : r1 = src.NRows
+            Dim g As New FloatGrid(c1 - c0, r1 - r0, src.XLL + c0 * src.Cell, src.YMax - r1 * src.Cell, src.Cell) With {.NoData = src.NoData, .PixelType = src.PixelType, .SpatialReference = src.SpatialReference}
+            For r As Integer = 0 To g.NRows - 1
+                For c As Integer = 0 To g.NCols - 1
+                    g.Data(r, c) = src.Data(r + r0, c + c0)
+                Next
+            Next
+            Dim inside As Boolean(,)
+            If area IsNot Nothing Then
+                inside = GridOps.InsideMask(g, area)
+            Else
                 ReDim inside(g.NRows - 1, g.NCols - 1)
                 For r As Integer = 0 To g.NRows - 1
                     For c As Integer = 0 To g.NCols - 1

@@ -19,18 +19,7 @@ Public Class GeometryJobsATests
 
     ''' <summary>A copy of the host's example data in a new folder named "example".</summary>
     Private Shared Function CopyExample() As String
-        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
-        While Not File.Exists(Path.Combine(d, "Hydraulics.sln"))
-            d = Path.GetDirectoryName(d.TrimEnd(Path.DirectorySeparatorChar))
-        End While
-        Dim src As String = Path.Combine(d, "stubs", "ArcMapHost", "example")
-        Dim sDir As String = Path.Combine(Path.GetTempPath(), "telnovik-geo-" & Guid.NewGuid().ToString("N"), "example")
-        For Each f As String In Directory.GetFiles(src, "*", SearchOption.AllDirectories)
-            Dim dst As String = Path.Combine(sDir, f.Substring(src.Length + 1))
-            Directory.CreateDirectory(Path.GetDirectoryName(dst))
-            File.Copy(f, dst)
-        Next
-        Return sDir
+        Return ExampleHost.CopyExample(Path.Combine(Path.GetTempPath(), "telnovik-geo-" & Guid.NewGuid().ToString("N"), "example"))
     End Function
 
     ''' <summary>The folder of the example copy the host was last started on.</summary>
@@ -68,9 +57,7 @@ Public Class GeometryJobsATests
         Dim sDir As String = CopyExample()
         m_sDir = sDir
         If bNoLayers Then Directory.Delete(Path.Combine(sDir, "example.gdb"), True)
-        ApConfig.AppPath = AppDomain.CurrentDomain.BaseDirectory
-        GeoRasNetConfig.g_bXmlLoaded = False
-        Return ArcMapHost.Program.StartHost(sDir)
+        Return ExampleHost.StartHost(sDir)
     End Function
 
     Private Shared Function Invoke(ByVal target As Object, ByVal sMethod As String, ParamArray args() As Object) As Object

@@ -74,20 +74,8 @@ Public Class GeometryJobsBTests
 
     ''' <summary>The host started on a copy of the example (configuration loaded afresh), the terrain the grid or the TIN.</summary>
     Private Shared Function StartHost(Optional ByVal bTin As Boolean = False, Optional ByVal bTiled As Boolean = False) As ArcMapHost.ExtensionHost
-        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
-        While Not File.Exists(Path.Combine(d, "Hydraulics.sln"))
-            d = Path.GetDirectoryName(d.TrimEnd(Path.DirectorySeparatorChar))
-        End While
-        Dim src As String = Path.Combine(d, "stubs", "ArcMapHost", "example")
-        Dim sDir As String = Path.Combine(Path.GetTempPath(), "telnovik-geo-" & Guid.NewGuid().ToString("N"), "example")
-        For Each f As String In Directory.GetFiles(src, "*", SearchOption.AllDirectories)
-            Dim dst As String = Path.Combine(sDir, f.Substring(src.Length + 1))
-            Directory.CreateDirectory(Path.GetDirectoryName(dst))
-            File.Copy(f, dst)
-        Next
-        ApConfig.AppPath = AppDomain.CurrentDomain.BaseDirectory
-        GeoRasNetConfig.g_bXmlLoaded = False
-        Dim host As ArcMapHost.ExtensionHost = ArcMapHost.Program.StartHost(sDir)
+        Dim sDir As String = ExampleHost.CopyExample(Path.Combine(Path.GetTempPath(), "telnovik-geo-" & Guid.NewGuid().ToString("N"), "example"))
+        Dim host As ArcMapHost.ExtensionHost = ExampleHost.StartHost(sDir)
         host.CreateItem("TelnoVik.clsMGeomLeveePositions")
         ' The terrain options as Layer Setup records them.
         Dim setup As Xml.XmlNode = ApConfigWork.pApProgMgr.GetFunctionNode(ApConfig.ConfigNodeName(""), "RASPreProcessSetup")

@@ -317,19 +317,8 @@ Public Class JobBodiesTests
 
     <Fact>
     Public Sub PublishLayersWritesAKmzOfEachLayerWithItsFeaturesCoordinates()
-        Dim src As String = AppDomain.CurrentDomain.BaseDirectory
-        While Not File.Exists(Path.Combine(src, "Hydraulics.sln"))
-            src = Path.GetDirectoryName(src.TrimEnd(Path.DirectorySeparatorChar))
-        End While
-        src = Path.Combine(src, "stubs", "ArcMapHost", "example")
-        Dim sDir As String = NewDir()
-        For Each f As String In Directory.GetFiles(src, "*", SearchOption.AllDirectories)
-            Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(sDir, f.Substring(src.Length + 1))))
-            File.Copy(f, Path.Combine(sDir, f.Substring(src.Length + 1)))
-        Next
-        ApConfig.AppPath = AppDomain.CurrentDomain.BaseDirectory
-        GeoRasNetConfig.g_bXmlLoaded = False
-        Dim host As ArcMapHost.ExtensionHost = ArcMapHost.Program.StartHost(sDir)
+        Dim sDir As String = ExampleHost.CopyExample(NewDir())
+        Dim host As ArcMapHost.ExtensionHost = ExampleHost.StartHost(sDir)
         Dim map As IMap = host.Document.FocusMap
         Dim layers As New Dictionary(Of String, ILayer)
         For i As Integer = 0 To map.LayerCount - 1

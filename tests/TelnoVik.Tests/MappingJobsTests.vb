@@ -65,25 +65,9 @@ Public Class MappingJobsTests
         End Sub
     End Class
 
-    ''' <summary>The folder of the mapping example, found above the test's own folder.</summary>
-    Private Shared Function ExampleDir() As String
-        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
-        While Not File.Exists(Path.Combine(d, "Hydraulics.sln"))
-            d = Path.GetDirectoryName(d.TrimEnd(Path.DirectorySeparatorChar))
-        End While
-        Return Path.Combine(d, "stubs", "ArcMapHost", "example")
-    End Function
-
     ''' <summary>A copy of the example in a new folder.</summary>
     Private Shared Function CopyExample() As String
-        Dim sDir As String = Path.Combine(Path.GetTempPath(), "telnovik-map-" & Guid.NewGuid().ToString("N"))
-        Dim src As String = ExampleDir()
-        For Each f As String In Directory.GetFiles(src, "*", SearchOption.AllDirectories)
-            Dim dst As String = Path.Combine(sDir, f.Substring(src.Length + 1))
-            Directory.CreateDirectory(Path.GetDirectoryName(dst))
-            File.Copy(f, dst)
-        Next
-        Return sDir
+        Return ExampleHost.CopyExample(Path.Combine(Path.GetTempPath(), "telnovik-map-" & Guid.NewGuid().ToString("N")))
     End Function
 
     Private Shared Function Invoke(ByVal target As Object, ByVal sMethod As String, ParamArray args() As Object) As Object
@@ -98,19 +82,12 @@ Public Class MappingJobsTests
         Return CType(target.GetType().GetField(sName, flags).GetValue(target), T)
     End Function
 
-    ''' <summary>The host started on the example copy, the extension's configuration loaded afresh.</summary>
-    Private Shared Function StartHost(ByVal sDir As String) As ArcMapHost.ExtensionHost
-        ApConfig.AppPath = AppDomain.CurrentDomain.BaseDirectory
-        GeoRasNetConfig.g_bXmlLoaded = False
-        Return ArcMapHost.Program.StartHost(sDir)
-    End Function
-
     ''' <summary>
     ''' Layer Setup's work for a new analysis "Run1" over the example terrain grid, its TIN, or (given
     ''' the host whose TerrainTiles hold the tiles) the terrain tiles.
     ''' </summary>
     Private Shared Function SetUp(ByVal sDir As String, Optional ByVal bTin As Boolean = False, Optional ByVal tiled As ArcMapHost.ExtensionHost = Nothing) As ArcMapHost.ExtensionHost
-        Dim host As ArcMapHost.ExtensionHost = If(tiled, StartHost(sDir))
+        Dim host As ArcMapHost.ExtensionHost = If(tiled, ExampleHost.StartHost(sDir))
         Dim sTiles As String = If(tiled Is Nothing, "", Path.Combine(sDir, "example.gdb", "Layers", "TerrainTiles"))
         Dim cmd As Object = host.CreateItem("TelnoVik.clsMFloodLayerSetup")
         Dim form As New frmPostSetup()
@@ -191,7 +168,7 @@ Public Class MappingJobsTests
     ''' tiles (HydroIDs 1 and 2, west and east of x 1300) in the folder "tiles".
     ''' </summary>
     Private Shared Function Tiled(ByVal sDir As String) As ArcMapHost.ExtensionHost
-        Dim host As ArcMapHost.ExtensionHost = StartHost(sDir)
+        Dim host As ArcMapHost.ExtensionHost = ExampleHost.StartHost(sDir)
         Dim tiles As IFeatureClass = CType(LayerNamed(host.Document.FocusMap, "TerrainTiles"), IFeatureLayer).FeatureClass
         For Each x As Double() In {New Double() {1000, 1300}, New Double() {1300, 1600}}
             Dim ring As IPointCollection = New Polygon
@@ -396,7 +373,7 @@ Public Class MappingJobsTests
 
     <Fact>
     Public Sub SedimentMappingAndAnimationTellTheyAreNotThere()
-        Dim host As ArcMapHost.ExtensionHost = StartHost(CopyExample())
+        Dim host As ArcMapHost.ExtensionHost = ExampleHost.StartHost(CopyExample())
         Dim sLog As String = Path.Combine(Path.GetTempPath(), "ApFramework.log")
         Dim lBefore As Long = If(File.Exists(sLog), New FileInfo(sLog).Length, 0)
         Assert.Empty(Click(host, "TelnoVik.clsMFloodSedimentMapping"))

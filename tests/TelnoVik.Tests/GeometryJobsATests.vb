@@ -25,33 +25,6 @@ Public Class GeometryJobsATests
     ''' <summary>The folder of the example copy the host was last started on.</summary>
     Private Shared m_sDir As String
 
-    ''' <summary>Answers each message box the jobs show (no one clicks in a test) and keeps its text.</summary>
-    Private Class MessageBoxes
-        Implements IDisposable
-        Public ReadOnly Texts As New List(Of String)
-        Private WithEvents m_timer As New System.Windows.Forms.Timer With {.Interval = 100}
-        Private ReadOnly m_answer As System.Windows.Forms.DialogResult
-
-        ''' <summary>Each box is closed with this answer (No by default: a Yes/No/Cancel question gets No, other boxes just close).</summary>
-        Public Sub New(Optional ByVal answer As System.Windows.Forms.DialogResult = System.Windows.Forms.DialogResult.No)
-            m_answer = answer
-            m_timer.Start()
-        End Sub
-
-        Private Sub Tick(ByVal sender As Object, ByVal e As EventArgs) Handles m_timer.Tick
-            For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToList()
-                If Not f.GetType().FullName.StartsWith("System.Windows.Forms.MessageBox") Then Continue For
-                Dim fi As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                Texts.Add(f.Text & ": " & If(fi IsNot Nothing, CStr(fi.GetValue(f)), ""))
-                f.DialogResult = m_answer
-            Next
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            m_timer.Dispose()
-        End Sub
-    End Class
-
     ''' <summary>The host started on a copy of the example (without its layers if asked), the extension's configuration loaded afresh.</summary>
     Private Shared Function StartHost(Optional ByVal bNoLayers As Boolean = False) As ArcMapHost.ExtensionHost
         Dim sDir As String = CopyExample()
@@ -107,7 +80,8 @@ Public Class GeometryJobsATests
         Dim host As ArcMapHost.ExtensionHost = StartHost(True)
         Dim cmd As Object = host.CreateItem("TelnoVik.clsMGeomCreateAll")
 
-        Using boxes As New MessageBoxes()
+        ' Create Flow Paths asks whether to copy the (empty) stream centerline: No.
+        Using boxes As New Dialogs(System.Windows.Forms.DialogResult.No)
             cmd.OnClick()
             Assert.Equal(17, boxes.Texts.Where(Function(t) t.Contains("successfully")).Count())
         End Using
@@ -123,12 +97,12 @@ Public Class GeometryJobsATests
     <Fact>
     Public Sub CreateFlowPathsCopiesTheStreamCenterlineOnceItIsSetUp()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs()
             Assert.Equal(0, host.CreateItem("TelnoVik.clsMGeomStreamTopology").GenerateFNodeTNodeWp(1, host.Application))
         End Using
         Dim nBefore As Integer = FC(host, "Flowpaths").FeatureCount(Nothing)
 
-        Using boxes As New MessageBoxes(System.Windows.Forms.DialogResult.Yes)
+        Using boxes As New Dialogs(System.Windows.Forms.DialogResult.Yes)
             host.CreateItem("TelnoVik.clsMGeomCreateFlowpaths").OnClick()
             Assert.Contains(boxes.Texts, Function(t) t.Contains("copy the existing stream"))
         End Using
@@ -149,7 +123,7 @@ Public Class GeometryJobsATests
     Public Sub StreamTopologyJoinsTheReachesAtOneNode()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         Dim cmd As Object = host.CreateItem("TelnoVik.clsMGeomStreamTopology")
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs()
             Assert.Equal(0, cmd.GenerateFNodeTNodeWp(1, host.Application))
             Assert.Empty(boxes.Texts)
         End Using
@@ -162,7 +136,7 @@ Public Class GeometryJobsATests
     Public Sub StreamLengthsAndStationsRiseUpstream()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         Dim cmd As Object = host.CreateItem("TelnoVik.clsMGeomStreamLengths")
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs()
             Assert.Equal(0, cmd.CalcLengthStationsWp(1, host.Application))
             Assert.Empty(boxes.Texts)
         End Using
@@ -178,7 +152,7 @@ Public Class GeometryJobsATests
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         Dim cmd As Object = host.CreateItem("TelnoVik.clsMGeomStreamElev")
         SetTerrain(host, False)
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs()
             Assert.Equal(0, cmd.CalcRiverElevationsWp(1, host.Application))
             Assert.Empty(boxes.Texts)
         End Using
@@ -196,7 +170,7 @@ Public Class GeometryJobsATests
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         Dim cmd As Object = host.CreateItem("TelnoVik.clsMGeomStreamAll")
         SetTerrain(host, True)
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs()
             cmd.StreamAllWp(1, host.Application)
             Assert.Equal({"All Stream Tools: Batch process on stream centerline tools completed successfully!"}, boxes.Texts)
         End Using
@@ -207,7 +181,7 @@ Public Class GeometryJobsATests
     ''' <summary>Runs a job's Wp silently (isilent 1) and returns its result; no message box may come up.</summary>
     Private Shared Function RunSilent(ByVal host As ArcMapHost.ExtensionHost, ByVal sProgId As String, ByVal sWp As String, Optional ByVal bAppArg As Boolean = True) As Object
         Dim cmd As Object = host.CreateItem(sProgId)
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs()
             Dim r As Object = If(bAppArg, Invoke(cmd, sWp, 1, host.Application), Invoke(cmd, sWp, 1))
             Assert.True(boxes.Texts.Count = 0, String.Join(vbLf, boxes.Texts))
             Return r
@@ -285,7 +259,7 @@ Public Class GeometryJobsATests
         SetTerrain(host, True)
         RunSilent(host, "TelnoVik.clsMGeomStreamLengths", "CalcLengthStationsWp")
         Dim cmd As Object = host.CreateItem("TelnoVik.clsMGeomXSAll")
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs()
             cmd.XSAllWp(1, host.Application)
             Assert.Equal({"All XS Cut Line Tools: Batch process on XS cut line tools completed successfully!"}, boxes.Texts)
         End Using
@@ -306,7 +280,7 @@ Public Class GeometryJobsATests
     ''' <summary>Runs a command whose work method needs the state its OnClick sets; returns the message boxes it showed.</summary>
     Private Shared Function Click(ByVal host As ArcMapHost.ExtensionHost, ByVal sProgId As String) As List(Of String)
         Dim cmd As Object = host.CreateItem(sProgId)
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs()
             cmd.OnClick()
             Return boxes.Texts
         End Using
@@ -338,7 +312,7 @@ Public Class GeometryJobsATests
     Public Sub ExportRasDataWritesTheGeometryWithElevations()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         SetTerrain(host, False)
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs()
             host.CreateItem("TelnoVik.clsMGeomStreamAll").StreamAllWp(1, host.Application)
             host.CreateItem("TelnoVik.clsMGeomXSAll").XSAllWp(1, host.Application)
         End Using
@@ -346,7 +320,7 @@ Public Class GeometryJobsATests
         Dim form As New frmXMLExport()
         form.Controls.Find("txtFileName", True)(0).Text = sOut
 
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs()
             Assert.True(CBool(Invoke(form, "ExportRasData_Updated")))
             Assert.Empty(boxes.Texts)
         End Using
@@ -363,7 +337,7 @@ Public Class GeometryJobsATests
         ' The Classic option writes the same geometry as the RAS GIS import text.
         Dim sSdf As String = Path.ChangeExtension(sOut, ".sdf")
         form.Controls.Find("txtFileName", True)(0).Text = sSdf
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs()
             Assert.True(CBool(Invoke(form, "ExportRasData_Classic")))
             Assert.Empty(boxes.Texts)
         End Using
@@ -401,7 +375,7 @@ Public Class GeometryJobsATests
         sel.Clear()
         AddLine(xs, 1100, 2390, 1200, 2390, "HydroID", 107)
         Dim cmd As Object = host.CreateItem("TelnoVik.clsMGeomXSRiverNames")
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs()
             Invoke(cmd, "CalcXSRiverReachIDWp", 1, host.Application)
             Assert.Equal({"TelnoVik: Problem with cross-section OID  7" & vbLf & "Terminating task"}, boxes.Texts)
         End Using
@@ -454,7 +428,7 @@ Public Class GeometryJobsATests
 
         ' The Elevations command refuses tiled terrain; the all-tools command takes it.
         Assert.Equal(-1, RunSilent(host, "TelnoVik.clsMGeomStreamElev", "CalcRiverElevationsWp"))
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs()
             host.CreateItem("TelnoVik.clsMGeomStreamAll").StreamAllWp(1, host.Application)
             Assert.Equal({"All Stream Tools: Batch process on stream centerline tools completed successfully!"}, boxes.Texts)
         End Using

@@ -24,45 +24,6 @@ Imports TelnoVik
 <Collection("TelnoVik shared state")>
 Public Class GeometryJobsBTests
 
-    ''' <summary>
-    ''' Answers what the jobs show while they wait (no one clicks in a test): each message box is
-    ''' closed and its text kept; a form of a type given an answer gets it (fields set, its own OK
-    ''' handler called) once it is shown.
-    ''' </summary>
-    Private Class Dialogs
-        Implements IDisposable
-        Public ReadOnly Texts As New List(Of String)
-        Private ReadOnly m_answers As New Dictionary(Of String, Action(Of Form))
-        Private ReadOnly m_seen As New HashSet(Of Form)
-        Private WithEvents m_timer As New Timer With {.Interval = 100}
-
-        Public Sub New()
-            m_timer.Start()
-        End Sub
-
-        Public Sub Answer(ByVal sFormType As String, ByVal answer As Action(Of Form))
-            m_answers(sFormType) = answer
-        End Sub
-
-        Private Sub Tick(ByVal sender As Object, ByVal e As EventArgs) Handles m_timer.Tick
-            For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                If f.GetType().Name.Contains("MessageBox") Then
-                    If m_seen.Add(f) Then
-                        Dim fi As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                        Texts.Add(f.Text & ": " & If(fi IsNot Nothing, CStr(fi.GetValue(f)), ""))
-                    End If
-                    f.Close()
-                ElseIf f.Visible AndAlso m_answers.ContainsKey(f.GetType().Name) Then
-                    m_answers(f.GetType().Name)(f)
-                End If
-            Next
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            m_timer.Dispose()
-        End Sub
-    End Class
-
     ''' <summary>Calls a form's own handler, as its button would.</summary>
     Private Shared Sub Press(ByVal f As Form, ByVal sHandler As String)
         f.GetType().GetMethod(sHandler, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(f, New Object() {f, EventArgs.Empty})

@@ -19,52 +19,6 @@ Imports TelnoVik
 <Collection("TelnoVik shared state")>
 Public Class MappingJobsTests
 
-    ''' <summary>
-    ''' Answers each message box the jobs show (no one clicks in a test) and keeps its text; a profile
-    ''' selection dialog gets all its profiles selected and OK.
-    ''' </summary>
-    Private Class MessageBoxes
-        Implements IDisposable
-        Public ReadOnly Texts As New List(Of String)
-        ''' <summary>How a dialog of a type is answered (once) when it shows.</summary>
-        Public ReadOnly Answers As New Dictionary(Of Type, Action(Of System.Windows.Forms.Form))
-        Private ReadOnly m_answered As New HashSet(Of System.Windows.Forms.Form)
-        Private WithEvents m_timer As New System.Windows.Forms.Timer With {.Interval = 100}
-
-        Public Sub New()
-            m_timer.Start()
-        End Sub
-
-        Private Sub Tick(ByVal sender As Object, ByVal e As EventArgs) Handles m_timer.Tick
-            For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToList()
-                ' Answered after this tick, so that a message box the answer opens is closed by the next one.
-                If Answers.ContainsKey(f.GetType()) AndAlso f.Visible AndAlso m_answered.Add(f) Then
-                    Dim answer As Action(Of System.Windows.Forms.Form) = Answers(f.GetType())
-                    f.BeginInvoke(New System.Windows.Forms.MethodInvoker(Sub() answer(f)))
-                End If
-                If TypeOf f Is frmProfileSelect AndAlso f.Visible Then
-                    Dim lst As System.Windows.Forms.ListBox = Member(Of System.Windows.Forms.ListBox)(f, "lstProfiles")
-                    For i As Integer = 0 To lst.Items.Count - 1
-                        lst.SetSelected(i, True)
-                    Next
-                    Member(Of System.Windows.Forms.Button)(f, "cmdOK").PerformClick()
-                End If
-                If Not f.GetType().FullName.StartsWith("System.Windows.Forms.MessageBox") Then Continue For
-                Dim fi As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                Texts.Add(f.Text & ": " & If(fi IsNot Nothing, CStr(fi.GetValue(f)), ""))
-                f.Close()
-            Next
-        End Sub
-
-        ''' <summary>Stops answering; the job's windows left open (message logs, hidden dialogs) are closed.</summary>
-        Public Sub Dispose() Implements IDisposable.Dispose
-            m_timer.Dispose()
-            For Each f As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToList()
-                If f.GetType().Assembly Is GetType(frmProfileSelect).Assembly Then f.Dispose()
-            Next
-        End Sub
-    End Class
-
     ''' <summary>A copy of the example in a new folder.</summary>
     Private Shared Function CopyExample() As String
         Return ExampleHost.CopyExample(Path.Combine(Path.GetTempPath(), "telnovik-map-" & Guid.NewGuid().ToString("N")))
@@ -101,7 +55,7 @@ Public Class MappingJobsTests
     <Fact>
     Public Sub LayerSetupRecordsANewAnalysisAndCopiesTheResultSettings()
         Dim sDir As String = CopyExample()
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs(closeWindows:=True)
             SetUp(sDir)
             Assert.True(boxes.Texts.Count = 0, String.Join(vbLf, boxes.Texts))
         End Using
@@ -135,7 +89,7 @@ Public Class MappingJobsTests
     <Fact>
     Public Sub ImportRasDataBringsTheExportIntoRasResultsWithValueAndBankPoints()
         Dim sDir As String = CopyExample()
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs(closeWindows:=True)
             Import(SetUp(sDir))
             Assert.True(boxes.Texts.Count = 1 AndAlso boxes.Texts(0).Contains("successfully"), String.Join(vbLf, boxes.Texts))
         End Using
@@ -156,8 +110,8 @@ Public Class MappingJobsTests
     ''' <summary>The command of this ProgID clicked (its work asks for the profiles), message boxes answered.</summary>
     Private Shared Function Click(ByVal host As ArcMapHost.ExtensionHost, ByVal sProgId As String,
                                   Optional ByVal dialog As Type = Nothing, Optional ByVal answer As Action(Of System.Windows.Forms.Form) = Nothing) As List(Of String)
-        Using boxes As New MessageBoxes()
-            If dialog IsNot Nothing Then boxes.Answers(dialog) = answer
+        Using boxes As New Dialogs(closeWindows:=True)
+            If dialog IsNot Nothing Then boxes.Answer(dialog.Name, answer)
             CType(host.CreateItem(sProgId), ESRI.ArcGIS.SystemUI.ICommand).OnClick()
             Return boxes.Texts
         End Using
@@ -196,7 +150,7 @@ Public Class MappingJobsTests
 
     ''' <summary>Layer Setup and Import RAS Data on a copy of the example (on its terrain tiles if tiled).</summary>
     Private Shared Function Imported(Optional ByVal bTin As Boolean = False, Optional ByVal bTiled As Boolean = False) As ArcMapHost.ExtensionHost
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs(closeWindows:=True)
             Dim sDir As String = CopyExample()
             Dim host As ArcMapHost.ExtensionHost = SetUp(sDir, bTin, If(bTiled, Tiled(sDir), Nothing))
             Import(host)
@@ -307,7 +261,7 @@ Public Class MappingJobsTests
     <Fact>
     Public Sub FloodplainWithTinsGivesBoundaries()
         Dim host As ArcMapHost.ExtensionHost
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs(closeWindows:=True)
             host = SetUp(CopyExample(), True)
             Import(host)
             Assert.True(boxes.Texts.Count = 1, String.Join(vbLf, boxes.Texts))
@@ -345,7 +299,7 @@ Public Class MappingJobsTests
         SetField(cmd, "m_pMXDoc", host.Document)
         Dim form As New frmRenderRaster() With {.NewRasterClassification = False, .SourceRasterLayer = "v 10 yr", .NumOfClasses = 5,
                                                 .GridCollection = New Hashtable From {{0, "v 100 yr"}}}
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs(closeWindows:=True)
             Assert.True(CBool(Invoke(cmd, "ApplyExistingSymbology", form)), String.Join(vbLf, boxes.Texts))
         End Using
         Assert.Same(CType(LayerNamed(map, "v 10 yr"), IRasterLayer).Renderer, CType(LayerNamed(map, "v 100 yr"), IRasterLayer).Renderer)
@@ -428,7 +382,7 @@ Public Class MappingJobsTests
     <Fact>
     Public Sub ClassicImportBringsTheExportIntoTheAnalysis()
         Dim host As ArcMapHost.ExtensionHost
-        Using boxes As New MessageBoxes()
+        Using boxes As New Dialogs(closeWindows:=True)
             host = SetUp(CopyExample())
             Import(host, True)
             Assert.True(boxes.Texts.Count = 0, String.Join(vbLf, boxes.Texts))

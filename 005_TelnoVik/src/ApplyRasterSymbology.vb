@@ -148,7 +148,7 @@ Public NotInheritable Class ApplyRasterSymbology
 
             ' False comes back when the grid list is Nothing or the named source layer is not in
             ' the map. An exception inside shows its own message before this one.
-            Dim bSuccessful As Boolean = ApplyExistingSymbology(pform)
+            Dim bSuccessful As Boolean = If(pform.NewRasterClassification, ClassifyRaster(pform), ApplyExistingSymbology(pform))
             If pform.UserCancelled Then Exit Sub
             If bSuccessful Then
             Else

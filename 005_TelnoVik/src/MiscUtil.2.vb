@@ -211,8 +211,9 @@ notexist:
     ''' <summary>
     ''' Classic import: the RAS GIS export is read into the RasResults feature dataset of the
     ''' analysis geodatabase (output folder and geodatabase name as GetGeodatabase opens them),
-    ''' through the data exchange importer the XML import uses. The caller sets the spatial
-    ''' reference afterwards; it checks the result by opening the geodatabase.
+    ''' through the data exchange importer the XML import uses; each profile's water elevations
+    ''' then go onto the cut lines (a field per profile), as the XML import puts them. The caller
+    ''' sets the spatial reference afterwards; it checks the result by opening the geodatabase.
     ''' </summary>
     Public Shared Sub DoGenericImport()
         Dim sGDB As String = GeoRasNetConfig.g_sOutDirFullName & GeoRasNetConfig.g_sGDBShortName.Substring(0, GeoRasNetConfig.g_sGDBShortName.Length - 4)
@@ -224,6 +225,25 @@ notexist:
         Finally
             pXMLReader.Close()
         End Try
+
+        Dim pFWS As IFeatureWorkspace = GetFileGDB(sGDB)
+        Dim pXSFC As IFeatureClass = pFWS.OpenFeatureClass("XSCutlines")
+        Dim pTable As ITable = pFWS.OpenTable("ProfileDefinition")
+        Dim pCursor As ICursor = pTable.Search(Nothing, False)
+        Dim pRow As IRow = pCursor.NextRow
+        While Not pRow Is Nothing
+            AddField1(pXSFC, pRow.Value(pTable.FindField("Profile")), pRow.Value(pTable.FindField("Alias")), False, esriFieldType.esriFieldTypeDouble, 10, 0, 100)
+            pRow = pCursor.NextRow
+        End While
+        pTable = pFWS.OpenTable("WaterElevationsByXSection")
+        pCursor = pTable.Search(Nothing, False)
+        pRow = pCursor.NextRow
+        While Not pRow Is Nothing
+            Dim pXSF As IFeature = pXSFC.GetFeature(pRow.Value(pTable.FindField("XSOID")))
+            pXSF.Value(pXSFC.FindField(pRow.Value(pTable.FindField("Profile")))) = pRow.Value(pTable.FindField("Elevation"))
+            pXSF.Store()
+            pRow = pCursor.NextRow
+        End While
     End Sub
 
     Public Shared Function GetGenericXMLFile() As String

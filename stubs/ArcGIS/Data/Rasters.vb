@@ -185,6 +185,7 @@ Namespace ESRI.ArcGIS.Geodatabase
             For Each ext In {".flt", ".hdr", ".prj", ".pixeltype", ".aux.xml"}
                 If File.Exists(base & ext) Then File.Delete(base & ext)
             Next
+            If Directory.Exists(base) AndAlso Not Directory.EnumerateFileSystemEntries(base).Any() Then Directory.Delete(base)
         End Sub
     End Class
 
@@ -358,13 +359,15 @@ Namespace ESRI.ArcGIS.Geodatabase
             Return f = "GRID" OrElse f = "FLT" OrElse f = "GRIDFLOAT" OrElse f = "MEM" OrElse f = ""
         End Function
 
-        ''' <summary>Writes a grid as a GridFloat dataset of the workspace (any asked format is written as GridFloat).</summary>
+        ''' <summary>Writes a grid as a GridFloat dataset of the workspace (any asked format is written as GridFloat);
+        ''' in the GRID format the folder an ESRI GRID is stands beside it (empty), where code looks for the GRID.</summary>
         Public Shared Function SaveGrid(ByVal g As FloatGrid, ByVal newName As String, ByVal outWorkspace As IWorkspace, ByVal format As String) As RasterDataset
             If outWorkspace Is Nothing Then Throw New ArgumentNullException(NameOf(outWorkspace))
             Dim ws = DirectCast(outWorkspace, Workspace)
             Dim base = IO.Path.Combine(ws.Root, RasterDataset.StripRasterName(newName))
             If File.Exists(base & ".flt") Then Throw New IOException("The raster already exists: " & base)
             g.Save(base)
+            If String.Equals(format, "GRID", StringComparison.OrdinalIgnoreCase) Then Directory.CreateDirectory(base)
             Return New RasterDataset(ws, base)
         End Function
     End Class

@@ -309,8 +309,13 @@ Namespace ESRI.APWR.ApFramework
             End Try
         End Function
 
-        ''' <summary>Deletes the raster datasets of the workspace whose names start with the prefix; with no workspace there is nothing to remove.</summary>
+        ''' <summary>Deletes the raster datasets of the workspace whose names start with the prefix; given neither, the
+        ''' temporary rasters (sa_out...) that raster operations left in the default analysis environment's output workspace.</summary>
         Public Function Try2RemoveTempRasters(Optional ByVal pWorkspace As IWorkspace = Nothing, Optional ByVal sPrefix As String = "") As Boolean
+            If pWorkspace Is Nothing AndAlso String.IsNullOrEmpty(sPrefix) Then
+                pWorkspace = CType(New ESRI.ArcGIS.GeoAnalyst.RasterAnalysis(), ESRI.ArcGIS.GeoAnalyst.IRasterAnalysisEnvironment).OutWorkspace
+                sPrefix = "sa_out"
+            End If
             If pWorkspace Is Nothing OrElse String.IsNullOrEmpty(sPrefix) Then Return True
             Dim ok As Boolean = True
             Dim datasets As IEnumDataset = pWorkspace.Datasets(esriDatasetType.esriDTRasterDataset)

@@ -255,11 +255,57 @@ Namespace ESRI.ArcGIS.Carto
             End Set
         End Property
 
-        ''' <summary>Checks the raster and that the breaks rise.</summary>
+        ''' <summary>With a raster, the breaks become its values' natural breaks (Jenks, the renderer's
+        ''' default classification) for the classes; then checks that the breaks rise.</summary>
         Public Overrides Sub Update()
             MyBase.Update()
+            Dim g As FloatGrid = GridOps.GridOf(Raster)
+            If g IsNot Nothing Then NaturalBreaks(g)
             For i As Integer = 1 To m_breaks.Count - 1
                 If m_breaks(i) < m_breaks(i - 1) Then Throw New InvalidOperationException("The class breaks must not fall.")
+            Next
+        End Sub
+
+        ''' <summary>Break(0) the least value, Break(j) the top of class j: the split of the sorted values
+        ''' (at most 1000 of them, evenly taken) with the least sum of squared deviations within classes.</summary>
+        Private Sub NaturalBreaks(ByVal g As FloatGrid)
+            Dim all As New List(Of Double)
+            For r As Integer = 0 To g.NRows - 1
+                For c As Integer = 0 To g.NCols - 1
+                    If Not g.IsNoData(r, c) Then all.Add(g.Data(r, c))
+                Next
+            Next
+            If all.Count = 0 Then Return
+            all.Sort()
+            Dim n As Integer = Math.Min(all.Count, 1000), k As Integer = Math.Min(ClassCount, n)
+            Dim v(n - 1) As Double, s1(n) As Double, s2(n) As Double
+            For i As Integer = 0 To n - 1
+                v(i) = all(CInt(CLng(i) * (all.Count - 1) \ Math.Max(n - 1, 1)))
+                s1(i + 1) = s1(i) + v(i) : s2(i + 1) = s2(i) + v(i) * v(i)
+            Next
+            Dim ssd As Func(Of Integer, Integer, Double) = Function(a, b) s2(b + 1) - s2(a) - (s1(b + 1) - s1(a)) ^ 2 / (b - a + 1)
+            ' cost(j, i): the least sum for v(0..i) in j + 1 classes; first(j, i): where its last class starts
+            Dim cost(k - 1, n - 1) As Double, first(k - 1, n - 1) As Integer
+            For i As Integer = 0 To n - 1
+                cost(0, i) = ssd(0, i)
+            Next
+            For j As Integer = 1 To k - 1
+                For i As Integer = j To n - 1
+                    cost(j, i) = Double.MaxValue
+                    For m As Integer = j To i
+                        Dim t As Double = cost(j - 1, m - 1) + ssd(m, i)
+                        If t < cost(j, i) Then cost(j, i) = t : first(j, i) = m
+                    Next
+                Next
+            Next
+            m_breaks(0) = v(0)
+            Dim top As Integer = n - 1
+            For j As Integer = k - 1 To 0 Step -1
+                m_breaks(j + 1) = v(top)
+                If j > 0 Then top = first(j, top) - 1
+            Next
+            For j As Integer = k + 1 To ClassCount
+                m_breaks(j) = v(n - 1)
             Next
         End Sub
     End Class

@@ -387,7 +387,61 @@ Public Class MappingJobsTests
             Import(host, True)
             Assert.True(boxes.Texts.Count = 0, String.Join(vbLf, boxes.Texts))
         End Using
-        Assert.Equal(6, Gdb().OpenFeatureClass("XSCutlines").FeatureCount(Nothing))
+        Dim xs As IFeatureClass = Gdb().OpenFeatureClass("XSCutlines")
+        Assert.Equal(6, xs.FeatureCount(Nothing))
+        Dim f As IFeature = xs.GetFeature(1)
+        Assert.True(CDbl(f.Value(xs.FindField("P2"))) > CDbl(f.Value(xs.FindField("P1"))) + 0.5)
         Assert.Equal(12, Gdb().OpenFeatureClass("BankPoints").FeatureCount(Nothing))
+        Dim msgs As List(Of String) = Click(host, "TelnoVik.clsMFloodWaterSurface")
+        Assert.True(msgs.Count = 0, String.Join(vbLf, msgs))
+    End Sub
+
+    <Fact>
+    Public Sub FloodplainWithGridsRunAgainGivesTheDepthGridANewName()
+        Dim host As ArcMapHost.ExtensionHost = Delineated()
+        Dim msgs As List(Of String) = Click(host, "TelnoVik.clsMFloodGRIDIntersection")
+        Assert.True(msgs.Count = 1 AndAlso msgs(0).Contains("completed successfully"), String.Join(vbLf, msgs))
+        Assert.True(Gridded("dP11", 1145, 2205) > 0.5)
+        Dim n As Integer = 0
+        For i As Integer = 0 To host.Document.FocusMap.LayerCount - 1
+            If host.Document.FocusMap.Layer(i).Name = "d 10 yr" Then n += 1
+        Next
+        Assert.Equal(1, n)
+    End Sub
+
+    <Fact>
+    Public Sub RasterSymbologyNewClassificationTakesItsBreaksFromTheGrids()
+        Dim host As ArcMapHost.ExtensionHost = Delineated()
+        Dim msgs As List(Of String) = Click(host, "TelnoVik.ApplyRasterSymbology", GetType(frmRenderRaster),
+            Sub(f)
+                Member(Of System.Windows.Forms.RadioButton)(f, "radNewSymbology").Checked = True
+                Member(Of System.Windows.Forms.Control)(f, "txtNumClasses").Text = "4"
+                Member(Of System.Windows.Forms.Button)(f, "cmdOK").PerformClick()
+            End Sub)
+        Assert.True(msgs.Count = 0, String.Join(vbLf, msgs))
+        ' The one renderer every grid gets takes its breaks from each grid it is bound to, the last (bottom) one last.
+        Dim map As IMap = host.Document.FocusMap
+        Dim last As IRasterLayer = Nothing
+        For i As Integer = 0 To map.LayerCount - 1
+            If TypeOf map.Layer(i) Is IRasterLayer Then last = CType(map.Layer(i), IRasterLayer)
+        Next
+        Dim ren As IRasterClassifyColorRampRenderer = CType(CType(LayerNamed(map, "d 10 yr"), IRasterLayer).Renderer, IRasterClassifyColorRampRenderer)
+        Dim stats As IRasterStatistics = CType(last.Raster, ESRI.ArcGIS.DataSourcesRaster.IRasterBandCollection).Item(0).Statistics
+        Assert.Equal(4, ren.ClassCount)
+        Assert.Equal(stats.Minimum, ren.Break(0), 3)
+        Assert.Equal(stats.Maximum, ren.Break(4), 3)
+        Assert.True(ren.Break(1) > ren.Break(0) AndAlso ren.Break(3) > ren.Break(1) AndAlso ren.Break(4) > ren.Break(3))
+    End Sub
+
+    <Fact>
+    Public Sub StorageAreaJobsRemoveTheTemporaryRasters()
+        Dim host As ArcMapHost.ExtensionHost = ExampleHost.StartHost(CopyExample())
+        ' Elevation-Volume on the terrain grid extracts each storage area's cells to a grid sa<n> in the temporary folder.
+        Dim msgs As New List(Of String)
+        For Each sJob As String In {"TelnoVik.clsMGeomSAElevRange", "TelnoVik.clsMGeomSAElevVolume"}
+            msgs.AddRange(Click(host, sJob, GetType(ApForm), Sub(f) CType(f.Controls.Find("cmdOK", True).First(), System.Windows.Forms.Button).PerformClick()))
+        Next
+        Assert.True(msgs.Count = 2 AndAlso msgs.All(Function(t) t.Contains("successfully")), String.Join(vbLf, msgs))
+        Assert.Empty(Directory.GetFiles(Path.GetTempPath(), "sa*.flt"))
     End Sub
 End Class

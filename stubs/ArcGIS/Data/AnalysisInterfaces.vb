@@ -222,7 +222,6 @@ Namespace ESRI.ArcGIS.Geoprocessor
 
     ''' <summary>A tool run by the Geoprocessor: its name and its parameters in order.</summary>
     Public Interface IGPProcess
-        ReadOnly Property ToolName As String
     End Interface
 
 End Namespace

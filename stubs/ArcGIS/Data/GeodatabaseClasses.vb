@@ -272,11 +272,6 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Return FieldList
             End Get
         End Property
-        Public ReadOnly Property HasOID As Boolean Implements IClass.HasOID
-            Get
-                Return FieldList.OidIndex >= 0
-            End Get
-        End Property
         Public ReadOnly Property OIDFieldName As String Implements IClass.OIDFieldName
             Get
                 Dim i = FieldList.OidIndex
@@ -319,14 +314,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             Dim oid = NewOID()
             PutRow(oid, NewValues())
             Return MakeRow(oid)
-        End Function
-        Public Function GetRow(ByVal OID As Integer) As IRow Implements ITable.GetRow
-            Dim r = MakeRow(OID)
-            If r Is Nothing Then Throw New ArgumentException("No row with OID " & OID)
-            Return r
-        End Function
-        Public Function CreateRowBuffer() As IRowBuffer Implements ITable.CreateRowBuffer
-            Return New RowObject(Me, -1, NewValues())
         End Function
         Public Function Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean) As ICursor Implements ITable.Search
             Return New Cursor(Me, Query(QueryFilter), CursorMode.Search)
@@ -457,10 +444,12 @@ Namespace ESRI.ArcGIS.Geodatabase
             Return DirectCast(CreateRow(), IFeature)
         End Function
         Public Function GetFeature(ByVal ID As Integer) As IFeature Implements IFeatureClass.GetFeature
-            Return DirectCast(GetRow(ID), IFeature)
+            Dim r = MakeRow(ID)
+            If r Is Nothing Then Throw New ArgumentException("No row with OID " & ID)
+            Return DirectCast(r, IFeature)
         End Function
         Public Function CreateFeatureBuffer() As IFeatureBuffer Implements IFeatureClass.CreateFeatureBuffer
-            Return DirectCast(CreateRowBuffer(), IFeatureBuffer)
+            Return New RowObject(Me, -1, NewValues())
         End Function
         Public Function SearchFeatures(ByVal filter As IQueryFilter, ByVal Recycling As Boolean) As IFeatureCursor Implements IFeatureClass.Search
             Return DirectCast(Search(filter, Recycling), IFeatureCursor)
@@ -549,11 +538,6 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Return m_oid
             End Get
         End Property
-        Public ReadOnly Property HasOID As Boolean Implements IRow.HasOID
-            Get
-                Return Owner.HasOID
-            End Get
-        End Property
         Public ReadOnly Property Table As ITable Implements IRow.Table
             Get
                 Return Owner
@@ -619,7 +603,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Private ReadOnly m_ids As List(Of Integer)
         Private ReadOnly m_mode As CursorMode
         Private m_pos As Integer
-        Private m_current As Integer = -1
         Private ReadOnly m_rows As List(Of Object())
 
         Friend Sub New(ByVal t As Table, ByVal ids As List(Of Integer), ByVal mode As CursorMode)
@@ -650,49 +633,13 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Dim id = m_ids(m_pos)
                 m_pos += 1
                 Dim r = m_table.MakeRow(id)
-                If r IsNot Nothing Then
-                    m_current = id
-                    Return r
-                End If
+                If r IsNot Nothing Then Return r
             End While
-            m_current = -1
             Return Nothing
         End Function
         Public Function NextFeature() As IFeature Implements IFeatureCursor.NextFeature
             Return DirectCast(NextRow(), IFeature)
         End Function
-        Public Function InsertRow(ByVal buffer As IRowBuffer) As Object Implements ICursor.InsertRow
-            Dim src = DirectCast(buffer, RowObject)
-            Dim oid = m_table.NewOID()
-            Dim vals = m_table.NewValues()
-            ' the buffer may come from another table with other fields: match them by name
-            For i As Integer = 0 To m_table.FieldList.FieldCount - 1
-                Dim j As Integer = If(src.Owner Is m_table, i, src.Owner.FieldList.FindField(m_table.FieldList.Field(i).Name))
-                If j >= 0 Then vals(i) = src.m_values(j)
-            Next
-            m_table.PutRow(oid, vals)
-            m_table.Persist()
-            Return oid
-        End Function
-        Public Function InsertFeature(ByVal buffer As IFeatureBuffer) As Object Implements IFeatureCursor.InsertFeature
-            Return InsertRow(buffer)
-        End Function
-        Public Sub UpdateRow(ByVal Row As IRow) Implements ICursor.UpdateRow
-            Dim r = DirectCast(Row, RowObject)
-            m_table.PutRow(r.m_oid, r.m_values)
-            m_table.Persist()
-        End Sub
-        Public Sub UpdateFeature(ByVal [Object] As IFeature) Implements IFeatureCursor.UpdateFeature
-            UpdateRow([Object])
-        End Sub
-        Public Sub DeleteRow() Implements ICursor.DeleteRow
-            If m_current < 0 Then Throw New InvalidOperationException("No current row")
-            m_table.RowStore.Remove(m_current)
-            m_table.Persist()
-        End Sub
-        Public Sub DeleteFeature() Implements IFeatureCursor.DeleteFeature
-            DeleteRow()
-        End Sub
         Public Sub Flush() Implements ICursor.Flush, IFeatureCursor.Flush
             m_table.Persist()
             TableStore.Flush(m_table)

@@ -345,7 +345,6 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     Public Interface IClass
         ReadOnly Property Fields As IFields
-        ReadOnly Property HasOID As Boolean
         ReadOnly Property OIDFieldName As String
         Function FindField(ByVal Name As String) As Integer
         Sub AddField(ByVal Field As IField)
@@ -360,8 +359,6 @@ Namespace ESRI.ArcGIS.Geodatabase
     Public Interface ITable
         Inherits IClass
         Function CreateRow() As IRow
-        Function GetRow(ByVal OID As Integer) As IRow
-        Function CreateRowBuffer() As IRowBuffer
         Function Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean) As ICursor
         Function Update(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean) As ICursor
         Function Insert(ByVal useBuffering As Boolean) As ICursor
@@ -403,7 +400,6 @@ Namespace ESRI.ArcGIS.Geodatabase
     Public Interface IRow
         Inherits IRowBuffer
         ReadOnly Property OID As Integer
-        ReadOnly Property HasOID As Boolean
         ReadOnly Property Table As ITable
         Sub Store()
         Sub Delete()
@@ -440,9 +436,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property Fields As IFields
         Function FindField(ByVal Name As String) As Integer
         Function NextRow() As IRow
-        Function InsertRow(ByVal buffer As IRowBuffer) As Object
-        Sub UpdateRow(ByVal Row As IRow)
-        Sub DeleteRow()
         Sub Flush()
     End Interface
 
@@ -450,9 +443,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property Fields As IFields
         Function FindField(ByVal Name As String) As Integer
         Function NextFeature() As IFeature
-        Function InsertFeature(ByVal buffer As IFeatureBuffer) As Object
-        Sub UpdateFeature(ByVal [Object] As IFeature)
-        Sub DeleteFeature()
         Sub Flush()
     End Interface
 
@@ -548,7 +538,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Inherits IPixelBlock
         Function GetNoDataMaskVal(ByVal plane As Integer, ByVal X As Integer, ByVal Y As Integer) As Object
         Function PixelDataByRef(ByVal plane As Integer) As Object
-        Sub SetVal(ByVal plane As Integer, ByVal X As Integer, ByVal Y As Integer, ByVal Value As Object)
     End Interface
 
     Public Interface IRawPixels

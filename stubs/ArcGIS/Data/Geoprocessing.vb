@@ -170,20 +170,16 @@ Namespace ESRI.ArcGIS.Geoprocessor
     Public MustInherit Class GPToolBase
         Implements IGPProcess
         Friend MustOverride Function Run(ByVal gp As ESRI.ArcGIS.Geoprocessor.Geoprocessor) As Object
-        Public Overridable ReadOnly Property ToolName As String Implements IGPProcess.ToolName
+        Public Overridable ReadOnly Property ToolName As String
             Get
                 Return Me.GetType().Name
             End Get
         End Property
     End Class
 
-    ''' <summary>What a tool run gives back: its output and messages.</summary>
+    ''' <summary>What a tool run gives back: its output.</summary>
     Public Class GeoProcessorResult
         Public Property ReturnValue As Object
-        Public Property Status As Integer = 4
-        Public Function GetOutput(ByVal index As Integer) As Object
-            Return ReturnValue
-        End Function
     End Class
 
     Public Class Geoprocessor
@@ -202,9 +198,6 @@ Namespace ESRI.ArcGIS.Geoprocessor
         End Property
         Public Function GetMessage(ByVal index As Integer) As String
             Return m_messages(index)
-        End Function
-        Public Function GetMessages(Optional ByRef severity As Object = Nothing) As String
-            Return String.Join(vbLf, m_messages)
         End Function
         Public Sub SetEnvironmentValue(ByVal environmentName As String, ByVal value As Object)
             Environment(environmentName) = value
@@ -268,7 +261,6 @@ Namespace ESRI.ArcGIS.AnalysisTools
         Public Property in_features As Object
         Public Property clip_features As Object
         Public Property out_feature_class As Object
-        Public Property cluster_tolerance As Object
         Friend Overrides Function Run(ByVal gp As ESRI.ArcGIS.Geoprocessor.Geoprocessor) As Object
             Dim src = CatalogPaths.OpenFeatureClass(in_features)
             Dim area = CatalogPaths.UnionOf(CatalogPaths.OpenFeatureClass(clip_features))
@@ -291,7 +283,6 @@ Namespace ESRI.ArcGIS.AnalysisTools
         Public Property in_features As Object
         Public Property erase_features As Object
         Public Property out_feature_class As Object
-        Public Property cluster_tolerance As Object
         Friend Overrides Function Run(ByVal gp As ESRI.ArcGIS.Geoprocessor.Geoprocessor) As Object
             Dim src = CatalogPaths.OpenFeatureClass(in_features)
             Dim area = CatalogPaths.UnionOf(CatalogPaths.OpenFeatureClass(erase_features))
@@ -313,7 +304,6 @@ Namespace ESRI.ArcGIS.AnalysisTools
         Public Property in_features As Object
         Public Property out_feature_class As Object
         Public Property buffer_distance_or_field As Object
-        Public Property line_side As Object
         Public Property line_end_type As Object
         Public Property dissolve_option As Object
         Public Property dissolve_field As Object
@@ -437,12 +427,10 @@ Namespace ESRI.ArcGIS.DataManagementTools
         Public Property input_rasters As Object
         Public Property output_location As Object
         Public Property raster_dataset_name_with_extension As Object
-        Public Property coordinate_system_for_the_raster As Object
         Public Property pixel_type As Object
         Public Property cellsize As Object
         Public Property number_of_bands As Object
         Public Property mosaic_method As Object
-        Public Property mosaic_colormap_mode As Object
         Friend Overrides Function Run(ByVal gp As ESRI.ArcGIS.Geoprocessor.Geoprocessor) As Object
             Dim grids = CStr(input_rasters).Split(";"c).Select(Function(s) s.Trim().Trim("'"c)).Where(Function(s) s <> "").Select(Function(s) CatalogPaths.GridOf(s)).ToList()
             Dim m = Convert.ToString(mosaic_method, CultureInfo.InvariantCulture).ToUpperInvariant()
@@ -519,7 +507,6 @@ Namespace ESRI.ArcGIS.ConversionTools
         Inherits GPToolBase
         Public Property Input_Rasters As Object
         Public Property Output_Geodatabase As Object
-        Public Property Configuration_Keyword As Object
         Friend Overrides Function Run(ByVal gp As ESRI.ArcGIS.Geoprocessor.Geoprocessor) As Object
             Dim outDir = IO.Path.GetFullPath(CStr(Output_Geodatabase).Trim().Trim(""""c))
             If Not Directory.Exists(outDir) Then Throw New DirectoryNotFoundException("Output geodatabase " & outDir & " does not exist")
@@ -732,7 +719,6 @@ Namespace ESRI.ArcGIS.Analyst3DTools
         Public Property in_reference_surface As Object
         Public Property out_feature_class As Object
         Public Property pyramid_level_resolution As Object
-        Public Property reference_pyramid_level_resolution As Object
         Public Property out_raster As Object
         Friend Overrides Function Run(ByVal gp As ESRI.ArcGIS.Geoprocessor.Geoprocessor) As Object
             Dim a = SurfaceOf(in_surface), b = SurfaceOf(in_reference_surface)
@@ -802,7 +788,6 @@ Namespace ESRI.ArcGIS.Analyst3DTools
         Inherits GPToolBase
         Public Property in_tin As Object
         Public Property in_features As Object
-        Public Property constrained_delaunay As Object
         Friend Overrides Function Run(ByVal gp As ESRI.ArcGIS.Geoprocessor.Geoprocessor) As Object
             Dim t = SurfaceTools.OpenTin(in_tin)
             For Each entry In CStr(in_features).Split(";"c).Select(Function(x) x.Trim()).Where(Function(x) x <> "")
@@ -1138,9 +1123,6 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
         Public Function TinRaster(ByVal in_tin As Object, ByVal out_raster As Object, Optional ByVal data_type As Object = Nothing, Optional ByVal method As Object = Nothing, Optional ByVal sample_distance As Object = Nothing, Optional ByVal z_factor As Object = Nothing) As Object
             Return RunTool("TinRaster", {in_tin, out_raster, data_type, method, sample_distance, z_factor})
-        End Function
-        Public Function TinRaster_3d(ByVal in_tin As Object, ByVal out_raster As Object, Optional ByVal data_type As Object = Nothing, Optional ByVal method As Object = Nothing, Optional ByVal sample_distance As Object = Nothing, Optional ByVal z_factor As Object = Nothing) As Object
-            Return TinRaster(in_tin, out_raster, data_type, method, sample_distance, z_factor)
         End Function
 
         ''' <summary>

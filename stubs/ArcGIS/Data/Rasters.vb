@@ -691,7 +691,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Function GetVal(ByVal plane As Integer, ByVal X As Integer, ByVal Y As Integer) As Object Implements IPixelBlock.GetVal
             Return m_data(X, Y)
         End Function
-        Public Sub SetVal(ByVal plane As Integer, ByVal X As Integer, ByVal Y As Integer, ByVal Value As Object) Implements IPixelBlock3.SetVal
+        Friend Sub SetVal(ByVal plane As Integer, ByVal X As Integer, ByVal Y As Integer, ByVal Value As Object)
             m_data(X, Y) = Convert.ToSingle(Value, CultureInfo.InvariantCulture)
             m_mask(X, Y) = 1
         End Sub
@@ -820,11 +820,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             Set(ByVal value As ISpatialReference)
                 Grid().SpatialReference = value
             End Set
-        End Property
-        Private ReadOnly Property GeoSpatialReference As ISpatialReference
-            Get
-                Return SpatialReference
-            End Get
         End Property
 
         Public ReadOnly Property Count As Integer Implements IRasterBandCollection.Count

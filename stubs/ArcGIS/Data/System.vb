@@ -11,16 +11,9 @@ Namespace ESRI.ArcGIS
     End Enum
 
     Public NotInheritable Class RuntimeManager
-        Private Shared s_bound As ProductCode = 0
         Public Shared Function Bind(ByVal product As ProductCode) As Boolean
-            s_bound = product
             Return True
         End Function
-        Public Shared ReadOnly Property ActiveRuntime As ProductCode
-            Get
-                Return s_bound
-            End Get
-        End Property
     End Class
 
 End Namespace
@@ -84,22 +77,16 @@ Namespace ESRI.ArcGIS.esriSystem
 
     Public Class AoInitialize
         Implements IAoInitialize
-        Private m_product As esriLicenseProductCode
-        Private ReadOnly m_out As New HashSet(Of esriLicenseExtensionCode)
         Public Function Initialize(ByVal ProductCode As esriLicenseProductCode) As esriLicenseStatus Implements IAoInitialize.Initialize
-            m_product = ProductCode
             Return esriLicenseStatus.esriLicenseCheckedOut
         End Function
         Public Function CheckOutExtension(ByVal extensionCode As esriLicenseExtensionCode) As esriLicenseStatus Implements IAoInitialize.CheckOutExtension
-            m_out.Add(extensionCode)
             Return esriLicenseStatus.esriLicenseCheckedOut
         End Function
         Public Function CheckInExtension(ByVal extensionCode As esriLicenseExtensionCode) As esriLicenseStatus Implements IAoInitialize.CheckInExtension
-            m_out.Remove(extensionCode)
             Return esriLicenseStatus.esriLicenseCheckedIn
         End Function
         Public Sub Shutdown() Implements IAoInitialize.Shutdown
-            m_out.Clear()
         End Sub
     End Class
 
@@ -111,7 +98,6 @@ Namespace ESRI.ArcGIS.esriSystem
 
     Public Interface IUID
         Property Value As Object
-        Property SubType As Integer
     End Interface
 
     Public Class UID
@@ -125,7 +111,6 @@ Namespace ESRI.ArcGIS.esriSystem
                 m_value = v
             End Set
         End Property
-        Public Property SubType As Integer Implements IUID.SubType
         Public Overrides Function ToString() As String
             Return CStr(m_value)
         End Function
@@ -179,7 +164,6 @@ Namespace ESRI.ArcGIS.esriSystem
         Sub Add(ByVal unk As Object)
         Sub Insert(ByVal index As Integer, ByVal unk As Object)
         Sub Remove(ByVal index As Integer)
-        Sub RemoveAll()
     End Interface
 
     Public Class Array
@@ -204,9 +188,6 @@ Namespace ESRI.ArcGIS.esriSystem
         Public Sub Remove(ByVal index As Integer) Implements IArray.Remove
             m_items.RemoveAt(index)
         End Sub
-        Public Sub RemoveAll() Implements IArray.RemoveAll
-            m_items.Clear()
-        End Sub
     End Class
 
 
@@ -215,7 +196,6 @@ Namespace ESRI.ArcGIS.esriSystem
         ReadOnly Property Element(ByVal index As Integer) As Integer
         Sub Add(ByVal value As Integer)
         Sub Remove(ByVal index As Integer)
-        Sub RemoveAll()
     End Interface
 
     Public Class LongArray
@@ -237,9 +217,6 @@ Namespace ESRI.ArcGIS.esriSystem
         Public Sub Remove(ByVal index As Integer) Implements ILongArray.Remove
             m_items.RemoveAt(index)
         End Sub
-        Public Sub RemoveAll() Implements ILongArray.RemoveAll
-            m_items.Clear()
-        End Sub
     End Class
 
 
@@ -248,7 +225,6 @@ Namespace ESRI.ArcGIS.esriSystem
         Sub Add(ByVal unk As Object)
         Function [Next]() As Object
         Sub Reset()
-        Sub RemoveAll()
     End Interface
 
     Public Class [Set]
@@ -269,10 +245,6 @@ Namespace ESRI.ArcGIS.esriSystem
             Return m_items(m_pos - 1)
         End Function
         Public Sub Reset() Implements ISet.Reset
-            m_pos = 0
-        End Sub
-        Public Sub RemoveAll() Implements ISet.RemoveAll
-            m_items.Clear()
             m_pos = 0
         End Sub
     End Class
@@ -557,7 +529,6 @@ Namespace ESRI.ArcGIS.esriSystem
     End Interface
 
     Public Interface IExtensionConfig
-        ReadOnly Property ProductName As String
         ReadOnly Property Description As String
         Property State As esriExtensionState
     End Interface

@@ -24,7 +24,6 @@ Namespace ESRI.ArcGIS.ArcMapUI
         ReadOnly Property Maps As IMaps
         ReadOnly Property PageLayout As IPageLayout
         ReadOnly Property SearchTolerance As Double
-        ReadOnly Property SearchTolerancePixels As Integer
         Sub UpdateContents()
     End Interface
 
@@ -106,7 +105,7 @@ Namespace ESRI.ArcGIS.ArcMapUI
         End Property
 
         ''' <summary>The search tolerance in pixels (ArcMap's default is 3).</summary>
-        Public Property SearchTolerancePixels As Integer = 3 Implements IMxDocument.SearchTolerancePixels
+        Private Const SearchTolerancePixels As Integer = 3
 
         ''' <summary>The search tolerance in map units: the pixel tolerance at the focus map's display scale.</summary>
         Public ReadOnly Property SearchTolerance As Double Implements IMxDocument.SearchTolerance

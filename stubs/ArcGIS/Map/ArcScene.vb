@@ -72,21 +72,14 @@ Namespace ESRI.ArcGIS.Analyst3D
 
     ''' <summary>
     ''' The toolbar's surface layer: the first TIN or raster layer (in table of contents order) of
-    ''' the running application's focus map, until one is chosen.
+    ''' the running application's focus map.
     ''' </summary>
     <ProgId("esri3DAnalystUI.DDDToolbarEnvironment")>
     Public Class DDDToolbarEnvironment
         Implements IDDDToolbarEnvironment
 
-        Private Shared s_chosen As ILayer
-
-        Public Shared Sub ChooseLayer(ByVal layer As ILayer)
-            s_chosen = layer
-        End Sub
-
         Public ReadOnly Property CurrentSelectedLayer As ILayer Implements IDDDToolbarEnvironment.CurrentSelectedLayer
             Get
-                If s_chosen IsNot Nothing Then Return s_chosen
                 Dim doc As ESRI.ArcGIS.ArcMapUI.IMxDocument = TryCast(New AppRef().Document, ESRI.ArcGIS.ArcMapUI.IMxDocument)
                 If doc Is Nothing Then Return Nothing
                 For i As Integer = 0 To doc.FocusMap.LayerCount - 1

@@ -10,7 +10,6 @@ Namespace ESRI.ArcGIS.Catalog
     Public Interface IGxObject
         ReadOnly Property FullName As String
         ReadOnly Property Name As String
-        ReadOnly Property BaseName As String
     End Interface
 
     Public Interface IEnumGxObject
@@ -53,12 +52,6 @@ Namespace ESRI.ArcGIS.Catalog
         Public ReadOnly Property Name As String Implements IGxObject.Name
             Get
                 Return Path.GetFileName(FullName)
-            End Get
-        End Property
-
-        Public ReadOnly Property BaseName As String Implements IGxObject.BaseName
-            Get
-                Return Path.GetFileNameWithoutExtension(FullName)
             End Get
         End Property
     End Class
@@ -204,7 +197,6 @@ Namespace ESRI.ArcGIS.CatalogUI
         Property Name As String
         Property ObjectFilter As ESRI.ArcGIS.Catalog.IGxObjectFilter
         Property RememberLocation As Boolean
-        Property StartingLocation As Object
         Property Title As String
         Function DoModalOpen(ByVal parentWindow As Long, ByRef selection As ESRI.ArcGIS.Catalog.IEnumGxObject) As Boolean
     End Interface
@@ -223,12 +215,11 @@ Namespace ESRI.ArcGIS.CatalogUI
         Public Property Name As String = "" Implements IGxDialog.Name
         Public Property ObjectFilter As ESRI.ArcGIS.Catalog.IGxObjectFilter Implements IGxDialog.ObjectFilter
         Public Property RememberLocation As Boolean Implements IGxDialog.RememberLocation
-        Public Property StartingLocation As Object Implements IGxDialog.StartingLocation
         Public Property Title As String = "" Implements IGxDialog.Title
 
         Public Function DoModalOpen(ByVal parentWindow As Long, ByRef selection As ESRI.ArcGIS.Catalog.IEnumGxObject) As Boolean Implements IGxDialog.DoModalOpen
             Dim filter As ESRI.ArcGIS.Catalog.IGxObjectFilter = If(ObjectFilter, New ESRI.ArcGIS.Catalog.GxFilterContainers())
-            Dim start As String = If(StartingLocation IsNot Nothing, CStr(StartingLocation), If(RememberLocation, s_lastLocation, Nothing))
+            Dim start As String = If(RememberLocation, s_lastLocation, Nothing)
             Dim owner As IWin32Window = If(parentWindow = 0, Nothing, Control.FromHandle(New IntPtr(parentWindow)))
             Dim chosen As New List(Of String)
             If filter.PicksFolders Then

@@ -340,7 +340,6 @@ Namespace ESRI.ArcGIS.Display
     '---------------- symbols
 
     Public Interface ISymbol
-        Property ROP2 As Integer
         Sub SetupDC(ByVal hDC As Integer, ByVal transformation As ITransformation)
         Sub Draw(ByVal geometry As IGeometry)
         Sub ResetDC()
@@ -394,7 +393,6 @@ Namespace ESRI.ArcGIS.Display
 
         Private m_dc As Integer
         Public ReadOnly Property Drawn As New List(Of IGeometry)
-        Public Property ROP2 As Integer Implements ISymbol.ROP2
 
         Public Sub SetupDC(ByVal hDC As Integer, ByVal transformation As ITransformation) Implements ISymbol.SetupDC
             m_dc = hDC
@@ -637,17 +635,13 @@ Namespace stdole
     Public Interface IFontDisp
         Property Name As String
         Property Size As Decimal
-        Property Bold As Boolean
-        Property Italic As Boolean
     End Interface
 
-    ''' <summary>A font as its name, size and style.</summary>
+    ''' <summary>A font as its name and size.</summary>
     Public Class StdFont
         Implements IFontDisp
         Public Property Name As String = "Arial" Implements IFontDisp.Name
         Public Property Size As Decimal = 8 Implements IFontDisp.Size
-        Public Property Bold As Boolean Implements IFontDisp.Bold
-        Public Property Italic As Boolean Implements IFontDisp.Italic
     End Class
 
 End Namespace

@@ -22,19 +22,15 @@ Namespace ESRI.ArcGIS.Editor
 
     Public Interface IEditor
         ReadOnly Property EditState As esriEditState
-        ReadOnly Property EditWorkspace As IWorkspace
         ReadOnly Property Parent As ESRI.ArcGIS.Framework.IApplication
         Sub StartEditing(ByVal workspace As IWorkspace)
         Sub StopEditing(ByVal saveChanges As Boolean)
-        Sub StartOperation()
         Sub StopOperation(ByVal menuText As String)
-        Sub AbortOperation()
         Function FindExtension(ByVal extensionID As UID) As Object
     End Interface
 
     Public Interface IEditLayers
         ReadOnly Property CurrentLayer As IFeatureLayer
-        Sub SetCurrentLayer(ByVal layer As IFeatureLayer, ByVal subtype As Integer)
     End Interface
 
     Public Interface IEditSketch2
@@ -53,7 +49,6 @@ Namespace ESRI.ArcGIS.Editor
     End Interface
 
     Public Interface ISnapEnvironment
-        ReadOnly Property SnapAgentCount As Integer
         Property SnapToleranceUnits As esriSnapToleranceUnits
         Sub AddSnapAgent(ByVal snapAgent As ISnapAgent)
         Sub ClearSnapAgents()
@@ -65,8 +60,7 @@ Namespace ESRI.ArcGIS.Editor
 
     ''' <summary>
     ''' The editor: one edit session at a time on one workspace. StartEditing and StopEditing start
-    ''' and end the workspace's edit session (saving or discarding); operations are the workspace's
-    ''' edit operations. The sketch, the current layer and the snap agents are held as set.
+    ''' and end the workspace's edit session (saving or discarding). The sketch is held as set.
     ''' </summary>
     <ProgId("esriEditor.Editor")>
     Public Class Editor
@@ -74,8 +68,6 @@ Namespace ESRI.ArcGIS.Editor
 
         Private m_app As ESRI.ArcGIS.Framework.IApplication
         Private m_workspace As IWorkspace
-        Private m_inOperation As Boolean
-        Private ReadOnly m_snapAgents As New List(Of ISnapAgent)
         Private ReadOnly m_extensions As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
 
         ''' <summary>Raised by FinishSketch with the sketch geometry, for the current layer's new feature.</summary>
@@ -107,12 +99,6 @@ Namespace ESRI.ArcGIS.Editor
             End Get
         End Property
 
-        Public ReadOnly Property EditWorkspace As IWorkspace Implements IEditor.EditWorkspace
-            Get
-                Return m_workspace
-            End Get
-        End Property
-
         Public Sub StartEditing(ByVal workspace As IWorkspace) Implements IEditor.StartEditing
             If workspace Is Nothing Then Throw New ArgumentNullException(NameOf(workspace))
             ' The session already open on this workspace goes on; one on another workspace is an error.
@@ -125,34 +111,14 @@ Namespace ESRI.ArcGIS.Editor
         Public Sub StopEditing(ByVal saveChanges As Boolean) Implements IEditor.StopEditing
             If m_workspace Is Nothing Then Return
             Dim we As IWorkspaceEdit = CType(m_workspace, IWorkspaceEdit)
-            If m_inOperation Then
-                If saveChanges Then we.StopEditOperation() Else we.AbortEditOperation()
-                m_inOperation = False
-            End If
             we.StopEditing(saveChanges)
             m_workspace = Nothing
             Sketch = Nothing
         End Sub
 
-        Public Sub StartOperation() Implements IEditor.StartOperation
-            If m_workspace Is Nothing Then Throw New InvalidOperationException("No edit session is open.")
-            If m_inOperation Then Throw New InvalidOperationException("An edit operation is already open.")
-            CType(m_workspace, IWorkspaceEdit).StartEditOperation()
-            m_inOperation = True
-        End Sub
-
         ''' <summary>Ends the edit operation (menuText names it in the undo list).</summary>
         Public Sub StopOperation(ByVal menuText As String) Implements IEditor.StopOperation
             ' With no operation open there is nothing to close (edits stay in the session).
-            If Not m_inOperation Then Return
-            CType(m_workspace, IWorkspaceEdit).StopEditOperation()
-            m_inOperation = False
-        End Sub
-
-        Public Sub AbortOperation() Implements IEditor.AbortOperation
-            If Not m_inOperation Then Return
-            CType(m_workspace, IWorkspaceEdit).AbortEditOperation()
-            m_inOperation = False
         End Sub
 
         ''' <summary>The editor extension of this CLSID or ProgID, made on first use from the class it names (Nothing if none).</summary>
@@ -171,10 +137,6 @@ Namespace ESRI.ArcGIS.Editor
         End Function
 
         Public ReadOnly Property CurrentLayer As IFeatureLayer Implements IEditLayers.CurrentLayer
-
-        Public Sub SetCurrentLayer(ByVal layer As IFeatureLayer, ByVal subtype As Integer) Implements IEditLayers.SetCurrentLayer
-            _CurrentLayer = layer
-        End Sub
 
         Private Property Sketch As IGeometry
 
@@ -198,20 +160,12 @@ Namespace ESRI.ArcGIS.Editor
         Public Sub ModifySketch() Implements IEditSketch2.ModifySketch
         End Sub
 
-        Public ReadOnly Property SnapAgentCount As Integer Implements ISnapEnvironment.SnapAgentCount
-            Get
-                Return m_snapAgents.Count
-            End Get
-        End Property
-
         Public Property SnapToleranceUnits As esriSnapToleranceUnits Implements ISnapEnvironment.SnapToleranceUnits
 
         Public Sub AddSnapAgent(ByVal snapAgent As ISnapAgent) Implements ISnapEnvironment.AddSnapAgent
-            m_snapAgents.Add(snapAgent)
         End Sub
 
         Public Sub ClearSnapAgents() Implements ISnapEnvironment.ClearSnapAgents
-            m_snapAgents.Clear()
         End Sub
     End Class
 

@@ -178,12 +178,6 @@ Namespace ESRI.ArcGIS.Framework
             End Get
         End Property
 
-        Public ReadOnly Property ProductName As String Implements IExtensionConfig.ProductName
-            Get
-                Return m_name
-            End Get
-        End Property
-
         Public ReadOnly Property Description As String Implements IExtensionConfig.Description
             Get
                 Return m_name

@@ -36,7 +36,6 @@ Namespace ESRI.ArcGIS.Carto
     End Interface
 
     Public Interface IGroupElement
-        ReadOnly Property ElementCount As Integer
         ReadOnly Property Element(ByVal index As Integer) As IElement
         Sub AddElement(ByVal element As IElement)
     End Interface
@@ -127,12 +126,6 @@ Namespace ESRI.ArcGIS.Carto
         Implements IGroupElement
 
         Private ReadOnly m_elements As New List(Of IElement)
-
-        Public ReadOnly Property ElementCount As Integer Implements IGroupElement.ElementCount
-            Get
-                Return m_elements.Count
-            End Get
-        End Property
 
         Public ReadOnly Property Element(ByVal index As Integer) As IElement Implements IGroupElement.Element
             Get

@@ -117,12 +117,9 @@ Namespace ESRI.ArcGIS.Carto
         ReadOnly Property StandaloneTableCount As Integer
         ReadOnly Property StandaloneTable(ByVal index As Integer) As IStandaloneTable
         Sub AddStandaloneTable(ByVal table As IStandaloneTable)
-        Sub RemoveStandaloneTable(ByVal table As IStandaloneTable)
     End Interface
 
     Public Interface IDisplayRelationshipClass
-        ReadOnly Property RelationshipClass As IRelationshipClass
-        ReadOnly Property JoinType As esriJoinType
         Sub DisplayRelationshipClass(ByVal relClass As IRelationshipClass, ByVal joinType As esriJoinType)
     End Interface
 
@@ -334,13 +331,8 @@ Namespace ESRI.ArcGIS.Carto
             RaiseEvent SelectionChangedEvent(Me, EventArgs.Empty)
         End Sub
 
-        Public ReadOnly Property RelationshipClass As IRelationshipClass Implements IDisplayRelationshipClass.RelationshipClass
-        Public ReadOnly Property JoinType As esriJoinType Implements IDisplayRelationshipClass.JoinType
-
         ''' <summary>Joins the related table for display (Nothing removes the join).</summary>
         Public Sub DisplayRelationshipClass(ByVal relClass As IRelationshipClass, ByVal joinType As esriJoinType) Implements IDisplayRelationshipClass.DisplayRelationshipClass
-            _RelationshipClass = relClass
-            _JoinType = joinType
         End Sub
         '---- a feature layer is also the table of its feature class
 
@@ -354,12 +346,6 @@ Namespace ESRI.ArcGIS.Carto
         Public ReadOnly Property Fields As IFields Implements IClass.Fields
             Get
                 Return Tbl.Fields
-            End Get
-        End Property
-
-        Public ReadOnly Property HasOID As Boolean Implements IClass.HasOID
-            Get
-                Return Tbl.HasOID
             End Get
         End Property
 
@@ -383,14 +369,6 @@ Namespace ESRI.ArcGIS.Carto
 
         Public Function CreateRow() As IRow Implements ITable.CreateRow
             Return Tbl.CreateRow()
-        End Function
-
-        Public Function GetRow(ByVal OID As Integer) As IRow Implements ITable.GetRow
-            Return Tbl.GetRow(OID)
-        End Function
-
-        Public Function CreateRowBuffer() As IRowBuffer Implements ITable.CreateRowBuffer
-            Return Tbl.CreateRowBuffer()
         End Function
 
         Public Function Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean) As ICursor Implements ITable.Search
@@ -825,30 +803,6 @@ Namespace ESRI.ArcGIS.Carto
         Public Function NextFeature() As IFeature Implements IFeatureCursor.NextFeature
             Return CType(NextRow(), IFeature)
         End Function
-
-        Public Function InsertRow(ByVal buffer As IRowBuffer) As Object Implements ICursor.InsertRow
-            Throw New NotSupportedException("A selection cursor is read only.")
-        End Function
-
-        Public Function InsertFeature(ByVal buffer As IFeatureBuffer) As Object Implements IFeatureCursor.InsertFeature
-            Throw New NotSupportedException("A selection cursor is read only.")
-        End Function
-
-        Public Sub UpdateRow(ByVal Row As IRow) Implements ICursor.UpdateRow
-            Throw New NotSupportedException("A selection cursor is read only.")
-        End Sub
-
-        Public Sub UpdateFeature(ByVal feature As IFeature) Implements IFeatureCursor.UpdateFeature
-            Throw New NotSupportedException("A selection cursor is read only.")
-        End Sub
-
-        Public Sub DeleteRow() Implements ICursor.DeleteRow
-            Throw New NotSupportedException("A selection cursor is read only.")
-        End Sub
-
-        Public Sub DeleteFeature() Implements IFeatureCursor.DeleteFeature
-            Throw New NotSupportedException("A selection cursor is read only.")
-        End Sub
 
         Public Sub Flush() Implements ICursor.Flush, IFeatureCursor.Flush
         End Sub

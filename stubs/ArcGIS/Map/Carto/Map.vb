@@ -64,7 +64,6 @@ Namespace ESRI.ArcGIS.Carto
         Property Expanded As Boolean
         Property SpatialReference As ISpatialReference
         ReadOnly Property Layers(ByVal uid As UID, ByVal recursive As Boolean) As IEnumLayer
-        ReadOnly Property SelectionCount As Integer
         Sub ClearSelection()
         Sub SelectFeature(ByVal layer As ILayer, ByVal feature As IFeature)
     End Interface
@@ -248,10 +247,6 @@ Namespace ESRI.ArcGIS.Carto
             If table Is Nothing Then Throw New ArgumentNullException(NameOf(table))
             If Not m_tables.Contains(table) Then m_tables.Add(table)
         End Sub
-
-        Public Sub RemoveStandaloneTable(ByVal table As IStandaloneTable) Implements IStandaloneTableCollection.RemoveStandaloneTable
-            m_tables.Remove(table)
-        End Sub
         Public Property Expanded As Boolean = True Implements IMap.Expanded
         Public Property SpatialReference As ISpatialReference Implements IMap.SpatialReference
 
@@ -340,21 +335,6 @@ Namespace ESRI.ArcGIS.Carto
             Next
             Return Nothing
         End Function
-
-        ''' <summary>The number of selected features over all feature layers.</summary>
-        Public ReadOnly Property SelectionCount As Integer Implements IMap.SelectionCount
-            Get
-                Dim n As Integer = 0
-                Dim e As IEnumLayer = Layers(Nothing, True)
-                Dim l As ILayer = e.Next()
-                While l IsNot Nothing
-                    Dim fs As IFeatureSelection = TryCast(l, IFeatureSelection)
-                    If fs IsNot Nothing AndAlso fs.SelectionSet IsNot Nothing Then n += fs.SelectionSet.Count
-                    l = e.Next()
-                End While
-                Return n
-            End Get
-        End Property
 
         Public Sub ClearSelection() Implements IMap.ClearSelection
             Dim e As IEnumLayer = Layers(Nothing, True)

@@ -323,8 +323,6 @@ ErrHandler:
 
         With args
             ' The first token of each entry names a layer and must match a name in sNamesLayers.
-            .Add("Stream2d, HydroID, 1, 1, 8, 0, 0, HydroID, HydroID, HydroID")
-            .Add("Bridges, HydroID, 1, 1, 8, 0, 0, HydroID, HydroID, HydroID")
             .Add("Stream2d, RiverCode, 1, 4, 16, 0, 0, RiverCode, River, RiverCode")
             .Add("Stream2d, ReachCode, 1, 4, 16, 0, 0, ReachCode, Reach, ReachCode")
             .Add("Bridges, RiverCode, 0, 4, 16, 0, 0, RiverCode, River, RiverCode")

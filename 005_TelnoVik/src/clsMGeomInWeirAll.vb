@@ -298,8 +298,6 @@ ErrorHandler:         MsgBox(Err.Number & ", " & Err.Description)
 		
 		' Each entry starts with a theme name from sInputThemeNames, then a field name. A
 		' theme missing from that list cannot be matched.
-		oFormParams.Add("Stream2d, HydroID, 1, 1, 8, 0, 0, HydroID, HydroID, HydroID")
-		oFormParams.Add("InlineStructures, HydroID, 1, 1, 8, 0, 0, HydroID, HydroID, HydroID")
 		oFormParams.Add("Stream2d, RiverCode, 1, 4, 16, 0, 0, RiverCode, River, RiverCode")
 		oFormParams.Add("Stream2d, ReachCode, 1, 4, 16, 0, 0, ReachCode, Reach, ReachCode")
 		oFormParams.Add("InlineStructures, RiverCode, 0, 4, 16, 0, 0, RiverCode, River, RiverCode")

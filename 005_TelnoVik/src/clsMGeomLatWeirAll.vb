@@ -304,8 +304,6 @@ EarlyReturn:
 
             ' Each entry is one comma-separated record that starts with a layer name and a field
             ' name. The layer names must match those in sLayerNames.
-            .Add("Stream2d, HydroID, 1, 1, 8, 0, 0, HydroID, HydroID, HydroID")
-            .Add("LateralStructures, HydroID, 1, 1, 8, 0, 0, HydroID, HydroID, HydroID")
             .Add("Stream2d, RiverCode, 1, 4, 16, 0, 0, RiverCode, River, RiverCode")
             .Add("Stream2d, ReachCode, 1, 4, 16, 0, 0, ReachCode, Reach, ReachCode")
             .Add("LateralStructures, RiverCode, 0, 4, 16, 0, 0, RiverCode, River, RiverCode")

@@ -233,8 +233,6 @@ L0:
             ' Both layers need fields tagged RiverCode and ReachCode, because the worker looks
             ' up its fields by exactly these tag names. The Stream2d and LateralStructures
             ' rows differ only in their third value.
-            .Add("Stream2d, HydroID, 1, 1, 8, 0, 0, HydroID, HydroID, HydroID")
-            .Add("LateralStructures, HydroID, 1, 1, 8, 0, 0, HydroID, HydroID, HydroID")
             .Add("Stream2d, RiverCode, 1, 4, 16, 0, 0, RiverCode, River, RiverCode")
             .Add("Stream2d, ReachCode, 1, 4, 16, 0, 0, ReachCode, Reach, ReachCode")
             .Add("LateralStructures, RiverCode, 0, 4, 16, 0, 0, RiverCode, River, RiverCode")

@@ -172,14 +172,12 @@ Exit Sub
     pParamNames = MiscUtil.Params2ArrayList(sTitle, GeoRasNetConfig.g_sHelpFileName, m_sHelpTopic, 0, sApp, ApConfig.ConfigNodeName(""))
     'Set up collection of Joinfields - collection of renaming and reformatting
     Dim cRenamedFields As New Collection
-    ' The tags in these entries (HydroID, ToSta, RiverCode, ReachCode, ProfileM) are the ones
+    ' The tags in these entries (ToSta, RiverCode, ReachCode, ProfileM) are the ones
     ' CalcLWStationsWk looks up by tag name.
     With cRenamedFields
         'Layer,InFieldName[,InFieldID,InFieldFormat,InFieldTotLen,InFieldDec],OutFieldName,[OutFieldID,OutFieldFormat,OutFieldTotLen,OutFieldDec]
         'Layer,InFieldID,DefaultStringValue,InFieldName,InFieldID,InFieldFormat,InFieldTotLen, InFieldDec,OutFieldName,OutFieldID,OutFieldFormat,OutFieldTotLen,OutFieldDec
         '(TOSTR,16,0) hard to force string formatting with decimal field - so changed the ReachLen precision to One (.1)
-        .Add("Stream2d, HydroID, 1, 1, 8, 0, 0, HydroID, HydroID, HydroID")
-        .Add("LateralStructures, HydroID, 1, 1, 8, 0, 0, HydroID, HydroID, HydroID")
         .Add("Stream2d, ToSta, 1, 2, 13, 4, 1, ToSta, ToSta, ToSta")
         .Add("Stream2d, RiverCode, 1, 4, 16, 0, 0, RiverCode, River, RiverCode")
         .Add("Stream2d, ReachCode, 1, 4, 16, 0, 0, ReachCode, Reach, ReachCode")

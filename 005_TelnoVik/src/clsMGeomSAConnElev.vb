@@ -302,13 +302,6 @@ ErrHandler:
         With oExcludeFields
             .Add("SAConnections, HydroID, 1, 1, 8, 0, 0, HydroID, HydroID, HydroID")
             .Add("SAConnections3D, SAC2DID, 0, 1, 8, 1, 0, SAC2DID, SAC2DID, SAC2DID")
-            ' The tile fields the tiled work reads, as the other profile commands list them.
-            If g_bIsTiledPrePro Then
-                .Add("TerrainTiles, HydroID, 0, 1, 8, 0, 0, HydroID, HydroID, HydroID")
-                .Add("TerrainTiles, TerrainType, 1, 0, 1, 0, 0, TerrainType, TerrainType, TerrainType")
-                .Add("TerrainTiles, TileName, 1, 4, 32, 0, 0, TileName, TileName, TileName")
-                .Add("TerrainTiles, TileDirectory, 1, 4, 200, 0, 0, TileDirectory, TileDirectory, TileDirectory")
-            End If
         End With
 
         Dim frmAsk As frmSAConElev

@@ -1809,7 +1809,7 @@ ErrorHandler:
 
                 Dim pyTileRDS As IRasterDataset
                 pyTileRDS = pGDSTile
-                'could also use MiscUtil.ReleaseComObject()
+                'could also use System.Runtime.InteropServices.Marshal.ReleaseComObject()
                 Dim pyTileRstr As IRaster
                 pyTileRstr = pyTileRDS.CreateDefaultRaster
 

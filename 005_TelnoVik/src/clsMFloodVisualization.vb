@@ -3,7 +3,7 @@ Imports ESRI.ArcGIS.ADF.CATIDs
 Imports System.Runtime.InteropServices
 
 ''' <summary>
-''' This value must stay equal to ClassId below, since both give the class's COM identity.
+''' The ComClass attribute takes the class's COM identity from ClassId below.
 ''' </summary>
 <ComClass(clsMFloodVisualization.ClassId, clsMFloodVisualization.InterfaceId, clsMFloodVisualization.EventsId)> _
 <ProgId("TelnoVik.clsMFloodVisualization")> _

@@ -1106,18 +1106,10 @@ Partial Public NotInheritable Class PublishLayers
                     Select Case Len(sFillColor)
                         Case Is = 6
                             sFillColor = ccTransparency & sFillColor
-                        Case Is = 4
-                            sFillColor = ccTransparency & "00" & sFillColor
-                        Case Is = 2
-                            sFillColor = ccTransparency & "0000" & sFillColor
                     End Select
                     Select Case Len(sLineColor)
                         Case Is = 6
                             sLineColor = ccTransparency & sLineColor
-                        Case Is = 4
-                            sLineColor = ccTransparency & "00" & sLineColor
-                        Case Is = 2
-                            sLineColor = ccTransparency & "0000" & sLineColor
                     End Select
 
                     PrintLine(1, "  <Style>")
@@ -1280,18 +1272,10 @@ Partial Public NotInheritable Class PublishLayers
                     Select Case Len(sFillColor)
                         Case Is = 6
                             sFillColor = ccTransparency & sFillColor
-                        Case Is = 4
-                            sFillColor = ccTransparency & "00" & sFillColor
-                        Case Is = 2
-                            sFillColor = ccTransparency & "0000" & sFillColor
                     End Select
                     Select Case Len(sLineColor)
                         Case Is = 6
                             sLineColor = ccTransparency & sLineColor
-                        Case Is = 4
-                            sLineColor = ccTransparency & "00" & sLineColor
-                        Case Is = 2
-                            sLineColor = ccTransparency & "0000" & sLineColor
                     End Select
 
                     PrintLine(1, "  <Style>")

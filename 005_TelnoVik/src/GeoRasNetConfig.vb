@@ -1,6 +1,3 @@
-Imports System.Windows.Forms
-Imports System.Xml
-Imports ESRI.APWR.ApFramework
 Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.Geodatabase
 

@@ -1,7 +1,6 @@
 Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.ArcMapUI
 Imports System.Runtime.InteropServices
-Imports ESRI.APWR.ApFramework
 
 ''' <summary>
 ''' "Create All" item of the Create RAS Layers menu: runs the menu's create commands one after the

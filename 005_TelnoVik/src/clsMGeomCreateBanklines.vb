@@ -9,7 +9,6 @@ Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.CartoUI
 Imports ESRI.ArcGIS.Display
 Imports ESRI.ArcGIS.esriSystem
-Imports ESRI.APWR.ApFramework
 Imports ESRI.APWR.GISXDE.Utils
 
 ''' <summary>

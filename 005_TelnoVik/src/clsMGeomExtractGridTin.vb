@@ -6,7 +6,6 @@ Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.DataSourcesRaster
 Imports System.Runtime.InteropServices
-Imports ESRI.APWR.ApFramework
 
 ''' <summary>
 ''' Second item of the Terrain Tiles menu: cuts the terrain (a GRID, a TIN or a terrain dataset)

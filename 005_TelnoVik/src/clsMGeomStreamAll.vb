@@ -3,7 +3,6 @@ Imports ESRI.ArcGIS.ArcMapUI
 Imports ESRI.ArcGIS.Editor
 Imports ESRI.ArcGIS.Carto
 Imports System.Runtime.InteropServices
-Imports ESRI.APWR.ApFramework
 
 ''' <summary>
 ''' "All" item of the Stream Centerline Attributes menu: one dialog (frmStreamAll) for the stream

@@ -3,7 +3,6 @@ Imports ESRI.ArcGIS.ArcMapUI
 Imports ESRI.ArcGIS.Editor
 Imports ESRI.ArcGIS.Carto
 Imports System.Runtime.InteropServices
-Imports ESRI.APWR.ApFramework
 
 ''' <summary>
 ''' "All" item of the XS Cut Line Attributes menu: one dialog (frmXSAll) for the stream, bank line,

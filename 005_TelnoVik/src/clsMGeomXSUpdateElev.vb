@@ -5,7 +5,6 @@ Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports System.Runtime.InteropServices
-Imports ESRI.APWR.ApFramework
 
 ''' <summary>
 ''' "Update Elevations" item of the XS Cut Line Attributes menu: frmXSUpdateElev takes the XS cut

@@ -1,4 +1,3 @@
-Imports System.Windows.Forms
 Imports ESRI.ArcGIS.ArcMapUI
 Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Framework

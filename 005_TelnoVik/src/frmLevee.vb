@@ -1,4 +1,3 @@
-Imports System.Windows.Forms
 ''' <summary>
 ''' Elevation dialog of the levee point tool (clsToolLevee): shows the terrain elevation at the
 ''' clicked point and takes the levee elevation to store. It hides instead of closing, so the tool

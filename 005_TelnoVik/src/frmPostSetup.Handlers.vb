@@ -1,4 +1,3 @@
-Imports ESRI.APWR.ApFramework
 Imports ESRI.ArcGIS.Catalog
 Imports ESRI.ArcGIS.CatalogUI
 

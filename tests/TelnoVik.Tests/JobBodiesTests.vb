@@ -96,23 +96,36 @@ Public Class JobBodiesTests
         Assert.Equal(10.0F, BitConverter.ToSingle(cells, (5 * 11 + 10) * 4), 3)
     End Sub
 
+    ''' <summary>
+    ''' The job deletes the rasters named with the prefix in the process's temp folder (Mono reads
+    ''' TMPDIR once, so that folder cannot be moved for one test): the test names its rasters with a
+    ''' prefix of its own, so that the rasters of anyone else in that folder stay.
+    ''' </summary>
     <Fact>
     Public Sub DeleteTempRastersRemovesTheRastersNamedForPublishing()
         Dim sTemp As String = Path.GetTempPath()
-        Dim sDoomed As String = MiscUtil.g_sRasterPrefix & Guid.NewGuid().ToString("N")
-        Dim sKept As String = "kept" & Guid.NewGuid().ToString("N")
-        For Each sName As String In {sDoomed, sKept}
-            File.WriteAllText(Path.Combine(sTemp, sName & ".hdr"), "ncols 1" & vbLf & "nrows 1" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf &
-                              "cellsize 1" & vbLf & "NODATA_value -9999" & vbLf & "byteorder LSBFIRST" & vbLf)
-            File.WriteAllBytes(Path.Combine(sTemp, sName & ".flt"), BitConverter.GetBytes(1.0F))
-        Next
+        Dim sPrefix As String = MiscUtil.g_sRasterPrefix
+        Dim sOwn As String = "raster" & Guid.NewGuid().ToString("N")
+        MiscUtil.g_sRasterPrefix = sOwn
+        Dim sDoomed As String = sOwn & "1"
+        Dim sKept As String = "kept" & sOwn
+        Try
+            For Each sName As String In {sDoomed, sKept}
+                File.WriteAllText(Path.Combine(sTemp, sName & ".hdr"), "ncols 1" & vbLf & "nrows 1" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf &
+                                  "cellsize 1" & vbLf & "NODATA_value -9999" & vbLf & "byteorder LSBFIRST" & vbLf)
+                File.WriteAllBytes(Path.Combine(sTemp, sName & ".flt"), BitConverter.GetBytes(1.0F))
+            Next
 
-        MiscUtil.DeleteTempRasters()
+            MiscUtil.DeleteTempRasters()
 
-        Assert.False(File.Exists(Path.Combine(sTemp, sDoomed & ".flt")))
-        Assert.True(File.Exists(Path.Combine(sTemp, sKept & ".flt")))
-        File.Delete(Path.Combine(sTemp, sKept & ".flt"))
-        File.Delete(Path.Combine(sTemp, sKept & ".hdr"))
+            Assert.False(File.Exists(Path.Combine(sTemp, sDoomed & ".flt")))
+            Assert.True(File.Exists(Path.Combine(sTemp, sKept & ".flt")))
+        Finally
+            MiscUtil.g_sRasterPrefix = sPrefix
+            For Each sFile As String In Directory.GetFiles(sTemp, "*" & sOwn & "*")
+                File.Delete(sFile)
+            Next
+        End Try
     End Sub
 
     <Fact>

@@ -544,8 +544,12 @@ Public Class GeometryJobsBTests
             ApConfigWork.pApProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName(""), "RASPreProcessSetup", "IsTerrainTiled").InnerText = "True"
             Click(host, "clsMGeomSAConnElev")
             Click(host, "clsMGeomIneffPositions")
-            AllSucceeded(d, 3)
+            Click(host, "clsMGeomSAElevRange")
+            Click(host, "clsMGeomSAElevVolume")
+            AllSucceeded(d, 5)
         End Using
+        ' The storage areas hold water over the TIN triangles inside them.
+        Assert.All(Rows(host, "StorArea"), Sub(sa) Assert.True(Rows(host, "ElevVol").Where(Function(ev) V(ev, "SAID").Equals(V(sa, "HydroID"))).Max(Function(ev) CDbl(V(ev, "Volume"))) > 0))
         ' The connection runs over both tiles.
         Assert.Single(Rows(host, "SAConnections3D"))
         Assert.All(Zs(host, "SAConnections3D"), Sub(z) Assert.InRange(z, ZMin, ZMax))

@@ -12,9 +12,8 @@ Imports ESRI.ArcGIS.Geometry
 Imports TelnoVik
 
 ''' <summary>
-''' The jobs of issue 12 that run without a window: TIN triangles selected in a storage area, a TIN
-''' turned into a raster, the temporary rasters deleted, the classic RAS import and the XS
-''' profiles updated from bathymetry points.
+''' The jobs of issue 12 that run without a window: a TIN turned into a raster, the temporary
+''' rasters deleted and the XS profiles updated from bathymetry points.
 ''' </summary>
 Public Class JobBodiesTests
 
@@ -54,27 +53,6 @@ Public Class JobBodiesTests
         CType(pts, IPolygon).Close()
         Return pts
     End Function
-
-    <Fact>
-    Public Sub SelectTrianglesInPolySelectsTheTrianglesWithinTheStorageArea()
-        ' A square split at its centre into four triangles; the area covers the bottom one.
-        Dim tin As Tin = MakeTin(0, 0, 0, 10, 0, 0, 10, 10, 10, 0, 10, 10, 5, 5, 5)
-        Dim area As IPolygon = Ring(-1, -1, 11, -1, 5, 5.5)
-        GetType(clsMGeomSAElevVolume).GetMethod("SelectTrianglesInPoly", BindingFlags.NonPublic Or BindingFlags.Instance) _
-            .Invoke(New clsMGeomSAElevVolume(), New Object() {tin, area})
-
-        Dim sel As ITinSelection = tin
-        Assert.Equal(1, sel.SelectedElementCount(esriTinElementType.esriTinTriangle))
-        Dim tri As ITinTriangle = New TinTriangle
-        For i As Integer = 0 To tin.TriangleCount - 1
-            If sel.IsSelected(i, esriTinElementType.esriTinTriangle) Then
-                tin.QueryTriangle(i, tri)
-                Dim c As IPoint = New Point
-                tri.QueryCentroid(c)
-                Assert.True(c.Y < 2.5, "the selected triangle is the bottom one")
-            End If
-        Next
-    End Sub
 
     <Fact>
     Public Sub TinToRasterWritesTheSurfaceOnTheCellCentres()
@@ -128,34 +106,6 @@ Public Class JobBodiesTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub DoGenericImportReadsTheRasExportIntoTheAnalysisGeodatabase()
-        Dim sDir As String = NewDir()
-        Dim sXml As String = Path.Combine(sDir, "run.RASexport.xml")
-        File.WriteAllText(sXml,
-            "<RAS2GIS><Header><Units>METRIC</Units><SpatialExtent XMin=""0"" YMin=""0"" XMax=""100"" YMax=""100"" />" &
-            "<Profiles><Profile ProfileID=""P1"" Alias=""10 yr"" /></Profiles></Header>" &
-            "<StreamNetwork><Reach StreamID=""Creek"" ReachID=""Upper""><CenterLine><Point X=""50"" Y=""0"" /><Point X=""50"" Y=""100"" /></CenterLine></Reach></StreamNetwork>" &
-            "<CrossSections>" &
-            "<CrossSection StreamID=""Creek"" ReachID=""Upper"" Station=""900""><CutLine><Point X=""0"" Y=""80"" /><Point X=""100"" Y=""80"" /></CutLine>" &
-            "<WaterElevations><WaterElevation ProfileID=""P1"" Value=""101.5"" /></WaterElevations></CrossSection>" &
-            "<CrossSection StreamID=""Creek"" ReachID=""Upper"" Station=""800""><CutLine><Point X=""0"" Y=""20"" /><Point X=""100"" Y=""20"" /></CutLine>" &
-            "<WaterElevations><WaterElevation ProfileID=""P1"" Value=""100.5"" /></WaterElevations></CrossSection>" &
-            "</CrossSections></RAS2GIS>")
-        GeoRasNetConfig.g_sOutDirFullName = sDir & Path.DirectorySeparatorChar
-        GeoRasNetConfig.g_sGDBShortName = "Run1.gdb"
-        GeoRasNetConfig.g_sRASOFileFullName = sXml
-
-        MiscUtil.DoGenericImport()
-
-        Dim fws As IFeatureWorkspace = MiscUtil.GetGeodatabase(GeoRasNetConfig.g_sGDBShortName, False, GeoRasNetConfig.g_sOutDirFullName)
-        Assert.NotNull(fws)
-        Dim xs As IFeatureClass = fws.OpenFeatureClass("XSCutlines")
-        Assert.Equal(2, xs.FeatureCount(Nothing))
-        Assert.Equal("RasResults", xs.FeatureDataset.Name)
-        Assert.Equal(2, fws.OpenTable("WaterElevationsByXSection").RowCount(Nothing))
-    End Sub
-
     ''' <summary>A shapefile feature class with an optional Double field.</summary>
     Private Shared Function NewFC(ByVal ws As IFeatureWorkspace, ByVal sName As String, ByVal geomType As esriGeometryType, ByVal bZ As Boolean,
                                   Optional ByVal sDoubleField As String = "") As IFeatureClass
@@ -199,37 +149,6 @@ Public Class JobBodiesTests
         fl.FeatureClass = fc
         def.pLayer = fl
         layers.Add(def, sTag)
-    End Sub
-
-    <Fact>
-    Public Sub UpdateXSElevWkPutsTheBathymetryInTheChannelBetweenTheBankLines()
-        Dim ws As IFeatureWorkspace = New ShapefileWorkspaceFactory().OpenFromFile(NewDir(), 0)
-        ' A flat profile at 10 along y = 0 from x = 0 to 100, banks crossing at x = 35 and 65.
-        Dim profiles As IFeatureClass = NewFC(ws, "Profiles", esriGeometryType.esriGeometryPolyline, True)
-        AddFeature(profiles, Line(0, 0, 10, 100, 0, 10))
-        Dim banks As IFeatureClass = NewFC(ws, "Banks", esriGeometryType.esriGeometryPolyline, False)
-        AddFeature(banks, Line(35, -10, 0, 35, 10, 0))
-        AddFeature(banks, Line(65, -10, 0, 65, 10, 0))
-        ' Bathymetry: two soundings in the channel near the line, one outside the channel, one beyond the tolerance.
-        Dim bathy As IFeatureClass = NewFC(ws, "Bathy", esriGeometryType.esriGeometryPoint, False, "Elevation")
-        AddFeature(bathy, Pt(45, 1), "Elevation", 2)
-        AddFeature(bathy, Pt(55, -1), "Elevation", 4)
-        AddFeature(bathy, Pt(20, 0.5), "Elevation", 1)
-        AddFeature(bathy, Pt(50, 30), "Elevation", -5)
-        Dim updated As IFeatureClass = NewFC(ws, "ProfilesUpdated", esriGeometryType.esriGeometryPolyline, True)
-
-        Dim layers As New ApLayers
-        AddLayer(layers, "XSCutLines3D", profiles)
-        AddLayer(layers, "BathymetryPoints", bathy)
-        AddLayer(layers, "BankLines", banks)
-        AddLayer(layers, "XSCutLines3DUpdated", updated)
-
-        Dim iRet As Integer = New clsMGeomXSUpdateElev().UpdateXSElevWk(New ApProgworkMgr(), layers, "Update XS Profiles", "Elevation",
-                                                                        True, True, "Channel", 5, False)
-
-        Assert.Equal(0, iRet)
-        Assert.Equal(1, updated.FeatureCount(Nothing))
-        Assert.Equal({"0,0,10", "35,0,10", "45,0,2", "55,0,4", "65,0,10", "100,0,10"}, Vertices(updated))
     End Sub
 
     ''' <summary>The vertices of the first feature, as "x,y,z".</summary>

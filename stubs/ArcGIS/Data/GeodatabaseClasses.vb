@@ -389,13 +389,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             TableStore.DeleteFiles(BasePath)
             RowStore.Clear()
         End Sub
-        Public Sub Rename(ByVal Name As String) Implements IDataset.Rename
-            Dim newBase = IO.Path.Combine(IO.Path.GetDirectoryName(BasePath), Name)
-            If TableStore.Exists(newBase) Then Throw New IOException("A dataset named " & Name & " already exists")
-            TableStore.DeleteFiles(BasePath)
-            BasePath = newBase
-            TableStore.Save(Me)
-        End Sub
     End Class
 
     Public Class FeatureClass
@@ -640,10 +633,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Function NextFeature() As IFeature Implements IFeatureCursor.NextFeature
             Return DirectCast(NextRow(), IFeature)
         End Function
-        Public Sub Flush() Implements ICursor.Flush, IFeatureCursor.Flush
-            m_table.Persist()
-            TableStore.Flush(m_table)
-        End Sub
         Protected Overrides Sub Finalize()
             If m_mode = CursorMode.InsertBuffered Then m_table.Buffering = Math.Max(0, m_table.Buffering - 1)
             MyBase.Finalize()
@@ -810,24 +799,13 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Sub
     End Class
 
-    ''' <summary>Sorts a table's rows (those passing the filter) on one or more fields.</summary>
+    ''' <summary>Sorts a table's rows (those passing the filter) on one or more fields, ascending.</summary>
     Public Class TableSort
         Implements ITableSort
-        Private ReadOnly m_asc As New Dictionary(Of String, Boolean)(StringComparer.OrdinalIgnoreCase)
         Private m_sorted As List(Of Integer)
         Public Property Fields As String Implements ITableSort.Fields
         Public Property Table As ITable Implements ITableSort.Table
         Public Property QueryFilter As IQueryFilter Implements ITableSort.QueryFilter
-        Public Property Ascending(ByVal Field As String) As Boolean Implements ITableSort.Ascending
-            Get
-                Dim a As Boolean = True
-                If m_asc.TryGetValue(Field, a) Then Return a
-                Return True
-            End Get
-            Set(ByVal value As Boolean)
-                m_asc(Field) = value
-            End Set
-        End Property
         Public Sub Sort(ByVal TrackCancel As ITrackCancel) Implements ITableSort.Sort
             Dim t = DirectCast(Table, Table)
             Dim ids = t.Query(QueryFilter)
@@ -837,11 +815,10 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Dim idx = t.FindField(n)
                 If idx < 0 Then Throw New ArgumentException("No field " & n)
                 Dim key As Func(Of Integer, Object) = Function(id) SortKey(t.RowStore(id)(idx))
-                Dim asc = Ascending(n)
                 If ordered Is Nothing Then
-                    ordered = If(asc, ids.OrderBy(key, ValueComparer.Instance), ids.OrderByDescending(key, ValueComparer.Instance))
+                    ordered = ids.OrderBy(key, ValueComparer.Instance)
                 Else
-                    ordered = If(asc, ordered.ThenBy(key, ValueComparer.Instance), ordered.ThenByDescending(key, ValueComparer.Instance))
+                    ordered = ordered.ThenBy(key, ValueComparer.Instance)
                 End If
             Next
             m_sorted = If(ordered Is Nothing, ids, ordered.ToList())

@@ -253,7 +253,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property Subsets As IEnumDataset
         Function CanDelete() As Boolean
         Sub Delete()
-        Sub Rename(ByVal Name As String)
     End Interface
 
     Public Interface IEnumDataset
@@ -436,14 +435,12 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property Fields As IFields
         Function FindField(ByVal Name As String) As Integer
         Function NextRow() As IRow
-        Sub Flush()
     End Interface
 
     Public Interface IFeatureCursor
         ReadOnly Property Fields As IFields
         Function FindField(ByVal Name As String) As Integer
         Function NextFeature() As IFeature
-        Sub Flush()
     End Interface
 
     '---------------- filters, selections, sorting, queries, relationships
@@ -477,7 +474,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Property Fields As String
         Property Table As ITable
         Property QueryFilter As IQueryFilter
-        Property Ascending(ByVal Field As String) As Boolean
         Sub Sort(ByVal TrackCancel As ITrackCancel)
         ReadOnly Property Rows As ICursor
     End Interface
@@ -565,7 +561,6 @@ Namespace ESRI.ArcGIS.Geodatabase
     '---------------- surfaces and TINs
 
     Public Interface ISurface
-        ReadOnly Property Domain As IPolygon
         Function GetElevation(ByVal pPoint As IPoint) As Double
         Function Z(ByVal X As Double, ByVal Y As Double) As Double
         Function IsVoidZ(ByVal Z As Double) As Boolean

@@ -316,9 +316,9 @@ Namespace ESRI.ArcGIS.Geodatabase
         Private Shared s_hooked As Boolean
 
         ''' <summary>A table has changed: its files are written now, or (when it was written less
-        ''' than two seconds ago, or an insert cursor buffers) at the next flush point: a cursor's
-        ''' Flush, the end of an edit session or operation, a tool run, another table read from disk,
-        ''' the end of the process.</summary>
+        ''' than two seconds ago, or an insert cursor buffers) at the next flush point: the end of an
+        ''' edit session or operation, a tool run, another table read from disk, the end of the
+        ''' process.</summary>
         Friend Shared Sub MarkDirty(ByVal t As Table)
             EditSession.BeforeWrite(t.BasePath)
             SyncLock s_dirty

@@ -304,26 +304,20 @@ Namespace ESRI.ArcGIS.AnalysisTools
         Public Property in_features As Object
         Public Property out_feature_class As Object
         Public Property buffer_distance_or_field As Object
-        Public Property line_end_type As Object
-        Public Property dissolve_option As Object
-        Public Property dissolve_field As Object
         Friend Overrides Function Run(ByVal gp As ESRI.ArcGIS.Geoprocessor.Geoprocessor) As Object
             Dim src = CatalogPaths.OpenFeatureClass(in_features)
             Dim outFc = CatalogPaths.CreateFeatureClassLike(CStr(out_feature_class), src, esriGeometryType.esriGeometryPolygon, gp.OverwriteOutput)
             Dim fieldIdx = If(TypeOf buffer_distance_or_field Is String, src.FindField(CStr(buffer_distance_or_field)), -1)
             Dim fixedDist = If(fieldIdx >= 0, 0.0, CatalogPaths.Distance(buffer_distance_or_field))
-            Dim flat = Convert.ToString(line_end_type, CultureInfo.InvariantCulture).ToUpperInvariant() = "FLAT"
             Dim si = src.FieldList.ShapeIndex
             Dim dsi = outFc.FieldList.ShapeIndex
             Dim map = Enumerable.Range(0, outFc.FieldList.FieldCount).Select(Function(i) src.FindField(outFc.FieldList.Field(i).Name)).ToArray()
-            Dim results As New List(Of NTS.Geometry)
             For Each kv In src.RowStore
                 Dim g = TryCast(kv.Value(si), IGeometry)
                 If g Is Nothing OrElse g.IsEmpty Then Continue For
                 Dim d = If(fieldIdx >= 0, Convert.ToDouble(kv.Value(fieldIdx), CultureInfo.InvariantCulture), fixedDist)
-                Dim prm As New NetTopologySuite.Operation.Buffer.BufferParameters() With {.EndCapStyle = If(flat, NetTopologySuite.Operation.Buffer.EndCapStyle.Flat, NetTopologySuite.Operation.Buffer.EndCapStyle.Round)}
+                Dim prm As New NetTopologySuite.Operation.Buffer.BufferParameters() With {.EndCapStyle = NetTopologySuite.Operation.Buffer.EndCapStyle.Round}
                 Dim b = NetTopologySuite.Operation.Buffer.BufferOp.Buffer(GeometryConvert.ToNts(g), d, prm)
-                If Convert.ToString(dissolve_option, CultureInfo.InvariantCulture).ToUpperInvariant() = "ALL" Then results.Add(b) : Continue For
                 Dim v = outFc.NewValues()
                 For i As Integer = 0 To v.Length - 1
                     If map(i) >= 0 AndAlso i <> dsi AndAlso i <> outFc.FieldList.OidIndex Then v(i) = kv.Value(map(i))
@@ -331,11 +325,6 @@ Namespace ESRI.ArcGIS.AnalysisTools
                 v(dsi) = GeometryConvert.FromNts(b, esriGeometryDimension.esriGeometry2Dimension, False)
                 outFc.PutRow(outFc.NewOID(), v)
             Next
-            If results.Count > 0 Then
-                Dim v = outFc.NewValues()
-                v(dsi) = GeometryConvert.FromNts(NetTopologySuite.Operation.Union.UnaryUnionOp.Union(results), esriGeometryDimension.esriGeometry2Dimension, False)
-                outFc.PutRow(outFc.NewOID(), v)
-            End If
             outFc.Persist()
             Return outFc.BasePath
         End Function
@@ -466,11 +455,10 @@ Namespace ESRI.ArcGIS.DataManagementTools
     Public Class DeleteRasterCatalogItems
         Inherits GPToolBase
         Public Property in_raster_catalog As Object
-        Public Property where_clause As Object
         Friend Overrides Function Run(ByVal gp As ESRI.ArcGIS.Geoprocessor.Geoprocessor) As Object
             Dim c = TryCast(CatalogPaths.Open(in_raster_catalog), RasterCatalog)
             If c Is Nothing Then Throw New ArgumentException("Not a raster catalog: " & CatalogPaths.PathOf(in_raster_catalog))
-            c.DeleteSearchedRows(If(where_clause Is Nothing, Nothing, New QueryFilter() With {.WhereClause = CStr(where_clause)}))
+            c.DeleteSearchedRows(Nothing)
             Return c.Folder
         End Function
     End Class

@@ -337,12 +337,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Sub Delete() Implements IDataset.Delete
             FloatGrid.DeleteFiles(BasePath)
         End Sub
-        Public Sub Rename(ByVal Name As String) Implements IDataset.Rename
-            Dim g = Grid()
-            Dim newBase = IO.Path.Combine(IO.Path.GetDirectoryName(BasePath), Name)
-            g.Save(newBase)
-            FloatGrid.DeleteFiles(BasePath)
-        End Sub
     End Class
 
     Public Class RasterDatasetName
@@ -552,9 +546,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
         Public Sub Delete() Implements IDataset.Delete
             Throw New NotSupportedException("A band is deleted with its dataset")
-        End Sub
-        Public Sub Rename(ByVal Name As String) Implements IDataset.Rename
-            Throw New NotSupportedException("A band can't be renamed")
         End Sub
 
         Public ReadOnly Property Count As Integer Implements IRasterBandCollection.Count

@@ -456,7 +456,6 @@ Namespace ESRI.ArcGIS.esriSystem
         Public Property Position As Integer Implements IStepProgressor.Position
         Public Property StepValue As Integer = 1 Implements IStepProgressor.StepValue
         Public Property Animation As Integer Implements IAnimationProgressor.Animation
-        Public Property Playing As Boolean
         Public Sub Show() Implements IProgressor.Show
             Visible = True
         End Sub
@@ -467,7 +466,6 @@ Namespace ESRI.ArcGIS.esriSystem
             Position = Math.Min(MaxRange, Position + StepValue)
         End Sub
         Public Sub [Stop]() Implements IAnimationProgressor.Stop
-            Playing = False
         End Sub
     End Class
 

@@ -17,12 +17,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Friend MustOverride Function ZAt(ByVal x As Double, ByVal y As Double) As Double
         Friend MustOverride ReadOnly Property StepSize As Double
         Friend MustOverride Function DomainGeometry() As NTS.Geometry
-
-        Public ReadOnly Property Domain As IPolygon Implements ISurface.Domain
-            Get
-                Return DirectCast(GeometryConvert.FromNts(DomainGeometry(), esriGeometryDimension.esriGeometry2Dimension, False), IPolygon)
-            End Get
-        End Property
         Public Function GetElevation(ByVal pPoint As IPoint) As Double Implements ISurface.GetElevation
             Return ZAt(pPoint.X, pPoint.Y)
         End Function
@@ -924,11 +918,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
         Public Sub Delete() Implements IDataset.Delete
             If Folder IsNot Nothing AndAlso Directory.Exists(Folder) Then Directory.Delete(Folder, True)
-        End Sub
-        Public Sub Rename(ByVal Name As String) Implements IDataset.Rename
-            Dim target = IO.Path.Combine(IO.Path.GetDirectoryName(Folder), Name)
-            Directory.Move(Folder, target)
-            Folder = target
         End Sub
     End Class
 

@@ -243,9 +243,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Sub Delete() Implements IDataset.Delete
             If Directory.Exists(Root) Then Directory.Delete(Root, True)
         End Sub
-        Public Sub Rename(ByVal Name As String) Implements IDataset.Rename
-            Throw New NotSupportedException("A workspace can't be renamed")
-        End Sub
 
         '---- rasters
         Public Function OpenRasterDataset(ByVal Name As String) As IRasterDataset Implements ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace.OpenRasterDataset
@@ -494,9 +491,6 @@ Namespace ESRI.ArcGIS.Geodatabase
                 TableStore.Forget(IO.Path.Combine(Folder, IO.Path.GetFileNameWithoutExtension(f)))
             Next
             Directory.Delete(Folder, True)
-        End Sub
-        Public Sub Rename(ByVal Name As String) Implements IDataset.Rename
-            Throw New NotSupportedException("A feature dataset can't be renamed here")
         End Sub
         Public ReadOnly Property ClassCount As Integer Implements IFeatureClassContainer.ClassCount
             Get

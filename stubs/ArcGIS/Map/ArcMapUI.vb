@@ -125,11 +125,9 @@ Namespace ESRI.ArcGIS.ArcMapUI
         End Sub
     End Class
 
-    ''' <summary>The table of contents: it counts its refreshes and raises Refreshed for a host that shows it.</summary>
+    ''' <summary>The table of contents: it counts its refreshes for a host that shows it.</summary>
     Public Class ContentsView
         Implements IContentsView
-
-        Public Event Refreshed(ByVal item As Object)
 
         Public ReadOnly Property RefreshCount As Integer
 
@@ -141,7 +139,6 @@ Namespace ESRI.ArcGIS.ArcMapUI
 
         Public Sub Refresh(ByVal item As Object) Implements IContentsView.Refresh
             _RefreshCount += 1
-            RaiseEvent Refreshed(item)
         End Sub
     End Class
 

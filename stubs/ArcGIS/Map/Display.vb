@@ -206,7 +206,6 @@ Namespace ESRI.ArcGIS.Display
 
     Public Interface IRandomColorRamp
         Inherits IColorRamp
-        Property Seed As Integer
     End Interface
 
     Friend Class EnumColors
@@ -317,17 +316,15 @@ Namespace ESRI.ArcGIS.Display
     End Class
 
 
-    ''' <summary>Size colours of random hue, saturation 50-100 % and value 60-100 %, from Seed.</summary>
+    ''' <summary>Size colours of random hue, saturation 50-100 % and value 60-100 %.</summary>
     Public Class RandomColorRamp
         Inherits ColorRampBase
         Implements IRandomColorRamp
 
-        Public Property Seed As Integer = Environment.TickCount Implements IRandomColorRamp.Seed
-
         Public Overrides Sub CreateRamp(ByRef ok As Boolean)
             m_colors.Clear()
             ok = Size > 0
-            Dim rnd As New Random(Seed)
+            Dim rnd As New Random()
             For i As Integer = 1 To Size
                 Dim c As New RgbColor()
                 c.FromHsv(rnd.Next(0, 360), rnd.Next(50, 101), rnd.Next(60, 101))
@@ -385,14 +382,12 @@ Namespace ESRI.ArcGIS.Display
     End Interface
 
     ''' <summary>
-    ''' The values a symbol holds. SetupDC, Draw and ResetDC keep the geometries drawn between them
-    ''' (Drawn) instead of painting them.
+    ''' The values a symbol holds. Draw paints nothing; it asks only that SetupDC was called first.
     ''' </summary>
     Public MustInherit Class SymbolBase
         Implements ISymbol
 
         Private m_dc As Integer
-        Public ReadOnly Property Drawn As New List(Of IGeometry)
 
         Public Sub SetupDC(ByVal hDC As Integer, ByVal transformation As ITransformation) Implements ISymbol.SetupDC
             m_dc = hDC
@@ -400,7 +395,6 @@ Namespace ESRI.ArcGIS.Display
 
         Public Sub Draw(ByVal geometry As IGeometry) Implements ISymbol.Draw
             If m_dc = 0 Then Throw New InvalidOperationException("SetupDC was not called before Draw.")
-            Drawn.Add(geometry)
         End Sub
 
         Public Sub ResetDC() Implements ISymbol.ResetDC

@@ -70,9 +70,6 @@ Namespace ESRI.ArcGIS.Editor
         Private m_workspace As IWorkspace
         Private ReadOnly m_extensions As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
 
-        ''' <summary>Raised by FinishSketch with the sketch geometry, for the current layer's new feature.</summary>
-        Public Event SketchFinished(ByVal geometry As IGeometry)
-
         Public ReadOnly Property Name As String Implements IExtension.Name
             Get
                 Return "Editor"
@@ -149,12 +146,10 @@ Namespace ESRI.ArcGIS.Editor
             End Set
         End Property
 
-        ''' <summary>Hands the sketch on (SketchFinished) and clears it.</summary>
+        ''' <summary>Clears the sketch.</summary>
         Public Sub FinishSketch() Implements IEditSketch2.FinishSketch
             If Sketch Is Nothing OrElse Sketch.IsEmpty Then Throw New InvalidOperationException("The sketch is empty.")
-            Dim g As IGeometry = Sketch
             Sketch = Nothing
-            RaiseEvent SketchFinished(g)
         End Sub
 
         Public Sub ModifySketch() Implements IEditSketch2.ModifySketch

@@ -8,7 +8,6 @@ Namespace ESRI.ArcGIS.Carto
 
     Public Interface IElement
         Property Geometry As IGeometry
-        Property Locked As Boolean
     End Interface
 
     Public Interface IElementProperties
@@ -95,7 +94,6 @@ Namespace ESRI.ArcGIS.Carto
         Implements IElement, IElementProperties
 
         Public Overridable Property Geometry As IGeometry Implements IElement.Geometry
-        Public Property Locked As Boolean Implements IElement.Locked
         Public Property Name As String = "" Implements IElementProperties.Name
     End Class
 
@@ -182,13 +180,6 @@ Namespace ESRI.ArcGIS.Carto
         Private ReadOnly m_elements As New List(Of IElement)
         Private ReadOnly m_selected As New List(Of IElement)
         Private m_pos As Integer
-
-        ''' <summary>The elements in drawing order.</summary>
-        Public ReadOnly Property Elements As IList(Of IElement)
-            Get
-                Return m_elements.AsReadOnly()
-            End Get
-        End Property
 
         Public Sub AddElement(ByVal element As IElement, ByVal zorder As Integer) Implements IGraphicsContainer.AddElement
             If element Is Nothing Then Throw New ArgumentNullException(NameOf(element))

@@ -233,9 +233,6 @@ Namespace ESRI.ArcGIS.Carto
         Private m_featureClass As IFeatureClass
         Private ReadOnly m_selected As New List(Of Integer)
 
-        ''' <summary>Raised by SelectionChanged, for a host that shows the selection.</summary>
-        Public Event SelectionChangedEvent As EventHandler
-
         Public Property FeatureClass As IFeatureClass Implements IFeatureLayer.FeatureClass
             Get
                 Return m_featureClass
@@ -328,7 +325,6 @@ Namespace ESRI.ArcGIS.Carto
         End Sub
 
         Public Sub SelectionChanged() Implements IFeatureSelection.SelectionChanged
-            RaiseEvent SelectionChangedEvent(Me, EventArgs.Empty)
         End Sub
 
         ''' <summary>Joins the related table for display (Nothing removes the join).</summary>
@@ -443,8 +439,6 @@ Namespace ESRI.ArcGIS.Carto
             Return False
         End Function
         Private Sub DsDelete() Implements IDataset.Delete
-        End Sub
-        Private Sub DsRename(ByVal sName As String) Implements IDataset.Rename
         End Sub
     End Class
 
@@ -574,8 +568,6 @@ Namespace ESRI.ArcGIS.Carto
             Return False
         End Function
         Private Sub Delete() Implements IDataset.Delete
-        End Sub
-        Private Sub Rename(ByVal sName As String) Implements IDataset.Rename
         End Sub
     End Class
 
@@ -803,9 +795,6 @@ Namespace ESRI.ArcGIS.Carto
         Public Function NextFeature() As IFeature Implements IFeatureCursor.NextFeature
             Return CType(NextRow(), IFeature)
         End Function
-
-        Public Sub Flush() Implements ICursor.Flush, IFeatureCursor.Flush
-        End Sub
     End Class
 
 End Namespace

@@ -98,25 +98,11 @@ Namespace ESRI.ArcGIS.Carto
         End Sub
     End Class
 
-    ''' <summary>What a view is asked to redraw, for a host that draws.</summary>
-    Public Class ViewRefreshEventArgs
-        Inherits EventArgs
-        Public ReadOnly Property Phase As esriViewDrawPhase
-        Public ReadOnly Property Data As Object
-        Public ReadOnly Property Envelope As IEnvelope
-        Public Sub New(ByVal phase As esriViewDrawPhase, ByVal data As Object, ByVal envelope As IEnvelope)
-            Me.Phase = phase : Me.Data = data : Me.Envelope = envelope
-        End Sub
-    End Class
-
     ''' <summary>A view: its screen display (extent shown), graphics and refresh requests.</summary>
     Public MustInherit Class ViewBase
         Implements IActiveView
 
         Private ReadOnly m_display As New ScreenDisplay()
-
-        ''' <summary>Raised by Refresh (phase esriViewAll) and PartialRefresh.</summary>
-        Public Event ViewRefreshed As EventHandler(Of ViewRefreshEventArgs)
 
         Public MustOverride ReadOnly Property FocusMap As IMap Implements IActiveView.FocusMap
         Public MustOverride ReadOnly Property GraphicsContainer As IGraphicsContainer Implements IActiveView.GraphicsContainer
@@ -153,11 +139,9 @@ Namespace ESRI.ArcGIS.Carto
 
         Public Sub Refresh() Implements IActiveView.Refresh
             m_display.DisplayTransformation.Bounds = FullExtent
-            RaiseEvent ViewRefreshed(Me, New ViewRefreshEventArgs(esriViewDrawPhase.esriViewAll, Nothing, Nothing))
         End Sub
 
         Public Sub PartialRefresh(ByVal phase As esriViewDrawPhase, ByVal data As Object, ByVal envelope As IEnvelope) Implements IActiveView.PartialRefresh
-            RaiseEvent ViewRefreshed(Me, New ViewRefreshEventArgs(phase, data, envelope))
         End Sub
 
         ''' <summary>
@@ -218,11 +202,7 @@ Namespace ESRI.ArcGIS.Carto
         Inherits ViewBase
         Implements IMap, IStandaloneTableCollection, ISelectionEvents
 
-        ''' <summary>Raised by ISelectionEvents.SelectionChanged, for a host that shows the selection.</summary>
-        Public Event MapSelectionChanged As EventHandler
-
         Public Sub SelectionChanged() Implements ISelectionEvents.SelectionChanged
-            RaiseEvent MapSelectionChanged(Me, EventArgs.Empty)
         End Sub
 
         Private ReadOnly m_layers As New List(Of ILayer)

@@ -328,11 +328,19 @@ Public Class MappingJobsTests
     <Fact>
     Public Sub SedimentMappingAndAnimationTellTheyAreNotThere()
         Dim host As ArcMapHost.ExtensionHost = ExampleHost.StartHost(CopyExample())
-        Dim sLog As String = Path.Combine(Path.GetTempPath(), "ApFramework.log")
-        Dim lBefore As Long = If(File.Exists(sLog), New FileInfo(sLog).Length, 0)
-        Assert.Empty(Click(host, "TelnoVik.clsMFloodSedimentMapping"))
-        Assert.Contains("Sediment Mapping", File.ReadAllText(sLog).Substring(CInt(lBefore)))
-        Dim msgs As List(Of String) = Click(host, "TelnoVik.CleanTempDirectory")
+        ' Clicked from a window's message loop, as in the host, where the framework shows its messages.
+        Dim msgs As List(Of String) = Nothing
+        Using f As New System.Windows.Forms.Form() With {.ShowInTaskbar = False}, t As New System.Windows.Forms.Timer() With {.Interval = 1}
+            AddHandler t.Tick, Sub()
+                                   t.Stop()
+                                   msgs = Click(host, "TelnoVik.clsMFloodSedimentMapping")
+                                   f.Close()
+                               End Sub
+            t.Start()
+            System.Windows.Forms.Application.Run(f)
+        End Using
+        Assert.True(msgs.Count = 1 AndAlso msgs(0).Contains("Sediment Mapping"), String.Join(vbLf, msgs))
+        msgs = Click(host, "TelnoVik.CleanTempDirectory")
         Assert.True(msgs.Count = 1 AndAlso msgs(0).Contains("deprecated"), String.Join(vbLf, msgs))
     End Sub
 

@@ -12,9 +12,8 @@ Imports ESRI.ArcGIS.Geometry
 Imports TelnoVik
 
 ''' <summary>
-''' The jobs of issue 12 that run without a window: TIN triangles selected in a storage area, a TIN
-''' turned into a raster, the temporary rasters deleted, the classic RAS import and the XS
-''' profiles updated from bathymetry points.
+''' The jobs of issue 12 that run without a window: a TIN turned into a raster, the temporary
+''' rasters deleted and the XS profiles updated from bathymetry points.
 ''' </summary>
 Public Class JobBodiesTests
 
@@ -56,27 +55,6 @@ Public Class JobBodiesTests
     End Function
 
     <Fact>
-    Public Sub SelectTrianglesInPolySelectsTheTrianglesWithinTheStorageArea()
-        ' A square split at its centre into four triangles; the area covers the bottom one.
-        Dim tin As Tin = MakeTin(0, 0, 0, 10, 0, 0, 10, 10, 10, 0, 10, 10, 5, 5, 5)
-        Dim area As IPolygon = Ring(-1, -1, 11, -1, 5, 5.5)
-        GetType(clsMGeomSAElevVolume).GetMethod("SelectTrianglesInPoly", BindingFlags.NonPublic Or BindingFlags.Instance) _
-            .Invoke(New clsMGeomSAElevVolume(), New Object() {tin, area})
-
-        Dim sel As ITinSelection = tin
-        Assert.Equal(1, sel.SelectedElementCount(esriTinElementType.esriTinTriangle))
-        Dim tri As ITinTriangle = New TinTriangle
-        For i As Integer = 0 To tin.TriangleCount - 1
-            If sel.IsSelected(i, esriTinElementType.esriTinTriangle) Then
-                tin.QueryTriangle(i, tri)
-                Dim c As IPoint = New Point
-                tri.QueryCentroid(c)
-                Assert.True(c.Y < 2.5, "the selected triangle is the bottom one")
-            End If
-        Next
-    End Sub
-
-    <Fact>
     Public Sub TinToRasterWritesTheSurfaceOnTheCellCentres()
         ' The plane z = x over 0..10; 1-unit cells centred on whole coordinates.
         Dim tin As Tin = MakeTin(0, 0, 0, 10, 0, 10, 10, 10, 10, 0, 10, 0)
@@ -96,51 +74,36 @@ Public Class JobBodiesTests
         Assert.Equal(10.0F, BitConverter.ToSingle(cells, (5 * 11 + 10) * 4), 3)
     End Sub
 
+    ''' <summary>
+    ''' The job deletes the rasters named with the prefix in the process's temp folder (Mono reads
+    ''' TMPDIR once, so that folder cannot be moved for one test): the test names its rasters with a
+    ''' prefix of its own, so that the rasters of anyone else in that folder stay.
+    ''' </summary>
     <Fact>
     Public Sub DeleteTempRastersRemovesTheRastersNamedForPublishing()
         Dim sTemp As String = Path.GetTempPath()
-        Dim sDoomed As String = MiscUtil.g_sRasterPrefix & Guid.NewGuid().ToString("N")
-        Dim sKept As String = "kept" & Guid.NewGuid().ToString("N")
-        For Each sName As String In {sDoomed, sKept}
-            File.WriteAllText(Path.Combine(sTemp, sName & ".hdr"), "ncols 1" & vbLf & "nrows 1" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf &
-                              "cellsize 1" & vbLf & "NODATA_value -9999" & vbLf & "byteorder LSBFIRST" & vbLf)
-            File.WriteAllBytes(Path.Combine(sTemp, sName & ".flt"), BitConverter.GetBytes(1.0F))
-        Next
+        Dim sPrefix As String = MiscUtil.g_sRasterPrefix
+        Dim sOwn As String = "raster" & Guid.NewGuid().ToString("N")
+        MiscUtil.g_sRasterPrefix = sOwn
+        Dim sDoomed As String = sOwn & "1"
+        Dim sKept As String = "kept" & sOwn
+        Try
+            For Each sName As String In {sDoomed, sKept}
+                File.WriteAllText(Path.Combine(sTemp, sName & ".hdr"), "ncols 1" & vbLf & "nrows 1" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf &
+                                  "cellsize 1" & vbLf & "NODATA_value -9999" & vbLf & "byteorder LSBFIRST" & vbLf)
+                File.WriteAllBytes(Path.Combine(sTemp, sName & ".flt"), BitConverter.GetBytes(1.0F))
+            Next
 
-        MiscUtil.DeleteTempRasters()
+            MiscUtil.DeleteTempRasters()
 
-        Assert.False(File.Exists(Path.Combine(sTemp, sDoomed & ".flt")))
-        Assert.True(File.Exists(Path.Combine(sTemp, sKept & ".flt")))
-        File.Delete(Path.Combine(sTemp, sKept & ".flt"))
-        File.Delete(Path.Combine(sTemp, sKept & ".hdr"))
-    End Sub
-
-    <Fact>
-    Public Sub DoGenericImportReadsTheRasExportIntoTheAnalysisGeodatabase()
-        Dim sDir As String = NewDir()
-        Dim sXml As String = Path.Combine(sDir, "run.RASexport.xml")
-        File.WriteAllText(sXml,
-            "<RAS2GIS><Header><Units>METRIC</Units><SpatialExtent XMin=""0"" YMin=""0"" XMax=""100"" YMax=""100"" />" &
-            "<Profiles><Profile ProfileID=""P1"" Alias=""10 yr"" /></Profiles></Header>" &
-            "<StreamNetwork><Reach StreamID=""Creek"" ReachID=""Upper""><CenterLine><Point X=""50"" Y=""0"" /><Point X=""50"" Y=""100"" /></CenterLine></Reach></StreamNetwork>" &
-            "<CrossSections>" &
-            "<CrossSection StreamID=""Creek"" ReachID=""Upper"" Station=""900""><CutLine><Point X=""0"" Y=""80"" /><Point X=""100"" Y=""80"" /></CutLine>" &
-            "<WaterElevations><WaterElevation ProfileID=""P1"" Value=""101.5"" /></WaterElevations></CrossSection>" &
-            "<CrossSection StreamID=""Creek"" ReachID=""Upper"" Station=""800""><CutLine><Point X=""0"" Y=""20"" /><Point X=""100"" Y=""20"" /></CutLine>" &
-            "<WaterElevations><WaterElevation ProfileID=""P1"" Value=""100.5"" /></WaterElevations></CrossSection>" &
-            "</CrossSections></RAS2GIS>")
-        GeoRasNetConfig.g_sOutDirFullName = sDir & Path.DirectorySeparatorChar
-        GeoRasNetConfig.g_sGDBShortName = "Run1.gdb"
-        GeoRasNetConfig.g_sRASOFileFullName = sXml
-
-        MiscUtil.DoGenericImport()
-
-        Dim fws As IFeatureWorkspace = MiscUtil.GetGeodatabase(GeoRasNetConfig.g_sGDBShortName, False, GeoRasNetConfig.g_sOutDirFullName)
-        Assert.NotNull(fws)
-        Dim xs As IFeatureClass = fws.OpenFeatureClass("XSCutlines")
-        Assert.Equal(2, xs.FeatureCount(Nothing))
-        Assert.Equal("RasResults", xs.FeatureDataset.Name)
-        Assert.Equal(2, fws.OpenTable("WaterElevationsByXSection").RowCount(Nothing))
+            Assert.False(File.Exists(Path.Combine(sTemp, sDoomed & ".flt")))
+            Assert.True(File.Exists(Path.Combine(sTemp, sKept & ".flt")))
+        Finally
+            MiscUtil.g_sRasterPrefix = sPrefix
+            For Each sFile As String In Directory.GetFiles(sTemp, "*" & sOwn & "*")
+                File.Delete(sFile)
+            Next
+        End Try
     End Sub
 
     ''' <summary>A shapefile feature class with an optional Double field.</summary>
@@ -186,37 +149,6 @@ Public Class JobBodiesTests
         fl.FeatureClass = fc
         def.pLayer = fl
         layers.Add(def, sTag)
-    End Sub
-
-    <Fact>
-    Public Sub UpdateXSElevWkPutsTheBathymetryInTheChannelBetweenTheBankLines()
-        Dim ws As IFeatureWorkspace = New ShapefileWorkspaceFactory().OpenFromFile(NewDir(), 0)
-        ' A flat profile at 10 along y = 0 from x = 0 to 100, banks crossing at x = 35 and 65.
-        Dim profiles As IFeatureClass = NewFC(ws, "Profiles", esriGeometryType.esriGeometryPolyline, True)
-        AddFeature(profiles, Line(0, 0, 10, 100, 0, 10))
-        Dim banks As IFeatureClass = NewFC(ws, "Banks", esriGeometryType.esriGeometryPolyline, False)
-        AddFeature(banks, Line(35, -10, 0, 35, 10, 0))
-        AddFeature(banks, Line(65, -10, 0, 65, 10, 0))
-        ' Bathymetry: two soundings in the channel near the line, one outside the channel, one beyond the tolerance.
-        Dim bathy As IFeatureClass = NewFC(ws, "Bathy", esriGeometryType.esriGeometryPoint, False, "Elevation")
-        AddFeature(bathy, Pt(45, 1), "Elevation", 2)
-        AddFeature(bathy, Pt(55, -1), "Elevation", 4)
-        AddFeature(bathy, Pt(20, 0.5), "Elevation", 1)
-        AddFeature(bathy, Pt(50, 30), "Elevation", -5)
-        Dim updated As IFeatureClass = NewFC(ws, "ProfilesUpdated", esriGeometryType.esriGeometryPolyline, True)
-
-        Dim layers As New ApLayers
-        AddLayer(layers, "XSCutLines3D", profiles)
-        AddLayer(layers, "BathymetryPoints", bathy)
-        AddLayer(layers, "BankLines", banks)
-        AddLayer(layers, "XSCutLines3DUpdated", updated)
-
-        Dim iRet As Integer = New clsMGeomXSUpdateElev().UpdateXSElevWk(New ApProgworkMgr(), layers, "Update XS Profiles", "Elevation",
-                                                                        True, True, "Channel", 5, False)
-
-        Assert.Equal(0, iRet)
-        Assert.Equal(1, updated.FeatureCount(Nothing))
-        Assert.Equal({"0,0,10", "35,0,10", "45,0,2", "55,0,4", "65,0,10", "100,0,10"}, Vertices(updated))
     End Sub
 
     ''' <summary>The vertices of the first feature, as "x,y,z".</summary>

@@ -338,12 +338,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Sub Delete() Implements IDataset.Delete
             FloatGrid.DeleteFiles(BasePath)
         End Sub
-        Public Sub Rename(ByVal Name As String) Implements IDataset.Rename
-            Dim g = Grid()
-            Dim newBase = IO.Path.Combine(IO.Path.GetDirectoryName(BasePath), Name)
-            g.Save(newBase)
-            FloatGrid.DeleteFiles(BasePath)
-        End Sub
     End Class
 
     Public Class RasterDatasetName
@@ -556,9 +550,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Sub Delete() Implements IDataset.Delete
             Throw New NotSupportedException("A band is deleted with its dataset")
         End Sub
-        Public Sub Rename(ByVal Name As String) Implements IDataset.Rename
-            Throw New NotSupportedException("A band can't be renamed")
-        End Sub
 
         Public ReadOnly Property Count As Integer Implements IRasterBandCollection.Count
             Get
@@ -694,7 +685,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Function GetVal(ByVal plane As Integer, ByVal X As Integer, ByVal Y As Integer) As Object Implements IPixelBlock.GetVal
             Return m_data(X, Y)
         End Function
-        Public Sub SetVal(ByVal plane As Integer, ByVal X As Integer, ByVal Y As Integer, ByVal Value As Object) Implements IPixelBlock3.SetVal
+        Friend Sub SetVal(ByVal plane As Integer, ByVal X As Integer, ByVal Y As Integer, ByVal Value As Object)
             m_data(X, Y) = Convert.ToSingle(Value, CultureInfo.InvariantCulture)
             m_mask(X, Y) = 1
         End Sub
@@ -823,11 +814,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             Set(ByVal value As ISpatialReference)
                 Grid().SpatialReference = value
             End Set
-        End Property
-        Private ReadOnly Property GeoSpatialReference As ISpatialReference
-            Get
-                Return SpatialReference
-            End Get
         End Property
 
         Public ReadOnly Property Count As Integer Implements IRasterBandCollection.Count

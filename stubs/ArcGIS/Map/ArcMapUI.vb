@@ -24,7 +24,6 @@ Namespace ESRI.ArcGIS.ArcMapUI
         ReadOnly Property Maps As IMaps
         ReadOnly Property PageLayout As IPageLayout
         ReadOnly Property SearchTolerance As Double
-        ReadOnly Property SearchTolerancePixels As Integer
         Sub UpdateContents()
     End Interface
 
@@ -106,7 +105,7 @@ Namespace ESRI.ArcGIS.ArcMapUI
         End Property
 
         ''' <summary>The search tolerance in pixels (ArcMap's default is 3).</summary>
-        Public Property SearchTolerancePixels As Integer = 3 Implements IMxDocument.SearchTolerancePixels
+        Private Const SearchTolerancePixels As Integer = 3
 
         ''' <summary>The search tolerance in map units: the pixel tolerance at the focus map's display scale.</summary>
         Public ReadOnly Property SearchTolerance As Double Implements IMxDocument.SearchTolerance
@@ -126,11 +125,9 @@ Namespace ESRI.ArcGIS.ArcMapUI
         End Sub
     End Class
 
-    ''' <summary>The table of contents: it counts its refreshes and raises Refreshed for a host that shows it.</summary>
+    ''' <summary>The table of contents: it counts its refreshes for a host that shows it.</summary>
     Public Class ContentsView
         Implements IContentsView
-
-        Public Event Refreshed(ByVal item As Object)
 
         Public ReadOnly Property RefreshCount As Integer
 
@@ -142,7 +139,6 @@ Namespace ESRI.ArcGIS.ArcMapUI
 
         Public Sub Refresh(ByVal item As Object) Implements IContentsView.Refresh
             _RefreshCount += 1
-            RaiseEvent Refreshed(item)
         End Sub
     End Class
 

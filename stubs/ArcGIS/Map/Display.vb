@@ -206,7 +206,6 @@ Namespace ESRI.ArcGIS.Display
 
     Public Interface IRandomColorRamp
         Inherits IColorRamp
-        Property Seed As Integer
     End Interface
 
     Friend Class EnumColors
@@ -317,17 +316,15 @@ Namespace ESRI.ArcGIS.Display
     End Class
 
 
-    ''' <summary>Size colours of random hue, saturation 50-100 % and value 60-100 %, from Seed.</summary>
+    ''' <summary>Size colours of random hue, saturation 50-100 % and value 60-100 %.</summary>
     Public Class RandomColorRamp
         Inherits ColorRampBase
         Implements IRandomColorRamp
 
-        Public Property Seed As Integer = Environment.TickCount Implements IRandomColorRamp.Seed
-
         Public Overrides Sub CreateRamp(ByRef ok As Boolean)
             m_colors.Clear()
             ok = Size > 0
-            Dim rnd As New Random(Seed)
+            Dim rnd As New Random()
             For i As Integer = 1 To Size
                 Dim c As New RgbColor()
                 c.FromHsv(rnd.Next(0, 360), rnd.Next(50, 101), rnd.Next(60, 101))
@@ -340,7 +337,6 @@ Namespace ESRI.ArcGIS.Display
     '---------------- symbols
 
     Public Interface ISymbol
-        Property ROP2 As Integer
         Sub SetupDC(ByVal hDC As Integer, ByVal transformation As ITransformation)
         Sub Draw(ByVal geometry As IGeometry)
         Sub ResetDC()
@@ -386,15 +382,12 @@ Namespace ESRI.ArcGIS.Display
     End Interface
 
     ''' <summary>
-    ''' The values a symbol holds. SetupDC, Draw and ResetDC keep the geometries drawn between them
-    ''' (Drawn) instead of painting them.
+    ''' The values a symbol holds. Draw paints nothing; it asks only that SetupDC was called first.
     ''' </summary>
     Public MustInherit Class SymbolBase
         Implements ISymbol
 
         Private m_dc As Integer
-        Public ReadOnly Property Drawn As New List(Of IGeometry)
-        Public Property ROP2 As Integer Implements ISymbol.ROP2
 
         Public Sub SetupDC(ByVal hDC As Integer, ByVal transformation As ITransformation) Implements ISymbol.SetupDC
             m_dc = hDC
@@ -402,7 +395,6 @@ Namespace ESRI.ArcGIS.Display
 
         Public Sub Draw(ByVal geometry As IGeometry) Implements ISymbol.Draw
             If m_dc = 0 Then Throw New InvalidOperationException("SetupDC was not called before Draw.")
-            Drawn.Add(geometry)
         End Sub
 
         Public Sub ResetDC() Implements ISymbol.ResetDC
@@ -637,17 +629,13 @@ Namespace stdole
     Public Interface IFontDisp
         Property Name As String
         Property Size As Decimal
-        Property Bold As Boolean
-        Property Italic As Boolean
     End Interface
 
-    ''' <summary>A font as its name, size and style.</summary>
+    ''' <summary>A font as its name and size.</summary>
     Public Class StdFont
         Implements IFontDisp
         Public Property Name As String = "Arial" Implements IFontDisp.Name
         Public Property Size As Decimal = 8 Implements IFontDisp.Size
-        Public Property Bold As Boolean Implements IFontDisp.Bold
-        Public Property Italic As Boolean Implements IFontDisp.Italic
     End Class
 
 End Namespace

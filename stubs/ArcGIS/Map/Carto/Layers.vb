@@ -117,12 +117,9 @@ Namespace ESRI.ArcGIS.Carto
         ReadOnly Property StandaloneTableCount As Integer
         ReadOnly Property StandaloneTable(ByVal index As Integer) As IStandaloneTable
         Sub AddStandaloneTable(ByVal table As IStandaloneTable)
-        Sub RemoveStandaloneTable(ByVal table As IStandaloneTable)
     End Interface
 
     Public Interface IDisplayRelationshipClass
-        ReadOnly Property RelationshipClass As IRelationshipClass
-        ReadOnly Property JoinType As esriJoinType
         Sub DisplayRelationshipClass(ByVal relClass As IRelationshipClass, ByVal joinType As esriJoinType)
     End Interface
 
@@ -236,9 +233,6 @@ Namespace ESRI.ArcGIS.Carto
         Private m_featureClass As IFeatureClass
         Private ReadOnly m_selected As New List(Of Integer)
 
-        ''' <summary>Raised by SelectionChanged, for a host that shows the selection.</summary>
-        Public Event SelectionChangedEvent As EventHandler
-
         Public Property FeatureClass As IFeatureClass Implements IFeatureLayer.FeatureClass
             Get
                 Return m_featureClass
@@ -331,16 +325,10 @@ Namespace ESRI.ArcGIS.Carto
         End Sub
 
         Public Sub SelectionChanged() Implements IFeatureSelection.SelectionChanged
-            RaiseEvent SelectionChangedEvent(Me, EventArgs.Empty)
         End Sub
-
-        Public ReadOnly Property RelationshipClass As IRelationshipClass Implements IDisplayRelationshipClass.RelationshipClass
-        Public ReadOnly Property JoinType As esriJoinType Implements IDisplayRelationshipClass.JoinType
 
         ''' <summary>Joins the related table for display (Nothing removes the join).</summary>
         Public Sub DisplayRelationshipClass(ByVal relClass As IRelationshipClass, ByVal joinType As esriJoinType) Implements IDisplayRelationshipClass.DisplayRelationshipClass
-            _RelationshipClass = relClass
-            _JoinType = joinType
         End Sub
         '---- a feature layer is also the table of its feature class
 
@@ -354,12 +342,6 @@ Namespace ESRI.ArcGIS.Carto
         Public ReadOnly Property Fields As IFields Implements IClass.Fields
             Get
                 Return Tbl.Fields
-            End Get
-        End Property
-
-        Public ReadOnly Property HasOID As Boolean Implements IClass.HasOID
-            Get
-                Return Tbl.HasOID
             End Get
         End Property
 
@@ -383,14 +365,6 @@ Namespace ESRI.ArcGIS.Carto
 
         Public Function CreateRow() As IRow Implements ITable.CreateRow
             Return Tbl.CreateRow()
-        End Function
-
-        Public Function GetRow(ByVal OID As Integer) As IRow Implements ITable.GetRow
-            Return Tbl.GetRow(OID)
-        End Function
-
-        Public Function CreateRowBuffer() As IRowBuffer Implements ITable.CreateRowBuffer
-            Return Tbl.CreateRowBuffer()
         End Function
 
         Public Function Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean) As ICursor Implements ITable.Search
@@ -465,8 +439,6 @@ Namespace ESRI.ArcGIS.Carto
             Return False
         End Function
         Private Sub DsDelete() Implements IDataset.Delete
-        End Sub
-        Private Sub DsRename(ByVal sName As String) Implements IDataset.Rename
         End Sub
     End Class
 
@@ -596,8 +568,6 @@ Namespace ESRI.ArcGIS.Carto
             Return False
         End Function
         Private Sub Delete() Implements IDataset.Delete
-        End Sub
-        Private Sub Rename(ByVal sName As String) Implements IDataset.Rename
         End Sub
     End Class
 
@@ -825,33 +795,6 @@ Namespace ESRI.ArcGIS.Carto
         Public Function NextFeature() As IFeature Implements IFeatureCursor.NextFeature
             Return CType(NextRow(), IFeature)
         End Function
-
-        Public Function InsertRow(ByVal buffer As IRowBuffer) As Object Implements ICursor.InsertRow
-            Throw New NotSupportedException("A selection cursor is read only.")
-        End Function
-
-        Public Function InsertFeature(ByVal buffer As IFeatureBuffer) As Object Implements IFeatureCursor.InsertFeature
-            Throw New NotSupportedException("A selection cursor is read only.")
-        End Function
-
-        Public Sub UpdateRow(ByVal Row As IRow) Implements ICursor.UpdateRow
-            Throw New NotSupportedException("A selection cursor is read only.")
-        End Sub
-
-        Public Sub UpdateFeature(ByVal feature As IFeature) Implements IFeatureCursor.UpdateFeature
-            Throw New NotSupportedException("A selection cursor is read only.")
-        End Sub
-
-        Public Sub DeleteRow() Implements ICursor.DeleteRow
-            Throw New NotSupportedException("A selection cursor is read only.")
-        End Sub
-
-        Public Sub DeleteFeature() Implements IFeatureCursor.DeleteFeature
-            Throw New NotSupportedException("A selection cursor is read only.")
-        End Sub
-
-        Public Sub Flush() Implements ICursor.Flush, IFeatureCursor.Flush
-        End Sub
     End Class
 
 End Namespace

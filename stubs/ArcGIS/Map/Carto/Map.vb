@@ -64,7 +64,6 @@ Namespace ESRI.ArcGIS.Carto
         Property Expanded As Boolean
         Property SpatialReference As ISpatialReference
         ReadOnly Property Layers(ByVal uid As UID, ByVal recursive As Boolean) As IEnumLayer
-        ReadOnly Property SelectionCount As Integer
         Sub ClearSelection()
         Sub SelectFeature(ByVal layer As ILayer, ByVal feature As IFeature)
     End Interface
@@ -99,25 +98,11 @@ Namespace ESRI.ArcGIS.Carto
         End Sub
     End Class
 
-    ''' <summary>What a view is asked to redraw, for a host that draws.</summary>
-    Public Class ViewRefreshEventArgs
-        Inherits EventArgs
-        Public ReadOnly Property Phase As esriViewDrawPhase
-        Public ReadOnly Property Data As Object
-        Public ReadOnly Property Envelope As IEnvelope
-        Public Sub New(ByVal phase As esriViewDrawPhase, ByVal data As Object, ByVal envelope As IEnvelope)
-            Me.Phase = phase : Me.Data = data : Me.Envelope = envelope
-        End Sub
-    End Class
-
     ''' <summary>A view: its screen display (extent shown), graphics and refresh requests.</summary>
     Public MustInherit Class ViewBase
         Implements IActiveView
 
         Private ReadOnly m_display As New ScreenDisplay()
-
-        ''' <summary>Raised by Refresh (phase esriViewAll) and PartialRefresh.</summary>
-        Public Event ViewRefreshed As EventHandler(Of ViewRefreshEventArgs)
 
         Public MustOverride ReadOnly Property FocusMap As IMap Implements IActiveView.FocusMap
         Public MustOverride ReadOnly Property GraphicsContainer As IGraphicsContainer Implements IActiveView.GraphicsContainer
@@ -154,11 +139,9 @@ Namespace ESRI.ArcGIS.Carto
 
         Public Sub Refresh() Implements IActiveView.Refresh
             m_display.DisplayTransformation.Bounds = FullExtent
-            RaiseEvent ViewRefreshed(Me, New ViewRefreshEventArgs(esriViewDrawPhase.esriViewAll, Nothing, Nothing))
         End Sub
 
         Public Sub PartialRefresh(ByVal phase As esriViewDrawPhase, ByVal data As Object, ByVal envelope As IEnvelope) Implements IActiveView.PartialRefresh
-            RaiseEvent ViewRefreshed(Me, New ViewRefreshEventArgs(phase, data, envelope))
         End Sub
 
         ''' <summary>
@@ -219,11 +202,7 @@ Namespace ESRI.ArcGIS.Carto
         Inherits ViewBase
         Implements IMap, IStandaloneTableCollection, ISelectionEvents
 
-        ''' <summary>Raised by ISelectionEvents.SelectionChanged, for a host that shows the selection.</summary>
-        Public Event MapSelectionChanged As EventHandler
-
         Public Sub SelectionChanged() Implements ISelectionEvents.SelectionChanged
-            RaiseEvent MapSelectionChanged(Me, EventArgs.Empty)
         End Sub
 
         Private ReadOnly m_layers As New List(Of ILayer)
@@ -247,10 +226,6 @@ Namespace ESRI.ArcGIS.Carto
         Public Sub AddStandaloneTable(ByVal table As IStandaloneTable) Implements IStandaloneTableCollection.AddStandaloneTable
             If table Is Nothing Then Throw New ArgumentNullException(NameOf(table))
             If Not m_tables.Contains(table) Then m_tables.Add(table)
-        End Sub
-
-        Public Sub RemoveStandaloneTable(ByVal table As IStandaloneTable) Implements IStandaloneTableCollection.RemoveStandaloneTable
-            m_tables.Remove(table)
         End Sub
         Public Property Expanded As Boolean = True Implements IMap.Expanded
         Public Property SpatialReference As ISpatialReference Implements IMap.SpatialReference
@@ -340,21 +315,6 @@ Namespace ESRI.ArcGIS.Carto
             Next
             Return Nothing
         End Function
-
-        ''' <summary>The number of selected features over all feature layers.</summary>
-        Public ReadOnly Property SelectionCount As Integer Implements IMap.SelectionCount
-            Get
-                Dim n As Integer = 0
-                Dim e As IEnumLayer = Layers(Nothing, True)
-                Dim l As ILayer = e.Next()
-                While l IsNot Nothing
-                    Dim fs As IFeatureSelection = TryCast(l, IFeatureSelection)
-                    If fs IsNot Nothing AndAlso fs.SelectionSet IsNot Nothing Then n += fs.SelectionSet.Count
-                    l = e.Next()
-                End While
-                Return n
-            End Get
-        End Property
 
         Public Sub ClearSelection() Implements IMap.ClearSelection
             Dim e As IEnumLayer = Layers(Nothing, True)

@@ -2,7 +2,7 @@
 ' writes the feature classes and tables a control file names to XML, and transforms XML with an
 ' XSL style sheet. The control file (see the README):
 '   <GxDEControl ConfigNodeName="..."><WorkspaceDefinition Path="...gdb"><Dataset Name="XSCutlines"/>...
-'   (an empty Path: the focus map's layer of that name, from its own workspace)
+'   (an empty Path: the focus map's layer or stand-alone table of that name, from its own workspace)
 '   or <Dataset Tag="XSCutLines"/>: the map's layer of that layer definition, from its own workspace.
 Imports System.IO
 Imports System.Xml
@@ -74,16 +74,22 @@ Namespace ESRI.APWR.GISXDE.Exporter
             AddMapLayer(If(def Is Nothing OrElse def.Name = "", sTag, def.Name), sTag)
         End Sub
 
-        ''' <summary>Adds the feature class of the focus map's layer of this name (layer or dataset name), under its workspace.</summary>
+        ''' <summary>Adds the feature class of the focus map's layer (layer or dataset name), else the table of its stand-alone table, of this name, under its workspace.</summary>
         Private Sub AddMapLayer(ByVal name As String, ByVal sWhat As String)
             Dim mgr As ESRI.APWR.ApFramework.ApProgworkMgr = ESRI.APWR.ApFramework.ApConfigWork.pApProgMgr
             Dim fl As ESRI.ArcGIS.Carto.IFeatureLayer = TryCast(mgr.pUtils.GetpLayerByName(mgr.pMap, name), ESRI.ArcGIS.Carto.IFeatureLayer)
             If fl Is Nothing Then fl = mgr.pUtils.GetpLayerByDatasetName(mgr.pMap, name, "")
-            If fl Is Nothing OrElse fl.FeatureClass Is Nothing Then
+            Dim ds As IDataset = If(fl Is Nothing, Nothing, TryCast(fl.FeatureClass, IDataset))
+            If ds Is Nothing Then
+                Dim tables As ESRI.ArcGIS.Carto.IStandaloneTableCollection = CType(mgr.pMap, ESRI.ArcGIS.Carto.IStandaloneTableCollection)
+                For i As Integer = 0 To tables.StandaloneTableCount - 1
+                    If String.Equals(tables.StandaloneTable(i).Name, name, StringComparison.OrdinalIgnoreCase) Then ds = CType(tables.StandaloneTable(i).Table, IDataset)
+                Next
+            End If
+            If ds Is Nothing Then
                 m_messages.Add(GDEMessageType.gdemtError, "No layer of " & sWhat & " (" & name & ") in the map.")
                 Return
             End If
-            Dim ds As IDataset = CType(fl.FeatureClass, IDataset)
             Dim e As GDEWSExport = ExportOf(ds.Workspace.PathName)
             e.Workspace = ds.Workspace
             e.DatasetNames.Add(ds.Name)

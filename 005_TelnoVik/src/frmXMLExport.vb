@@ -45,9 +45,12 @@ Public Class frmXMLExport
     ''' <summary>
     ''' The Classic export: the geometry the New export gathers (its RAS geometry XML, made beside
     ''' the file and removed afterwards) written as the RAS GIS import text (spatial data format)
-    ''' to the file named in txtFileName: header counts, stream network (reach IDs, end nodes,
-    ''' centre line) and cross sections (river, reach, station, bank positions, reach lengths,
-    ''' cut line, and the surface line where the points carry elevations).
+    ''' to the file named in txtFileName: header (units of the map's coordinates, counts), stream
+    ''' network (end points, then the reaches: IDs, end nodes, centre line), cross sections (river,
+    ''' reach, station, node name, bank positions, reach lengths, n values, levee, ineffective and
+    ''' blocked positions, cut line, and the surface line where the points carry elevations), then
+    ''' bridges/culverts, inline and lateral structures, storage areas (polygon, elevation-volume)
+    ''' and storage-area connections, each of these sections where there is something to write.
     ''' </summary>
     Private Function ExportRasData_Classic() As Boolean
         Dim sExportFile As String = Trim(txtFileName.Text)
@@ -61,13 +64,19 @@ Public Class frmXMLExport
             pDoc.Load(System.IO.Path.Combine(sOutputDir, sXmlName))
             Dim pReaches As XmlNodeList = pDoc.SelectNodes("/GIS2RAS/StreamNetwork/Reach")
             Dim pSections As XmlNodeList = pDoc.SelectNodes("/GIS2RAS/CrossSections/CrossSection")
+            ' Units as the map's projected coordinates are measured: feet give US customary units.
+            Dim pPCS As ESRI.ArcGIS.Geometry.IProjectedCoordinateSystem = TryCast(m_Map.SpatialReference, ESRI.ArcGIS.Geometry.IProjectedCoordinateSystem)
             Using sw As New StreamWriter(sExportFile, False)
                 sw.WriteLine("BEGIN HEADER:")
+                sw.WriteLine("  UNITS: " & If(pPCS IsNot Nothing AndAlso pPCS.CoordinateUnit.Name.StartsWith("Foot"), "US CUSTOMARY", "METRIC"))
                 sw.WriteLine("  NUMBER OF REACHES: " & pReaches.Count)
                 sw.WriteLine("  NUMBER OF CROSS-SECTIONS: " & pSections.Count)
                 sw.WriteLine("END HEADER:")
                 sw.WriteLine()
                 sw.WriteLine("BEGIN STREAM NETWORK:")
+                For Each pEnd As XmlElement In pDoc.SelectNodes("/GIS2RAS/StreamNetwork/EndPoint")
+                    sw.WriteLine("  ENDPOINT: " & pEnd.GetAttribute("X") & ", " & pEnd.GetAttribute("Y") & ", " & pEnd.GetAttribute("Z") & ", " & pEnd.GetAttribute("NodeID"))
+                Next
                 For Each pReach As XmlElement In pReaches
                     sw.WriteLine("  REACH:")
                     sw.WriteLine("    STREAM ID: " & pReach.GetAttribute("StreamID"))
@@ -84,22 +93,44 @@ Public Class frmXMLExport
                 For Each pSection As XmlElement In pSections
                     Dim pBanks As XmlElement = pSection.SelectSingleNode("BankPositions")
                     Dim pLengths As XmlElement = pSection.SelectSingleNode("ReachLengths")
-                    Dim pPoints As XmlNodeList = pSection.SelectNodes("CutLine/Point")
                     sw.WriteLine("  CROSS-SECTION:")
-                    sw.WriteLine("    STREAM ID: " & pSection.GetAttribute("StreamID"))
-                    sw.WriteLine("    REACH ID: " & pSection.GetAttribute("ReachID"))
-                    sw.WriteLine("    STATION: " & pSection.GetAttribute("Station"))
+                    WriteSDFRecords(sw, pSection, "STREAM ID", "StreamID", "REACH ID", "ReachID", "STATION", "Station", "NODE NAME", "NodeName")
                     If Not pBanks Is Nothing Then sw.WriteLine("    BANK POSITIONS: " & pBanks.GetAttribute("LeftBank") & ", " & pBanks.GetAttribute("RightBank"))
                     If Not pLengths Is Nothing Then sw.WriteLine("    REACH LENGTHS: " & pLengths.GetAttribute("LeftOverbank") & ", " & pLengths.GetAttribute("Channel") & ", " & pLengths.GetAttribute("RightOverbank"))
-                    sw.WriteLine("    CUT LINE:")
-                    WriteSDFPoints(sw, pPoints, False)
-                    If pPoints.Count > 0 AndAlso CType(pPoints(0), XmlElement).HasAttribute("Z") Then
-                        sw.WriteLine("    SURFACE LINE:")
-                        WriteSDFPoints(sw, pPoints, True)
-                    End If
+                    WriteSDFRows(sw, "NVALUES", False, pSection.SelectNodes("NValues/NValue"), "Fraction", "N_Value")
+                    WriteSDFRows(sw, "LEVEE POSITIONS", False, pSection.SelectNodes("LeveePositions/LeveePosition"), "Lev2DID", "Fraction", "Elevation")
+                    WriteSDFRows(sw, "INEFFECTIVE POSITIONS", False, pSection.SelectNodes("IneffectivePositions/IneffectivePosition"), "IA2DID", "BegFrac", "EndFrac", "Elevation")
+                    WriteSDFRows(sw, "BLOCKED POSITIONS", False, pSection.SelectNodes("BlockedPositions/BlockedPosition"), "BO2DID", "BegFrac", "EndFrac", "Elevation")
+                    WriteSDFLines(sw, pSection)
                     sw.WriteLine("  END:")
                 Next
                 sw.WriteLine("END CROSS-SECTIONS:")
+                WriteSDFStructures(sw, pDoc.SelectNodes("/GIS2RAS/Bridges/Bridge"), "BRIDGE/CULVERTS", "BRIDGE/CULVERT")
+                WriteSDFStructures(sw, pDoc.SelectNodes("/GIS2RAS/InlineStructures/InlineStructure"), "INLINE STRUCTURES", "INLINE STRUCTURES")
+                WriteSDFStructures(sw, pDoc.SelectNodes("/GIS2RAS/LateralStructures/LateralStructure"), "LATERAL STRUCTURES", "LATERAL STRUCTURES")
+                Dim pAreas As XmlNodeList = pDoc.SelectNodes("/GIS2RAS/StorageAreas/StorageArea")
+                If pAreas.Count > 0 Then
+                    sw.WriteLine()
+                    sw.WriteLine("BEGIN STORAGE AREAS:")
+                    For Each pArea As XmlElement In pAreas
+                        sw.WriteLine("  SA ID: " & pArea.GetAttribute("HydroID"))
+                        WriteSDFRows(sw, "POLYGON", True, pArea.SelectNodes("Polygon/Point"), "X", "Y")
+                        WriteSDFRows(sw, "ELEVATION-VOLUME", True, pArea.SelectNodes("ElevationVolume/Value"), "Elevation", "Volume")
+                    Next
+                    sw.WriteLine("END STORAGE AREAS:")
+                End If
+                Dim pConns As XmlNodeList = pDoc.SelectNodes("/GIS2RAS/SAConnections/SAConnection")
+                If pConns.Count > 0 Then
+                    sw.WriteLine()
+                    sw.WriteLine("BEGIN SA CONNECTIONS:")
+                    For Each pConn As XmlElement In pConns
+                        sw.WriteLine("  SA CONNECTION:")
+                        WriteSDFRecords(sw, pConn, "SACONNID", "HydroID", "USSA", "USSA", "DSSA", "DSSA", "NODE NAME", "NodeName", "TOP WIDTH", "TopWidth")
+                        WriteSDFLines(sw, pConn)
+                        sw.WriteLine("  END:")
+                    Next
+                    sw.WriteLine("END SA CONNECTIONS:")
+                End If
             End Using
             File.Delete(System.IO.Path.Combine(sOutputDir, sXmlName))
             AddMessage("RAS GIS import file created: " & sExportFile)
@@ -110,6 +141,59 @@ Public Class frmXMLExport
             Return False
         End Try
     End Function
+
+    ''' <summary>
+    ''' One section of structures (bridges/culverts, inline or lateral structures), where there are
+    ''' any: each with its river, reach, station, node name, distance to the upstream cross section,
+    ''' top width, cut line and surface line.
+    ''' </summary>
+    Private Sub WriteSDFStructures(ByVal sw As StreamWriter, ByVal pItems As XmlNodeList, ByVal sSection As String, ByVal sItem As String)
+        If pItems.Count = 0 Then Return
+        sw.WriteLine()
+        sw.WriteLine("BEGIN " & sSection & ":")
+        For Each pItem As XmlElement In pItems
+            sw.WriteLine("  " & sItem & ":")
+            WriteSDFRecords(sw, pItem, "STREAM ID", "RiverCode", "REACH ID", "ReachCode", "STATION", "ProfileM", "NODE NAME", "NodeName", "US DISTANCE", "USDistance", "TOP WIDTH", "TopWidth")
+            WriteSDFLines(sw, pItem)
+            sw.WriteLine("  END:")
+        Next
+        sw.WriteLine("END " & sSection & ":")
+    End Sub
+
+    ''' <summary>
+    ''' "KEYWORD: value" for each pair of keyword and attribute, where the element has a value.
+    ''' </summary>
+    Private Sub WriteSDFRecords(ByVal sw As StreamWriter, ByVal pItem As XmlElement, ByVal ParamArray sPairs() As String)
+        For i As Integer = 0 To sPairs.Length - 1 Step 2
+            If pItem.GetAttribute(sPairs(i + 1)) <> "" Then sw.WriteLine("    " & sPairs(i) & ": " & pItem.GetAttribute(sPairs(i + 1)))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The keyword and a line of the attributes' values per row, closed by "END:" where bEnd is set;
+    ''' nothing when there are no rows.
+    ''' </summary>
+    Private Sub WriteSDFRows(ByVal sw As StreamWriter, ByVal sKeyword As String, ByVal bEnd As Boolean, ByVal pRows As XmlNodeList, ByVal ParamArray sAttributes() As String)
+        If pRows.Count = 0 Then Return
+        sw.WriteLine("    " & sKeyword & ":")
+        For Each pRow As XmlElement In pRows
+            sw.WriteLine("      " & String.Join(", ", sAttributes.Select(Function(a) pRow.GetAttribute(a))))
+        Next
+        If bEnd Then sw.WriteLine("    END:")
+    End Sub
+
+    ''' <summary>
+    ''' The cut line of the element's CutLine points, and the surface line where they carry elevations.
+    ''' </summary>
+    Private Sub WriteSDFLines(ByVal sw As StreamWriter, ByVal pItem As XmlElement)
+        Dim pPoints As XmlNodeList = pItem.SelectNodes("CutLine/Point")
+        sw.WriteLine("    CUT LINE:")
+        WriteSDFPoints(sw, pPoints, False)
+        If pPoints.Count > 0 AndAlso CType(pPoints(0), XmlElement).HasAttribute("Z") Then
+            sw.WriteLine("    SURFACE LINE:")
+            WriteSDFPoints(sw, pPoints, True)
+        End If
+    End Sub
 
     ''' <summary>
     ''' One "x, y" (or "x, y, z" where the point carries Z and bZ is set) line per point.

@@ -309,42 +309,72 @@ Public Class GeometryJobsATests
     End Sub
 
     <Fact>
-    Public Sub ExportRasDataWritesTheGeometryWithElevations()
+    Public Sub ExportRasDataWritesEveryLayerTheGeometryJobsPrepare()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         SetTerrain(host, False)
         Using boxes As New Dialogs()
-            host.CreateItem("TelnoVik.clsMGeomStreamAll").StreamAllWp(1, host.Application)
-            host.CreateItem("TelnoVik.clsMGeomXSAll").XSAllWp(1, host.Application)
+            For Each sForm As String In {"frmStreamAll", "frmXSAll", "frmLandUseFields", "frmXSManning", "frmAllLeveeTools", "frmIneffPositions", "frmBlockedObs", "frmBridgesAll", "frmInlineStrAll", "frmLateralStrAll", "frmAllStorArea", "frmSAConAll"}
+                boxes.Answer(sForm, Sub(f) CType(f.Controls.Find("cmdOK", True)(0), Windows.Forms.Button).PerformClick())
+            Next
+            For Each sJob As String In {"StreamAll", "XSAll", "MannLUTable", "MannExtractn", "LeveeAll", "IneffPositions", "BlockedPositions", "BridgeAll", "InWeirAll", "LatWeirAll", "SAAll", "SAConnAll"}
+                host.CreateItem("TelnoVik.clsMGeom" & sJob).OnClick()
+            Next
+            Assert.Equal(12, boxes.Texts.Where(Function(t) t.Contains("successfully")).Count())
         End Using
-        Dim sOut As String = Path.Combine(Path.GetTempPath(), "telnovik-geo-" & Guid.NewGuid().ToString("N") & ".RASimport.xml")
-        Dim form As New frmXMLExport()
-        form.Controls.Find("txtFileName", True)(0).Text = sOut
+        ' A user's elevation of the blocked obstruction stands before the terrain's.
+        Dim blocked As IRow = Table(host, "BlockedPositions").Search(Nothing, False).NextRow()
+        blocked.Value(blocked.Fields.FindField("UserElev")) = 105.5
+        blocked.Store()
 
-        Using boxes As New Dialogs()
-            Assert.True(CBool(Invoke(form, "ExportRasData_Updated")))
-            Assert.Empty(boxes.Texts)
-        End Using
+        Dim sOut As String = Path.Combine(Path.GetTempPath(), "telnovik-geo-" & Guid.NewGuid().ToString("N") & ".RASimport.xml")
+        Dim sSdf As String = Path.ChangeExtension(sOut, ".sdf")
+        For Each sOption As String In {"radNew", "radClassic"}
+            Using boxes As New Dialogs()
+                boxes.Answer("frmXMLExport", Sub(f)
+                                                 f.Controls.Find("txtFileName", True)(0).Text = If(sOption = "radNew", sOut, sSdf)
+                                                 CType(f.Controls.Find(sOption, True)(0), Windows.Forms.RadioButton).Checked = True
+                                                 CType(f.Controls.Find("cmdOK", True)(0), Windows.Forms.Button).PerformClick()
+                                                 f.Close()
+                                             End Sub)
+                host.CreateItem("TelnoVik.clsMGeomExtract").OnClick()
+                Assert.Empty(boxes.Texts)
+            End Using
+        Next
 
         Dim doc As New Xml.XmlDocument()
         doc.Load(sOut)
+        Assert.Equal({"1", "2", "3"}, doc.SelectNodes("/GIS2RAS/StreamNetwork/EndPoint/@NodeID").Cast(Of Xml.XmlNode)().Select(Function(n) n.Value))
         Assert.Equal(2, doc.SelectNodes("/GIS2RAS/StreamNetwork/Reach").Count)
         Dim xs As Xml.XmlNodeList = doc.SelectNodes("/GIS2RAS/CrossSections/CrossSection")
         Assert.Equal({"555", "455", "355", "245", "145", "45"}, xs.Cast(Of Xml.XmlElement)().Select(Function(e) e.GetAttribute("Station")).ToArray())
         ' The cut line's points carry the terrain's elevations (the channel bed at the stream).
         Dim bed As Xml.XmlElement = xs(0).SelectSingleNode("CutLine/Point[@Y='2205']")
         Assert.Equal(100.665, CDbl(bed.GetAttribute("Z")), 1)
+        ' Along the cut lines: n values, the levee at 245 and 145, the ineffective area's higher end at 245, the obstruction at 355.
+        Assert.Equal({"0", "0.4", "0.6"}, xs(0).SelectNodes("NValues/NValue/@Fraction").Cast(Of Xml.XmlNode)().Select(Function(n) n.Value))
+        Assert.Equal(2, doc.SelectNodes("//LeveePositions/LeveePosition").Count)
+        Dim ineff As Xml.XmlElement = xs(3).SelectSingleNode("IneffectivePositions/IneffectivePosition")
+        Assert.Equal(ineff.GetAttribute("EndElev"), ineff.GetAttribute("Elevation"))
+        Assert.Equal("105.5", xs(2).SelectSingleNode("BlockedPositions/BlockedPosition/@Elevation").Value)
+        ' Bank lines, flow paths, the levee with its profile, structures and the connection with theirs, storage areas with elevation-volume data.
+        Assert.Equal(2, doc.SelectNodes("/GIS2RAS/BankLines/BankLine").Count)
+        Assert.Equal(3, doc.SelectNodes("/GIS2RAS/FlowPaths/FlowPath").Count)
+        For Each sPath As String In {"Levees/Levee/Line", "Bridges/Bridge/CutLine", "InlineStructures/InlineStructure/CutLine", "LateralStructures/LateralStructure/CutLine", "SAConnections/SAConnection/CutLine"}
+            Assert.NotNull(doc.SelectSingleNode("/GIS2RAS/" & sPath & "/Point/@Z"))
+        Next
+        Assert.Equal(2, doc.SelectNodes("/GIS2RAS/StorageAreas/StorageArea[ElevationVolume/Value]").Count)
 
-        ' The Classic option writes the same geometry as the RAS GIS import text.
-        Dim sSdf As String = Path.ChangeExtension(sOut, ".sdf")
-        form.Controls.Find("txtFileName", True)(0).Text = sSdf
-        Using boxes As New Dialogs()
-            Assert.True(CBool(Invoke(form, "ExportRasData_Classic")))
-            Assert.Empty(boxes.Texts)
-        End Using
+        ' The Classic option writes the same as the RAS GIS import text: the reaches' end points first.
         Dim sdf As String = File.ReadAllText(sSdf)
-        Assert.Contains("NUMBER OF REACHES: 2", sdf)
+        Assert.Contains("UNITS: METRIC", sdf)
         Assert.Contains("NUMBER OF CROSS-SECTIONS: 6", sdf)
-        Assert.Equal(6, sdf.Split({"SURFACE LINE:"}, StringSplitOptions.None).Length - 1)
+        Assert.Equal({"1", "2", "3"}, Text.RegularExpressions.Regex.Matches(sdf, "ENDPOINT: .*, (\d+)\r?\n").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Groups(1).Value))
+        Assert.True(sdf.IndexOf("ENDPOINT:") < sdf.IndexOf("REACH:"))
+        Assert.Matches("BLOCKED POSITIONS:\r?\n +401, [0-9.]+, [0-9.]+, 105.5\r?\n", sdf)
+        For Each sRecord As String In {"NVALUES:", "LEVEE POSITIONS:", "INEFFECTIVE POSITIONS:", "BEGIN BRIDGE/CULVERTS:", "BEGIN INLINE STRUCTURES:", "BEGIN LATERAL STRUCTURES:", "ELEVATION-VOLUME:", "BEGIN SA CONNECTIONS:"}
+            Assert.Contains(sRecord, sdf)
+        Next
+        Assert.Equal(10, sdf.Split({"SURFACE LINE:"}, StringSplitOptions.None).Length - 1)
     End Sub
 
     ''' <summary>Adds a two-point line to the feature class.</summary>

@@ -15,7 +15,7 @@
     GIS2RAS/Bridges/Bridge, InlineStructures/InlineStructure, LateralStructures/LateralStructure,
       SAConnections/SAConnection: the fields, and CutLine/Point
     GIS2RAS/StorageAreas/StorageArea: the fields, Polygon/Point and ElevationVolume/Value
-      (Elevation, Volume, Area; rising)
+      (Elevation, Volume, Area; rising; of the first elevation-volume table that has the area)
   A dataset is known by its fields: stream centre lines hold FromNode, cut lines ProfileM (without
   the structures' TopWidth); their 3D copies (Riv2DID, XS2DID and the like: the HydroID of the 2D
   feature, beside copies of the 2D fields) give the shape, with elevations, while the 2D feature
@@ -35,7 +35,7 @@
   <xsl:variable name="leveepos" select="//Dataset[Fields/Field/@Name='Lev2DID'][Fields/Field/@Name='XS2DID']/Records/Record" />
   <xsl:variable name="ineffpos" select="//Dataset[Fields/Field/@Name='IA2DID']/Records/Record" />
   <xsl:variable name="blockedpos" select="//Dataset[Fields/Field/@Name='BO2DID']/Records/Record" />
-  <xsl:variable name="ev" select="//Dataset[Fields/Field/@Name='SAID'][Fields/Field/@Name='Volume']/Records/Record" />
+  <xsl:variable name="evs" select="//Dataset[Fields/Field/@Name='SAID'][Fields/Field/@Name='Volume']" />
   <xsl:variable name="conns3d" select="//Dataset[Fields/Field/@Name='SAC2DID']/Records/Record" />
 
   <xsl:template match="/">
@@ -141,7 +141,7 @@
           <StorageArea>
             <xsl:call-template name="feature"><xsl:with-param name="line" select="'Polygon'" /></xsl:call-template>
             <ElevationVolume>
-              <xsl:for-each select="$ev[@SAID = $id]">
+              <xsl:for-each select="$evs[Records/Record/@SAID = $id][1]/Records/Record[@SAID = $id]">
                 <xsl:sort select="@Elevation" data-type="number" />
                 <Value><xsl:copy-of select="@Elevation | @Volume | @Area" /></Value>
               </xsl:for-each>

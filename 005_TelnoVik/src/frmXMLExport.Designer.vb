@@ -187,7 +187,7 @@ Partial Class frmXMLExport
         'frmXMLExport
         '
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
-        Me.ClientSize = New System.Drawing.Size(628, 421)
+        Me.ClientSize = New System.Drawing.Size(628, 486)
         Me.Controls.Add(Me.statusTxt)
         Me.Controls.Add(Me.groupBox4)
         Me.Controls.Add(Me.GroupBox2)

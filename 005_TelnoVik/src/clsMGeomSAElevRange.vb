@@ -693,7 +693,7 @@ err1:
 
         CalcElevationRangeWk = Err.Number
 
-        pProgressB.Hide()
+        If Not pProgressB Is Nothing Then pProgressB.Hide()
 
         If Not GeoRasNetConfig.g_oAppErr Is Nothing Then 'there was an error dcl in the called function
             If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
@@ -1033,7 +1033,7 @@ err1:
 
         CalcElevationRangeWk4TerrainTiles = Err.Number
 
-        pProgressB.Hide()
+        If Not pProgressB Is Nothing Then pProgressB.Hide()
 
         If Not GeoRasNetConfig.g_oAppErr Is Nothing Then 'there was an error dcl in the called function
             If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then

@@ -10,18 +10,31 @@ Namespace ESRI.APWR.ApFramework
         Inherits ApFramework9.dCollection
     End Class
 
-    ''' <summary>A framework error: its number, its message (the number as text for framework codes) and its description.</summary>
+    ''' <summary>
+    ''' A framework error: its number, its message (the number as text for framework codes) and its
+    ''' description. One made with New() stands for the error raised after it (ApErrorHandler makes it,
+    ''' then raises): its Message is that error's description, or "20000" for the cancel code.
+    ''' </summary>
     Public Class ApError
         Public Property Number As Integer
-        Public Property Message As String = ""
         Public Property Description As String = ""
+        Private m_message As String = ""
+        Private ReadOnly m_bRaised As Boolean
+
+        Public ReadOnly Property Message As String
+            Get
+                If m_bRaised AndAlso Err.Number <> 0 Then Return If(Err.Number - vbObjectError = 20000, "20000", Err.Description)
+                Return m_message
+            End Get
+        End Property
 
         Public Sub New()
+            m_bRaised = True
         End Sub
 
         Friend Sub New(ByVal number As Integer, ByVal description As String)
             Me.Number = number
-            Me.Message = CStr(number)
+            m_message = CStr(number)
             Me.Description = description
         End Sub
 

@@ -22,9 +22,9 @@ Namespace ESRI.APWR.ApFramework
 
 #Region "Document and maps"
 
-        ''' <summary>The path of the application's saved document (its last template), "" when unsaved.</summary>
+        ''' <summary>The path of the application's saved document (its last template, after the normal one), "" when unsaved.</summary>
         Friend Shared Function DocumentPath(ByVal app As ESRI.ArcGIS.Framework.IApplication) As String
-            If app Is Nothing OrElse app.Templates Is Nothing OrElse app.Templates.Count = 0 Then Return ""
+            If app Is Nothing OrElse app.Templates Is Nothing OrElse app.Templates.Count < 2 Then Return ""
             Return If(app.Templates.Item(app.Templates.Count - 1), "")
         End Function
 

@@ -244,6 +244,16 @@ Public Class GeometryJobsBTests
     End Sub
 
     <Fact>
+    Public Sub StorageAreaElevationRangeStopsAtAnAreaWithoutHydroID()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        AddFeature(host, "StorArea", Box(1500, 2300, 1550, 2350))
+        Using d As New Dialogs()
+            Click(host, "clsMGeomSAElevRange")
+            Assert.Contains("HydroID for storage area feature OID 3 is null.", Assert.Single(d.Texts))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub StorageAreaElevationVolumeGrowsWithElevation()
         Dim host As ArcMapHost.ExtensionHost = StartHost(bTin:=True)
         Using d As New Dialogs()
@@ -431,8 +441,8 @@ Public Class GeometryJobsBTests
     <Fact>
     Public Sub DrawXSToolLaysCutLinesAcrossTheStream()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
-        CType(Table(host, "XSCutLines"), ITable).DeleteSearchedRows(Nothing)
-        Using d As New Dialogs()
+        ' The layer's cut lines are to be deleted first: Yes.
+        Using d As New Dialogs(DialogResult.Yes)
             ' Its dialog (an ApForm) asks for the spacing and width of the cut lines.
             d.Answer("frmCreateCross", Sub(f)
                                            Ctl(f, "txtInter").Text = "100"
@@ -440,10 +450,12 @@ Public Class GeometryJobsBTests
                                            Press(f, "cmdOK_Click")
                                        End Sub)
             InMessageLoop(Sub() CType(ClickTool(host, "clsToolDrawXS", 1100, 2205), ITool).OnKeyDown(27, 0))
-            Assert.Empty(d.Texts)
+            Assert.Contains("delete all XS cutline", Assert.Single(d.Texts))
         End Using
         Dim lines As List(Of IRow) = Rows(host, "XSCutLines")
         Assert.True(lines.Count > 2)
+        ' Only the new cut lines, 200 long (the example's are 280 long).
+        Assert.All(lines, Sub(r) Assert.Equal(200, CType(CType(r, IFeature).Shape, IPolyline).Length, 1))
         ' Each cut line reaches across the stream (y 2205) on both sides.
         Assert.All(lines, Sub(r) Assert.InRange(2205.0, CType(r, IFeature).Shape.Envelope.YMin + 1, CType(r, IFeature).Shape.Envelope.YMax - 1))
     End Sub

@@ -512,7 +512,7 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     ''' <summary>A row, feature or buffer: its own copy of the values until Store.</summary>
     Public Class RowObject
-        Implements IFeature, IFeatureBuffer
+        Implements IFeature, IFeatureBuffer, IFeatureEdit
 
         Friend ReadOnly Owner As Table
         Friend m_oid As Integer
@@ -572,6 +572,15 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Sub Delete() Implements IRow.Delete
             Owner.RowStore.Remove(m_oid)
             Owner.Persist()
+        End Sub
+        ''' <summary>Deletes each feature of the set, read through to its end (one already deleted is left as it is).</summary>
+        Public Sub DeleteSet(ByVal features As ISet) Implements IFeatureEdit.DeleteSet
+            features.Reset()
+            Dim f As Object = features.Next()
+            While f IsNot Nothing
+                CType(f, IRow).Delete()
+                f = features.Next()
+            End While
         End Sub
         Public Property Shape As IGeometry Implements IFeature.Shape, IFeatureBuffer.Shape
             Get

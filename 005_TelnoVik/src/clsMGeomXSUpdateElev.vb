@@ -168,7 +168,8 @@ EndCommand:
     ''' the last bank, Right the last bank to the end, All the whole profile. The points are those
     ''' within dTolerance. Bathymetry extents: the limits are where the profile runs inside the
     ''' bathymetry extents polygons; the points are those inside the XS extents polygons that
-    ''' the profile crosses. A profile with no limits or no points is copied unchanged.
+    ''' the profile crosses. Either way a point belongs to the profile nearest to it only. A
+    ''' profile with no limits or no points is copied unchanged.
     ''' Returns 0, or 20001 with the message in m_Err.
     ''' </summary>
     Public Function UpdateXSElevWk(ByVal pApProgMgr As ApProgworkMgr, ByVal cApLayers As ApLayers, ByVal sTitle As String, ByVal sElevField As String, _
@@ -244,7 +245,7 @@ EndCommand:
                 Dim pOnCurve As IPoint = New Point
                 Dim dAlong As Double, dFromCurve As Double, bRight As Boolean
                 pCurve.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, pPt, False, pOnCurve, dAlong, dFromCurve, bRight)
-                If dAlong >= dFrom And dAlong <= dTo And Not dStations.Contains(dAlong) Then
+                If dAlong >= dFrom And dAlong <= dTo And Not dStations.Contains(dAlong) And NearestProfileOID(pInFC, pPt) = pFeature.OID Then
                     Dim iAt As Integer = 0
                     Do While iAt < dStations.Count AndAlso dStations(iAt) < dAlong
                         iAt = iAt + 1
@@ -296,6 +297,23 @@ errHandler:
         pFilter.GeometryField = pFC.ShapeFieldName
         pFilter.SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
         Return pFC.Search(pFilter, False)
+    End Function
+
+    ''' <summary>
+    ''' The OID of the profile of the class nearest to the point.
+    ''' </summary>
+    Private Function NearestProfileOID(ByVal pInFC As IFeatureClass, ByVal pPt As IPoint) As Integer
+        Dim lOID As Integer = -1, dMin As Double = Double.MaxValue
+        Dim pCur As IFeatureCursor = pInFC.Search(Nothing, False)
+        Dim pProfile As IFeature = pCur.NextFeature
+        Do While Not pProfile Is Nothing
+            Dim pOnCurve As IPoint = New Point
+            Dim dAlong As Double, dFromCurve As Double, bRight As Boolean
+            CType(pProfile.Shape, ICurve).QueryPointAndDistance(esriSegmentExtension.esriNoExtension, pPt, False, pOnCurve, dAlong, dFromCurve, bRight)
+            If dFromCurve < dMin Then dMin = dFromCurve : lOID = pProfile.OID
+            pProfile = pCur.NextFeature
+        Loop
+        Return lOID
     End Function
 
     ''' <summary>

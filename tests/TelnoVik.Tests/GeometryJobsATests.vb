@@ -251,6 +251,12 @@ Public Class GeometryJobsATests
         bed = Enumerable.Range(0, pts.PointCount).Select(Function(i) pts.Point(i)).First(Function(p) Math.Abs(p.Y - 2205) < 0.01)
         Assert.Equal(100.165, bed.Z, 1)
         Assert.Equal(107.305, pts.Point(0).Z, 1)
+        ' Cut line 2 takes its own points only (its neighbours' lie 80-100 m away, within the tolerance): its bed falls to the stream and rises again.
+        pts = upd.GetFeature(2).Shape
+        Dim bedZ As Double() = Enumerable.Range(0, pts.PointCount).Select(Function(i) pts.Point(i)).Where(Function(p) p.Y > 2178 And p.Y < 2232).Select(Function(p) p.Z).ToArray()
+        Dim iLow As Integer = Array.IndexOf(bedZ, bedZ.Min())
+        Assert.Equal(bedZ.Take(iLow + 1).OrderByDescending(Function(z) z), bedZ.Take(iLow + 1))
+        Assert.Equal(bedZ.Skip(iLow).OrderBy(Function(z) z), bedZ.Skip(iLow))
     End Sub
 
     <Fact>

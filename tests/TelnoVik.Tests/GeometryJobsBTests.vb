@@ -527,6 +527,16 @@ Public Class GeometryJobsBTests
     End Sub
 
     <Fact>
+    Public Sub XSProfileToolTellsOfAClickAwayFromTheCutLines()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using d As New Dialogs()
+            d.Answer("ApForm", Sub(f) CType(Ctl(f, "cmdOK"), Button).PerformClick())
+            ClickTool(host, "clsToolXSProfile", 1300, 2380)
+            Assert.Equal("Plot Cross Section: No XS Cut Line found within snapping tolerance!", Assert.Single(d.Texts))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub IneffectivePositionsStopAtAnAreaWithoutHydroID()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         AddFeature(host, "InEffAreas", Box(1230, 2250, 1260, 2280))

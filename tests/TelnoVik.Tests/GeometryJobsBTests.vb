@@ -537,6 +537,16 @@ Public Class GeometryJobsBTests
     End Sub
 
     <Fact>
+    Public Sub UpdateElevationsAsksToSaveAnUnsavedDocumentFirst()
+        Dim host As ArcMapHost.ExtensionHost = ExampleHost.StartHost("")
+        Using d As New Dialogs()
+            d.Answer("frmXSUpdateElev", Sub(f) Press(f, "cmdCancel_Click"))
+            InMessageLoop(Sub() Click(host, "clsMGeomXSUpdateElev"))
+            Assert.Contains("Please save the ArcMap document", Assert.Single(d.Texts))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub IneffectivePositionsStopAtAnAreaWithoutHydroID()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         AddFeature(host, "InEffAreas", Box(1230, 2250, 1260, 2280))

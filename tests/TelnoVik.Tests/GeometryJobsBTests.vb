@@ -248,6 +248,7 @@ Public Class GeometryJobsBTests
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         AddFeature(host, "StorArea", Box(1500, 2300, 1550, 2350))
         Using d As New Dialogs()
+            d.Answer("ApForm", Sub(f) CType(Ctl(f, "cmdOK"), Button).PerformClick())
             Click(host, "clsMGeomSAElevRange")
             Assert.Contains("HydroID for storage area feature OID 3 is null.", Assert.Single(d.Texts))
         End Using

@@ -230,7 +230,11 @@ Namespace ESRI.ArcGIS.Geodatabase
         Friend Function MakeRow(ByVal oid As Integer) As RowObject
             Dim vals As Object() = Nothing
             If Not RowStore.TryGetValue(oid, vals) Then Return Nothing
-            Return New RowObject(Me, oid, CType(vals.Clone(), Object()))
+            vals = CType(vals.Clone(), Object())
+            ' Each row fetched has its own shape (a change to it, such as Project, stays out of the store until Store).
+            Dim si = FieldList.ShapeIndex
+            If si >= 0 AndAlso TypeOf vals(si) Is IClone Then vals(si) = DirectCast(vals(si), IClone).Clone()
+            Return New RowObject(Me, oid, vals)
         End Function
 
         ''' <summary>OIDs of the rows that pass a filter, in OID order (or the filter's sort).</summary>

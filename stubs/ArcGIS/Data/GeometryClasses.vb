@@ -98,8 +98,19 @@ Namespace ESRI.ArcGIS.Geometry
         End Sub
 
         Public Sub Project(ByVal newReferenceSystem As ISpatialReference) Implements IGeometry.Project
-            ' No projections here: the geometry takes the new reference and keeps its coordinates.
+            ' Where both references are known by their well-known text the vertices go through ProjNET;
+            ' else the geometry takes the new reference and keeps its coordinates.
+            Dim t = SpatialReferenceStandIn.TransformBetween(m_sr, newReferenceSystem)
+            If t IsNot Nothing Then ProjectVertices(t)
             m_sr = newReferenceSystem
+        End Sub
+
+        ''' <summary>Moves every vertex (X, Y) through the transform.</summary>
+        Friend Overridable Sub ProjectVertices(ByVal t As Global.ProjNet.CoordinateSystems.Transformations.MathTransform)
+            For Each v In AllVertices()
+                Dim xy = t.Transform(New Double() {v.X, v.Y})
+                v.X = xy(0) : v.Y = xy(1)
+            Next
         End Sub
 
         '---- IClone
@@ -294,6 +305,11 @@ Namespace ESRI.ArcGIS.Geometry
             If IsEmpty Then Return New Vtx() {}
             Return New Vtx() {New Vtx(m_x, m_y, m_z, m_m)}
         End Function
+        Friend Overrides Sub ProjectVertices(ByVal t As Global.ProjNet.CoordinateSystems.Transformations.MathTransform)
+            If IsEmpty Then Return
+            Dim xy = t.Transform(New Double() {m_x, m_y})
+            m_x = xy(0) : m_y = xy(1)
+        End Sub
         Protected Overrides Function CloneCore() As GeometryBase
             Return DirectCast(MemberwiseClone(), Point)
         End Function
@@ -400,6 +416,20 @@ Namespace ESRI.ArcGIS.Geometry
             If IsEmpty Then Return New Vtx() {}
             Return New Vtx() {New Vtx(m_xmin, m_ymin, m_zmin, Double.NaN), New Vtx(m_xmax, m_ymax, m_zmax, Double.NaN)}
         End Function
+        ''' <summary>The bounds of the projected boundary (ten points a side: a side may bend out past its corners).</summary>
+        Friend Overrides Sub ProjectVertices(ByVal t As Global.ProjNet.CoordinateSystems.Transformations.MathTransform)
+            If IsEmpty Then Return
+            Dim x0 = m_xmin, y0 = m_ymin, x1 = m_xmax, y1 = m_ymax, z0 = m_zmin, z1 = m_zmax
+            SetEmpty()
+            For k As Integer = 0 To 10
+                Dim fx = x0 + (x1 - x0) * k / 10, fy = y0 + (y1 - y0) * k / 10
+                For Each p In {New Double() {fx, y0}, New Double() {fx, y1}, New Double() {x0, fy}, New Double() {x1, fy}}
+                    Dim xy = t.Transform(p)
+                    ExpandToInclude(xy(0), xy(1), Double.NaN)
+                Next
+            Next
+            m_zmin = z0 : m_zmax = z1
+        End Sub
         Protected Overrides Function CloneCore() As GeometryBase
             Return DirectCast(MemberwiseClone(), Envelope)
         End Function

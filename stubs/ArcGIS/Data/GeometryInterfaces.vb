@@ -54,7 +54,7 @@ Namespace ESRI.ArcGIS.Geometry
         esriGeometryPartCentroid = 32
     End Enum
 
-    '---------------- spatial references (plain objects carrying a factory code and name; no projection)
+    '---------------- spatial references (plain objects carrying a factory code, a name and, where known, their well-known text)
 
     Public Interface ISpatialReference
         Property Name As String

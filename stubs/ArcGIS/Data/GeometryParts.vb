@@ -1,6 +1,7 @@
 ' Stand-in for ArcObjects (ESRI.ArcGIS.Geometry): the geometries made of vertices (Line, Path, Ring,
 ' Polyline, Polygon, Multipoint, TriangleStrip, MultiPatch), GeometryBag, the conversions to and from
-' NetTopologySuite, and spatial references as plain objects (factory code and name, no projection).
+' NetTopologySuite, and spatial references as plain objects (factory code, name and, where known, the
+' well-known text that ProjNET projects between).
 Imports NTS = NetTopologySuite.Geometries
 
 Namespace ESRI.ArcGIS.Geometry
@@ -935,12 +936,14 @@ Namespace ESRI.ArcGIS.Geometry
 
     '====================================================================== spatial references
 
-    ''' <summary>A spatial reference as a plain object: factory code, name, domain and units.</summary>
+    ''' <summary>A spatial reference as a plain object: factory code, name, domain and units, and the
+    ''' well-known text of a known reference (from a .prj, or WGS 1984 by its factory code).</summary>
     Public MustInherit Class SpatialReferenceStandIn
         Implements ISpatialReference2, IESRISpatialReference, ESRI.ArcGIS.esriSystem.IClone
 
         Private ReadOnly m_code As Integer
         Friend ReadOnly Kind As String
+        Friend Wkt As String
         Private m_xmin As Double = -1.0E+9, m_xmax As Double = 1.0E+9, m_ymin As Double = -1.0E+9, m_ymax As Double = 1.0E+9
         Private m_xyUnits As Double = 1000, m_zUnits As Double = 1000, m_mUnits As Double = 1000
         Private m_falseZ As Double = -100000, m_falseM As Double = -100000
@@ -994,13 +997,14 @@ Namespace ESRI.ArcGIS.Geometry
             falseM = m_falseM : mUnits = m_mUnits
         End Sub
 
-        ''' <summary>The reference written out as a short well-known text naming it.</summary>
+        ''' <summary>The reference written out as its well-known text (a short one naming it where none is known).</summary>
         Public Sub ExportToESRISpatialReference(ByRef str As String, ByRef cBytesWrote As Integer) Implements IESRISpatialReference.ExportToESRISpatialReference
             Select Case Kind
                 Case "PCS" : str = String.Format("PROJCS[""{0}"",AUTHORITY[""EPSG"",{1}]]", Name, m_code)
                 Case "GCS" : str = String.Format("GEOGCS[""{0}"",AUTHORITY[""EPSG"",{1}]]", Name, m_code)
                 Case Else : str = "{B286C06B-0879-11D2-AACA-00C04FA33C20}"
             End Select
+            If Wkt IsNot Nothing Then str = Wkt
             cBytesWrote = str.Length
         End Sub
 
@@ -1008,7 +1012,8 @@ Namespace ESRI.ArcGIS.Geometry
             Return DirectCast(MemberwiseClone(), SpatialReferenceStandIn)
         End Function
 
-        ''' <summary>Reads a reference back from a .prj text (name and EPSG code where given).</summary>
+        ''' <summary>Reads a reference back from a .prj text (name and EPSG code where given; a projected
+        ''' or geographic one keeps the text).</summary>
         Friend Shared Function FromWkt(ByVal wkt As String) As ISpatialReference
             If String.IsNullOrWhiteSpace(wkt) Then Return New UnknownCoordinateSystem()
             Dim kind As String = If(wkt.TrimStart().StartsWith("PROJCS", StringComparison.OrdinalIgnoreCase), "PCS", If(wkt.TrimStart().StartsWith("GEOGCS", StringComparison.OrdinalIgnoreCase), "GCS", "UNK"))
@@ -1017,7 +1022,18 @@ Namespace ESRI.ArcGIS.Geometry
             Dim code As Integer = 0
             Dim a = Text.RegularExpressions.Regex.Match(wkt, "AUTHORITY\[""EPSG"",""?(\d+)""?\]\]\s*$")
             If a.Success Then code = Integer.Parse(a.Groups(1).Value)
-            Return Make(code, name, kind)
+            Dim sr = Make(code, name, kind)
+            If kind <> "UNK" Then sr.Wkt = wkt.Trim()
+            Return sr
+        End Function
+
+        ''' <summary>ProjNET's transform between two references known by their well-known text (single
+        ''' quotes read as double), or Nothing where either is not known or both are the same.</summary>
+        Friend Shared Function TransformBetween(ByVal source As ISpatialReference, ByVal target As ISpatialReference) As Global.ProjNet.CoordinateSystems.Transformations.MathTransform
+            Dim a = TryCast(source, SpatialReferenceStandIn), b = TryCast(target, SpatialReferenceStandIn)
+            If a Is Nothing OrElse b Is Nothing OrElse a.Wkt Is Nothing OrElse b.Wkt Is Nothing OrElse a.Wkt = b.Wkt Then Return Nothing
+            Dim cs = Function(w As String) DirectCast(Global.ProjNet.IO.CoordinateSystems.CoordinateSystemWktReader.Parse(w.Replace("'"c, """"c)), Global.ProjNet.CoordinateSystems.CoordinateSystem)
+            Return New Global.ProjNet.CoordinateSystems.Transformations.CoordinateTransformationFactory().CreateFromCoordinateSystems(cs(a.Wkt), cs(b.Wkt)).MathTransform
         End Function
     End Class
 
@@ -1079,8 +1095,8 @@ Namespace ESRI.ArcGIS.Geometry
         End Property
     End Class
 
-    ''' <summary>Makes spatial references from factory codes (no projection engine: the code and
-    ''' a name are kept).</summary>
+    ''' <summary>Makes spatial references from factory codes: the code and a name are kept, and
+    ''' WGS 1984 (4326) gets ProjNET's well-known text of it.</summary>
     Public Class SpatialReferenceEnvironment
         Implements ISpatialReferenceFactory2
 
@@ -1094,14 +1110,16 @@ Namespace ESRI.ArcGIS.Geometry
         End Function
 
         Private Shared Function Make(ByVal code As Integer, ByVal name As String, ByVal kind As String) As ISpatialReference
-            Return SpatialReferenceStandIn.Make(code, name, kind)
+            Dim sr = SpatialReferenceStandIn.Make(code, name, kind)
+            If kind = "GCS" AndAlso code = 4326 Then sr.Wkt = Global.ProjNet.CoordinateSystems.GeographicCoordinateSystem.WGS84.WKT
+            Return sr
         End Function
 
         Public Function CreateProjectedCoordinateSystem(ByVal pcsType As Integer) As IProjectedCoordinateSystem Implements ISpatialReferenceFactory.CreateProjectedCoordinateSystem
-            Return New ProjectedCoordinateSystem(pcsType, NameFor(pcsType, "PCS"))
+            Return CType(Make(pcsType, NameFor(pcsType, "PCS"), "PCS"), IProjectedCoordinateSystem)
         End Function
         Public Function CreateGeographicCoordinateSystem(ByVal gcsType As Integer) As IGeographicCoordinateSystem Implements ISpatialReferenceFactory.CreateGeographicCoordinateSystem
-            Return New GeographicCoordinateSystem(gcsType, NameFor(gcsType, "GCS"))
+            Return CType(Make(gcsType, NameFor(gcsType, "GCS"), "GCS"), IGeographicCoordinateSystem)
         End Function
         Public Function CreateSpatialReference(ByVal spatialReferenceImpl As Integer) As ISpatialReference Implements ISpatialReferenceFactory2.CreateSpatialReference
             Dim kind As String = If(spatialReferenceImpl >= 4000 AndAlso spatialReferenceImpl < 5000, "GCS", "PCS")

@@ -1144,13 +1144,15 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
 
         ''' <summary>
-        ''' Projects a raster to the output coordinate system (its text before any ";" domains). There is no
-        ''' projection engine here: as a geometry's Project, the cells keep their lattice and values
-        ''' (what any resampling gives on the same lattice) and the copy takes the new reference.
+        ''' Projects a raster to the output coordinate system (its text before any ";" domains): with the
+        ''' input's reference known too, onto a lattice over the projected extent (nearest cell, through
+        ''' ProjNET); else, as a geometry's Project, the cells keep their lattice and the copy takes the reference.
         ''' </summary>
         Public Function ProjectRaster(ByVal in_raster As Object, ByVal out_raster As Object, ByVal out_coor_system As Object, Optional ByVal resampling_type As Object = Nothing, Optional ByVal cell_size As Object = Nothing) As Object
             Dim g = CatalogPaths.GridOf(in_raster).Copy()
-            g.SpatialReference = SpatialReferenceStandIn.FromWkt(CStr(out_coor_system).Split(";"c)(0))
+            Dim sr = SpatialReferenceStandIn.FromWkt(CStr(out_coor_system).Split(";"c)(0))
+            If SpatialReferenceStandIn.TransformBetween(g.SpatialReference, sr) IsNot Nothing Then g = g.Projected(sr)
+            g.SpatialReference = sr
             Return New ESRI.ArcGIS.Geoprocessor.GeoProcessorResult() With {.ReturnValue = CatalogPaths.PathOf(CatalogPaths.SaveGrid(g, CStr(out_raster), OverwriteOutput))}
         End Function
 

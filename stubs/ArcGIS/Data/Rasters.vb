@@ -41,6 +41,27 @@ Namespace ESRI.ArcGIS.Geodatabase
             Return New FloatGrid(NCols, NRows, XLL, YLL, Cell) With {.NoData = NoData, .SpatialReference = SpatialReference}
         End Function
 
+        ''' <summary>The grid projected to another reference (both known by their well-known text): its
+        ''' cells resampled, nearest cell, onto a lattice of square cells over its projected extent, no
+        ''' coarser than the grid across or down.</summary>
+        Public Function Projected(ByVal sr As ISpatialReference) As FloatGrid
+            Dim e As IEnvelope = Envelope()
+            e.Project(sr)
+            Dim cellSize = Math.Min(e.Width / NCols, e.Height / NRows)
+            Dim g As New FloatGrid(CInt(Math.Ceiling(e.Width / cellSize - 0.000001)), CInt(Math.Ceiling(e.Height / cellSize - 0.000001)), e.XMin, e.YMin, cellSize) With {.NoData = NoData, .PixelType = PixelType, .SpatialReference = sr}
+            Dim back = SpatialReferenceStandIn.TransformBetween(sr, SpatialReference)
+            For r As Integer = 0 To g.NRows - 1
+                For c As Integer = 0 To g.NCols - 1
+                    Dim x As Double, y As Double
+                    g.CellCenter(r, c, x, y)
+                    Dim xy = back.Transform(New Double() {x, y})
+                    Dim v = ValueAt(xy(0), xy(1))
+                    g.Data(r, c) = If(Double.IsNaN(v), NoData, CSng(v))
+                Next
+            Next
+            Return g
+        End Function
+
         ''' <summary>Sets every data cell to one value (NoData stays).</summary>
         Public Function WithAll(ByVal v As Single) As FloatGrid
             For r As Integer = 0 To NRows - 1

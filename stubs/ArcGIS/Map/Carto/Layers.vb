@@ -529,6 +529,7 @@ Namespace ESRI.ArcGIS.Carto
         Public Sub CreateFromRaster(ByVal raster As IRaster) Implements IRasterLayer.CreateFromRaster
             If raster Is Nothing Then Throw New ArgumentNullException(NameOf(raster))
             SetRaster(raster)
+            If DatasetOf() IsNot Nothing Then m_path = IO.Path.Combine(DatasetOf().Workspace.PathName, DatasetOf().Name)
         End Sub
 
         Private Sub SetRaster(ByVal raster As IRaster)

@@ -311,13 +311,15 @@ Public Class JobBodiesTests
         End Using
     End Function
 
-    Private Shared Function XY(ByVal x As Double, ByVal y As Double) As String
-        Return String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.00},{1:0.00}", x, y)
-    End Function
-
     <Fact>
     Public Sub PublishLayersWritesAKmzOfEachLayerWithItsFeaturesCoordinates()
         Dim sDir As String = ExampleHost.CopyExample(NewDir())
+        ' The layers and the terrain in UTM zone 17N (WGS 1984); a KML client places them by longitude and latitude.
+        For Each sPrj As String In Directory.GetFiles(sDir, "*.prj", SearchOption.AllDirectories)
+            File.WriteAllText(sPrj, "PROJCS[""WGS_1984_UTM_Zone_17N"",GEOGCS[""GCS_WGS_1984"",DATUM[""D_WGS_1984"",SPHEROID[""WGS_1984"",6378137.0,298.257223563]]," &
+                "PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]],PROJECTION[""Transverse_Mercator""],PARAMETER[""False_Easting"",500000.0]," &
+                "PARAMETER[""False_Northing"",0.0],PARAMETER[""Central_Meridian"",-81.0],PARAMETER[""Scale_Factor"",0.9996],PARAMETER[""Latitude_Of_Origin"",0.0],UNIT[""Meter"",1.0]]")
+        Next
         Dim host As ArcMapHost.ExtensionHost = ExampleHost.StartHost(sDir)
         Dim map As IMap = host.Document.FocusMap
         Dim layers As New Dictionary(Of String, ILayer)
@@ -332,38 +334,41 @@ Public Class JobBodiesTests
             classes.Label(k) = "n" & k
         Next
         CType(layers("LandUse"), IGeoFeatureLayer).Renderer = classes
+        ' A layer of the terrain's raster as the jobs add their grids (from the raster, not a path).
+        MiscUtil.AddRasterLayer(host.Application, CType(layers("Terrain"), IRasterLayer).Raster, "dTerrain")
 
         ' What the form hands in: the checked layer names and the folder.
         Dim cmd As Object = host.CreateItem("TelnoVik.PublishLayers")
         Dim sOut As String = Path.Combine(sDir, "kmz")
         Directory.CreateDirectory(sOut)
-        Using form As New frmLayers()
+        Using boxes As New Dialogs(), form As New frmLayers()
             Const flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
             CType(GetType(frmLayers).GetProperty("txtLocation", flags).GetValue(form), System.Windows.Forms.TextBox).Text = sOut
             cmd.GetType().GetProperty("m_pForm", flags).SetValue(cmd, form)
-            cmd.GetType().GetMethod("m_pForm_SelectedLayers", flags).Invoke(cmd, New Object() {New Hashtable From {{0, "BathymetryPoints"}, {1, "River"}, {2, "StorArea"}, {3, "LandUse"}, {4, "Terrain"}}})
+            cmd.GetType().GetMethod("m_pForm_SelectedLayers", flags).Invoke(cmd, New Object() {New Hashtable From {{0, "BathymetryPoints"}, {1, "River"}, {2, "StorArea"}, {3, "LandUse"}, {4, "Terrain"}, {5, "dTerrain"}}})
+            Assert.Empty(boxes.Texts)
         End Using
 
-        ' The coordinates of each layer's KML are its features' vertices (the example has no projection).
-        For Each sLayer As String In {"BathymetryPoints", "River", "StorArea", "LandUse"}
-            Dim want As New List(Of String)
+        ' Each layer's KML has one coordinate per vertex, in degrees: within the example's extent (X 1000-1600,
+        ' Y 2000-2400) inverted, and its first vertex where UTM 17N puts it (worked out apart from the program).
+        Dim first As New Dictionary(Of String, Double()) From {{"BathymetryPoints", {-85.47938195, 0.02014053}}, {"River", {-85.4797851, 0.01988797}},
+            {"StorArea", {-85.47584312, 0.02119591}}, {"LandUse", {-85.47978509, 0.01963542}}}
+        For Each sLayer As String In first.Keys
+            Dim nWant As Integer = 0
             Dim cur As IFeatureCursor = CType(layers(sLayer), IFeatureLayer).FeatureClass.Search(Nothing, False)
             Dim feat As IFeature = cur.NextFeature()
             While feat IsNot Nothing
-                Dim pts As IPointCollection = If(TypeOf feat.Shape Is IPoint, Nothing, CType(feat.Shape, IPointCollection))
-                If pts Is Nothing Then want.Add(XY(CType(feat.Shape, IPoint).X, CType(feat.Shape, IPoint).Y))
-                For k As Integer = 0 To If(pts Is Nothing, -1, pts.PointCount - 1)
-                    want.Add(XY(pts.Point(k).X, pts.Point(k).Y))
-                Next
+                nWant += If(TypeOf feat.Shape Is IPoint, 1, CType(feat.Shape, IPointCollection).PointCount)
                 feat = cur.NextFeature()
             End While
             Dim kml As XDocument = KmzEntry(Path.Combine(sOut, sLayer & ".kmz"), sLayer & ".kml", Function(st) XDocument.Load(st))
-            Dim got As List(Of String) = kml.Descendants().Where(Function(e) e.Name.LocalName = "coordinates") _
+            Dim got As List(Of Double()) = kml.Descendants().Where(Function(e) e.Name.LocalName = "coordinates") _
                 .SelectMany(Function(e) e.Value.Split({" "c, vbLf(0), vbCr(0), vbTab(0)}, StringSplitOptions.RemoveEmptyEntries)) _
                 .Select(Function(t) t.Split({","c}, StringSplitOptions.RemoveEmptyEntries)) _
-                .Select(Function(v) XY(Double.Parse(v(0), Globalization.CultureInfo.InvariantCulture), Double.Parse(v(1), Globalization.CultureInfo.InvariantCulture))).ToList()
-            Assert.NotEmpty(want)
-            Assert.Equal(want.OrderBy(Function(t) t), got.OrderBy(Function(t) t))
+                .Select(Function(v) {Double.Parse(v(0), Globalization.CultureInfo.InvariantCulture), Double.Parse(v(1), Globalization.CultureInfo.InvariantCulture)}).ToList()
+            Assert.Equal(nWant, got.Count)
+            Assert.All(got, Sub(c) Assert.True(c(0) > -85.47981 AndAlso c(0) < -85.47439 AndAlso c(1) > 0.01802 AndAlso c(1) < 0.02167, c(0) & "," & c(1)))
+            Assert.Contains(got, Function(c) Math.Abs(c(0) - first(sLayer)(0)) < 0.00002 AndAlso Math.Abs(c(1) - first(sLayer)(1)) < 0.00002)
             If sLayer = "LandUse" Then
                 ' One placemark per class, outlined in opaque black (aabbggrr).
                 Assert.Equal({"n0", "n1"}, kml.Descendants().Where(Function(e) e.Name.LocalName = "Placemark").Select(Function(e) e.Elements().First().Value))
@@ -371,16 +376,22 @@ Public Class JobBodiesTests
             End If
         Next
 
-        ' The raster: an image of it laid over its extent.
-        Dim kmlT As XDocument = KmzEntry(Path.Combine(sOut, "Terrain.kmz"), "Terrain.kml", Function(st) XDocument.Load(st))
-        Dim ext As IEnvelope = CType(layers("Terrain"), IGeoDataset).Extent
-        Assert.Equal({ext.YMax, ext.YMin, ext.XMax, ext.XMin}, kmlT.Descendants().Where(Function(e) e.Name.LocalName = "LatLonBox").Elements().Select(Function(e) CDbl(e.Value)))
-        Dim opaque As Integer = KmzEntry(Path.Combine(sOut, "Terrain.kmz"), "Terrain.bmp",
-            Function(st)
-                Using bmp As New System.Drawing.Bitmap(st)
-                    Return Enumerable.Range(0, bmp.Width).Count(Function(x) bmp.GetPixel(x, bmp.Height \ 2).A = 255)
-                End Using
-            End Function)
-        Assert.True(opaque > 0, "the terrain is drawn in the image")
+        ' The rasters: an image of each laid over its extent in degrees (north, south, east, west of the
+        ' terrain's projected edges, to within a cell).
+        For Each sRaster As String In {"Terrain", "dTerrain"}
+            Dim kmlT As XDocument = KmzEntry(Path.Combine(sOut, sRaster & ".kmz"), sRaster & ".kml", Function(st) XDocument.Load(st))
+            Dim box As Double() = kmlT.Descendants().Where(Function(e) e.Name.LocalName = "LatLonBox").Elements().Select(Function(e) CDbl(e.Value)).ToArray()
+            Dim want As Double() = {0.02164693, 0.01803897, -85.47440957, -85.47978515}
+            For k As Integer = 0 To 3
+                Assert.InRange(box(k), want(k) - 0.0001, want(k) + 0.0001)
+            Next
+            Dim opaque As Integer = KmzEntry(Path.Combine(sOut, sRaster & ".kmz"), sRaster & ".bmp",
+                Function(st)
+                    Using bmp As New System.Drawing.Bitmap(st)
+                        Return Enumerable.Range(0, bmp.Width).Count(Function(x) bmp.GetPixel(x, bmp.Height \ 2).A = 255)
+                    End Using
+                End Function)
+            Assert.True(opaque > 0, "the raster is drawn in the image")
+        Next
     End Sub
 End Class

@@ -1,6 +1,6 @@
 ' Stand-in for ArcObjects (ESRI.ArcGIS.Geometry): Point, Envelope, Line, Path, Ring, Polyline, Polygon,
 ' Multipoint, MultiPatch, TriangleStrip and GeometryBag. Vertices are kept with X, Y, Z, M and ID; the
-' topological, relational and proximity work is handed on to NetTopologySuite.
+' topological, relational and proximity work is handed on to NetTopologySuite, projections to ProjNET.
 Imports NTS = NetTopologySuite.Geometries
 
 Namespace ESRI.ArcGIS.Geometry

@@ -359,6 +359,7 @@ Public Class JobBodiesTests
             Dim feat As IFeature = cur.NextFeature()
             While feat IsNot Nothing
                 nWant += If(TypeOf feat.Shape Is IPoint, 1, CType(feat.Shape, IPointCollection).PointCount)
+                Assert.InRange(feat.Shape.Envelope.XMin, 1000, 1600) ' the features themselves keep their map coordinates
                 feat = cur.NextFeature()
             End While
             Dim kml As XDocument = KmzEntry(Path.Combine(sOut, sLayer & ".kmz"), sLayer & ".kml", Function(st) XDocument.Load(st))

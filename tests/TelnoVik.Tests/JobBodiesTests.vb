@@ -314,12 +314,15 @@ Public Class JobBodiesTests
     <Fact>
     Public Sub PublishLayersWritesAKmzOfEachLayerWithItsFeaturesCoordinates()
         Dim sDir As String = ExampleHost.CopyExample(NewDir())
-        ' The layers and the terrain in UTM zone 17N (WGS 1984); a KML client places them by longitude and latitude.
+        ' The layers, the terrain and its TIN in UTM zone 17N (WGS 1984); a KML client places them by longitude and latitude.
+        Dim sUtm17N As String = "PROJCS[""WGS_1984_UTM_Zone_17N"",GEOGCS[""GCS_WGS_1984"",DATUM[""D_WGS_1984"",SPHEROID[""WGS_1984"",6378137.0,298.257223563]]," &
+            "PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]],PROJECTION[""Transverse_Mercator""],PARAMETER[""False_Easting"",500000.0]," &
+            "PARAMETER[""False_Northing"",0.0],PARAMETER[""Central_Meridian"",-81.0],PARAMETER[""Scale_Factor"",0.9996],PARAMETER[""Latitude_Of_Origin"",0.0],UNIT[""Meter"",1.0]]"
         For Each sPrj As String In Directory.GetFiles(sDir, "*.prj", SearchOption.AllDirectories)
-            File.WriteAllText(sPrj, "PROJCS[""WGS_1984_UTM_Zone_17N"",GEOGCS[""GCS_WGS_1984"",DATUM[""D_WGS_1984"",SPHEROID[""WGS_1984"",6378137.0,298.257223563]]," &
-                "PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]],PROJECTION[""Transverse_Mercator""],PARAMETER[""False_Easting"",500000.0]," &
-                "PARAMETER[""False_Northing"",0.0],PARAMETER[""Central_Meridian"",-81.0],PARAMETER[""Scale_Factor"",0.9996],PARAMETER[""Latitude_Of_Origin"",0.0],UNIT[""Meter"",1.0]]")
+            File.WriteAllText(sPrj, sUtm17N)
         Next
+        Dim sTin As String = Path.Combine(sDir, "TerrainTIN", "tin.txt")
+        File.WriteAllLines(sTin, File.ReadAllLines(sTin).Select(Function(l) If(l.StartsWith("S "), "S " & sUtm17N, l)).ToArray())
         Dim host As ArcMapHost.ExtensionHost = ExampleHost.StartHost(sDir)
         Dim map As IMap = host.Document.FocusMap
         Dim layers As New Dictionary(Of String, ILayer)
@@ -345,7 +348,7 @@ Public Class JobBodiesTests
             Const flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
             CType(GetType(frmLayers).GetProperty("txtLocation", flags).GetValue(form), System.Windows.Forms.TextBox).Text = sOut
             cmd.GetType().GetProperty("m_pForm", flags).SetValue(cmd, form)
-            cmd.GetType().GetMethod("m_pForm_SelectedLayers", flags).Invoke(cmd, New Object() {New Hashtable From {{0, "BathymetryPoints"}, {1, "River"}, {2, "StorArea"}, {3, "LandUse"}, {4, "Terrain"}, {5, "dTerrain"}}})
+            cmd.GetType().GetMethod("m_pForm_SelectedLayers", flags).Invoke(cmd, New Object() {New Hashtable From {{0, "BathymetryPoints"}, {1, "River"}, {2, "StorArea"}, {3, "LandUse"}, {4, "Terrain"}, {5, "dTerrain"}, {6, "TerrainTIN"}}})
             Assert.Empty(boxes.Texts)
         End Using
 
@@ -377,9 +380,9 @@ Public Class JobBodiesTests
             End If
         Next
 
-        ' The rasters: an image of each laid over its extent in degrees (north, south, east, west of the
-        ' terrain's projected edges, to within a cell).
-        For Each sRaster As String In {"Terrain", "dTerrain"}
+        ' The rasters and the TIN: an image of each laid over its extent in degrees (north, south, east,
+        ' west of the terrain's projected edges, to within a cell).
+        For Each sRaster As String In {"Terrain", "dTerrain", "TerrainTIN"}
             Dim kmlT As XDocument = KmzEntry(Path.Combine(sOut, sRaster & ".kmz"), sRaster & ".kml", Function(st) XDocument.Load(st))
             Dim box As Double() = kmlT.Descendants().Where(Function(e) e.Name.LocalName = "LatLonBox").Elements().Select(Function(e) CDbl(e.Value)).ToArray()
             Dim want As Double() = {0.02164693, 0.01803897, -85.47440957, -85.47978515}

@@ -1028,12 +1028,17 @@ Namespace ESRI.ArcGIS.Geometry
         End Function
 
         ''' <summary>ProjNET's transform between two references known by their well-known text (single
-        ''' quotes read as double), or Nothing where either is not known or both are the same.</summary>
+        ''' quotes read as double), or Nothing where either is not known (a text ProjNET can't read, such as
+        ''' the short one naming a factory code, is not) or both are the same.</summary>
         Friend Shared Function TransformBetween(ByVal source As ISpatialReference, ByVal target As ISpatialReference) As Global.ProjNet.CoordinateSystems.Transformations.MathTransform
             Dim a = TryCast(source, SpatialReferenceStandIn), b = TryCast(target, SpatialReferenceStandIn)
             If a Is Nothing OrElse b Is Nothing OrElse a.Wkt Is Nothing OrElse b.Wkt Is Nothing OrElse a.Wkt = b.Wkt Then Return Nothing
             Dim cs = Function(w As String) DirectCast(Global.ProjNet.IO.CoordinateSystems.CoordinateSystemWktReader.Parse(w.Replace("'"c, """"c)), Global.ProjNet.CoordinateSystems.CoordinateSystem)
-            Return New Global.ProjNet.CoordinateSystems.Transformations.CoordinateTransformationFactory().CreateFromCoordinateSystems(cs(a.Wkt), cs(b.Wkt)).MathTransform
+            Try
+                Return New Global.ProjNet.CoordinateSystems.Transformations.CoordinateTransformationFactory().CreateFromCoordinateSystems(cs(a.Wkt), cs(b.Wkt)).MathTransform
+            Catch ex As Exception
+                Return Nothing
+            End Try
         End Function
     End Class
 
@@ -1116,7 +1121,7 @@ Namespace ESRI.ArcGIS.Geometry
         End Function
 
         Public Function CreateProjectedCoordinateSystem(ByVal pcsType As Integer) As IProjectedCoordinateSystem Implements ISpatialReferenceFactory.CreateProjectedCoordinateSystem
-            Return CType(Make(pcsType, NameFor(pcsType, "PCS"), "PCS"), IProjectedCoordinateSystem)
+            Return New ProjectedCoordinateSystem(pcsType, NameFor(pcsType, "PCS"))
         End Function
         Public Function CreateGeographicCoordinateSystem(ByVal gcsType As Integer) As IGeographicCoordinateSystem Implements ISpatialReferenceFactory.CreateGeographicCoordinateSystem
             Return CType(Make(gcsType, NameFor(gcsType, "GCS"), "GCS"), IGeographicCoordinateSystem)

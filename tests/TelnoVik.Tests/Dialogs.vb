@@ -1,13 +1,15 @@
 Imports System.Reflection
 Imports System.Windows.Forms
+Imports ESRI.APWR.ApFramework
 Imports TelnoVik
 
 ''' <summary>
 ''' Answers what a job shows while a test runs (no one clicks in a test): each message box is closed
 ''' with the answer given (Cancel, as its close box, unless told) and its text kept; a form of a type
 ''' given an answer gets it (fields set, its own OK pressed) each time it shows, after the timer's tick,
-''' so that a message box the answer opens is closed by the next one; a profile selection dialog gets
-''' all its profiles selected and OK. Dispose stops answering and, when asked, closes the project's
+''' so that a message box the answer opens is closed by the next one; a framework dialog (an ApForm: the
+''' framework's own or a command's) given no answer gets its OK as filled in; a profile selection dialog
+''' gets all its profiles selected and OK. Dispose stops answering and, when asked, closes the project's
 ''' windows left open (message logs, hidden dialogs).
 ''' </summary>
 Friend NotInheritable Class Dialogs
@@ -46,11 +48,16 @@ Friend NotInheritable Class Dialogs
                     lst.SetSelected(i, True)
                 Next
                 CType(f.Controls.Find("cmdOK", True).First(), Button).PerformClick()
-            ElseIf m_answers.ContainsKey(f.GetType().Name) AndAlso m_answered.Add(f) Then
-                Dim answer As Action(Of Form) = m_answers(f.GetType().Name)
+            ElseIf (m_answers.ContainsKey(f.GetType().Name) OrElse TypeOf f Is ApForm) AndAlso m_answered.Add(f) Then
+                Dim answer As Action(Of Form) = If(m_answers.ContainsKey(f.GetType().Name), m_answers(f.GetType().Name), AddressOf PressOK)
                 f.BeginInvoke(New MethodInvoker(Sub() answer(f)))
             End If
         Next
+    End Sub
+
+    ''' <summary>A framework dialog's answer: its OK, as filled in.</summary>
+    Private Shared Sub PressOK(ByVal f As Form)
+        CType(f.Controls.Find("cmdOK", True).First(), Button).PerformClick()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -67,7 +67,9 @@ Public Class GeometryJobsATests
         Dim cmd As Object = host.CreateItem("TelnoVik.clsMGeomLayerSetup")
         ApConfigWork.pApProgMgr.GetFunctionNode(ApConfig.ConfigNodeName(""), "RASPreProcessSetup").InnerXml = "<IsTerrainTiled>False</IsTerrainTiled><IsTIN>True</IsTIN>"
 
-        Assert.Equal(0, cmd.LayerSetupWp(1, host.Application))
+        Using boxes As New Dialogs()
+            Assert.Equal(0, cmd.LayerSetupWp(1, host.Application))
+        End Using
 
         GeoRasNetConfig.g_bIsTINPrePro = False
         MiscUtil.GetPreProTerrainOptions()

@@ -288,7 +288,9 @@ Public Class JobBodiesTests
         rl.Name = "FloodplainGRID"
         map.AddLayer(rl)
 
-        Assert.Equal(0, cmd.ClipGRIDWp(1, app))
+        Using boxes As New Dialogs()
+            Assert.Equal(0, cmd.ClipGRIDWp(1, app))
+        End Using
 
         ' The clipped GRID is saved in the output folder under the name given in the dialog.
         Dim clipped() As String = Directory.GetFiles(sDir, "*.flt").Where(Function(f) Path.GetFileName(f) <> "fpgrid.flt").ToArray()

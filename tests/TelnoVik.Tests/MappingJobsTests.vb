@@ -328,11 +328,9 @@ Public Class MappingJobsTests
     <Fact>
     Public Sub SedimentMappingAndAnimationTellTheyAreNotThere()
         Dim host As ArcMapHost.ExtensionHost = ExampleHost.StartHost(CopyExample())
-        Dim sLog As String = Path.Combine(Path.GetTempPath(), "ApFramework.log")
-        Dim lBefore As Long = If(File.Exists(sLog), New FileInfo(sLog).Length, 0)
-        Assert.Empty(Click(host, "TelnoVik.clsMFloodSedimentMapping"))
-        Assert.Contains("Sediment Mapping", File.ReadAllText(sLog).Substring(CInt(lBefore)))
-        Dim msgs As List(Of String) = Click(host, "TelnoVik.CleanTempDirectory")
+        Dim msgs As List(Of String) = Click(host, "TelnoVik.clsMFloodSedimentMapping")
+        Assert.True(msgs.Count = 1 AndAlso msgs(0).Contains("Sediment Mapping"), String.Join(vbLf, msgs))
+        msgs = Click(host, "TelnoVik.CleanTempDirectory")
         Assert.True(msgs.Count = 1 AndAlso msgs(0).Contains("deprecated"), String.Join(vbLf, msgs))
     End Sub
 

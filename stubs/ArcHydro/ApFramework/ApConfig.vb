@@ -2,15 +2,10 @@
 ' (ApConfigBasic, ApConfigWork, ApConfig), its messages, log and debug levels, and the keys of
 ' the command parameters. Only the members the project calls.
 Imports System.IO
-Imports System.Windows.Forms
 
 Namespace ESRI.APWR.ApFramework
 
-    ''' <summary>
-    ''' Messages, the log and the debug level shared by every command. A message box is shown only
-    ''' where a window's message loop runs (a user to answer it); otherwise the message goes to the
-    ''' log alone, so no box can stop a run that has no user.
-    ''' </summary>
+    ''' <summary>Messages, the log and the debug level shared by every command.</summary>
     Public Class ApConfigBasic
 
         Private Shared s_logFile As String
@@ -39,14 +34,14 @@ Namespace ESRI.APWR.ApFramework
         End Sub
 
         ''' <summary>
-        ''' Logs the message and, unless silent or with no user to answer, shows it. Returns the
-        ''' button pressed, or the style's first button when nothing was shown.
+        ''' Logs the message and, unless silent, shows it in a message box. Returns the button
+        ''' pressed, or the style's first button when silent.
         ''' </summary>
         Public Shared Function ShowMsg(ByVal sMsg As String, Optional ByVal style As MsgBoxStyle = MsgBoxStyle.OkOnly,
                                        Optional ByVal sTitle As String = "", Optional ByVal bSilent As Boolean = False,
                                        Optional ByVal lErrNumber As Long = -1) As MsgBoxResult
             write2Log(If(lErrNumber <> -1, "[" & lErrNumber & "] ", "") & If(sTitle <> "", sTitle & ": ", "") & sMsg)
-            If Not bSilent AndAlso Application.MessageLoop Then
+            If Not bSilent Then
                 Return MsgBox(sMsg, style, sTitle)
             End If
             Select Case style And CType(7, MsgBoxStyle)

@@ -157,22 +157,6 @@ Namespace ESRI.APWR.ApFramework
             bOk = False
             Hide()
         End Sub
-
-        ''' <summary>
-        ''' With no user to answer (no message loop runs), the dialog is shown without a modal loop,
-        ''' its OK button is pressed with the entries as the processor filled them in, and it is hidden.
-        ''' </summary>
-        Friend Sub AcceptWithoutDisplay()
-            Dim ok As Button = TryCast(FindNamed(Me, "cmdOK"), Button)
-            ShowInTaskbar = False
-            Show()
-            If ok IsNot Nothing AndAlso ok.Enabled Then
-                ok.PerformClick()
-            Else
-                bOk = m_pProcessor.OutputNamesOK(TxtOutputs) AndAlso m_pProcessor.InputProcessor(Me) = 0
-            End If
-            Hide()
-        End Sub
     End Class
 
     ''' <summary>

@@ -288,12 +288,7 @@ Namespace ESRI.APWR.ApFramework
                     Return result
                 End If
                 form.bOk = False
-                If Application.MessageLoop Then
-                    form.ShowDialog()
-                Else
-                    ' No user to answer: the dialog is taken as filled in and accepted.
-                    form.AcceptWithoutDisplay()
-                End If
+                form.ShowDialog()
                 form.BeforeUnload(formParams)
                 If form.bOk Then
                     result.Add(processor.Result, "0")

@@ -408,26 +408,6 @@ Public Class GeometryJobsBTests
         Return tool
     End Function
 
-    ''' <summary>Runs work inside a message loop, as the host's window runs the commands.</summary>
-    Private Shared Sub InMessageLoop(ByVal work As Action)
-        Dim ctx As New ApplicationContext()
-        Dim err As Exception = Nothing
-        Dim start As New Timer With {.Interval = 10}
-        AddHandler start.Tick, Sub()
-                                   start.Stop()
-                                   Try
-                                       work()
-                                   Catch ex As Exception
-                                       err = ex
-                                   End Try
-                                   ctx.ExitThread()
-                               End Sub
-        start.Start()
-        Application.Run(ctx)
-        start.Dispose()
-        If err IsNot Nothing Then Throw New Exception(err.Message, err)
-    End Sub
-
     <Fact>
     Public Sub DrawXSToolLaysCutLinesAcrossTheStream()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
@@ -439,7 +419,7 @@ Public Class GeometryJobsBTests
                                            Ctl(f, "txtWidth").Text = "200"
                                            Press(f, "cmdOK_Click")
                                        End Sub)
-            InMessageLoop(Sub() CType(ClickTool(host, "clsToolDrawXS", 1100, 2205), ITool).OnKeyDown(27, 0))
+            CType(ClickTool(host, "clsToolDrawXS", 1100, 2205), ITool).OnKeyDown(27, 0)
             Assert.Empty(d.Texts)
         End Using
         Dim lines As List(Of IRow) = Rows(host, "XSCutLines")

@@ -593,7 +593,8 @@ Namespace ESRI.APWR.ApFramework
         ''' name in the target workspace) or, when allowed, creates it in the first input's
         ''' feature dataset or workspace, else in the document's geodatabase (named like the
         ''' document, beside it) in a feature dataset named like the map. Sets pLayer or pTable;
-        ''' False when it is missing and may not be created.
+        ''' False when it is missing and may not be created. A missing raster or TIN output is left
+        ''' to the job (pLayer Nothing, its name kept).
         ''' </summary>
         Friend Function ResolveOutput(ByVal def As ApLayer, ByVal map As IMap, ByVal app As ESRI.ArcGIS.Framework.IApplication,
                                       ByVal ws As IWorkspace, ByVal fds As IFeatureDataset) As Boolean
@@ -609,6 +610,7 @@ Namespace ESRI.APWR.ApFramework
                 If existing IsNot Nothing Then CheckFields(existing, def.Fields)
                 Return True
             End If
+            If def.LayerType = ApLayer.ApLayerType.apLayerTypeRaster OrElse def.LayerType = ApLayer.ApLayerType.apLayerTypeTin Then Return True
             If ws Is Nothing Then
                 Dim doc As String = DocumentPath(app)
                 If doc = "" Then Return False

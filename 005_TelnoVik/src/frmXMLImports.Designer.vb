@@ -192,7 +192,7 @@ Partial Class frmXMLImport
         '
         'statusTxt
         '
-        Me.statusTxt.Location = New System.Drawing.Point(25, 442)
+        Me.statusTxt.Location = New System.Drawing.Point(25, 478)
         Me.statusTxt.Name = "statusTxt"
         Me.statusTxt.Size = New System.Drawing.Size(591, 20)
         Me.statusTxt.TabIndex = 1
@@ -221,7 +221,7 @@ Partial Class frmXMLImport
         'frmXMLImport
         '
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
-        Me.ClientSize = New System.Drawing.Size(628, 408)
+        Me.ClientSize = New System.Drawing.Size(628, 506)
         Me.Controls.Add(Me.statusTxt)
         Me.Controls.Add(Me.groupBox4)
         Me.Controls.Add(Me.GroupBox2)

@@ -63,7 +63,7 @@ Partial Class frmRenderRaster
         Me.GroupBox1.Controls.Add(Me.cmdCancel)
         Me.GroupBox1.Controls.Add(Me.cmdHelp)
         Me.GroupBox1.Controls.Add(Me.cmdOK)
-        Me.GroupBox1.Location = New System.Drawing.Point(12, 238)
+        Me.GroupBox1.Location = New System.Drawing.Point(12, 322)
         Me.GroupBox1.Name = "GroupBox1"
         Me.GroupBox1.Size = New System.Drawing.Size(268, 47)
         Me.GroupBox1.TabIndex = 85
@@ -131,7 +131,7 @@ Partial Class frmRenderRaster
         Me.GroupBox2.Controls.Add(Me.Label1)
         Me.GroupBox2.Controls.Add(Me.radNewSymbology)
         Me.GroupBox2.Controls.Add(Me.radExistingSymbology)
-        Me.GroupBox2.Location = New System.Drawing.Point(547, 35)
+        Me.GroupBox2.Location = New System.Drawing.Point(12, 232)
         Me.GroupBox2.Name = "GroupBox2"
         Me.GroupBox2.Size = New System.Drawing.Size(260, 84)
         Me.GroupBox2.TabIndex = 88
@@ -192,7 +192,7 @@ Partial Class frmRenderRaster
         'frmRenderRaster
         '
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
-        Me.ClientSize = New System.Drawing.Size(289, 302)
+        Me.ClientSize = New System.Drawing.Size(289, 375)
         Me.Controls.Add(Me.Label2)
         Me.Controls.Add(Me.cboGrids)
         Me.Controls.Add(Me.GroupBox2)

@@ -490,6 +490,10 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Sub AlterSpatialReference(ByVal spatialReference As ISpatialReference) Implements IGeoDatasetSchemaEdit.AlterSpatialReference
             Dim si = FieldList.ShapeIndex
             If si >= 0 Then DirectCast(FieldList.Field(si).GeometryDef, GeometryDef).SpatialReference = spatialReference
+            ' The stored shapes take the reference too (altered, not projected), so fetched features carry it.
+            For Each vals In RowStore.Values
+                If si >= 0 AndAlso TypeOf vals(si) Is IGeometry Then DirectCast(vals(si), IGeometry).SpatialReference = spatialReference
+            Next
             Persist()
         End Sub
     End Class

@@ -22,6 +22,7 @@ Partial Public Class frmPostSetup
         AddHandler cmdTIN.Click, AddressOf cmdTIN_Click
         AddHandler cmdTiles.Click, AddressOf cmdTiles_Click
         AddHandler cmdOutDir.Click, AddressOf cmdOutDir_Click
+        AddHandler optDEM.Click, Sub() optDEM_Click()
     End Sub
 
 #Region "Properties"

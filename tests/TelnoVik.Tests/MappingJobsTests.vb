@@ -53,6 +53,19 @@ Public Class MappingJobsTests
     End Function
 
     <Fact>
+    Public Sub LayerSetupTakesTheCellSizeOfATypedGridWhenGridIsChosen()
+        Dim sDir As String = CopyExample()
+        ExampleHost.StartHost(sDir)
+        Using form As New frmPostSetup()
+            form.Show()
+            Member(Of System.Windows.Forms.RadioButton)(form, "optTIN").Checked = True
+            Member(Of System.Windows.Forms.Control)(form, "txtTINName").Text = Path.Combine(sDir, "Terrain")
+            Member(Of System.Windows.Forms.RadioButton)(form, "optDEM").PerformClick()
+            Assert.Equal("10", Member(Of System.Windows.Forms.Control)(form, "txtCellSize").Text)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub LayerSetupRecordsANewAnalysisAndCopiesTheResultSettings()
         Dim sDir As String = CopyExample()
         Using boxes As New Dialogs(closeWindows:=True)

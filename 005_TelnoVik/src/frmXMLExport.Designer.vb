@@ -158,7 +158,7 @@ Partial Class frmXMLExport
         '
         'statusTxt
         '
-        Me.statusTxt.Location = New System.Drawing.Point(26, 433)
+        Me.statusTxt.Location = New System.Drawing.Point(26, 410)
         Me.statusTxt.Name = "statusTxt"
         Me.statusTxt.Size = New System.Drawing.Size(591, 20)
         Me.statusTxt.TabIndex = 1

@@ -43,8 +43,8 @@ Public Class frmXMLExport
     End Sub
 
     ''' <summary>
-    ''' The Classic export: the geometry the New export gathers (its RAS geometry XML, made beside
-    ''' the file and removed afterwards) written as the RAS GIS import text (spatial data format)
+    ''' The Classic export: the geometry the New export gathers (its RAS geometry XML and the exporter's
+    ''' dump, made beside the file and removed afterwards) written as the RAS GIS import text (spatial data format)
     ''' to the file named in txtFileName: header (units of the map's coordinates, counts), stream
     ''' network (end points, then the reaches: IDs, end nodes, centre line), cross sections (river,
     ''' reach, station, node name, bank positions, reach lengths, n values, levee, ineffective and
@@ -133,6 +133,7 @@ Public Class frmXMLExport
                 End If
             End Using
             File.Delete(System.IO.Path.Combine(sOutputDir, sXmlName))
+            File.Delete(System.IO.Path.Combine(sOutputDir, System.IO.Path.GetFileNameWithoutExtension(sXmlName) & "1.xml"))
             AddMessage("RAS GIS import file created: " & sExportFile)
             Return True
         Catch ex As Exception

@@ -321,6 +321,8 @@ Public Class GeometryJobsATests
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         SetTerrain(host, False)
         Using boxes As New Dialogs()
+            ' Layer Setup as it comes: its optional tables find none of their names, so stay unset.
+            Assert.Equal(0, host.CreateItem("TelnoVik.clsMGeomLayerSetup").LayerSetupWp(1, host.Application))
             For Each sForm As String In {"frmStreamAll", "frmXSAll", "frmLandUseFields", "frmXSManning", "frmAllLeveeTools", "frmIneffPositions", "frmBlockedObs", "frmBridgesAll", "frmInlineStrAll", "frmLateralStrAll", "frmAllStorArea", "frmSAConAll"}
                 boxes.Answer(sForm, Sub(f) CType(f.Controls.Find("cmdOK", True)(0), Windows.Forms.Button).PerformClick())
             Next
@@ -351,7 +353,8 @@ Public Class GeometryJobsATests
 
         Dim doc As New Xml.XmlDocument()
         doc.Load(sOut)
-        Assert.Equal({"1", "2", "3"}, doc.SelectNodes("/GIS2RAS/StreamNetwork/EndPoint/@NodeID").Cast(Of Xml.XmlNode)().Select(Function(n) n.Value))
+        Assert.Equal({"1", "2", "3"}, doc.SelectNodes("/GIS2RAS/StreamNetwork/EndPoint").Cast(Of Xml.XmlElement)().Select(Function(e) e.GetAttribute("NodeID")))
+        Assert.Equal(-1, FC(host, "XSCutLines3D").FindField("NodeID"))
         Assert.Equal(2, doc.SelectNodes("/GIS2RAS/StreamNetwork/Reach").Count)
         Dim xs As Xml.XmlNodeList = doc.SelectNodes("/GIS2RAS/CrossSections/CrossSection")
         Assert.Equal({"555", "455", "355", "245", "145", "45"}, xs.Cast(Of Xml.XmlElement)().Select(Function(e) e.GetAttribute("Station")).ToArray())
@@ -376,13 +379,14 @@ Public Class GeometryJobsATests
         Dim sdf As String = File.ReadAllText(sSdf)
         Assert.Contains("UNITS: METRIC", sdf)
         Assert.Contains("NUMBER OF CROSS-SECTIONS: 6", sdf)
-        Assert.Equal({"1", "2", "3"}, Text.RegularExpressions.Regex.Matches(sdf, "ENDPOINT: .*, (\d+)\r?\n").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Groups(1).Value))
+        Assert.Equal({"1", "2", "3"}, Text.RegularExpressions.Regex.Matches(sdf, "ENDPOINT: .*, (\d*)\r?\n").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Groups(1).Value))
         Assert.True(sdf.IndexOf("ENDPOINT:") < sdf.IndexOf("REACH:"))
         Assert.Matches("BLOCKED POSITIONS:\r?\n +401, [0-9.]+, [0-9.]+, 105.5\r?\n", sdf)
         For Each sRecord As String In {"NVALUES:", "LEVEE POSITIONS:", "INEFFECTIVE POSITIONS:", "BEGIN BRIDGE/CULVERTS:", "BEGIN INLINE STRUCTURES:", "BEGIN LATERAL STRUCTURES:", "ELEVATION-VOLUME:", "BEGIN SA CONNECTIONS:"}
             Assert.Contains(sRecord, sdf)
         Next
         Assert.Equal(10, sdf.Split({"SURFACE LINE:"}, StringSplitOptions.None).Length - 1)
+        Assert.Empty(Directory.GetFiles(Path.GetDirectoryName(sSdf), Path.GetFileNameWithoutExtension(sSdf) & "_RAS*"))
     End Sub
 
     ''' <summary>Adds a two-point line to the feature class.</summary>

@@ -238,6 +238,13 @@ Namespace ESRI.APWR.ApFramework
             Return result
         End Function
 
+        ''' <summary>A feature definition of shape 0 (Null): a stand-alone table, or a feature layer of any shape.</summary>
+        Friend ReadOnly Property TakesTables As Boolean
+            Get
+                Return LayerType = ApLayerType.apLayerTypeFeature AndAlso ShapeType = ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryNull
+            End Get
+        End Property
+
         ''' <summary>Whether a map layer is of this definition's kind.</summary>
         Friend Function Fits(ByVal lyr As ESRI.ArcGIS.Carto.ILayer) As Boolean
             Select Case LayerType

@@ -207,7 +207,7 @@ Namespace ESRI.APWR.ApFramework
             End Get
         End Property
 
-        ''' <summary>Makes the framework's own dialog's controls (bOwnForm), then lists the candidate layers of each input in its combo box (the one named like the definition selected, else the first) and the output names in the text boxes.</summary>
+        ''' <summary>Makes the framework's own dialog's controls (bOwnForm), then lists the candidate layers of each input in its combo box (the one named like the definition selected, else Null where the definition allows it, else the first) and the output names in the text boxes.</summary>
         Friend Sub FillForm(ByVal form As ApForm, ByVal bOwnForm As Boolean)
             If bOwnForm Then form.BuildOwnControls(m_inputs, m_outputs)
             Dim map As ESRI.ArcGIS.Carto.IMap = Me.Map
@@ -225,7 +225,7 @@ Namespace ESRI.APWR.ApFramework
                     Dim s As String = CStr(cbo.Items(k))
                     If String.Equals(s, def.LayerName, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(s, def.AliasName, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(s, def.TagName, StringComparison.OrdinalIgnoreCase) Then pick = k : Exit For
                 Next
-                If pick < 0 AndAlso cbo.Items.Count > 0 Then pick = 0
+                If pick < 0 AndAlso cbo.Items.Count > 0 Then pick = If(def.AllowNull, cbo.Items.Count - 1, 0)
                 If pick >= 0 Then cbo.SelectedIndex = pick Else cbo.Text = ""
             Next
             Dim outs As TextBox() = form.TxtOutputs
@@ -235,18 +235,19 @@ Namespace ESRI.APWR.ApFramework
             Next
         End Sub
 
-        ''' <summary>The names of the map's layers (or stand-alone tables) that fit a definition.</summary>
+        ''' <summary>The names of the map's layers (or stand-alone tables) that fit a definition; a feature definition of shape 0 (Null) takes the tables too.</summary>
         Private Shared Function CandidateNames(ByVal def As ApLayer, ByVal map As ESRI.ArcGIS.Carto.IMap) As List(Of String)
             Dim names As New List(Of String)
             If map Is Nothing Then Return names
-            If def.LayerType = ApLayer.ApLayerType.apLayerTypeTable Then
+            If def.LayerType = ApLayer.ApLayerType.apLayerTypeTable OrElse def.TakesTables Then
                 Dim tables As ESRI.ArcGIS.Carto.IStandaloneTableCollection = TryCast(map, ESRI.ArcGIS.Carto.IStandaloneTableCollection)
                 If tables IsNot Nothing Then
                     For i As Integer = 0 To tables.StandaloneTableCount - 1
                         names.Add(tables.StandaloneTable(i).Name)
                     Next
                 End If
-            Else
+            End If
+            If def.LayerType <> ApLayer.ApLayerType.apLayerTypeTable Then
                 For Each l As ApLayer In def.FindCandidateLayersInMap(map).Values
                     names.Add(l.pLayer.Name)
                 Next
@@ -298,6 +299,8 @@ Namespace ESRI.APWR.ApFramework
                 If def.LayerType = ApLayer.ApLayerType.apLayerTypeTable Then
                     def.pTable = utils.FindStandaloneTable(map, name)
                     If def.pTable Is Nothing Then Return Fail("Table " & name & " is not in the map.")
+                ElseIf def.TakesTables AndAlso utils.FindStandaloneTable(map, name) IsNot Nothing Then
+                    def.pTable = utils.FindStandaloneTable(map, name)
                 Else
                     def.pLayer = utils.GetpLayerByName(map, name, False)
                     If def.pLayer Is Nothing OrElse Not def.Fits(def.pLayer) Then Return Fail("Layer " & name & " is not in the map or is of the wrong kind.")

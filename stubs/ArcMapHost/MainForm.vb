@@ -205,11 +205,13 @@ Public Class MainForm
 
     ''' <summary>
     ''' Shows the status bar's message and progress, and follows the document's contents and focus map.
-    ''' Once no dialog is shown the window answers again, as after each dialog in ArcMap (under Mono a
-    ''' dialog that ends by hiding itself leaves the window disabled).
+    ''' Once no dialog is shown every window of the program answers again, as after each dialog in ArcMap
+    ''' (under Mono a dialog that ends by hiding itself leaves the windows it disabled disabled: this
+    ''' one, the extension's own, such as the profile window, and hidden dialogs).
     ''' </summary>
     Private Sub Timer_Tick(ByVal sender As Object, ByVal e As EventArgs)
-        If Not Enabled AndAlso Not Application.OpenForms.Cast(Of Form)().Any(Function(f) f.Visible AndAlso f.Modal) Then Enabled = True
+        Dim forms As Form() = Application.OpenForms.Cast(Of Form)().ToArray()
+        If Not forms.Any(Function(f) f.Visible AndAlso f.Modal) Then System.Array.ForEach(forms, Sub(f) f.Enabled = True)
         Dim sb As IStatusBar = m_host.Application.StatusBar
         Dim msg As String = sb.Message(0)
         If Not String.IsNullOrEmpty(msg) Then m_message.Text = msg

@@ -470,6 +470,26 @@ Public Class GeometryJobsBTests
     End Sub
 
     <Fact>
+    Public Sub ProfileWindowAddsBothBankPointsAndAnswersAfterEachDialog()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using main As New ArcMapHost.MainForm(host), d As New Dialogs(closeWindows:=True)
+            main.Show()
+            Dim win As frmProfileWin = CType(ClickTool(host, "clsToolXSProfile", 1045, 2205), clsToolXSProfile).m_frmProfileWin
+            For Each x As Integer In {110, 170}
+                ' Add Bank Point at this distance, its dialog answered OK; the window answers again after the host's tick.
+                win.GetType().GetField("m_X", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(win, x)
+                Press(win, "HelloToolStripMenuItem_Click")
+                Dim t As Date = Date.Now.AddSeconds(1)
+                While Date.Now < t
+                    Application.DoEvents()
+                End While
+                Assert.True(win.Enabled)
+            Next
+        End Using
+        Assert.Equal({2235.0, 2175.0}, Rows(host, "BankPoints").Select(Function(r) CType(CType(r, IFeature).Shape, IPoint).Y))
+    End Sub
+
+    <Fact>
     Public Sub LeveeToolAddsALeveePointWithTheGivenElevation()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         Using d As New Dialogs()

@@ -62,6 +62,8 @@ Public Class MainForm
         MainMenuStrip = m_menu
 
         AddHandler m_timer.Tick, AddressOf Timer_Tick
+        ' The timer ends with the window (it would go on following the application's document).
+        AddHandler Disposed, Sub() m_timer.Dispose()
     End Sub
 
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)

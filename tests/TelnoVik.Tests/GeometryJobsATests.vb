@@ -374,6 +374,7 @@ Public Class GeometryJobsATests
             Assert.NotNull(doc.SelectSingleNode("/GIS2RAS/" & sPath & "/Point/@Z"))
         Next
         Assert.Equal(2, doc.SelectNodes("/GIS2RAS/StorageAreas/StorageArea[ElevationVolume/Value]").Count)
+        Assert.NotNull(FC(host, "StoragePts"))
 
         ' The Classic option writes the same as the RAS GIS import text: the reaches' end points first.
         Dim sdf As String = File.ReadAllText(sSdf)

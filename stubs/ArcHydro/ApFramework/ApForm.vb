@@ -230,8 +230,8 @@ Namespace ESRI.APWR.ApFramework
             Next
             Dim outs As TextBox() = form.TxtOutputs
             For j As Integer = 0 To Math.Min(outs.Length, m_outputs.Count) - 1
-                ' Empty, or the designer's placeholder (the control's own name): the definition's name.
-                If outs(j).Text = "" OrElse outs(j).Text = outs(j).Name Then outs(j).Text = m_outputs(j).LayerName
+                ' Empty, or the designer's placeholder (the control's own name or its first, TextBoxN): the definition's name.
+                If outs(j).Text = "" OrElse outs(j).Text = outs(j).Name OrElse outs(j).Text Like "TextBox#*" Then outs(j).Text = m_outputs(j).LayerName
             Next
         End Sub
 

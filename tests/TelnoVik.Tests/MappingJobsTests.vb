@@ -446,13 +446,23 @@ Public Class MappingJobsTests
 
     <Fact>
     Public Sub StorageAreaJobsRemoveTheTemporaryRasters()
-        Dim host As ArcMapHost.ExtensionHost = ExampleHost.StartHost(CopyExample())
+        ' Floodplain delineation leaves its unnamed results (sa_out<n>) in the analysis folder; the example's layers are added for the storage area jobs.
+        Dim host As ArcMapHost.ExtensionHost = Delineated()
+        Dim sOut As String = GeoRasNetConfig.g_sOutDirFullName
+        host.AddData(Path.Combine(sOut, "..", "example.gdb"))
+        Assert.NotEmpty(Directory.GetFiles(sOut, "sa_out*.flt"))
         ' Elevation-Volume on the terrain grid extracts each storage area's cells to a grid sa<n> in the temporary folder.
         Dim msgs As New List(Of String)
         For Each sJob As String In {"TelnoVik.clsMGeomSAElevRange", "TelnoVik.clsMGeomSAElevVolume"}
-            msgs.AddRange(Click(host, sJob, GetType(ApForm), Sub(f) CType(f.Controls.Find("cmdOK", True).First(), System.Windows.Forms.Button).PerformClick()))
+            msgs.AddRange(Click(host, sJob, GetType(ApForm),
+                Sub(f)
+                    CType(f, ApForm).CboInputs(1).SelectedItem = "Terrain"
+                    CType(f.Controls.Find("cmdOK", True).First(), System.Windows.Forms.Button).PerformClick()
+                End Sub))
         Next
         Assert.True(msgs.Count = 2 AndAlso msgs.All(Function(t) t.Contains("successfully")), String.Join(vbLf, msgs))
         Assert.Empty(Directory.GetFiles(Path.GetTempPath(), "sa*.flt"))
+        Assert.Empty(Directory.GetFiles(sOut, "sa_out*"))
+        Assert.True(File.Exists(Path.Combine(sOut, "dP1.flt")))
     End Sub
 End Class

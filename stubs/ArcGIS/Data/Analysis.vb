@@ -172,6 +172,10 @@ Namespace ESRI.ArcGIS.GeoAnalyst
             IExtractionOp2, IConversionOp, IRasterImportOp
 
         Private Shared s_default As RasterAnalysis
+        ''' <summary>The unnamed results written to disk (base paths): temporary, as in ArcGIS: deleted by
+        ''' DeleteTemporaryRasters or at the end of the process.</summary>
+        Private Shared ReadOnly s_temporary As New List(Of String)
+        Private Shared s_hooked As Boolean
         Private m_cellType As esriRasterEnvSettingEnum = esriRasterEnvSettingEnum.esriRasterEnvMaxOf
         Private m_cell As Double
         Private m_extType As esriRasterEnvSettingEnum = esriRasterEnvSettingEnum.esriRasterEnvIntersectionOf
@@ -311,7 +315,7 @@ Namespace ESRI.ArcGIS.GeoAnalyst
             Next
             Dim result As New Raster(outG)
             If OutWorkspace IsNot Nothing Then
-                ' the environment's workspace receives the result as a grid under a new name
+                ' the environment's workspace receives the result as a temporary grid under a new name
                 Dim ws = DirectCast(OutWorkspace, Workspace)
                 Dim k As Integer = 0
                 Dim base As String
@@ -320,9 +324,32 @@ Namespace ESRI.ArcGIS.GeoAnalyst
                     k += 1
                 Loop While File.Exists(base & ".flt")
                 outG.Save(base)
+                SyncLock s_temporary
+                    If Not s_hooked Then
+                        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub(s, e) DeleteTemporaryRasters()
+                        s_hooked = True
+                    End If
+                    s_temporary.Add(base)
+                End SyncLock
                 Return New Raster(New RasterDataset(ws, base))
             End If
             Return result
+        End Function
+
+        ''' <summary>Deletes the temporary results written so far (a job keeps a result by saving it under
+        ''' a name, which writes a copy); False when one could not be deleted.</summary>
+        Public Shared Function DeleteTemporaryRasters() As Boolean
+            SyncLock s_temporary
+                s_temporary.RemoveAll(Function(base)
+                                          Try
+                                              FloatGrid.DeleteFiles(base)
+                                              Return True
+                                          Catch ex As IOException
+                                              Return False
+                                          End Try
+                                      End Function)
+                Return s_temporary.Count = 0
+            End SyncLock
         End Function
 
         Private Shared Function B(ByVal v As Boolean) As Double

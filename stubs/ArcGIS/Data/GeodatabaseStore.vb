@@ -335,14 +335,6 @@ Namespace ESRI.ArcGIS.Geodatabase
             End SyncLock
         End Sub
 
-        Friend Shared Sub Flush(ByVal t As Table)
-            SyncLock s_dirty
-                If s_dirty.Contains(t) Then
-                    If t.LastSaved <> DateTime.MinValue AndAlso Not Exists(t.BasePath) Then s_dirty.Remove(t) Else Save(t)
-                End If
-            End SyncLock
-        End Sub
-
         ''' <summary>Writes every changed table (under a folder, when one is given).</summary>
         Friend Shared Sub FlushAll(ByVal root As String)
             SyncLock s_dirty

@@ -310,12 +310,11 @@ Namespace ESRI.APWR.ApFramework
         End Function
 
         ''' <summary>Deletes the raster datasets of the workspace whose names start with the prefix; given neither, the
-        ''' temporary rasters: those raster operations left in the default analysis environment's output workspace
-        ''' (sa_out...) and the Spatial Analyst ones (sa...) in the temporary folder.</summary>
+        ''' temporary rasters: the unnamed results of raster operations, wherever they were written (sa_out...),
+        ''' and the Spatial Analyst ones (sa...) in the temporary folder.</summary>
         Public Function Try2RemoveTempRasters(Optional ByVal pWorkspace As IWorkspace = Nothing, Optional ByVal sPrefix As String = "") As Boolean
             If pWorkspace Is Nothing AndAlso String.IsNullOrEmpty(sPrefix) Then
-                Dim pOut As IWorkspace = CType(New ESRI.ArcGIS.GeoAnalyst.RasterAnalysis(), ESRI.ArcGIS.GeoAnalyst.IRasterAnalysisEnvironment).OutWorkspace
-                Dim bOut As Boolean = pOut Is Nothing OrElse Try2RemoveTempRasters(pOut, "sa_out")
+                Dim bOut As Boolean = ESRI.ArcGIS.GeoAnalyst.RasterAnalysis.DeleteTemporaryRasters()
                 Return Try2RemoveTempRasters(SetRasterWorkspace(IO.Path.GetTempPath()), "sa") AndAlso bOut
             End If
             If pWorkspace Is Nothing OrElse String.IsNullOrEmpty(sPrefix) Then Return True

@@ -47,7 +47,6 @@ Namespace ESRI.ArcGIS.Carto
     End Interface
 
     Public Interface ILegendGroup
-        Property Heading As String
         Property Visible As Boolean
     End Interface
 
@@ -126,10 +125,9 @@ Namespace ESRI.ArcGIS.Carto
     Public Interface IIdentify
     End Interface
 
-    ''' <summary>A legend group: heading and whether it is expanded in the table of contents.</summary>
+    ''' <summary>A legend group: whether it is expanded in the table of contents.</summary>
     Public Class LegendGroup
         Implements ILegendGroup
-        Public Property Heading As String = "" Implements ILegendGroup.Heading
         Public Property Visible As Boolean = True Implements ILegendGroup.Visible
     End Class
 
@@ -184,7 +182,6 @@ Namespace ESRI.ArcGIS.Carto
         Public ReadOnly Property LegendGroup(ByVal index As Integer) As ILegendGroup Implements ILegendInfo.LegendGroup
             Get
                 If index <> 0 Then Throw New ArgumentOutOfRangeException(NameOf(index))
-                m_legend.Heading = Name
                 Return m_legend
             End Get
         End Property

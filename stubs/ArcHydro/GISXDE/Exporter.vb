@@ -80,12 +80,7 @@ Namespace ESRI.APWR.GISXDE.Exporter
             Dim fl As ESRI.ArcGIS.Carto.IFeatureLayer = TryCast(mgr.pUtils.GetpLayerByName(mgr.pMap, name), ESRI.ArcGIS.Carto.IFeatureLayer)
             If fl Is Nothing Then fl = mgr.pUtils.GetpLayerByDatasetName(mgr.pMap, name, "")
             Dim ds As IDataset = If(fl Is Nothing, Nothing, TryCast(fl.FeatureClass, IDataset))
-            If ds Is Nothing Then
-                Dim tables As ESRI.ArcGIS.Carto.IStandaloneTableCollection = CType(mgr.pMap, ESRI.ArcGIS.Carto.IStandaloneTableCollection)
-                For i As Integer = 0 To tables.StandaloneTableCount - 1
-                    If String.Equals(tables.StandaloneTable(i).Name, name, StringComparison.OrdinalIgnoreCase) Then ds = CType(tables.StandaloneTable(i).Table, IDataset)
-                Next
-            End If
+            If ds Is Nothing Then ds = TryCast(mgr.pUtils.FindStandaloneTable(mgr.pMap, name), IDataset)
             If ds Is Nothing Then
                 m_messages.Add(GDEMessageType.gdemtError, "No layer of " & sWhat & " (" & name & ") in the map.")
                 Return

@@ -244,7 +244,7 @@ EndCommand:
                 Dim pOnCurve As IPoint = New Point
                 Dim dAlong As Double, dFromCurve As Double, bRight As Boolean
                 pCurve.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, pPt, False, pOnCurve, dAlong, dFromCurve, bRight)
-                If dAlong >= dFrom And dAlong <= dTo And Not dStations.Contains(dAlong) And NearestProfileOID(pInFC, pPt) = pFeature.OID Then
+                If dAlong >= dFrom And dAlong <= dTo And Not dStations.Contains(dAlong) AndAlso NearestProfileOID(pInFC, pPt) = pFeature.OID Then
                     Dim iAt As Integer = 0
                     Do While iAt < dStations.Count AndAlso dStations(iAt) < dAlong
                         iAt = iAt + 1

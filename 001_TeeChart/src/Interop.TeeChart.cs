@@ -278,14 +278,40 @@ namespace TeeChart
             m_ConnectionPointContainer = (System.Runtime.InteropServices.ComTypes.IConnectionPointContainer)objITeePreviewPanelEvents;
         } // end of ITeePreviewPanelEvents_EventProvider
         
+        private void ReleaseSinks()
+        {
+            System.Threading.Monitor.Enter(this);
+            try
+            {
+                if (m_ConnectionPoint != null)
+                {
+                    if (m_aEventSinkHelpers != null)
+                    {
+                        foreach (TeeChart.ITeePreviewPanelEvents_SinkHelper _SinkHelper in m_aEventSinkHelpers)
+                        {
+                            m_ConnectionPoint.Unadvise(_SinkHelper.m_dwCookie);
+                        }
+                    }
+                    if (System.Runtime.InteropServices.Marshal.IsComObject(m_ConnectionPoint))
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(m_ConnectionPoint);
+                    m_ConnectionPoint = null;
+                    m_aEventSinkHelpers = null;
+                }
+            }
+            finally
+            {
+                System.Threading.Monitor.Exit(this);
+            } // end of try-finally
+        } // end of ReleaseSinks
+        
         #region IDisposable Members
         /// <summary>
-        /// Runs the finalizer logic directly and then suppresses the second run by the garbage
+        /// Runs the cleanup logic directly and then suppresses the finalizer run by the garbage
         /// collector.
         /// </summary>
         public void Dispose()
         {
-            this.Finalize();
+            this.ReleaseSinks();
             System.GC.SuppressFinalize(this);
         } // end of Dispose
         #endregion
@@ -437,10 +463,36 @@ namespace TeeChart
             m_ConnectionPointContainer = (System.Runtime.InteropServices.ComTypes.IConnectionPointContainer)objIChartGridEvents;
         } // end of IChartGridEvents_EventProvider
         
+        private void ReleaseSinks()
+        {
+            System.Threading.Monitor.Enter(this);
+            try
+            {
+                if (m_ConnectionPoint != null)
+                {
+                    if (m_aEventSinkHelpers != null)
+                    {
+                        foreach (TeeChart.IChartGridEvents_SinkHelper _SinkHelper in m_aEventSinkHelpers)
+                        {
+                            m_ConnectionPoint.Unadvise(_SinkHelper.m_dwCookie);
+                        }
+                    }
+                    if (System.Runtime.InteropServices.Marshal.IsComObject(m_ConnectionPoint))
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(m_ConnectionPoint);
+                    m_ConnectionPoint = null;
+                    m_aEventSinkHelpers = null;
+                }
+            }
+            finally
+            {
+                System.Threading.Monitor.Exit(this);
+            } // end of try-finally
+        } // end of ReleaseSinks
+        
         #region IDisposable Members
         public void Dispose()
         {
-            this.Finalize();
+            this.ReleaseSinks();
             System.GC.SuppressFinalize(this);
         } // end of Dispose
         #endregion
@@ -676,10 +728,36 @@ namespace TeeChart
             m_ConnectionPointContainer = (System.Runtime.InteropServices.ComTypes.IConnectionPointContainer)objITeeListBoxEvents;
         } // end of ITeeListBoxEvents_EventProvider
         
+        private void ReleaseSinks()
+        {
+            System.Threading.Monitor.Enter(this);
+            try
+            {
+                if (m_ConnectionPoint != null)
+                {
+                    if (m_aEventSinkHelpers != null)
+                    {
+                        foreach (TeeChart.ITeeListBoxEvents_SinkHelper _SinkHelper in m_aEventSinkHelpers)
+                        {
+                            m_ConnectionPoint.Unadvise(_SinkHelper.m_dwCookie);
+                        }
+                    }
+                    if (System.Runtime.InteropServices.Marshal.IsComObject(m_ConnectionPoint))
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(m_ConnectionPoint);
+                    m_ConnectionPoint = null;
+                    m_aEventSinkHelpers = null;
+                }
+            }
+            finally
+            {
+                System.Threading.Monitor.Exit(this);
+            } // end of try-finally
+        } // end of ReleaseSinks
+        
         #region IDisposable Members
         public void Dispose()
         {
-            this.Finalize();
+            this.ReleaseSinks();
             System.GC.SuppressFinalize(this);
         } // end of Dispose
         #endregion
@@ -829,10 +907,36 @@ namespace TeeChart
             m_ConnectionPointContainer = (System.Runtime.InteropServices.ComTypes.IConnectionPointContainer)objITeeCommanderEvents;
         } // end of ITeeCommanderEvents_EventProvider
         
+        private void ReleaseSinks()
+        {
+            System.Threading.Monitor.Enter(this);
+            try
+            {
+                if (m_ConnectionPoint != null)
+                {
+                    if (m_aEventSinkHelpers != null)
+                    {
+                        foreach (TeeChart.ITeeCommanderEvents_SinkHelper _SinkHelper in m_aEventSinkHelpers)
+                        {
+                            m_ConnectionPoint.Unadvise(_SinkHelper.m_dwCookie);
+                        }
+                    }
+                    if (System.Runtime.InteropServices.Marshal.IsComObject(m_ConnectionPoint))
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(m_ConnectionPoint);
+                    m_ConnectionPoint = null;
+                    m_aEventSinkHelpers = null;
+                }
+            }
+            finally
+            {
+                System.Threading.Monitor.Exit(this);
+            } // end of try-finally
+        } // end of ReleaseSinks
+        
         #region IDisposable Members
         public void Dispose()
         {
-            this.Finalize();
+            this.ReleaseSinks();
             System.GC.SuppressFinalize(this);
         } // end of Dispose
         #endregion

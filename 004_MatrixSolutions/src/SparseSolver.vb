@@ -219,7 +219,7 @@ Public Class SparseSolver
         If bnorm = 0.0 Then
             ' For a zero b, x is returned unchanged with -1 iterations, since the relative error
             ' below would divide by zero.
-            Return New SparseSolverSolution(SparseSolverSolution.enumConvergenceResult.Convered, _
+            Return New SparseSolverSolution(SparseSolverSolution.enumConvergenceResult.ConvergedWithSolution, _
                                              x, _
                                              -1, _
                                              0.0)
@@ -286,7 +286,7 @@ Public Class SparseSolver
             'check for convergence
             err = ComputeNorm(r) / bnorm
             If (err < tol) Then
-                Return New SparseSolverSolution(SparseSolverSolution.enumConvergenceResult.Convered, _
+                Return New SparseSolverSolution(SparseSolverSolution.enumConvergenceResult.ConvergedWithSolution, _
                                                  x, _
                                                  iteration, _
                                                  err)

@@ -21,8 +21,7 @@ Public Class SparseSolverSolution
 
 #Region " Enumerations "
     Public Enum enumConvergenceResult
-        Convered
-        ConvergedWithSolution = Convered
+        ConvergedWithSolution
         NotConverged
         Crashed
     End Enum
@@ -52,7 +51,7 @@ Public Class SparseSolverSolution
 
     Public ReadOnly Property ConvergenceResultMessage() As String
         Get
-            If _ConvergenceResult = enumConvergenceResult.Convered Then
+            If _ConvergenceResult = enumConvergenceResult.ConvergedWithSolution Then
                 Return "Solution converged on iteration: " & Iterations.ToString
             ElseIf _ConvergenceResult = enumConvergenceResult.NotConverged Then
                 Return "Solution solved but not to the specified tolerance with " & Iterations.ToString & " iterations"

@@ -30,7 +30,7 @@ Public Class SparseSolver
     ''' 0..5. Off-diagonal values go in 4 and 5, _ija(0)=4 and _ija(3)=6.
     ''' </summary>
     Sub CreateSparseMatrix(ByVal sizeA As Integer, ByVal A(,) As Double)
-        Dim indexDiagonal As Integer
+        Dim indexOffDiagonal As Integer
         Dim indexRegular As Integer
         Dim nNonZeroDiagonal As Integer
         Dim nNonZeroTotal As Integer
@@ -75,7 +75,7 @@ Public Class SparseSolver
         _ija(0) = _n_1 + 2
         ' Starts one below the first off-diagonal slot because it is incremented before each
         ' store.
-        indexDiagonal = _n_1 + 1
+        indexOffDiagonal = _n_1 + 1
 
         'run through the matrix
         For i = 0 To _n_1
@@ -83,14 +83,14 @@ Public Class SparseSolver
                 'are we on a non-zero
                 If ((A(i, j) <> 0) AndAlso (i <> j)) Then
                     'increment to next index
-                    indexDiagonal += 1
+                    indexOffDiagonal += 1
                     'set the values
-                    _sa(indexDiagonal) = A(i, j)
-                    _ija(indexDiagonal) = j
+                    _sa(indexOffDiagonal) = A(i, j)
+                    _ija(indexOffDiagonal) = j
                 End If
             Next j
             'set the first index of the next row
-            _ija(i + 1) = indexDiagonal + 1
+            _ija(i + 1) = indexOffDiagonal + 1
         Next i
     End Sub
 

@@ -128,7 +128,6 @@ Public Class frmXSTransitions
                                   ByVal export As XmlDocument, ByVal floodplains As XmlDocument, ByVal dir As String)
         Dim profile As String = transition.GetAttribute("ProfileID").Trim
         Dim parameter As String = transition.GetAttribute("Parameter")
-        Dim abr As String = transition.GetAttribute("GridAbr")
 
         Dim sections As List(Of CrossSection) = ReadCrossSections(export, parameter, transition.GetAttribute("Values"), profile)
         Log("Profile " & profile & ": " & sections.Count & " cross sections with " & parameter)

@@ -12,7 +12,7 @@ Imports ESRI.ArcGIS.Geometry
 Imports TelnoVik
 
 ''' <summary>
-''' The jobs of issue 12 that run without a window: a TIN turned into a raster, the temporary
+''' The jobs that run without a window: a TIN turned into a raster, the temporary
 ''' rasters deleted and the XS profiles updated from bathymetry points.
 ''' </summary>
 Public Class JobBodiesTests

@@ -651,8 +651,7 @@ Namespace ESRI.ArcGIS.Geometry
             End Get
         End Property
         Friend Overrides Function PartGeometry(ByVal i As Integer) As IGeometry
-            Dim p = Me.Point(i)
-            Return p
+            Return Me.Point(i)
         End Function
         Friend Overrides Function ToNts() As NTS.Geometry
             Return Factory.CreateMultiPoint(AllVertices().Select(Function(v) Factory.CreatePoint(New NTS.CoordinateZ(v.X, v.Y, v.Z))).ToArray())

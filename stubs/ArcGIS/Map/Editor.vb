@@ -107,8 +107,7 @@ Namespace ESRI.ArcGIS.Editor
 
         Public Sub StopEditing(ByVal saveChanges As Boolean) Implements IEditor.StopEditing
             If m_workspace Is Nothing Then Return
-            Dim we As IWorkspaceEdit = CType(m_workspace, IWorkspaceEdit)
-            we.StopEditing(saveChanges)
+            CType(m_workspace, IWorkspaceEdit).StopEditing(saveChanges)
             m_workspace = Nothing
             Sketch = Nothing
         End Sub

@@ -275,8 +275,7 @@ Namespace ESRI.APWR.ApFramework
         Public Function GetDatasetByName(ByVal workType As ApGxDatasetWorkType, ByVal sReserved1 As String, ByVal sReserved2 As String,
                                          ByVal sName As String, ByVal datasetType As esriDatasetType, ByVal pWorkspace As IWorkspace) As IDataset
             If pWorkspace Is Nothing Then Return Nothing
-            Dim found As IDataset = FindDataset(pWorkspace.Datasets(esriDatasetType.esriDTAny), sName, datasetType)
-            Return found
+            Return FindDataset(pWorkspace.Datasets(esriDatasetType.esriDTAny), sName, datasetType)
         End Function
 
         Private Shared Function FindDataset(ByVal datasets As IEnumDataset, ByVal sName As String, ByVal datasetType As esriDatasetType) As IDataset

@@ -23,7 +23,7 @@ Namespace ESRI.APWR.ApFramework
 
         Public ReadOnly Property Message As String
             Get
-                If m_bRaised AndAlso Err.Number <> 0 Then Return If(Err.Number - vbObjectError = 20000, "20000", Err.Description)
+                If m_bRaised AndAlso Err.Number <> 0 Then Return If(Err.Number - vbObjectError = ApConfigWork.ApErrors.apErrCancelled, "20000", Err.Description)
                 Return m_message
             End Get
         End Property
@@ -40,10 +40,10 @@ Namespace ESRI.APWR.ApFramework
 
         Friend Shared Function DescriptionOf(ByVal code As Integer) As String
             Select Case code
-                Case 20000 : Return "Operation cancelled by the user."
-                Case 20001 : Return "Problem with the input layers."
-                Case 20002 : Return "The output layer could not be created."
-                Case 20003 : Return "The layers could not be resolved."
+                Case ApConfigWork.ApErrors.apErrCancelled : Return "Operation cancelled by the user."
+                Case ApConfigWork.ApErrors.apErrInputLayers : Return "Problem with the input layers."
+                Case ApConfigWork.ApErrors.apErrLayerCreation : Return "The output layer could not be created."
+                Case ApConfigWork.ApErrors.apErrGetLayers : Return "The layers could not be resolved."
                 Case Else : Return "Error " & code
             End Select
         End Function

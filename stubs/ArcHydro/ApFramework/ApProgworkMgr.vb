@@ -284,7 +284,7 @@ Namespace ESRI.APWR.ApFramework
                 processor.FillForm(form, ownForm)
                 If Not form.BeforeDisplay(formParams) Then
                     result.Add(Nothing, "0")
-                    result.Add(New ApError(ApConfigWork.ApErrors.apErrCancelled, ApError.DescriptionOf(20000)), "1")
+                    result.Add(New ApError(ApConfigWork.ApErrors.apErrCancelled, ApError.DescriptionOf(ApConfigWork.ApErrors.apErrCancelled)), "1")
                     Return result
                 End If
                 form.bOk = False
@@ -292,13 +292,13 @@ Namespace ESRI.APWR.ApFramework
                 form.BeforeUnload(formParams)
                 If form.bOk Then
                     result.Add(processor.Result, "0")
-                    result.Add(New ApError(0, ""), "1")
+                    result.Add(New ApError(ApConfigWork.ApErrors.apErrNone, ""), "1")
                 Else
                     result.Add(Nothing, "0")
                     If processor.sErrMsg <> "" Then
                         result.Add(New ApError(ApConfigWork.ApErrors.apErrGetLayers, processor.sErrMsg), "1")
                     Else
-                        result.Add(New ApError(ApConfigWork.ApErrors.apErrCancelled, ApError.DescriptionOf(20000)), "1")
+                        result.Add(New ApError(ApConfigWork.ApErrors.apErrCancelled, ApError.DescriptionOf(ApConfigWork.ApErrors.apErrCancelled)), "1")
                     End If
                 End If
             Finally

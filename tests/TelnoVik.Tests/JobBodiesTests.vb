@@ -35,13 +35,13 @@ Public Class JobBodiesTests
         Dim env As IEnvelope = New Envelope
         env.PutCoords(-100, -100, 100, 100)
         Dim tin As New Tin
-        CType(tin, ITinEdit).InitNew(env)
+        tin.InitNew(env)
         Dim pts As IPointCollection = New Multipoint
         CType(pts, IZAware).ZAware = True
         For i As Integer = 0 To xyz.Length - 1 Step 3
             pts.AddPoint(Pt(xyz(i), xyz(i + 1), xyz(i + 2)))
         Next
-        CType(tin, ITinEdit).AddShapeZ(pts, esriTinSurfaceType.esriTinMassPoint, 0)
+        tin.AddShapeZ(pts, esriTinSurfaceType.esriTinMassPoint, 0)
         Return tin
     End Function
 

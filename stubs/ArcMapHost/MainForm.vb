@@ -75,8 +75,7 @@ Public Class MainForm
             If MenuBar.Contains(id) Then m_menu.Items.Add(mi) Else m_commands.Items.Add(New ListViewItem(New String() {mi.Text, "Menu", id}) With {.Tag = mi})
         Next
         For Each c As ICommand In m_host.Commands(Category)
-            Dim it As New ListViewItem(New String() {c.Caption, If(TypeOf c Is ITool, "Tool", "Command"), ExtensionHost.ProgIdOf(c.GetType())}) With {.Tag = c}
-            m_commands.Items.Add(it)
+            m_commands.Items.Add(New ListViewItem(New String() {c.Caption, If(TypeOf c Is ITool, "Tool", "Command"), ExtensionHost.ProgIdOf(c.GetType())}) With {.Tag = c})
         Next
         ShowFocusMap()
         m_view.ZoomToFull()

@@ -405,8 +405,7 @@ Namespace ESRI.ArcGIS.DataManagementTools
             g.SpatialReference = TryCast(raster_spatial_reference, ISpatialReference)
             Dim pt = Convert.ToString(pixel_type, CultureInfo.InvariantCulture).ToUpperInvariant()
             g.PixelType = If(pt.Contains("FLOAT") OrElse pt = "", rstPixelType.PT_FLOAT, If(pt.Contains("64"), rstPixelType.PT_DOUBLE, rstPixelType.PT_LONG))
-            Dim ds = CatalogPaths.SaveGrid(g, IO.Path.Combine(CStr(out_path), CStr(out_name)), gp.OverwriteOutput)
-            Return ds.BasePath
+            Return CatalogPaths.SaveGrid(g, IO.Path.Combine(CStr(out_path), CStr(out_name)), gp.OverwriteOutput).BasePath
         End Function
     End Class
 
@@ -425,8 +424,7 @@ Namespace ESRI.ArcGIS.DataManagementTools
             Dim m = Convert.ToString(mosaic_method, CultureInfo.InvariantCulture).ToUpperInvariant()
             If m = "LAST" Then grids.Reverse()
             Dim g = GridOps.Mosaic(grids, If(cellsize Is Nothing, 0, CatalogPaths.Distance(cellsize)))
-            Dim ds = CatalogPaths.SaveGrid(g, IO.Path.Combine(CStr(output_location), CStr(raster_dataset_name_with_extension)), gp.OverwriteOutput)
-            Return ds.BasePath
+            Return CatalogPaths.SaveGrid(g, IO.Path.Combine(CStr(output_location), CStr(raster_dataset_name_with_extension)), gp.OverwriteOutput).BasePath
         End Function
     End Class
 

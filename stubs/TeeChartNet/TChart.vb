@@ -121,14 +121,14 @@ Namespace Steema.TeeChart
             Dim r As Rectangle = PlotRectangle()
             Dim x0, x1, y0, y1 As Double
             DataRange(x0, x1, y0, y1)
-            Return x0 + (px - r.Left) / CDbl(r.Width) * (x1 - x0)
+            Return x0 + (px - r.Left) / r.Width * (x1 - x0)
         End Function
 
         Friend Function ScreenToValueY(ByVal py As Integer) As Double
             Dim r As Rectangle = PlotRectangle()
             Dim x0, x1, y0, y1 As Double
             DataRange(x0, x1, y0, y1)
-            Return y0 + (r.Bottom - py) / CDbl(r.Height) * (y1 - y0)
+            Return y0 + (r.Bottom - py) / r.Height * (y1 - y0)
         End Function
 
         Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)

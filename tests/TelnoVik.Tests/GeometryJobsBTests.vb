@@ -430,7 +430,7 @@ Public Class GeometryJobsBTests
                                            Ctl(f, "txtWidth").Text = "200"
                                            Press(f, "cmdOK_Click")
                                        End Sub)
-            CType(ClickTool(host, "clsToolDrawXS", 1100, 2205), ITool).OnKeyDown(27, 0)
+            CType(ClickTool(host, "clsToolDrawXS", 1100, 2205), ITool).OnKeyDown(Keys.Escape, 0)
             Assert.Contains("delete all XS cutline", Assert.Single(d.Texts))
         End Using
         Dim lines As List(Of IRow) = Rows(host, "XSCutLines")

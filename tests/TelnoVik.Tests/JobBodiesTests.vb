@@ -12,7 +12,7 @@ Imports ESRI.ArcGIS.Geometry
 Imports TelnoVik
 
 ''' <summary>
-''' The jobs of issue 12 that run without a window: a TIN turned into a raster, the temporary
+''' The jobs that run without a window: a TIN turned into a raster, the temporary
 ''' rasters deleted and the XS profiles updated from bathymetry points.
 ''' </summary>
 Public Class JobBodiesTests
@@ -35,13 +35,13 @@ Public Class JobBodiesTests
         Dim env As IEnvelope = New Envelope
         env.PutCoords(-100, -100, 100, 100)
         Dim tin As New Tin
-        CType(tin, ITinEdit).InitNew(env)
+        tin.InitNew(env)
         Dim pts As IPointCollection = New Multipoint
         CType(pts, IZAware).ZAware = True
         For i As Integer = 0 To xyz.Length - 1 Step 3
             pts.AddPoint(Pt(xyz(i), xyz(i + 1), xyz(i + 2)))
         Next
-        CType(tin, ITinEdit).AddShapeZ(pts, esriTinSurfaceType.esriTinMassPoint, 0)
+        tin.AddShapeZ(pts, esriTinSurfaceType.esriTinMassPoint, 0)
         Return tin
     End Function
 

@@ -97,7 +97,7 @@ Partial Public Class GPlot
 
         _splitContainer.SplitterDistance = 150
         _splitContainer.Panel1.Controls.Add(_tvw)
-        _tvw.Location = New Point(0, bh + 8 + 4)
+        _tvw.Location = New Point(0, toolbarHeight)
         _tvw.BorderStyle = BorderStyle.Fixed3D
         _tvw.CheckBoxes = True
         _tvw.DrawMode = TreeViewDrawMode.OwnerDrawText

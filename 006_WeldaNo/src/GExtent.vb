@@ -247,7 +247,7 @@ Public Class GExtent
   ''' the other axis. The result carries only X and Y.
   ''' </summary>
   Public Function IsotropicExtent(ByVal plotRectangle As System.Drawing.Rectangle) As GExtent
-    Dim extRatio As Double = CDbl(plotRectangle.Height) / CDbl(plotRectangle.Width) ' Screen ratio
+    Dim extRatio As Double = plotRectangle.Height / plotRectangle.Width ' Screen ratio
     Dim adjustedDeltaY As Double
     Dim adjustedDeltaX As Double
     Dim MaxX As Double

@@ -483,15 +483,15 @@ Partial Public Class GPlot
         ' data, they are ignored.
         If _ExtentUsed Is Nothing Then Exit Sub
         ' 0.75 is passed to Ratio to halve, and its inverse, about 1.33, to double.
-        Dim ignored As Double = 0.75
+        Dim zoomRatio As Double = 0.75
         If sender Is _cmdZoomHalve Then
-            _ExtentDesired = _ExtentUsed.Ratio(ignored)
+            _ExtentDesired = _ExtentUsed.Ratio(zoomRatio)
             _pic.Invalidate()
         ElseIf sender Is _cmdZoomDouble Then
-            _ExtentDesired = _ExtentUsed.Ratio(1 / ignored)
+            _ExtentDesired = _ExtentUsed.Ratio(1 / zoomRatio)
             _pic.Invalidate()
         ElseIf sender Is _cmdZoomDouble Then
-            _ExtentDesired = _ExtentUsed.Ratio(1 / ignored)
+            _ExtentDesired = _ExtentUsed.Ratio(1 / zoomRatio)
             _pic.Invalidate()
         ElseIf sender Is _cmdZoomFull Then
             _ExtentDesired = Nothing
@@ -683,8 +683,8 @@ Partial Public Class GPlot
         ' This is the factor passed to RatioAboutPoint. One notch forward (Delta 120) gives 0.9
         ' and one notch back gives about 1.11. Two notches in one event give 0.81. Using the
         ' cursor point as the centre keeps the point under the mouse fixed.
-        Dim desiredZoomOutExtent As Double = (0.9 ^ (e.Delta / 120))
-        _ExtentDesired = _ExtentUsed.RatioAboutPoint(desiredZoomOutExtent, center)
+        Dim zoomFactor As Double = (0.9 ^ (e.Delta / 120))
+        _ExtentDesired = _ExtentUsed.RatioAboutPoint(zoomFactor, center)
         _pic.Invalidate()
     End Sub
 

@@ -247,9 +247,9 @@ Public Class GExtent
   ''' the other axis. The result carries only X and Y.
   ''' </summary>
   Public Function IsotropicExtent(ByVal plotRectangle As System.Drawing.Rectangle) As GExtent
-    Dim extRatio As Double = plotRectangle.Height / plotRectangle.Width ' Screen ratio
-    Dim adjustedDeltaY As Double
+    Dim screenRatio As Double = plotRectangle.Height / plotRectangle.Width ' Screen ratio
     Dim adjustedDeltaX As Double
+    Dim adjustedDeltaY As Double
     Dim MaxX As Double
     Dim MinX As Double
     Dim MaxY As Double
@@ -259,18 +259,18 @@ Public Class GExtent
       Dim centPoint As IGPoint = Me.CenterPoint
       ' The extent is taller than the screen, so X is widened to DeltaY / screen ratio. For
       ' example, DeltaY 10 on a 200x100 rectangle (ratio 0.5) gives X width 20.
-      If extRatio < extentRatio Then ' expand delta x
-        adjustedDeltaY = Me.DeltaY / extRatio
-        MaxX = centPoint.X + adjustedDeltaY * 0.5
-        MinX = centPoint.X - adjustedDeltaY * 0.5
+      If screenRatio < extentRatio Then ' expand delta x
+        adjustedDeltaX = Me.DeltaY / screenRatio
+        MaxX = centPoint.X + adjustedDeltaX * 0.5
+        MinX = centPoint.X - adjustedDeltaX * 0.5
         MaxY = Me._MaxY
         MinY = Me._MinY
       Else ' expand delta y
         MaxX = Me._MaxX
         MinX = Me._MinX
-        adjustedDeltaX = Me.DeltaX * extRatio
-        MaxY = centPoint.Y + adjustedDeltaX * 0.5
-        MinY = centPoint.Y - adjustedDeltaX * 0.5
+        adjustedDeltaY = Me.DeltaX * screenRatio
+        MaxY = centPoint.Y + adjustedDeltaY * 0.5
+        MinY = centPoint.Y - adjustedDeltaY * 0.5
       End If
     End If
     Return New GExtent(MaxX, MinX, MaxY, MinY)

@@ -145,14 +145,14 @@ Public MustInherit Class GTools
         '               polygon = path that is the polygon to be clipped.
 
         Dim index As Integer
-        ' a_lendL and a_lendU are edge parameters, 0 at the start vertex and 1 at the end,
-        ' where the edge meets the X and Y boundaries it would enter first. a_exitL and
-        ' a_exitU are the same for the boundaries it leaves through.
-        Dim a_delX As Double, a_delY As Double, a_UBar As Double, a_LBar As Double, a_LBtmp As Double
-        Dim a_UBtmp As Double
-        Dim a_lendL As Double, a_ylint As Double
-        Dim a_lendU As Double, a_yuint As Double
-        Dim a_exitL As Double, a_exitU As Double, a_exitMin As Double
+        ' a_entryX and a_entryY are edge parameters, 0 at the start vertex and 1 at the end,
+        ' where the edge meets the X and Y boundaries it would enter first. a_exitX and
+        ' a_exitY are the same for the boundaries it leaves through.
+        Dim a_delX As Double, a_delY As Double, a_xIn As Double, a_xOut As Double, a_yOut As Double
+        Dim a_yIn As Double
+        Dim a_entryX As Double, a_entry1 As Double
+        Dim a_entryY As Double, a_entry2 As Double
+        Dim a_exitX As Double, a_exitY As Double, a_exitMin As Double
 
         With Extent
             'initialize result to an empty collection of points
@@ -172,86 +172,86 @@ Public MustInherit Class GTools
                     End If
 
                     ' An edge moving toward +X enters at MinX and leaves at MaxX, and
-                    ' otherwise the roles swap. For an edge with no X movement, a_LBar becomes
+                    ' otherwise the roles swap. For an edge with no X movement, a_xOut becomes
                     ' the X side nearest to it.
                     If (a_delX > 0.0 Or (a_delX = 0.0 And polygon(index).X > .MaxX)) Then
-                        a_UBar = .MinX : a_LBar = .MaxX
+                        a_xIn = .MinX : a_xOut = .MaxX
                     Else
-                        a_UBar = .MaxX : a_LBar = .MinX
+                        a_xIn = .MaxX : a_xOut = .MinX
                     End If
                     If (a_delY > 0.0 Or (a_delY = 0.0 And polygon(index).Y > .MaxY)) Then
-                        a_UBtmp = .MinY : a_LBtmp = .MaxY
+                        a_yIn = .MinY : a_yOut = .MaxY
                     Else
-                        a_UBtmp = .MaxY : a_LBtmp = .MinY
+                        a_yIn = .MaxY : a_yOut = .MinY
                     End If
                     ' With no movement on an axis there is no crossing, and Double.MinValue
                     ' keeps that axis from being the later entry.
-                    If (a_delX <> 0) Then a_lendL = (a_UBar - polygon(index).X) / a_delX Else a_lendL = Double.MinValue
-                    If (a_delY <> 0) Then a_lendU = (a_UBtmp - polygon(index).Y) / a_delY Else a_lendU = Double.MinValue
+                    If (a_delX <> 0) Then a_entryX = (a_xIn - polygon(index).X) / a_delX Else a_entryX = Double.MinValue
+                    If (a_delY <> 0) Then a_entryY = (a_yIn - polygon(index).Y) / a_delY Else a_entryY = Double.MinValue
 
-                    ' a_ylint is the first entry crossing and a_yuint the second. The edge can
-                    ' be inside the box only after a_yuint.
-                    If (a_lendL < a_lendU) Then
-                        a_ylint = a_lendL : a_yuint = a_lendU
+                    ' a_entry1 is the first entry crossing and a_entry2 the second. The edge can
+                    ' be inside the box only after a_entry2.
+                    If (a_entryX < a_entryY) Then
+                        a_entry1 = a_entryX : a_entry2 = a_entryY
                     Else
-                        a_ylint = a_lendU : a_yuint = a_lendL
+                        a_entry1 = a_entryY : a_entry2 = a_entryX
                     End If
 
                     ' Nothing is added when both entry crossings lie beyond the end of this
                     ' edge.
-                    If (1.0 >= a_ylint) Then
-                        If (0.0 < a_ylint) Then
+                    If (1.0 >= a_entry1) Then
+                        If (0.0 < a_entry1) Then
                             'add reentry point to resulting path that is on the Extent's boundary
-                            result.Add(New GPoint(a_UBar, a_UBtmp))
+                            result.Add(New GPoint(a_xIn, a_yIn))
                         End If
-                        If (1.0 >= a_yuint) Then
+                        If (1.0 >= a_entry2) Then
                             If (a_delX <> 0) Then
-                                a_exitL = (a_LBar - polygon(index).X) / a_delX
+                                a_exitX = (a_xOut - polygon(index).X) / a_delX
                             Else
                                 ' An axis with no movement never leaves its band if the start
                                 ' lies inside it (MaxValue), and has already left if not
                                 ' (MinValue).
-                                If .MinX <= polygon(index).X And polygon(index).X <= .MaxX Then a_exitL = Double.MaxValue Else a_exitL = Double.MinValue
+                                If .MinX <= polygon(index).X And polygon(index).X <= .MaxX Then a_exitX = Double.MaxValue Else a_exitX = Double.MinValue
                             End If
                             If (a_delY <> 0) Then
-                                a_exitU = (a_LBtmp - polygon(index).Y) / a_delY
+                                a_exitY = (a_yOut - polygon(index).Y) / a_delY
                             Else
-                                If .MinY <= polygon(index).Y And polygon(index).Y <= .MaxY Then a_exitU = Double.MaxValue Else a_exitU = Double.MinValue
+                                If .MinY <= polygon(index).Y And polygon(index).Y <= .MaxY Then a_exitY = Double.MaxValue Else a_exitY = Double.MinValue
                             End If
 
-                            If (a_exitL < a_exitU) Then
-                                a_exitMin = a_exitL
+                            If (a_exitX < a_exitY) Then
+                                a_exitMin = a_exitX
                             Else
-                                a_exitMin = a_exitU
+                                a_exitMin = a_exitY
                             End If
 
                             ' When the second entry and the first exit both lie at or before
                             ' the start, the edge adds nothing.
-                            If ((0 < a_yuint) Or (0 < a_exitMin)) Then
-                                ' The edge is inside the box from a_yuint to a_exitMin. If it
+                            If ((0 < a_entry2) Or (0 < a_exitMin)) Then
+                                ' The edge is inside the box from a_entry2 to a_exitMin. If it
                                 ' leaves before it has fully entered, it misses the box.
-                                If (a_yuint <= a_exitMin) Then
+                                If (a_entry2 <= a_exitMin) Then
                                     ' An entry at or before 0 means the edge starts inside the
                                     ' box, so no entry point is added.
-                                    If (0.0 < a_yuint) Then
-                                        If (a_lendL > a_lendU) Then
+                                    If (0.0 < a_entry2) Then
+                                        If (a_entryX > a_entryY) Then
                                             'add entry point to resulting path that is on the Extent's boundary
-                                            result.Add(New GPoint(a_UBar, polygon(index).Y + a_lendL * a_delY))
+                                            result.Add(New GPoint(a_xIn, polygon(index).Y + a_entryX * a_delY))
                                         Else
                                             'add entry point to resulting path that is on the Extent's boundary
-                                            result.Add(New GPoint(polygon(index).X + a_lendU * a_delX, a_UBtmp))
+                                            result.Add(New GPoint(polygon(index).X + a_entryY * a_delX, a_yIn))
                                         End If
                                     End If
                                     ' Leaving before the end adds the boundary exit point.
                                     ' Otherwise the end vertex itself is added, keeping any Z
                                     ' and W it carries.
                                     If (1.0 > a_exitMin) Then
-                                        If (a_exitL < a_exitU) Then
+                                        If (a_exitX < a_exitY) Then
                                             'add exit point to resulting path that is on the Extent's boundary
-                                            result.Add(New GPoint(a_LBar, polygon(index).Y + a_exitL * a_delY))
+                                            result.Add(New GPoint(a_xOut, polygon(index).Y + a_exitX * a_delY))
                                         Else
                                             'add exit point to resulting path that is on the Extent's boundary
-                                            result.Add(New GPoint(polygon(index).X + a_exitU * a_delX, a_LBtmp))
+                                            result.Add(New GPoint(polygon(index).X + a_exitY * a_delX, a_yOut))
                                         End If
                                     Else
                                         If (index < polygon.Count - 1) Then
@@ -263,12 +263,12 @@ Public MustInherit Class GTools
                                 Else
                                     ' The edge passes a corner outside the box, and adding
                                     ' that corner keeps the clipped path on the boundary.
-                                    If (a_lendL > a_lendU) Then
+                                    If (a_entryX > a_entryY) Then
                                         'add entry & exit point to resulting path that are on the Extent's boundary
-                                        result.Add(New GPoint(a_UBar, a_LBtmp))
+                                        result.Add(New GPoint(a_xIn, a_yOut))
                                     Else
                                         'add entry & exit point to resulting path that are on the Extent's boundary
-                                        result.Add(New GPoint(a_LBar, a_UBtmp))
+                                        result.Add(New GPoint(a_xOut, a_yIn))
                                     End If
                                 End If
                             End If

@@ -520,10 +520,10 @@ Public Class GPolyline
     ' Arcs at corners get one vertex every 5 degrees.
     Dim theta As Double = 5 * Math.PI / 180 'Arc delta angle.
     Dim dTheta As Double
-    Dim dTheta2 As Double
+    Dim dOffset As Double
     Dim distance As Double
     Dim dDistance As Double
-    Dim startOfSegment As GSegment = Nothing
+    Dim offsetSegment As GSegment = Nothing
     Dim previousTheta As Double = Double.NaN
     Dim previousOffsetSegment As GSegment = Nothing
     Dim ii As Integer
@@ -532,9 +532,9 @@ Public Class GPolyline
     Dim segmentIntersection As GSegmentIntersection
     Dim oldSegment As GSegment
     Dim segmentLength As Double
-    Dim offset1IsUpstream As Double
-    Dim offset2IsUpstream As Double
-    Dim finalVertex As Double
+    Dim segmentStartOffset As Double
+    Dim segmentEndOffset As Double
+    Dim arcTheta As Double
     Dim startingSegment As GSegment
     Dim startingIndex As Integer
     Dim endingSegment As GSegment
@@ -549,15 +549,15 @@ Public Class GPolyline
       segmentLength = oldSegment.Length
       ' Zero-length segments are skipped and do not advance the distance.
       If segmentLength > 0 Then
-        offset1IsUpstream = startingOffsetDistance + dDistance * distance / Length
+        segmentStartOffset = startingOffsetDistance + dDistance * distance / Length
         distance += segmentLength
-        offset2IsUpstream = startingOffsetDistance + dDistance * distance / Length
-        If offset1IsUpstream > offset2IsUpstream Then
-          dTheta2 = offset1IsUpstream - offset2IsUpstream
-          dTheta = Math.Acos(dTheta2 / segmentLength)
-        ElseIf offset1IsUpstream < offset2IsUpstream Then
-          dTheta2 = offset2IsUpstream - offset1IsUpstream
-          dTheta = Math.PI - Math.Acos(dTheta2 / segmentLength)
+        segmentEndOffset = startingOffsetDistance + dDistance * distance / Length
+        If segmentStartOffset > segmentEndOffset Then
+          dOffset = segmentStartOffset - segmentEndOffset
+          dTheta = Math.Acos(dOffset / segmentLength)
+        ElseIf segmentStartOffset < segmentEndOffset Then
+          dOffset = segmentEndOffset - segmentStartOffset
+          dTheta = Math.PI - Math.Acos(dOffset / segmentLength)
         Else
           ' Equal offsets at both ends use a right angle to the segment's bearing.
           dTheta = Math.PI / 2
@@ -566,12 +566,12 @@ Public Class GPolyline
         ' segment is left out of the offset line.
         If Not Double.IsNaN(dTheta) Then
           dTheta += oldSegment.Bearing
-          startOfSegment = New GSegment(oldSegment.StartPoint.Translate(Math.Cos(dTheta) * offset1IsUpstream,
-                                                                 Math.Sin(dTheta) * offset1IsUpstream),
-                                         oldSegment.EndPoint.Translate(Math.Cos(dTheta) * offset2IsUpstream,
-                                                                 Math.Sin(dTheta) * offset2IsUpstream))
+          offsetSegment = New GSegment(oldSegment.StartPoint.Translate(Math.Cos(dTheta) * segmentStartOffset,
+                                                                 Math.Sin(dTheta) * segmentStartOffset),
+                                         oldSegment.EndPoint.Translate(Math.Cos(dTheta) * segmentEndOffset,
+                                                                 Math.Sin(dTheta) * segmentEndOffset))
           If previousOffsetSegment IsNot Nothing Then
-            segmentIntersection = previousOffsetSegment.Intersection(startOfSegment)
+            segmentIntersection = previousOffsetSegment.Intersection(offsetSegment)
             ' Consecutive offset segments that cross are joined at the crossing point.
             If segmentIntersection IsNot Nothing Then
               result.Add(previousOffsetSegment.PointAtFraction(segmentIntersection.FractionAlongSegmentA))
@@ -579,36 +579,36 @@ Public Class GPolyline
               result.Add(previousOffsetSegment.EndPoint)
               ' A gap, where the next offset segment starts beyond the end of the previous one, is
               ' filled with an arc around the original vertex. The last segment gets no arc.
-              If ii < Segments.Count - 1 And previousOffsetSegment.FractionAlongSegment(startOfSegment.StartPoint) > 1 Then
-                finalVertex = previousTheta
-                If offset1IsUpstream > 0 And offset2IsUpstream > 0 Then  'Offset to the left of polyline.
+              If ii < Segments.Count - 1 And previousOffsetSegment.FractionAlongSegment(offsetSegment.StartPoint) > 1 Then
+                arcTheta = previousTheta
+                If segmentStartOffset > 0 And segmentEndOffset > 0 Then  'Offset to the left of polyline.
                   ' Adding 2 pi keeps the start angle above dTheta, so the loop steps down by
                   ' theta until it passes dTheta.
-                  If finalVertex < dTheta Then finalVertex += Math.PI * 2
-                  While finalVertex >= dTheta
-                    result.Add(oldSegment.StartPoint.Translate(Math.Cos(finalVertex) * offset1IsUpstream,
-                                                                 Math.Sin(finalVertex) * offset1IsUpstream))
-                    finalVertex -= theta
+                  If arcTheta < dTheta Then arcTheta += Math.PI * 2
+                  While arcTheta >= dTheta
+                    result.Add(oldSegment.StartPoint.Translate(Math.Cos(arcTheta) * segmentStartOffset,
+                                                                 Math.Sin(arcTheta) * segmentStartOffset))
+                    arcTheta -= theta
                   End While
-                ElseIf offset1IsUpstream < 0 And offset2IsUpstream < 0 Then
+                ElseIf segmentStartOffset < 0 And segmentEndOffset < 0 Then
                   ' Mirror case for negative offsets: the angle steps upward to dTheta.
-                  If finalVertex > dTheta Then finalVertex -= Math.PI * 2
-                  While finalVertex <= dTheta
-                    result.Add(oldSegment.StartPoint.Translate(Math.Cos(finalVertex) * offset1IsUpstream,
-                                                                 Math.Sin(finalVertex) * offset1IsUpstream))
-                    finalVertex += theta
+                  If arcTheta > dTheta Then arcTheta -= Math.PI * 2
+                  While arcTheta <= dTheta
+                    result.Add(oldSegment.StartPoint.Translate(Math.Cos(arcTheta) * segmentStartOffset,
+                                                                 Math.Sin(arcTheta) * segmentStartOffset))
+                    arcTheta += theta
                   End While
                 End If
                 ' The arc ends on the start of the current offset segment.
-                result.Add(oldSegment.StartPoint.Translate(Math.Cos(dTheta) * offset1IsUpstream,
-                                                                 Math.Sin(dTheta) * offset1IsUpstream))
+                result.Add(oldSegment.StartPoint.Translate(Math.Cos(dTheta) * segmentStartOffset,
+                                                                 Math.Sin(dTheta) * segmentStartOffset))
 
               End If
             End If
           End If
           ' Kept so the next corner's arc starts from this direction.
           previousTheta = dTheta
-          previousOffsetSegment = startOfSegment
+          previousOffsetSegment = offsetSegment
         End If
       End If
     Next

@@ -1355,7 +1355,7 @@ SkipCellFill:
         Dim bi() As Double
         Dim SparseSolver As MatrixSolutions.SparseSolver
         Dim UnknownCells As Integer
-        Dim KnownCellsForStencil As Integer
+        Dim UnknownNeighbours As Integer
         Dim FixedCells As Integer
         Dim solution As MatrixSolutions.SparseSolverSolution
         Dim Cells As Integer = 0
@@ -1369,7 +1369,7 @@ SkipCellFill:
         Dim row_UnknownUpDown As PrevCurNextRows
         Dim row_UnknownCellCountBefore() As Integer
         Dim fixed As PrevCurNextRowValues
-        Dim int_ShapeMatrix As Integer
+        Dim UsableNeighbours As Integer
         Dim CellFillModePrev As enumCellSmoothFillMode
         Dim CellFillModeNext As enumCellSmoothFillMode
         Dim CellFillModePrevLeft As enumCellSmoothFillMode
@@ -1379,7 +1379,7 @@ SkipCellFill:
         Dim CellFillModeNextLeft As enumCellSmoothFillMode
         Dim CellFillModeNextRight As enumCellSmoothFillMode
 
-        Dim KnownCellCount_Plus1 As Integer
+        Dim NextEntryIndex As Integer
         Dim unknownOffset_prev As Integer
         Dim unknownOffset_current As Integer
         Dim unknownOffset_next As Integer
@@ -1447,7 +1447,7 @@ SkipCellFill:
 
             ' Count the unknown cells before each row, the unknown stencil neighbours and the fixed cells.
             UnknownCells = 0
-            KnownCellsForStencil = 0
+            UnknownNeighbours = 0
             FixedCells = 0
             For r = r1 To r2
                 ' Records the number of the first unknown in row r. The second pass numbers the
@@ -1536,28 +1536,28 @@ SkipCellFill:
                         ' Each neighbour that is itself unknown becomes one -1 off-diagonal entry,
                         ' so this total sizes xi and bi.
                         If CellFillModePrevLeft = enumCellSmoothFillMode.isUnknown Then
-                            KnownCellsForStencil += 1
+                            UnknownNeighbours += 1
                         End If
                         If CellFillModePrev = enumCellSmoothFillMode.isUnknown Then
-                            KnownCellsForStencil += 1
+                            UnknownNeighbours += 1
                         End If
                         If CellFillModePrevRight = enumCellSmoothFillMode.isUnknown Then
-                            KnownCellsForStencil += 1
+                            UnknownNeighbours += 1
                         End If
                         If CellFillModeCurrentLeft = enumCellSmoothFillMode.isUnknown Then
-                            KnownCellsForStencil += 1
+                            UnknownNeighbours += 1
                         End If
                         If CellFillModeCurrentRight = enumCellSmoothFillMode.isUnknown Then
-                            KnownCellsForStencil += 1
+                            UnknownNeighbours += 1
                         End If
                         If CellFillModeNextLeft = enumCellSmoothFillMode.isUnknown Then
-                            KnownCellsForStencil += 1
+                            UnknownNeighbours += 1
                         End If
                         If CellFillModeNext = enumCellSmoothFillMode.isUnknown Then
-                            KnownCellsForStencil += 1
+                            UnknownNeighbours += 1
                         End If
                         If CellFillModeNextRight = enumCellSmoothFillMode.isUnknown Then
-                            KnownCellsForStencil += 1
+                            UnknownNeighbours += 1
                         End If
                     End If
                 Next c
@@ -1615,9 +1615,9 @@ SkipCellFill:
                 ' separates the two groups. The first pass counted exactly the off-diagonal
                 ' entries this pass writes. The arrays are only grown, so one allocation serves
                 ' every later, smaller part.
-                If xi Is Nothing OrElse xi.Length < UnknownCells + KnownCellsForStencil + 1 Then
-                    ReDim xi(UnknownCells + KnownCellsForStencil)
-                    ReDim bi(UnknownCells + KnownCellsForStencil)
+                If xi Is Nothing OrElse xi.Length < UnknownCells + UnknownNeighbours + 1 Then
+                    ReDim xi(UnknownCells + UnknownNeighbours)
+                    ReDim bi(UnknownCells + UnknownNeighbours)
                 End If
 
                 ' The matrix is held in two parallel arrays. bi(0..n-1) holds the diagonal of
@@ -1626,7 +1626,7 @@ SkipCellFill:
                 ' and xi(u+1) is where unknown u's entries end. Example with two unknowns that
                 ' touch: xi = {3, 4, 5, 1, 0}, bi = {d0, d1, -, -1, -1}.
                 xi(0) = UnknownCells + 1
-                KnownCellCount_Plus1 = UnknownCells + 1
+                NextEntryIndex = UnknownCells + 1
 
                 ' Reset so that this pass numbers the unknowns in the same order the first pass
                 ' counted them.
@@ -1742,81 +1742,81 @@ SkipCellFill:
                                 bi(UnknownCells) = 8
                             Else
                                 ' Count the stencil cells that are unknown or fixed.
-                                int_ShapeMatrix = 0
+                                UsableNeighbours = 0
 
                                 If CellFillModePrevLeft = enumCellSmoothFillMode.isUnknown Or CellFillModePrevLeft = enumCellSmoothFillMode.isFixed Then
-                                    int_ShapeMatrix += 1
+                                    UsableNeighbours += 1
                                 End If
                                 If CellFillModePrev = enumCellSmoothFillMode.isUnknown Or CellFillModePrev = enumCellSmoothFillMode.isFixed Then
-                                    int_ShapeMatrix += 1
+                                    UsableNeighbours += 1
                                 End If
                                 If CellFillModePrevRight = enumCellSmoothFillMode.isUnknown Or CellFillModePrevRight = enumCellSmoothFillMode.isFixed Then
-                                    int_ShapeMatrix += 1
+                                    UsableNeighbours += 1
                                 End If
                                 If CellFillModeCurrentLeft = enumCellSmoothFillMode.isUnknown Or CellFillModeCurrentLeft = enumCellSmoothFillMode.isFixed Then
-                                    int_ShapeMatrix += 1
+                                    UsableNeighbours += 1
                                 End If
                                 If CellFillModeCurrentRight = enumCellSmoothFillMode.isUnknown Or CellFillModeCurrentRight = enumCellSmoothFillMode.isFixed Then
-                                    int_ShapeMatrix += 1
+                                    UsableNeighbours += 1
                                 End If
                                 If CellFillModeNextLeft = enumCellSmoothFillMode.isUnknown Or CellFillModeNextLeft = enumCellSmoothFillMode.isFixed Then
-                                    int_ShapeMatrix += 1
+                                    UsableNeighbours += 1
                                 End If
                                 If CellFillModeNext = enumCellSmoothFillMode.isUnknown Or CellFillModeNext = enumCellSmoothFillMode.isFixed Then
-                                    int_ShapeMatrix += 1
+                                    UsableNeighbours += 1
                                 End If
                                 If CellFillModeNextRight = enumCellSmoothFillMode.isUnknown Or CellFillModeNextRight = enumCellSmoothFillMode.isFixed Then
-                                    int_ShapeMatrix += 1
+                                    UsableNeighbours += 1
                                 End If
-                                bi(UnknownCells) = int_ShapeMatrix
+                                bi(UnknownCells) = UsableNeighbours
                             End If
                             ' Set the unknown cells adjacent to the unknown cell of interest
 
                             If CellFillModePrevLeft = enumCellSmoothFillMode.isUnknown Then
                                 ' row_UnknownUpDown maps a column to the unknown number assigned
                                 ' in that row by the loop above.
-                                xi(KnownCellCount_Plus1) = row_UnknownUpDown.prev_row(c - 1)
-                                bi(KnownCellCount_Plus1) = -1.0#
-                                KnownCellCount_Plus1 += 1
+                                xi(NextEntryIndex) = row_UnknownUpDown.prev_row(c - 1)
+                                bi(NextEntryIndex) = -1.0#
+                                NextEntryIndex += 1
                             End If
                             If CellFillModePrev = enumCellSmoothFillMode.isUnknown Then
-                                xi(KnownCellCount_Plus1) = row_UnknownUpDown.prev_row(c)
-                                bi(KnownCellCount_Plus1) = -1.0#
-                                KnownCellCount_Plus1 += 1
+                                xi(NextEntryIndex) = row_UnknownUpDown.prev_row(c)
+                                bi(NextEntryIndex) = -1.0#
+                                NextEntryIndex += 1
                             End If
                             If CellFillModePrevRight = enumCellSmoothFillMode.isUnknown Then
-                                xi(KnownCellCount_Plus1) = row_UnknownUpDown.prev_row(c + 1)
-                                bi(KnownCellCount_Plus1) = -1.0#
-                                KnownCellCount_Plus1 += 1
+                                xi(NextEntryIndex) = row_UnknownUpDown.prev_row(c + 1)
+                                bi(NextEntryIndex) = -1.0#
+                                NextEntryIndex += 1
                             End If
                             If CellFillModeCurrentLeft = enumCellSmoothFillMode.isUnknown Then
-                                xi(KnownCellCount_Plus1) = row_UnknownUpDown.cur_row(c - 1)
-                                bi(KnownCellCount_Plus1) = -1.0#
-                                KnownCellCount_Plus1 += 1
+                                xi(NextEntryIndex) = row_UnknownUpDown.cur_row(c - 1)
+                                bi(NextEntryIndex) = -1.0#
+                                NextEntryIndex += 1
                             End If
                             If CellFillModeCurrentRight = enumCellSmoothFillMode.isUnknown Then
-                                xi(KnownCellCount_Plus1) = row_UnknownUpDown.cur_row(c + 1)
-                                bi(KnownCellCount_Plus1) = -1.0#
-                                KnownCellCount_Plus1 += 1
+                                xi(NextEntryIndex) = row_UnknownUpDown.cur_row(c + 1)
+                                bi(NextEntryIndex) = -1.0#
+                                NextEntryIndex += 1
                             End If
                             If CellFillModeNextLeft = enumCellSmoothFillMode.isUnknown Then
-                                xi(KnownCellCount_Plus1) = row_UnknownUpDown.next_row(c - 1)
-                                bi(KnownCellCount_Plus1) = -1.0#
-                                KnownCellCount_Plus1 += 1
+                                xi(NextEntryIndex) = row_UnknownUpDown.next_row(c - 1)
+                                bi(NextEntryIndex) = -1.0#
+                                NextEntryIndex += 1
                             End If
                             If CellFillModeNext = enumCellSmoothFillMode.isUnknown Then
-                                xi(KnownCellCount_Plus1) = row_UnknownUpDown.next_row(c)
-                                bi(KnownCellCount_Plus1) = -1.0#
-                                KnownCellCount_Plus1 += 1
+                                xi(NextEntryIndex) = row_UnknownUpDown.next_row(c)
+                                bi(NextEntryIndex) = -1.0#
+                                NextEntryIndex += 1
                             End If
                             If CellFillModeNextRight = enumCellSmoothFillMode.isUnknown Then
-                                xi(KnownCellCount_Plus1) = row_UnknownUpDown.next_row(c + 1)
-                                bi(KnownCellCount_Plus1) = -1.0#
-                                KnownCellCount_Plus1 += 1
+                                xi(NextEntryIndex) = row_UnknownUpDown.next_row(c + 1)
+                                bi(NextEntryIndex) = -1.0#
+                                NextEntryIndex += 1
                             End If
 
                             ' Closes the list of entries for unknown u.
-                            xi(UnknownCells + 1) = KnownCellCount_Plus1
+                            xi(UnknownCells + 1) = NextEntryIndex
 
                             ' Clear the vector array
                             vector(UnknownCells) = 0.0#

@@ -1923,7 +1923,7 @@ SkipCellFill:
         ' Arrays are reference types, so M is _Matrix itself and every write to M changes the
         ' grid.
         Dim M(,) As Single = _Matrix
-        Dim Outside_M(,) As Integer = New Integer(_ncols - 1, _nrows - 1) {}
+        Dim UnknownNumber_M(,) As Integer = New Integer(_ncols - 1, _nrows - 1) {}
         If _ResetParameters Then ComputeParameters()
 
         Dim S_U As Integer = 0 ' number of unknown cells
@@ -1976,7 +1976,7 @@ SkipCellFill:
         ' Create a smallest matrix of unknowns required for the sparse solver
         Dim NewC(S_U - 1) As Integer
         Dim NewR(S_U - 1) As Integer
-        ' Numbers the unknowns in row-major order, and Outside_M maps each unknown cell to its
+        ' Numbers the unknowns in row-major order, and UnknownNumber_M maps each unknown cell to its
         ' number for the neighbour entries below.
         S_U = 0
         For r As Integer = 0 To _nrows - 1
@@ -1984,7 +1984,7 @@ SkipCellFill:
                 If M(c, r) = NewValue Then
                     NewR(S_U) = r
                     NewC(S_U) = c
-                    Outside_M(c, r) = S_U
+                    UnknownNumber_M(c, r) = S_U
                     S_U += 1
                 End If
             Next
@@ -2013,22 +2013,22 @@ SkipCellFill:
                 vector(u) = SmoothFillIn_nCellStencil(c, r, M)
             End If
             If r > 0 AndAlso M(c, r - 1) = NewValue Then
-                XI(loc) = Outside_M(c, r - 1)
+                XI(loc) = UnknownNumber_M(c, r - 1)
                 vector(loc) = -1.0
                 loc += 1
             End If
             If c > 0 AndAlso M(c - 1, r) = NewValue Then
-                XI(loc) = Outside_M(c - 1, r)
+                XI(loc) = UnknownNumber_M(c - 1, r)
                 vector(loc) = -1.0
                 loc += 1
             End If
             If c < _ncols - 1 AndAlso M(c + 1, r) = NewValue Then
-                XI(loc) = Outside_M(c + 1, r)
+                XI(loc) = UnknownNumber_M(c + 1, r)
                 vector(loc) = -1.0
                 loc += 1
             End If
             If r < _nrows - 1 AndAlso M(c, r + 1) = NewValue Then
-                XI(loc) = Outside_M(c, r + 1)
+                XI(loc) = UnknownNumber_M(c, r + 1)
                 vector(loc) = -1.0
                 loc += 1
             End If

@@ -125,7 +125,7 @@ Public Class GPolylineLayer
   End Sub
 
   Overrides Function SelectShapes(g As System.Drawing.Graphics, point As IGPoint) As Integer
-    Dim nodeSpacing As Double
+    Dim pickTolerance As Double
     Dim distance As Double
     Dim segmentPoint As GSegmentPoint
     Dim polyline As GPolyline
@@ -133,7 +133,7 @@ Public Class GPolylineLayer
     Dim dataRow As GDataRowShape(Of GPolyline)
 
     ' The pick tolerance is 2 divided by the X pixel scale; a scale of 4 gives 0.5.
-    nodeSpacing = 2 / _Plot.GetPixelScaleX
+    pickTolerance = 2 / _Plot.GetPixelScaleX
     distance = Double.MaxValue
     selectedDataRow = Nothing
     _SelectedPolyline = Nothing
@@ -145,7 +145,7 @@ Public Class GPolylineLayer
       ' overall nearest polyline, and only when it is within tolerance.
       If segmentPoint.DistanceToSegment < distance Then
         distance = segmentPoint.DistanceToSegment
-        If distance < nodeSpacing Then
+        If distance < pickTolerance Then
           selectedDataRow = dataRow
           _SelectedPolyline = polyline
           _SelectedPolylineNearPoint = segmentPoint

@@ -466,7 +466,7 @@ Public Class GPolyline
   ''' perpendicular offset.</remarks>
   Function OffsetSimple(ByVal StartingOffsetPoint As IGPoint, ByVal endingOffsetPoint As IGPoint) As GPolyline
     Dim ii As Integer
-    Dim newlayer As New GPolyline
+    Dim newPolyline As New GPolyline
     Dim plineSegment As New GSegment(StartPoint, EndPoint)
     Dim offsetSegment As New GSegment(StartingOffsetPoint, endingOffsetPoint)
     Dim angle As Double
@@ -483,13 +483,13 @@ Public Class GPolyline
       cosTheta = Math.Cos(angle)
       scaleFactor = offsetSegment.Length / plineSegment.Length
       For ii = 0 To Me.Points.Count - 1
-        newlayer.Add(Me.Points(ii).AffineTransform(StartPoint, StartingOffsetPoint, sinTheta, cosTheta, scaleFactor))
+        newPolyline.Add(Me.Points(ii).AffineTransform(StartPoint, StartingOffsetPoint, sinTheta, cosTheta, scaleFactor))
       Next
     Else
-      newlayer.Add(StartingOffsetPoint)
-      newlayer.Add(endingOffsetPoint)
+      newPolyline.Add(StartingOffsetPoint)
+      newPolyline.Add(endingOffsetPoint)
     End If
-    Return newlayer
+    Return newPolyline
   End Function
 
   ''' <summary>Offset a polyline based on start and end offset distances and offset points.</summary>

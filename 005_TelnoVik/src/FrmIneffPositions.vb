@@ -24,7 +24,7 @@ Public Class frmIneffPositions
     Public m_sHelpTopic As String
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
-        Dim t1 As Long = Date.Now.Ticks
+        Dim lStartTicks As Long = Date.Now.Ticks
         Dim iRet As Integer
         Dim bRet As Boolean
         Try

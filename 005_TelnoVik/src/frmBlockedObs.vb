@@ -16,7 +16,7 @@ Public Class frmBlockedObs
 #Region "Menu Event Handlers"
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
-        Dim dTime = DateTime.Now.Ticks
+        Dim lStartTicks = DateTime.Now.Ticks
         Dim iRet As Integer
 
         ' now process the input

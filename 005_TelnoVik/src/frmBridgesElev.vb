@@ -58,7 +58,7 @@ Public Class frmBridgesElev
     End Sub
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
-        Dim time As Long = DateTime.Now.Ticks
+        Dim lStartTicks As Long = DateTime.Now.Ticks
         Dim rtn As Integer
         Dim bRes As Boolean
 

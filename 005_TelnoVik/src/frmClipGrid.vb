@@ -34,7 +34,7 @@ Public Class frmClipGRID
     End Function
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
-        Dim lng1 As Long = Date.Now.Ticks
+        Dim lStartTicks As Long = Date.Now.Ticks
         Try
 
             'Check output names

@@ -44,9 +44,9 @@ Public Class frmInlineStrAll
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
         Dim lProcessorStatus As Integer
-        Dim lt1 As Long
+        Dim lStartTicks As Long
         Dim bOutputNamesOK As Boolean
-        lt1 = System.DateTime.Now.Ticks
+        lStartTicks = System.DateTime.Now.Ticks
 
         Try
             ' If any output name is rejected, the dialog stays open and bOk keeps its previous

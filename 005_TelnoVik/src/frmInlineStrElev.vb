@@ -40,7 +40,7 @@ Public Class frmInlineStrElev
     End Sub
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
-        Dim iTimeLast As Long = DateTime.Now.Ticks
+        Dim lStartTicks As Long = DateTime.Now.Ticks
         Dim iRet As Integer
         Dim bRet As Boolean
         Try

@@ -22,10 +22,10 @@ Public Class frmLandUseFields
     ''' and hides the form. Any other result keeps the form open for changes.
     ''' </summary>
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
-        Dim st As Long
+        Dim lStartTicks As Long
         Dim rc As Integer
         Dim bResult As Boolean
-        st = Date.Now.Ticks()
+        lStartTicks = Date.Now.Ticks()
         Try
             'check output names
             bResult = Me.pProcessor.OutputNamesOK(Me.TxtOutputs)

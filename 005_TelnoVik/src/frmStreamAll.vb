@@ -11,7 +11,7 @@ Public Class frmStreamAll
     ''' before any input processing runs.
     ''' </summary>
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
-        Dim lGetTicket As Long = System.DateTime.Now.Ticks
+        Dim lStartTicks As Long = System.DateTime.Now.Ticks
         Dim nGetRes As Integer 'nGetResource
         Dim bCheckOutputs As Boolean
 

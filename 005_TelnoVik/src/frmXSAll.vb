@@ -133,7 +133,7 @@ Public Class frmXSAll
         '                       sender              Object              I           Form control
         '                       e                   Object              I           Event argument
         '******************************************************************************************************
-        Dim ms As Long = DateTime.Now.Ticks
+        Dim lStartTicks As Long = DateTime.Now.Ticks
         Dim iret As Integer
         Dim bret As Boolean
         Try

@@ -152,8 +152,7 @@ Partial Public Class MiscUtil
             Dim Res = gp.Execute(fc, Nothing)
 
             ' Instead of checking for success with a try/catch pattern, I simply extract the result
-            Dim pSFC As IFeatureClass = GetFClassFromArcCatalogPath(out_data_Path)
-            Return pSFC
+            Return GetFClassFromArcCatalogPath(out_data_Path)
         Catch ex As Exception
             MsgBox(ex.Message)
         Finally
@@ -662,8 +661,7 @@ Partial Public Class MiscUtil
             sWS = pAppTemp.Item(lCount - 1)
 
             Dim sDocName As String = GeoRasNetConfig.g_pApp.Document.Title & ".mxd"
-            Dim sPath As String = System.IO.Path.GetDirectoryName(sWS)
-            Return sPath
+            Return System.IO.Path.GetDirectoryName(sWS)
 
         Catch ex As Exception
             Return System.IO.Path.GetTempPath

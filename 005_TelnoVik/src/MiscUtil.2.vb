@@ -290,8 +290,7 @@ notexist:
             ' This is a plain text replace, so every "$rasoutparams" in the stylesheet takes the
             ' path. The path is inserted unescaped, so it must not contain XML special characters
             ' or LoadXml fails.
-            Dim spStyleNew As String = Replace(spStyle, "$rasoutparams", GeoRasNetConfig.g_sRASOutParamsXML)
-            pStylesheet.LoadXml(spStyleNew)
+            pStylesheet.LoadXml(Replace(spStyle, "$rasoutparams", GeoRasNetConfig.g_sRASOutParamsXML))
 
             pStylesheet.Save(sXSLTemp)
 
@@ -309,8 +308,7 @@ notexist:
         pOutResultDoc.Load(sXMLGen)
 
         Dim stxt As String = pOutResultDoc.InnerXml
-        Dim stxtnew As String = Replace(stxt, "><", ">" & vbCrLf & "<")
-        pOutResultDoc.LoadXml(stxtnew)
+        pOutResultDoc.LoadXml(Replace(stxt, "><", ">" & vbCrLf & "<"))
 
         ' sXSLTemp is only set in the DTM branch. File.Exists returns False for Nothing, so the
         ' other branch skips the delete. On error the handler runs first and tempstyle.xsl stays

@@ -468,8 +468,7 @@ Partial Public Class MiscUtil
     End Function
 
     Public Shared Function CreateDOM() As XmlDocument
-        Dim DOM As XmlDocument = New XmlDocument()
-        Return DOM
+        Return New XmlDocument()
     End Function
 
     ''' <summary>

@@ -540,8 +540,7 @@ errorhandler:
                 Try
                     ' A row whose value cannot be read is skipped, and the loop goes on with the
                     ' next row.
-                    Dim t As Object = pTempRow.Value(FieldIndex)
-                    pArrayObjs.Add(t)
+                    pArrayObjs.Add(pTempRow.Value(FieldIndex))
                 Catch ex As Exception
                     Debug.WriteLine(ApConfigBasic.ShowMsg(ex.Message, MsgBoxStyle.OkOnly, "", False, -1L))
                 End Try

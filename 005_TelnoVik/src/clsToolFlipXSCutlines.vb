@@ -468,8 +468,7 @@ L0:
 		' only its description is saved for the caller's message.
 		If Not (GeoRasNetConfig.g_oAppErr Is Nothing) Then
 			If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-				Dim sMsg2 As String = Err.Description
-				m_err = sMsg2
+				m_err = Err.Description
 			End If
 		Else
 			m_err = Err.Number & ", " & Err.Description

@@ -1255,11 +1255,9 @@ L0:
             pTable = AddTableLayer(pMap, pDataset, "StreamPoints")
             GeoRasNetConfig.g_pStreamPointsTable = pTable
 
-            Dim pVelTable As ITable = AddTableLayer(pMap, pDataset, "VelocityData")
-            GeoRasNetConfig.g_pVelTable = pVelTable
+            GeoRasNetConfig.g_pVelTable = AddTableLayer(pMap, pDataset, "VelocityData")
 
-            Dim pIceTable As ITable = AddTableLayer(pMap, pDataset, "IceThicknessData")
-            GeoRasNetConfig.g_pIceTable = pIceTable
+            GeoRasNetConfig.g_pIceTable = AddTableLayer(pMap, pDataset, "IceThicknessData")
         End If
 
         Exit Sub

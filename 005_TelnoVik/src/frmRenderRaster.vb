@@ -226,8 +226,7 @@ Public Class frmRenderRaster
     Private Function IsDirectory(ByVal strOutDirName As String) As Boolean
         Try
 
-            Dim di As System.IO.DirectoryInfo = New System.IO.DirectoryInfo(strOutDirName)
-            Return di.Exists
+            Return New System.IO.DirectoryInfo(strOutDirName).Exists
         Catch
             Return False
         End Try

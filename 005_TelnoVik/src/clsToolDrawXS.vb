@@ -653,8 +653,8 @@ labelExit:
                 ' The end point is mirrored through the station so the cut line spans both banks
                 ' with total length dWidth. For example, station (0,0) and normal end (0,50) with
                 ' dWidth 100 give a line from (0,50) to (0,-50).
-                oPoint.X = CDbl(OutLine.ToPoint.X + (OutLine.ToPoint.X - OutLine.FromPoint.X))
-                oPoint.Y = CDbl(OutLine.ToPoint.Y + (OutLine.ToPoint.Y - OutLine.FromPoint.Y))
+                oPoint.X = OutLine.ToPoint.X + (OutLine.ToPoint.X - OutLine.FromPoint.X)
+                oPoint.Y = OutLine.ToPoint.Y + (OutLine.ToPoint.Y - OutLine.FromPoint.Y)
                 OutLine.ToPoint = oPoint
 
                 OutLine.SpatialReference = pSpatialReference

@@ -348,7 +348,7 @@ Error_Handler:
         pArrParams = MiscUtil.Params2ArrayList(sFunctionName, _
           TelnoVik.GeoRasNetConfig.g_sHelpFileName, _
             Me.m_sHelpTopic, _
-            CStr(sCurModule), _
+            sCurModule, _
             sFullMname, _
             ApConfig.ConfigNodeName(""))
         pCol = New Collection

@@ -386,7 +386,7 @@ L0:
             GeoRasNetConfig.g_oAppErr = colLayers.GetValue(1)
             If GeoRasNetConfig.g_oAppErr IsNot Nothing Then
                 ' An error whose message is 20000 is a silent abort, so no message box appears.
-                If CStr(GeoRasNetConfig.g_oAppErr.Message) <> CStr(20000) Then
+                If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
                     sErr = Err.Description
                     MsgBox(sErr & " " & sTmp, vbOKOnly, sTitle)
                 End If
@@ -408,7 +408,7 @@ L0:
 L0:
 
         If GeoRasNetConfig.g_oAppErr IsNot Nothing Then
-            If CStr(GeoRasNetConfig.g_oAppErr.Message) <> CStr(20000) Then
+            If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
                 sErr = Err.Description
                 MsgBox(sErr, vbOKOnly, sTitle)
             End If
@@ -571,7 +571,7 @@ L0:
         ' Replaces any earlier selection on the stream layer. Only the first feature the selection
         ' set returns is used, so when several lines fall inside the buffer, just one of them is
         ' edited.
-        pFSelection.SelectFeatures(DirectCast(pSpatialfilter, IQueryFilter), esriSelectionResultEnum.esriSelectionResultNew, True)
+        pFSelection.SelectFeatures(pSpatialfilter, esriSelectionResultEnum.esriSelectionResultNew, True)
 
         pSSelect = pFSelection.SelectionSet
         pSSelect.Search(Nothing, False, pFeatureCursor)
@@ -596,7 +596,7 @@ L0:
             If Not pElement Is Nothing Then
                 ' The new element is added before old "Feature" graphics are deleted and named
                 ' only afterwards, so the delete pass cannot remove it.
-                m_GraphCon.AddElement(DirectCast(pElement, IElement), 0)
+                m_GraphCon.AddElement(pElement, 0)
                 DeleteElementsByName(m_GraphCon, "Feature")
                 SetElementName(pElement, "Feature")
             End If
@@ -694,7 +694,7 @@ L1:
         ' With an application error pending, the caller receives iErrCode. Otherwise it receives
         ' the raw runtime error number, and m_err holds the text for the caller to show.
         If GeoRasNetConfig.g_oAppErr IsNot Nothing Then
-            If CStr(GeoRasNetConfig.g_oAppErr.Message) <> CStr(20000) Then
+            If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
                 sTmp = Err.Description
                 m_err = sTmp
             End If

@@ -35,7 +35,7 @@ Public Class frmBankPoints
             If bIsValid = False Then
                 Exit Sub
             End If
-            iReturn = pProcessor.InputProcessor(CType(Me, ApForm))
+            iReturn = pProcessor.InputProcessor(Me)
 
             ' Only a zero return counts as success. The form is hidden rather than closed, so the
             ' caller can still read bOk.

@@ -11,7 +11,7 @@ Partial Public Class frmBridgesAll
 
     Private Sub cmdCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdCancel.Click
         Try
-            CType(pProcessor, ApInputProcessor).sErrMsg = ""
+            pProcessor.sErrMsg = ""
             bOk = False
             Me.Hide()
         Catch ex As Exception

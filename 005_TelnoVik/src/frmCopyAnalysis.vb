@@ -454,7 +454,7 @@ Public Class frmCopyAnalysis
             ' to 20 at load. The value typed in txtCellSize travels through UpdatePSetupVars
             ' instead.
             Dim pRasDataset As IRasterDataset = tinUtil.ConvertTINtoGrid1(m_pApp, GeoRasNetConfig.g_sTINFullName, GeoRasNetConfig.g_sOutDirFullName, _
-                            "DTMGRID", CDbl(GeoRasNetConfig.g_cellSize), True, "", Nothing, Nothing)
+                            "DTMGRID", GeoRasNetConfig.g_cellSize, True, "", Nothing, Nothing)
             pRasDataset = Nothing
             Dim pRasterLayer As ILayer = ApConfigWork.pApProgMgr.pUtils.GetpLayerByName(m_pMap, "DTMGRID", False)
             If Not pRasterLayer Is Nothing Then
@@ -1116,7 +1116,7 @@ L0:
             pCursor = pTable.Search(Nothing, False)
             pRow = pCursor.NextRow
             While Not pRow Is Nothing
-                pRow.Value(lProcessedFld) = CInt(0)
+                pRow.Value(lProcessedFld) = 0
                 pRow.Store()
                 pRow = pCursor.NextRow
             End While

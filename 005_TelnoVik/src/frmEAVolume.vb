@@ -256,12 +256,12 @@ L0:
             If (ApConfigBasic.ProgDebugLevel And 4) = 4 Then ApConfigBasic.write2Log(Me.GetType.ToString + ", in Init()")
         End If
 
-        sHelpTopic = CStr(dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, ""))
-        sHelpFileName = CStr(dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, ""))
+        sHelpTopic = dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, "")
+        sHelpFileName = dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, "")
 
         Dim p As New System.Drawing.Point
         Dim sTitle As String
-        sTitle = CStr(dUserFormParams.GetValueString(ApConfigWork.K_Title, ""))
+        sTitle = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")
         ' An empty title falls back to "Select input layers".
         sTitle = IIf(sTitle = "", "Select input layers", sTitle)
         Me.Text = sTitle

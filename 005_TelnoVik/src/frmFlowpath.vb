@@ -172,10 +172,10 @@ Public Class frmFlowpath
                 ApConfigBasic.write2Log(Me.GetType.ToString & ", in Init()")
             End If
         End If
-        Me.sHelpTopic = CStr(dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, ""))
-        Me.sHelpFileName = CStr(dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, ""))
+        Me.sHelpTopic = dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, "")
+        Me.sHelpFileName = dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, "")
 
-        sTitle = CStr(dUserFormParams.GetValueString(ApConfigWork.K_Title, ""))
+        sTitle = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")
         ' A missing or empty title falls back to the default caption.
         sTitle = CStr(IIf(sTitle = "", "Select input layers", sTitle))
         Me.Text = sTitle

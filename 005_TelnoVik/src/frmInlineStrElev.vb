@@ -94,11 +94,11 @@ Public Class frmInlineStrElev
             End If
         End If
 
-        sHelpTopic = CStr(dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, ""))
-        sHelpFileName = CStr(dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, ""))
+        sHelpTopic = dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, "")
+        sHelpFileName = dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, "")
 
         Dim ipt As System.Drawing.Point
-        Dim sTitle As String = CStr(dUserFormParams.GetValueString(ApConfigWork.K_Title, ""))
+        Dim sTitle As String = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")
         sTitle = CStr(IIf(sTitle = "", "Select input layers", sTitle))
         Me.Text = sTitle
         Return ipt

@@ -152,11 +152,11 @@ Public Class frmRiverStations
             End If
         End If
 
-        sHelpTopic = CStr(dUserFormParams.GetValueString(ESRI.APWR.ApFramework.ApConfigWork.K_HelpTopic, ""))
-        sHelpFileName = CStr(dUserFormParams.GetValueString(ESRI.APWR.ApFramework.ApConfigWork.K_HelpFileName, ""))
+        sHelpTopic = dUserFormParams.GetValueString(ESRI.APWR.ApFramework.ApConfigWork.K_HelpTopic, "")
+        sHelpFileName = dUserFormParams.GetValueString(ESRI.APWR.ApFramework.ApConfigWork.K_HelpFileName, "")
 
         Dim p As System.Drawing.Point
-        Dim pTitle As String = CStr(dUserFormParams.GetValueString(ESRI.APWR.ApFramework.ApConfigWork.K_Title, ""))
+        Dim pTitle As String = dUserFormParams.GetValueString(ESRI.APWR.ApFramework.ApConfigWork.K_Title, "")
 
         ' An empty configured title falls back to "Select input layers".
         pTitle = CStr(IIf(pTitle = "", "Select input layers", pTitle))

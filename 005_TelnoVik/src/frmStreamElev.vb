@@ -65,7 +65,7 @@ Partial Public Class frmStreamElev
             End If
 
             'Run processing function
-            rc = pProcessor.InputProcessor(CType(Me, ApForm))
+            rc = pProcessor.InputProcessor(Me)
             ' Only a return of 0 hides the form with bOk True. Any other code leaves the dialog
             ' open so the inputs can be changed and run again.
             If rc = 0 Then '0=OK, 2=GP failed

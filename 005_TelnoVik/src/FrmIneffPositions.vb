@@ -124,9 +124,9 @@ Public Class frmIneffPositions
                 ' WinHelp with the topic; any other file is opened by the shell.
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
                     GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, _
-                    261, m_sHelpTopic)
+                    WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
-                    res = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFileName, 1, 1, 1)
+                    res = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 ' With no help file set, the topic text itself is shown.

@@ -167,9 +167,9 @@ L0:
             ' file name, the topic text is shown as a message. Errors are ignored.
             If Not m_sHelpFileName = "" Then
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
-                    Call GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, 261, m_sHelpTopic)
+                    Call GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
-                    Res = GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, 1, 1, 1)
+                    Res = GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 MsgBox(m_sHelpTopic)

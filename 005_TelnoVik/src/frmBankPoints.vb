@@ -104,10 +104,10 @@ Public Class frmBankPoints
                 ' The ".HLP" match ignores case and can occur anywhere in the name. Any other file
                 ' is opened through the shell.
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
-                    WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, 261, m_sHelpTopic)
+                    WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
                     Dim returnValue As Integer = GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), _
-                        "open", m_sHelpFileName, 1, 1, 1)
+                        "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 MsgBox(m_sHelpTopic)

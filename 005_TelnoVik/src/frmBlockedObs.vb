@@ -116,9 +116,9 @@ Public Class frmBlockedObs
                 ' The match ignores case and finds ".HLP" anywhere in the name. Only such names go
                 ' to WinHelp, and all others go to the shell's default handler.
                 If InStr(UCase(Me.m_sHelpFileName), ".HLP") > 0 Then
-                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
-                    iRet = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFileName, 1, 1, 1)
+                    iRet = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 ' With no help file set, the topic text itself is shown instead.

@@ -70,9 +70,9 @@ Partial Public Class frmBridgesAll
                 ' The check ignores case, so ".hlp" or ".HLP" anywhere in the name goes to
                 ' WinHelp. Any other file is opened by the shell.
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
-                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64(), m_sHelpFileName, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64(), m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
-                    Dim iRet As Integer = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64(), "open", m_sHelpFileName, 1, 1, 1)
+                    Dim iRet As Integer = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64(), "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 ' With no help file, the topic text itself is shown.

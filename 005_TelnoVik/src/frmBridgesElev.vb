@@ -95,9 +95,9 @@ Public Class frmBridgesElev
                 ' The extension test is case-insensitive, so ".hlp" and ".HLP" both go to WinHelp.
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
 
-                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else ' Connect to CHM file
-                    res = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFileName, 1, 1, 1)
+                    res = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 MsgBox(m_sHelpTopic)

@@ -66,9 +66,9 @@ Public Class frmCopyAnalysis
                 ' .HLP files go to WinHelp with the topic. Any other file is opened by the shell.
                 ' With no file, the topic text is shown.
                 If InStr(UCase(m_sHelpFilename), ".HLP") > 0 Then
-                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFilename, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFilename, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
-                    Dim lResult As Integer = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFilename, 1, 1, 1)
+                    Dim lResult As Integer = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFilename, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 MsgBox(m_sHelpTopic)

@@ -136,9 +136,9 @@ Public Class frmCreateCross
                 ' The ".HLP" match is a case-insensitive substring match, so it can occur anywhere
                 ' in the path. Any other file is opened through its associated program.
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
-                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64()), m_sHelpFileName, &H105, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64()), m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
-                    GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64()), "open", m_sHelpFileName, 1, 1, 1)
+                    GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64()), "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 ' With no help file configured, the help topic text itself is shown.

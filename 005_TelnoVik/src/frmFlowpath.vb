@@ -128,7 +128,7 @@ Public Class frmFlowpath
                 ' Any name containing ".HLP" in any case goes to WinHelp with the topic; other
                 ' files are opened by the shell.
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
-                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, &H105, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
                     iRes = GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), _
                                         "open", m_sHelpFileName, 1, 1, ShowWindow.ShowNormal)

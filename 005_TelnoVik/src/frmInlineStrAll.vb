@@ -79,9 +79,9 @@ Public Class frmInlineStrAll
                 ' ".HLP" anywhere in the name, in any case, uses WinHelp with the topic; any other
                 ' file is opened by the shell.
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
-                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, &H105, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
-                    intSuccess = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFileName, 1, 1, 1)
+                    intSuccess = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 ' With no help file, the topic text itself is shown.

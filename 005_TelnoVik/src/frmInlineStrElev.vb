@@ -70,9 +70,9 @@ Public Class frmInlineStrElev
                 ' ".HLP" anywhere in the name, in any case, means WinHelp; other files go to the
                 ' shell.
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then 'Windows Help file
-                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
-                    GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, CStr(1), CStr(1), 1)
+                    GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, CStr(1), CStr(1), WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 MsgBox(m_sHelpTopic)

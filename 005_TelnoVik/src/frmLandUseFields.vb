@@ -141,7 +141,7 @@ Public Class frmLandUseFields
             ' ignored.
             If Me.m_sHelpFileName <> "" Then
                 If InStr(UCase(Me.m_sHelpFileName), ".HLP") > 0 Then
-                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, Me.m_sHelpFileName, 261, Me.m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, Me.m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, Me.m_sHelpTopic)
                 Else
                     Dim lRes As Integer = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", Me.m_sHelpFileName, 1, 1, GeoRasNetConfig.SW_NORMAL)
                 End If

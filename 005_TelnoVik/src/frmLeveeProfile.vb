@@ -118,11 +118,11 @@ Public Class frmLeveeProfile
                 ' Any name containing ".HLP", in any case, goes to WinHelp; all others are opened
                 ' by the shell.
                 If (InStr(UCase(Me.m_sHelpFileName), ".HLP") > 0) Then
-                    Call GeoRasNetConfig.WinHelpSearch(CType(Me.Handle.ToInt64, Integer), Me.m_sHelpFileName, 5 + &H100, Me.m_sHelpTopic)
+                    Call GeoRasNetConfig.WinHelpSearch(CType(Me.Handle.ToInt64, Integer), Me.m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, Me.m_sHelpTopic)
 
                 Else
 
-                    Call GeoRasNetConfig.ShellExecute(CType(Me.Handle.ToInt64, Integer), "open", Me.m_sHelpFileName, 1, 1, 1)
+                    Call GeoRasNetConfig.ShellExecute(CType(Me.Handle.ToInt64, Integer), "open", Me.m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 ' With no help file, the topic text itself is shown.

@@ -73,10 +73,10 @@ Partial Public Class frmPostSetup
             If m_sHelpFilename <> "" Then
                 If InStr(UCase(m_sHelpFilename), ".HLP") > 0 Then
                     m_sHelpTopic = "RAS Mapping Layer Setup"
-                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFilename, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFilename, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
                     Dim lResult As Integer
-                    lResult = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFilename, "1", "1", 1)
+                    lResult = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFilename, "1", "1", WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 MsgBox(m_sHelpTopic)

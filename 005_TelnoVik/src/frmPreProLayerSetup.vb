@@ -343,12 +343,12 @@ Partial Public Class frmPreProLayerSetup
                 ' Any other file is handed to ShellExecute with the "open" verb.
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
 
-                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
 
                     Dim lResult As Integer
 
-                    lResult = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFileName, 1, 1, 1)
+                    lResult = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
 
             Else

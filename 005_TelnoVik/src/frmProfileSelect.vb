@@ -348,9 +348,9 @@ errHandler:
                 If InStr(UCase(m_sHelpFilename), ".HLP") > 0 Then
                     ' The extension check is case-insensitive, so ".hlp" also goes to the WinHelp
                     ' path. Any other file is opened by the shell.
-                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFilename, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFilename, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
-                    Call GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFilename, 1, 1, 1)
+                    Call GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFilename, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
 
             Else

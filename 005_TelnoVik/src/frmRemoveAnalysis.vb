@@ -14,9 +14,9 @@ Public Class frmRemoveAnalysis
             If m_sHelpFilename <> "" Then
                 ' -- If file is in WinHelp is use the WinHelp() API
                 If InStr(UCase(m_sHelpFilename), ".HLP") > 0 Then
-                    WinHelpSearch(Me.Handle.ToInt64(), m_sHelpFilename, 261, m_sHelpTopic)
+                    WinHelpSearch(Me.Handle.ToInt64(), m_sHelpFilename, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
-                    ReturnVal = ShellExecute(Me.Handle.ToInt64(), "open", m_sHelpFilename, 1, 1, 1)
+                    ReturnVal = ShellExecute(Me.Handle.ToInt64(), "open", m_sHelpFilename, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 ' With no help file set, the topic text itself is shown.

@@ -92,10 +92,10 @@ Public Class frmStreamAll
                 ' The match is case-insensitive and finds ".HLP" anywhere in the path; other files
                 ' go to the shell's default handler.
                 If InStr(UCase$(m_sHelpFileName), ".HLP") > 0 Then
-                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
                     Dim hwnd As Integer = Me.Handle.ToInt64
-                    Dim ret As Integer = GeoRasNetConfig.ShellExecute(hwnd, "open", m_sHelpFileName, 1, 1, 1)
+                    Dim ret As Integer = GeoRasNetConfig.ShellExecute(hwnd, "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 ' With no help file, the topic text itself is shown.

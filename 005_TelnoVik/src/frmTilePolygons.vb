@@ -26,10 +26,10 @@ Public Class frmTilePolygons
         Try
             If Not m_sHelpFileName = "" Then
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
-                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
                     Dim i As Integer = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, _
-                                       "open", m_sHelpFileName, 1, 1, 1)
+                                       "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If 'first help file
             Else
                 MsgBox(m_sHelpTopic)

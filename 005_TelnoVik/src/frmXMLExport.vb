@@ -598,10 +598,10 @@ L0:
             ' shown. Errors from either call are swallowed.
             If m_sHelpFileName <> "" Then
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
-                    Call GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, 261, m_sHelpTopic)
+                    Call GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
                     Dim RetVal As Integer
-                    RetVal = GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, 1, 1, 1)
+                    RetVal = GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 MsgBox(Me.m_sHelpTopic)

@@ -383,10 +383,10 @@ Public Class frmXMLImport
                 ' Any name containing ".hlp", in any case, goes to WinHelp; any other file is
                 ' opened through the shell.
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
-                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, &H105, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
                     Dim ret As Integer = GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64()), "open", _
-                    m_sHelpFileName, 1, 1, 1)
+                    m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 ' With no help file set, the topic text itself is shown.

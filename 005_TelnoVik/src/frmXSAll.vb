@@ -166,9 +166,9 @@ Public Class frmXSAll
                     ' Any file name containing .HLP, in any letter case, goes to WinHelp with the
                     ' topic as the search key. Every other file is opened by the shell with its
                     ' default program, and the topic is not used.
-                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, &H105, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
-                    GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, 1, 1, 1)
+                    GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
                 Exit Sub
             End If

@@ -110,14 +110,14 @@ Partial Public Class frmXSElev
                 ' opened with its associated program.
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
                     'call win help api function
-                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
                     iResult = GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), _
                                            "open", _
                                            m_sHelpFileName, _
                                            1, _
                                            1, _
-                                           1)
+                                           WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 ' With no help file the topic text is shown instead, which is empty when neither

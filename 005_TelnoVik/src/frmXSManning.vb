@@ -199,11 +199,11 @@ Public Class frmXSManning
                 ' Any name containing ".HLP" uses WinHelp. Other files open with their
                 ' shell-associated program.
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
-                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
                     ' Redirect to appropiate help file
                     Dim iRetCode As Integer
-                    iRetCode = GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, 1, 1, 1)
+                    iRetCode = GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 ' With no help file, the topic text itself is shown.

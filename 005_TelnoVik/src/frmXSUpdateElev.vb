@@ -197,10 +197,10 @@ Public Class frmXSUpdateElev
                 ' the end.
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
                     ' Otherwise same as F1 : help file + topic
-                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
                     ' Launch editor or browser with help file
-                    Dim processID As Integer = GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, 1, 1, 1)
+                    Dim processID As Integer = GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
 
             Else

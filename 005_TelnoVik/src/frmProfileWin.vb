@@ -92,14 +92,14 @@ Public Class frmProfileWin
                 Dim yLoc = e.Y * yRatio
 
                 ' point in TeeChart coordinates
-                Dim intX As Double = TChart1.Series(0).XScreenToValue(e.X)
-                Dim intY As Double = TChart1.Series(0).YScreenToValue(e.Y)
+                Dim dChartX As Double = TChart1.Series(0).XScreenToValue(e.X)
+                Dim dChartY As Double = TChart1.Series(0).YScreenToValue(e.Y)
 
                 ' CInt rounds to the nearest integer, with halves going to the even number (12.5
                 ' gives 12, 13.5 gives 14). A value outside the Integer range throws, and the
                 ' catch below then skips showing the menu.
-                m_X = CInt(intX)
-                m_Y = CInt(intY)
+                m_X = CInt(dChartX)
+                m_Y = CInt(dChartY)
 
                 Dim myLoc1 = New System.Drawing.Point(e.X, e.Y)
 

@@ -52,7 +52,7 @@ Public Class frmLateralStrAll
 
     Private Sub cmdOK_Click(sender As Object, e As EventArgs) Handles cmdOK.Click
         Const methodName As String = "cmdOK_Click"
-        Dim dStart As Long = DateTime.Now.Ticks
+        Dim lStartTicks As Long = DateTime.Now.Ticks
         Dim iRet As Integer
         Dim bRet As Boolean
 

@@ -53,8 +53,8 @@ Partial Public Class frmSAConElev
 
     Private Sub cmdOK_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdOK.Click
 
-        Dim pStart_Time As Long
-        pStart_Time = Now.Ticks
+        Dim lStartTicks As Long
+        lStartTicks = Now.Ticks
         Try
             Dim bOutputsOK As Boolean
             ' A rejected output name returns before processing, leaving the dialog open and bOk

@@ -630,17 +630,17 @@ L0:
         Next iCount
 
         Dim sTemp As String
-        Dim iRiverCode As String
-        Dim iReachCode As String
-        Dim iStation As String
+        Dim sRiverCode As String
+        Dim sReachCode As String
+        Dim sStation As String
 
         ' Concatenating with "" turns a null field value into empty text instead of raising an
         ' error.
-        iRiverCode = "" & hitFeature.Value(m_iRiverCode)
-        iReachCode = "" & hitFeature.Value(m_iReachCode)
-        iStation = "" & hitFeature.Value(m_iStation)
+        sRiverCode = "" & hitFeature.Value(m_iRiverCode)
+        sReachCode = "" & hitFeature.Value(m_iReachCode)
+        sStation = "" & hitFeature.Value(m_iStation)
 
-        sTemp = "Cross-Section Profile: " & iRiverCode & ", " & iReachCode & ", Station " & iStation
+        sTemp = "Cross-Section Profile: " & sRiverCode & ", " & sReachCode & ", Station " & sStation
 
         ' Do the cross section profile plot
         MakeProfileChart3(X, Z, sTemp)

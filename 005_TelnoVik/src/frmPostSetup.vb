@@ -285,12 +285,12 @@ Partial Public Class frmPostSetup
 
             If bOK = True Then
                 'Now we fire an event indicating that the values have been updated 
-                Dim iCellSize As Double
+                Dim dCellSize As Double
                 ' The cell size reaches listeners as an Integer. CInt rounds half to even, so
                 ' "20.5" becomes 20 and "21.5" becomes 22. A value beyond the Integer range
                 ' throws, the empty Catch swallows it, and the dialog stays open.
-                iCellSize = CDbl(txtCellSize.Text)
-                RaiseEvent UpdatePSetupVars(False, OptNewAnalysis.Checked, txtNewAnalysisDesc.Text, txtRASOFileName.Text, optTIN.Checked, txtTINName.Text, txtGDBName.Text, txtDatasetName.Text, txtOutDirName.Text, CInt(iCellSize), txtFCName.Text, optTiled.Checked)
+                dCellSize = CDbl(txtCellSize.Text)
+                RaiseEvent UpdatePSetupVars(False, OptNewAnalysis.Checked, txtNewAnalysisDesc.Text, txtRASOFileName.Text, optTIN.Checked, txtTINName.Text, txtGDBName.Text, txtDatasetName.Text, txtOutDirName.Text, CInt(dCellSize), txtFCName.Text, optTiled.Checked)
 
 
 

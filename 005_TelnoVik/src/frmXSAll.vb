@@ -209,11 +209,11 @@ Public Class frmXSAll
 
         ' get form caption from the form parameters
         Dim pApPos As Point
-        Dim dTitle As String = ""
-        dTitle = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")
+        Dim sTitle As String = ""
+        sTitle = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")
         'Default form caption when no title is given
-        dTitle = IIf(dTitle = "", "Select input layers", dTitle)
-        Me.Text = dTitle
+        sTitle = IIf(sTitle = "", "Select input layers", sTitle)
+        Me.Text = sTitle
         ' pApPos is never assigned, so the returned point is (0,0).
         Return pApPos
     End Function

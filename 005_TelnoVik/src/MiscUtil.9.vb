@@ -289,20 +289,20 @@ eh:
         Dim lLength As Long
         If pGeoColl.GeometryCount > 1 Then
             Dim vRingLength As Long
-            Dim outRing2mex As IRing
+            Dim outRingMax As IRing
 
 
             'remove interior rings(or holes)
             For i = 0 To pGeoColl.GeometryCount - 1
                 outRing = pGeoColl.Geometry(i)
                 If i = 0 Then
-                    outRing2mex = outRing
+                    outRingMax = outRing
                     ' Ring lengths are stored as Long, so they are rounded to whole units. Rings
                     ' of 119.6 and 120.4 both count as 120 and both survive the removal below.
                     lLength = outRing.Length
                 Else
                     If outRing.Length > lLength Then
-                        outRing2mex = outRing
+                        outRingMax = outRing
                         lLength = outRing.Length
                     End If
                 End If
@@ -365,8 +365,8 @@ eh:
 
         Dim j As Long
         Dim vRingLength As Long
-        Dim outRing2mex As IRing
-        Dim pGeoColl2mex As IGeometryCollection
+        Dim outRingMax As IRing
+        Dim pRingPolygon As IGeometryCollection
         Dim iMX As Integer
 
 
@@ -375,11 +375,11 @@ eh:
                 outRing = pGeoColl.Geometry(i)
 
                 If i = 0 Then
-                    outRing2mex = outRing
+                    outRingMax = outRing
                     lLength = outRing.Length
                 Else
                     If outRing.Length > lLength Then
-                        outRing2mex = outRing
+                        outRingMax = outRing
                         lLength = outRing.Length
                     End If
                 End If
@@ -394,10 +394,10 @@ eh:
                 ' backward, the highest index among equally long rings becomes the main part.
                 If vRingLength = lLength Then
                     iMX = i
-                    pGeoColl2mex = New Polygon
+                    pRingPolygon = New Polygon
 
                     Dim pPntColl As IPointCollection
-                    pPntColl = pGeoColl2mex
+                    pPntColl = pRingPolygon
 
                     Dim pPntCollOR As IPointCollection
                     pPntCollOR = outRing
@@ -408,7 +408,7 @@ eh:
 
                         pPntColl.AddPoint(pnt)
                     Next
-                    colPolygons.Add(pGeoColl2mex, CStr(iMX))
+                    colPolygons.Add(pRingPolygon, CStr(iMX))
                     indexOfMaxPoly = CStr(iMX)
 
                     Exit For
@@ -419,10 +419,10 @@ eh:
                 outRing = pGeoColl.Geometry(i)
 
                 If i <> iMX Then
-                    pGeoColl2mex = New Polygon
+                    pRingPolygon = New Polygon
 
                     Dim pPntColl As IPointCollection
-                    pPntColl = pGeoColl2mex
+                    pPntColl = pRingPolygon
 
                     Dim pPntCollOR As IPointCollection
                     pPntCollOR = outRing
@@ -439,7 +439,7 @@ eh:
                     If threshArea < 0 Then
                         b2add = True
                     Else
-                        pArea = pGeoColl2mex
+                        pArea = pRingPolygon
                         Dim csub_area As Double
 
                         csub_area = pArea.Area
@@ -453,7 +453,7 @@ eh:
                     End If
 
                     If b2add Then
-                        colPolygons.Add(pGeoColl2mex, CStr(i))
+                        colPolygons.Add(pRingPolygon, CStr(i))
                     End If
 
 

@@ -587,7 +587,7 @@ Partial Public Class MiscUtil
                                                  , ByVal iHydroIDIn3D As Integer) As Boolean
         Dim pFCursor As IFeatureCursor = Nothing
         Dim HID2D As List(Of Integer) = New List(Of Integer)
-        Dim HDYROID As List(Of Integer) = New List(Of Integer)
+        Dim HID3D As List(Of Integer) = New List(Of Integer)
         Try
 
 
@@ -610,8 +610,8 @@ Partial Public Class MiscUtil
                     HID2D.Add(XSID)
                 End If
 
-                If Not HDYROID.Contains(HID) Then
-                    HDYROID.Add(HID)
+                If Not HID3D.Contains(HID) Then
+                    HID3D.Add(HID)
                 End If
 
 
@@ -623,7 +623,7 @@ Partial Public Class MiscUtil
                 MsgBox("HydroID values for 2D features in " + pInFClass.AliasName + " " + " layer are not unique!", , "Elevations")
                 Return False
             End If
-            If HDYROID.Count <> iRowCnt Then
+            If HID3D.Count <> iRowCnt Then
                 MsgBox("HydroID values for 3D features in " + pInFClass.AliasName + " " + " layer are not unique!", , "Elevations")
                 Return False
             End If
@@ -638,7 +638,7 @@ Partial Public Class MiscUtil
             End If
             pFCursor = Nothing
             HID2D = Nothing
-            HDYROID = Nothing
+            HID3D = Nothing
         End Try
 
 

@@ -81,7 +81,7 @@ Public Class frmLateralStrAll
 
     Public Overrides Function Init(ByVal dUserFormParams As dCollection, ByVal pApProgMgrIn As ApProgworkMgr, ByVal pProcessorIn As ApInputProcessor) As System.Drawing.Point
         Const methodName As String = "Init"
-        Dim dasTitle As String
+        Dim sTitle As String
         Dim resultPoint As System.Drawing.Point
         dFormParams = dUserFormParams
         m_pProcessor = pProcessorIn
@@ -98,10 +98,10 @@ Public Class frmLateralStrAll
         sHelpTopic = dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, "")
         sHelpFileName = dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, "")
 
-        dasTitle = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")
+        sTitle = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")
         ' Falls back to a generic title when none is configured.
-        dasTitle = IIf(dasTitle = "", "Select input layers", dasTitle)
-        Me.Text = dasTitle
+        sTitle = IIf(sTitle = "", "Select input layers", sTitle)
+        Me.Text = sTitle
         Return resultPoint
     End Function
 

@@ -300,7 +300,7 @@ Partial Public Class MiscUtil
             ' Callers must tell it apart from a normal result.
             Dim retCollErr As New dCollection
             retCollErr.Add(Nothing, CStr(0))
-            retCollErr.Add(CType(20003, ApConfigWork.ApErrors), CStr(1))
+            retCollErr.Add(ApConfigWork.ApErrors.apErrGetLayers, CStr(1))
             GetApLayersByWrapper = retCollErr
 
             retCollErr = Nothing

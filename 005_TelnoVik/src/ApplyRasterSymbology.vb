@@ -181,7 +181,7 @@ Public NotInheritable Class ApplyRasterSymbology
         Dim pStepPro As IStepProgressor
         Try
             ' The cursor is changed only when g_iRunDebug is 0.
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 pCursor = New MouseCursorClass
                 pCursor.SetCursor(2)
             End If
@@ -338,7 +338,7 @@ txtExit:
         Dim SourceRasterLayer As String = Nothing
         Dim pRasterRen As IRasterRenderer
         Try
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 pCursor = New MouseCursorClass
                 pCursor.SetCursor(2)
             End If

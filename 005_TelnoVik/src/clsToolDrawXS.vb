@@ -330,7 +330,7 @@ labelExit:
         ' Applying mouse cursor (hour glass)
         Dim pMouseCursor As IMouseCursor
         ' The hourglass is set only when not running in debug mode.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New MouseCursor
             pMouseCursor.SetCursor(2)
         End If

@@ -303,7 +303,7 @@ L0:
 
 		'****** new section using ApFramework **************
 
-		If GeoRasNetConfig.g_iRunDebug = 0 Then
+		If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
 			' The cursor is changed only outside debug runs and is restored after a successful
 			' flip.
 			m_Cur = New ESRI.ArcGIS.Framework.MouseCursor

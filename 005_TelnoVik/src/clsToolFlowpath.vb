@@ -213,7 +213,7 @@ Public Class clsToolFlowpath
             If Button = 2 Then Exit Sub
 
             ' The cursor is changed only when g_iRunDebug is 0.
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 m_Cur = New MouseCursor
                 m_Cur.SetCursor(3)
             End If
@@ -237,7 +237,7 @@ Public Class clsToolFlowpath
         ByVal Button As Integer, ByVal Shift As Integer, ByVal X As Integer, ByVal Y As Integer)
         Try
 
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 m_Cur = New MouseCursor
                 m_Cur.SetCursor(3)
             End If
@@ -414,7 +414,7 @@ errHandler:
         On Error GoTo ErrHandler
 
         Dim m_Cur As IMouseCursor
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             m_Cur = New MouseCursor
             m_Cur.SetCursor(2)
         End If

@@ -189,7 +189,7 @@ Error_Handler:
         Try
             ' Right clicks are ignored; only a left click places a point.
             If Button = 2 Then Return
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 m_Cur = New MouseCursorClass
                 m_Cur.SetCursor(3)
             End If
@@ -210,7 +210,7 @@ Error_Handler:
 
     Public Overrides Sub OnMouseMove(ByVal Button As Integer, ByVal Shift As Integer, ByVal X As Integer, ByVal Y As Integer)
         Try
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 m_Cur = New MouseCursorClass
                 m_Cur.SetCursor(3)
             End If
@@ -495,7 +495,7 @@ Error_Handler:
         Dim bRightSide As Boolean
         Dim vValue As Object
         Dim pSnapEnv As ISnapEnvironment
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pCursor = New MouseCursorClass
             pCursor.SetCursor(2)
         End If

@@ -229,7 +229,7 @@ Public Class clsToolRiverReachID
             If Button = 2 Then Return
 
             ' The cursor is changed only outside debug mode.
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 m_Cur = New MouseCursor
                 m_Cur.SetCursor(3)
             End If
@@ -257,7 +257,7 @@ Public Class clsToolRiverReachID
     Public Overrides Sub OnMouseMove(ByVal Button As Integer, ByVal Shift As Integer, _
                                      ByVal X As Integer, ByVal Y As Integer)
         Try
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 m_Cur = New MouseCursor
                 m_Cur.SetCursor(3)
             End If
@@ -436,7 +436,7 @@ L0:
 
         On Error GoTo L1
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New MouseCursor
             pMouseCursor.SetCursor(2)
         End If

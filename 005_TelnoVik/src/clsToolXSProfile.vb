@@ -251,7 +251,7 @@ L0:
         End If
 
         m_pMap.ClearSelection()
-        If g_iRunDebug = 0 Then
+        If g_iRunDebug = DebugFlag.DebugOff Then
             m_Cur = New MouseCursor
             m_Cur.SetCursor(3)
         End If
@@ -274,7 +274,7 @@ L0:
     Public Overrides Sub OnMouseMove(ByVal Button As Integer, ByVal Shift As Integer, ByVal X As Integer, ByVal Y As Integer)
 
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             m_Cur = New MouseCursor
             m_Cur.SetCursor(3)
         End If
@@ -427,7 +427,7 @@ L0:
         Dim sReturnValues As String, sMsg As String
         Dim cApLayer As ApLayer
 
-        If g_iRunDebug = 0 Then
+        If g_iRunDebug = DebugFlag.DebugOff Then
             If Not m_Cur Is Nothing Then
                 m_Cur.SetCursor(2)
             End If

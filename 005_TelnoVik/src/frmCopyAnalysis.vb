@@ -266,7 +266,7 @@ Public Class frmCopyAnalysis
             cmdOK.Enabled = False
 
             Dim pCur As ESRI.ArcGIS.Framework.IMouseCursor
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 pCur = New ESRI.ArcGIS.Framework.MouseCursor
                 pCur.SetCursor(2)
             End If

@@ -95,7 +95,7 @@ Module modConst
             End If
         End If
         ' Runs on every call, whether or not anything was loaded.
-        g_iRunDebug = 0
+        g_iRunDebug = DebugFlag.DebugOff
 
     End Function
 

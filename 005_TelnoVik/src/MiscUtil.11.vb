@@ -486,7 +486,7 @@ Partial Public Class MiscUtil
             Dim i As Integer
 
             For i = 0 To element.Attributes.Count - 1
-                CType(newElement, XmlElement).SetAttributeNode(CType(element.Attributes(i).CloneNode(True), XmlAttribute))
+                newElement.SetAttributeNode(CType(element.Attributes(i).CloneNode(True), XmlAttribute))
             Next i
 
             For i = 0 To element.ChildNodes.Count - 1

@@ -47,7 +47,7 @@ Partial Public Class frmPreProLayerSetup
             'Update config file. pApProgMgr.XMLMgr add or modify XmlNode of "RASPreProcessSetup"
             Dim pxmlMgr As ApXmlMgr = pApProgMgr.XMLMgr
             Dim pxmlFncNode As XmlNode
-            Dim pxmlPrarmNode As XmlNode
+            Dim pxmlParamNode As XmlNode
             Dim sNodeValue As String
 
             'update "RASPreProcessSetup" / IsTerrainTiles
@@ -59,14 +59,14 @@ Partial Public Class frmPreProLayerSetup
             ' Updates the parameter node if it exists. Otherwise it appends a new one under the
             ' RASPreProcessSetup function node. Values are written as "True" or "False", the form
             ' Load reads back.
-            pxmlPrarmNode = pApProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName, "RASPreProcessSetup", "IsTerrainTiled")
-            If Not pxmlPrarmNode Is Nothing Then
-                pxmlPrarmNode.InnerText = sNodeValue
+            pxmlParamNode = pApProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName, "RASPreProcessSetup", "IsTerrainTiled")
+            If Not pxmlParamNode Is Nothing Then
+                pxmlParamNode.InnerText = sNodeValue
             Else
                 pxmlFncNode = pApProgMgr.GetFunctionNode(ApConfig.ConfigNodeName, "RASPreProcessSetup")
-                pxmlPrarmNode = pxmlMgr.CreateNode("IsTerrainTiled")
-                pxmlPrarmNode.InnerText = sNodeValue
-                pxmlFncNode.AppendChild(pxmlPrarmNode)
+                pxmlParamNode = pxmlMgr.CreateNode("IsTerrainTiled")
+                pxmlParamNode.InnerText = sNodeValue
+                pxmlFncNode.AppendChild(pxmlParamNode)
             End If
 
             'update "RASPreProcessSetup" / IsTIN
@@ -75,14 +75,14 @@ Partial Public Class frmPreProLayerSetup
             Else
                 sNodeValue = "False"
             End If
-            pxmlPrarmNode = pApProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName, "RASPreProcessSetup", "IsTIN")
-            If Not pxmlPrarmNode Is Nothing Then
-                pxmlPrarmNode.InnerText = sNodeValue
+            pxmlParamNode = pApProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName, "RASPreProcessSetup", "IsTIN")
+            If Not pxmlParamNode Is Nothing Then
+                pxmlParamNode.InnerText = sNodeValue
             Else
                 pxmlFncNode = pApProgMgr.GetFunctionNode(ApConfig.ConfigNodeName, "RASPreProcessSetup")
-                pxmlPrarmNode = pxmlMgr.CreateNode("IsTIN")
-                pxmlPrarmNode.InnerText = sNodeValue
-                pxmlFncNode.AppendChild(pxmlPrarmNode)
+                pxmlParamNode = pxmlMgr.CreateNode("IsTIN")
+                pxmlParamNode.InnerText = sNodeValue
+                pxmlFncNode.AppendChild(pxmlParamNode)
             End If
 
             'Check that the output names are compliant to eGIS standards
@@ -144,14 +144,14 @@ Partial Public Class frmPreProLayerSetup
             Me.TabControl1.SelectedIndex = 0
 
             Dim pxmlMgr As ApXmlMgr = pApProgMgr.XMLMgr
-            Dim pxmlPrarmNode As XmlNode = Nothing
+            Dim pxmlParamNode As XmlNode = Nothing
             Dim sNodeValue As String
 
             ' A missing IsTerrainTiled or IsTIN node counts as False. Any text other than "true",
             ' ignoring case and surrounding spaces, also counts as False.
-            pxmlPrarmNode = pApProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName, "RASPreProcessSetup", "IsTerrainTiled")
-            If Not pxmlPrarmNode Is Nothing Then
-                sNodeValue = pxmlPrarmNode.InnerText
+            pxmlParamNode = pApProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName, "RASPreProcessSetup", "IsTerrainTiled")
+            If Not pxmlParamNode Is Nothing Then
+                sNodeValue = pxmlParamNode.InnerText
             Else
                 sNodeValue = "False"
             End If
@@ -161,9 +161,9 @@ Partial Public Class frmPreProLayerSetup
                 GeoRasNetConfig.g_bIsTiledPrePro = False
             End If
 
-            pxmlPrarmNode = pApProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName, "RASPreProcessSetup", "IsTIN")
-            If Not pxmlPrarmNode Is Nothing Then
-                sNodeValue = pxmlPrarmNode.InnerText
+            pxmlParamNode = pApProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName, "RASPreProcessSetup", "IsTIN")
+            If Not pxmlParamNode Is Nothing Then
+                sNodeValue = pxmlParamNode.InnerText
             Else
                 sNodeValue = "False"
             End If

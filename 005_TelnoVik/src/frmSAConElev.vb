@@ -62,11 +62,11 @@ Partial Public Class frmSAConElev
             bOutputsOK = pProcessor.OutputNamesOK(TxtOutputs)
             If Not bOutputsOK Then Exit Sub
 
-            Dim nProcessSucess As Integer
+            Dim nResult As Integer
             ' Only 0 counts as success; any other value keeps the dialog open with bOk False.
-            nProcessSucess = pProcessor.InputProcessor(Me)
+            nResult = pProcessor.InputProcessor(Me)
 
-            If nProcessSucess = 0 Then
+            If nResult = 0 Then
                 bOk = True
                 Me.Hide()
             Else

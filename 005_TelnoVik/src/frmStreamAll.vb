@@ -12,7 +12,7 @@ Public Class frmStreamAll
     ''' </summary>
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
         Dim lStartTicks As Long = System.DateTime.Now.Ticks
-        Dim nGetRes As Integer 'nGetResource
+        Dim nResult As Integer
         Dim bCheckOutputs As Boolean
 
         Try
@@ -20,10 +20,10 @@ Public Class frmStreamAll
             If Not bCheckOutputs Then
                 Exit Sub
             End If
-            nGetRes = pProcessor.InputProcessor(Me)
+            nResult = pProcessor.InputProcessor(Me)
             ' Only a zero result counts as success; any other value keeps the dialog open with bOk
             ' False.
-            If nGetRes = 0 Then
+            If nResult = 0 Then
                 bOk = True 'will be reset by parent
                 ' Hidden rather than closed so the parent can still read bOk.
                 Me.Hide()

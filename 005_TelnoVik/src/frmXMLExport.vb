@@ -321,11 +321,11 @@ Public Class frmXMLExport
                     ' are not shown here.
                     For i = 0 To .Count - 1
                         Msg = .Item(i)
-                        If Msg.Type = 0 Then
+                        If Msg.Type = GISXDE.Message.GDEMessageType.gdemtMessage Then
                             MsgBox(Msg.Message, vbOKOnly, _XDECaption)
-                        ElseIf Msg.Type = 1 Then
+                        ElseIf Msg.Type = GISXDE.Message.GDEMessageType.gdemtWarning Then
                             MsgBox(Msg.Message, vbOKOnly, _XDECaption)
-                        ElseIf Msg.Type = 2 Then
+                        ElseIf Msg.Type = GISXDE.Message.GDEMessageType.gdemtError Then
                             MsgBox(Msg.Message, vbOKOnly, _XDECaption)
                         End If
                     Next

@@ -152,8 +152,7 @@ Partial Public Class MiscUtil
             Dim Res = gp.Execute(fc, Nothing)
 
             ' Instead of checking for success with a try/catch pattern, I simply extract the result
-            Dim pSFC As IFeatureClass = GetFClassFromArcCatalogPath(out_data_Path)
-            Return pSFC
+            Return GetFClassFromArcCatalogPath(out_data_Path)
         Catch ex As Exception
             MsgBox(ex.Message)
         Finally
@@ -487,7 +486,7 @@ Partial Public Class MiscUtil
             Dim i As Integer
 
             For i = 0 To element.Attributes.Count - 1
-                CType(newElement, XmlElement).SetAttributeNode(CType(element.Attributes(i).CloneNode(True), XmlAttribute))
+                newElement.SetAttributeNode(CType(element.Attributes(i).CloneNode(True), XmlAttribute))
             Next i
 
             For i = 0 To element.ChildNodes.Count - 1
@@ -588,7 +587,7 @@ Partial Public Class MiscUtil
                                                  , ByVal iHydroIDIn3D As Integer) As Boolean
         Dim pFCursor As IFeatureCursor = Nothing
         Dim HID2D As List(Of Integer) = New List(Of Integer)
-        Dim HDYROID As List(Of Integer) = New List(Of Integer)
+        Dim HID3D As List(Of Integer) = New List(Of Integer)
         Try
 
 
@@ -611,8 +610,8 @@ Partial Public Class MiscUtil
                     HID2D.Add(XSID)
                 End If
 
-                If Not HDYROID.Contains(HID) Then
-                    HDYROID.Add(HID)
+                If Not HID3D.Contains(HID) Then
+                    HID3D.Add(HID)
                 End If
 
 
@@ -624,7 +623,7 @@ Partial Public Class MiscUtil
                 MsgBox("HydroID values for 2D features in " + pInFClass.AliasName + " " + " layer are not unique!", , "Elevations")
                 Return False
             End If
-            If HDYROID.Count <> iRowCnt Then
+            If HID3D.Count <> iRowCnt Then
                 MsgBox("HydroID values for 3D features in " + pInFClass.AliasName + " " + " layer are not unique!", , "Elevations")
                 Return False
             End If
@@ -639,7 +638,7 @@ Partial Public Class MiscUtil
             End If
             pFCursor = Nothing
             HID2D = Nothing
-            HDYROID = Nothing
+            HID3D = Nothing
         End Try
 
 
@@ -662,8 +661,7 @@ Partial Public Class MiscUtil
             sWS = pAppTemp.Item(lCount - 1)
 
             Dim sDocName As String = GeoRasNetConfig.g_pApp.Document.Title & ".mxd"
-            Dim sPath As String = System.IO.Path.GetDirectoryName(sWS)
-            Return sPath
+            Return System.IO.Path.GetDirectoryName(sWS)
 
         Catch ex As Exception
             Return System.IO.Path.GetTempPath

@@ -330,7 +330,7 @@ labelExit:
         ' Applying mouse cursor (hour glass)
         Dim pMouseCursor As IMouseCursor
         ' The hourglass is set only when not running in debug mode.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New MouseCursor
             pMouseCursor.SetCursor(2)
         End If
@@ -653,8 +653,8 @@ labelExit:
                 ' The end point is mirrored through the station so the cut line spans both banks
                 ' with total length dWidth. For example, station (0,0) and normal end (0,50) with
                 ' dWidth 100 give a line from (0,50) to (0,-50).
-                oPoint.X = CDbl(OutLine.ToPoint.X + (OutLine.ToPoint.X - OutLine.FromPoint.X))
-                oPoint.Y = CDbl(OutLine.ToPoint.Y + (OutLine.ToPoint.Y - OutLine.FromPoint.Y))
+                oPoint.X = OutLine.ToPoint.X + (OutLine.ToPoint.X - OutLine.FromPoint.X)
+                oPoint.Y = OutLine.ToPoint.Y + (OutLine.ToPoint.Y - OutLine.FromPoint.Y)
                 OutLine.ToPoint = oPoint
 
                 OutLine.SpatialReference = pSpatialReference

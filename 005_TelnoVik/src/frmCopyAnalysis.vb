@@ -66,9 +66,9 @@ Public Class frmCopyAnalysis
                 ' .HLP files go to WinHelp with the topic. Any other file is opened by the shell.
                 ' With no file, the topic text is shown.
                 If InStr(UCase(m_sHelpFilename), ".HLP") > 0 Then
-                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFilename, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFilename, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
-                    Dim lResult As Integer = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFilename, 1, 1, 1)
+                    Dim lResult As Integer = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFilename, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 MsgBox(m_sHelpTopic)
@@ -266,7 +266,7 @@ Public Class frmCopyAnalysis
             cmdOK.Enabled = False
 
             Dim pCur As ESRI.ArcGIS.Framework.IMouseCursor
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 pCur = New ESRI.ArcGIS.Framework.MouseCursor
                 pCur.SetCursor(2)
             End If
@@ -454,7 +454,7 @@ Public Class frmCopyAnalysis
             ' to 20 at load. The value typed in txtCellSize travels through UpdatePSetupVars
             ' instead.
             Dim pRasDataset As IRasterDataset = tinUtil.ConvertTINtoGrid1(m_pApp, GeoRasNetConfig.g_sTINFullName, GeoRasNetConfig.g_sOutDirFullName, _
-                            "DTMGRID", CDbl(GeoRasNetConfig.g_cellSize), True, "", Nothing, Nothing)
+                            "DTMGRID", GeoRasNetConfig.g_cellSize, True, "", Nothing, Nothing)
             pRasDataset = Nothing
             Dim pRasterLayer As ILayer = ApConfigWork.pApProgMgr.pUtils.GetpLayerByName(m_pMap, "DTMGRID", False)
             If Not pRasterLayer Is Nothing Then
@@ -1116,7 +1116,7 @@ L0:
             pCursor = pTable.Search(Nothing, False)
             pRow = pCursor.NextRow
             While Not pRow Is Nothing
-                pRow.Value(lProcessedFld) = CInt(0)
+                pRow.Value(lProcessedFld) = 0
                 pRow.Store()
                 pRow = pCursor.NextRow
             End While
@@ -1255,11 +1255,9 @@ L0:
             pTable = AddTableLayer(pMap, pDataset, "StreamPoints")
             GeoRasNetConfig.g_pStreamPointsTable = pTable
 
-            Dim pVelTable As ITable = AddTableLayer(pMap, pDataset, "VelocityData")
-            GeoRasNetConfig.g_pVelTable = pVelTable
+            GeoRasNetConfig.g_pVelTable = AddTableLayer(pMap, pDataset, "VelocityData")
 
-            Dim pIceTable As ITable = AddTableLayer(pMap, pDataset, "IceThicknessData")
-            GeoRasNetConfig.g_pIceTable = pIceTable
+            GeoRasNetConfig.g_pIceTable = AddTableLayer(pMap, pDataset, "IceThicknessData")
         End If
 
         Exit Sub

@@ -200,9 +200,9 @@ L0:
                 ' .HLP files go to WinHelp with the topic. Any other file is handed to the shell's
                 ' "open" verb.
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
-                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
-                    GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFileName, 1, 1, 1)
+                    GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 ' With no help file, the topic text itself is shown.
@@ -256,12 +256,12 @@ L0:
             If (ApConfigBasic.ProgDebugLevel And 4) = 4 Then ApConfigBasic.write2Log(Me.GetType.ToString + ", in Init()")
         End If
 
-        sHelpTopic = CStr(dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, ""))
-        sHelpFileName = CStr(dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, ""))
+        sHelpTopic = dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, "")
+        sHelpFileName = dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, "")
 
         Dim p As New System.Drawing.Point
         Dim sTitle As String
-        sTitle = CStr(dUserFormParams.GetValueString(ApConfigWork.K_Title, ""))
+        sTitle = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")
         ' An empty title falls back to "Select input layers".
         sTitle = IIf(sTitle = "", "Select input layers", sTitle)
         Me.Text = sTitle

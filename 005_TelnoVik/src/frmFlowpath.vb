@@ -128,7 +128,7 @@ Public Class frmFlowpath
                 ' Any name containing ".HLP" in any case goes to WinHelp with the topic; other
                 ' files are opened by the shell.
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
-                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, &H105, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
                     iRes = GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), _
                                         "open", m_sHelpFileName, 1, 1, ShowWindow.ShowNormal)
@@ -172,10 +172,10 @@ Public Class frmFlowpath
                 ApConfigBasic.write2Log(Me.GetType.ToString & ", in Init()")
             End If
         End If
-        Me.sHelpTopic = CStr(dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, ""))
-        Me.sHelpFileName = CStr(dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, ""))
+        Me.sHelpTopic = dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, "")
+        Me.sHelpFileName = dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, "")
 
-        sTitle = CStr(dUserFormParams.GetValueString(ApConfigWork.K_Title, ""))
+        sTitle = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")
         ' A missing or empty title falls back to the default caption.
         sTitle = CStr(IIf(sTitle = "", "Select input layers", sTitle))
         Me.Text = sTitle

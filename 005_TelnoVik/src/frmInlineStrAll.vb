@@ -44,9 +44,9 @@ Public Class frmInlineStrAll
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
         Dim lProcessorStatus As Integer
-        Dim lt1 As Long
+        Dim lStartTicks As Long
         Dim bOutputNamesOK As Boolean
-        lt1 = System.DateTime.Now.Ticks
+        lStartTicks = System.DateTime.Now.Ticks
 
         Try
             ' If any output name is rejected, the dialog stays open and bOk keeps its previous
@@ -79,9 +79,9 @@ Public Class frmInlineStrAll
                 ' ".HLP" anywhere in the name, in any case, uses WinHelp with the topic; any other
                 ' file is opened by the shell.
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
-                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, &H105, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
-                    intSuccess = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFileName, 1, 1, 1)
+                    intSuccess = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 ' With no help file, the topic text itself is shown.

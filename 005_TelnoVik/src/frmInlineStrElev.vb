@@ -40,7 +40,7 @@ Public Class frmInlineStrElev
     End Sub
 
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
-        Dim iTimeLast As Long = DateTime.Now.Ticks
+        Dim lStartTicks As Long = DateTime.Now.Ticks
         Dim iRet As Integer
         Dim bRet As Boolean
         Try
@@ -70,9 +70,9 @@ Public Class frmInlineStrElev
                 ' ".HLP" anywhere in the name, in any case, means WinHelp; other files go to the
                 ' shell.
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then 'Windows Help file
-                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
-                    GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, CStr(1), CStr(1), 1)
+                    GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, CStr(1), CStr(1), WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 MsgBox(m_sHelpTopic)
@@ -94,11 +94,11 @@ Public Class frmInlineStrElev
             End If
         End If
 
-        sHelpTopic = CStr(dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, ""))
-        sHelpFileName = CStr(dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, ""))
+        sHelpTopic = dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, "")
+        sHelpFileName = dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, "")
 
         Dim ipt As System.Drawing.Point
-        Dim sTitle As String = CStr(dUserFormParams.GetValueString(ApConfigWork.K_Title, ""))
+        Dim sTitle As String = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")
         sTitle = CStr(IIf(sTitle = "", "Select input layers", sTitle))
         Me.Text = sTitle
         Return ipt

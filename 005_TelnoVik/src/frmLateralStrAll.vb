@@ -52,7 +52,7 @@ Public Class frmLateralStrAll
 
     Private Sub cmdOK_Click(sender As Object, e As EventArgs) Handles cmdOK.Click
         Const methodName As String = "cmdOK_Click"
-        Dim dStart As Long = DateTime.Now.Ticks
+        Dim lStartTicks As Long = DateTime.Now.Ticks
         Dim iRet As Integer
         Dim bRet As Boolean
 
@@ -81,7 +81,7 @@ Public Class frmLateralStrAll
 
     Public Overrides Function Init(ByVal dUserFormParams As dCollection, ByVal pApProgMgrIn As ApProgworkMgr, ByVal pProcessorIn As ApInputProcessor) As System.Drawing.Point
         Const methodName As String = "Init"
-        Dim dasTitle As String
+        Dim sTitle As String
         Dim resultPoint As System.Drawing.Point
         dFormParams = dUserFormParams
         m_pProcessor = pProcessorIn
@@ -98,10 +98,10 @@ Public Class frmLateralStrAll
         sHelpTopic = dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, "")
         sHelpFileName = dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, "")
 
-        dasTitle = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")
+        sTitle = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")
         ' Falls back to a generic title when none is configured.
-        dasTitle = IIf(dasTitle = "", "Select input layers", dasTitle)
-        Me.Text = dasTitle
+        sTitle = IIf(sTitle = "", "Select input layers", sTitle)
+        Me.Text = sTitle
         Return resultPoint
     End Function
 

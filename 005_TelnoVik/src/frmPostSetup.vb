@@ -73,10 +73,10 @@ Partial Public Class frmPostSetup
             If m_sHelpFilename <> "" Then
                 If InStr(UCase(m_sHelpFilename), ".HLP") > 0 Then
                     m_sHelpTopic = "RAS Mapping Layer Setup"
-                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFilename, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFilename, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
                     Dim lResult As Integer
-                    lResult = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFilename, "1", "1", 1)
+                    lResult = GeoRasNetConfig.ShellExecute(Me.Handle.ToInt64, "open", m_sHelpFilename, "1", "1", WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 MsgBox(m_sHelpTopic)
@@ -285,12 +285,12 @@ Partial Public Class frmPostSetup
 
             If bOK = True Then
                 'Now we fire an event indicating that the values have been updated 
-                Dim iCellSize As Double
+                Dim dCellSize As Double
                 ' The cell size reaches listeners as an Integer. CInt rounds half to even, so
                 ' "20.5" becomes 20 and "21.5" becomes 22. A value beyond the Integer range
                 ' throws, the empty Catch swallows it, and the dialog stays open.
-                iCellSize = CDbl(txtCellSize.Text)
-                RaiseEvent UpdatePSetupVars(False, OptNewAnalysis.Checked, txtNewAnalysisDesc.Text, txtRASOFileName.Text, optTIN.Checked, txtTINName.Text, txtGDBName.Text, txtDatasetName.Text, txtOutDirName.Text, CInt(iCellSize), txtFCName.Text, optTiled.Checked)
+                dCellSize = CDbl(txtCellSize.Text)
+                RaiseEvent UpdatePSetupVars(False, OptNewAnalysis.Checked, txtNewAnalysisDesc.Text, txtRASOFileName.Text, optTIN.Checked, txtTINName.Text, txtGDBName.Text, txtDatasetName.Text, txtOutDirName.Text, CInt(dCellSize), txtFCName.Text, optTiled.Checked)
 
 
 

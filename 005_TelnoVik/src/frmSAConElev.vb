@@ -53,8 +53,8 @@ Partial Public Class frmSAConElev
 
     Private Sub cmdOK_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdOK.Click
 
-        Dim pStart_Time As Long
-        pStart_Time = Now.Ticks
+        Dim lStartTicks As Long
+        lStartTicks = Now.Ticks
         Try
             Dim bOutputsOK As Boolean
             ' A rejected output name returns before processing, leaving the dialog open and bOk
@@ -62,11 +62,11 @@ Partial Public Class frmSAConElev
             bOutputsOK = pProcessor.OutputNamesOK(TxtOutputs)
             If Not bOutputsOK Then Exit Sub
 
-            Dim nProcessSucess As Integer
+            Dim nResult As Integer
             ' Only 0 counts as success; any other value keeps the dialog open with bOk False.
-            nProcessSucess = pProcessor.InputProcessor(Me)
+            nResult = pProcessor.InputProcessor(Me)
 
-            If nProcessSucess = 0 Then
+            If nResult = 0 Then
                 bOk = True
                 Me.Hide()
             Else

@@ -11,8 +11,8 @@ Public Class frmStreamAll
     ''' before any input processing runs.
     ''' </summary>
     Private Sub cmdOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdOK.Click
-        Dim lGetTicket As Long = System.DateTime.Now.Ticks
-        Dim nGetRes As Integer 'nGetResource
+        Dim lStartTicks As Long = System.DateTime.Now.Ticks
+        Dim nResult As Integer
         Dim bCheckOutputs As Boolean
 
         Try
@@ -20,10 +20,10 @@ Public Class frmStreamAll
             If Not bCheckOutputs Then
                 Exit Sub
             End If
-            nGetRes = pProcessor.InputProcessor(Me)
+            nResult = pProcessor.InputProcessor(Me)
             ' Only a zero result counts as success; any other value keeps the dialog open with bOk
             ' False.
-            If nGetRes = 0 Then
+            If nResult = 0 Then
                 bOk = True 'will be reset by parent
                 ' Hidden rather than closed so the parent can still read bOk.
                 Me.Hide()
@@ -92,10 +92,10 @@ Public Class frmStreamAll
                 ' The match is case-insensitive and finds ".HLP" anywhere in the path; other files
                 ' go to the shell's default handler.
                 If InStr(UCase$(m_sHelpFileName), ".HLP") > 0 Then
-                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(Me.Handle.ToInt64, m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
                     Dim hwnd As Integer = Me.Handle.ToInt64
-                    Dim ret As Integer = GeoRasNetConfig.ShellExecute(hwnd, "open", m_sHelpFileName, 1, 1, 1)
+                    Dim ret As Integer = GeoRasNetConfig.ShellExecute(hwnd, "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 ' With no help file, the topic text itself is shown.

@@ -65,7 +65,7 @@ Partial Public Class frmStreamElev
             End If
 
             'Run processing function
-            rc = pProcessor.InputProcessor(CType(Me, ApForm))
+            rc = pProcessor.InputProcessor(Me)
             ' Only a return of 0 hides the form with bOk True. Any other code leaves the dialog
             ' open so the inputs can be changed and run again.
             If rc = 0 Then '0=OK, 2=GP failed
@@ -123,9 +123,9 @@ Partial Public Class frmStreamElev
                 ' A name containing ".HLP" in any case goes to WinHelp with the topic. Any other
                 ' file is opened by the shell.
                 If InStr(UCase(m_sHelpFileName), ".HLP") > 0 Then
-                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, 261, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
-                    iRtn = GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, 1, 1, 1)
+                    iRtn = GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
             Else
                 ' With no help file set, the topic text itself is shown.

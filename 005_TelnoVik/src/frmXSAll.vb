@@ -133,7 +133,7 @@ Public Class frmXSAll
         '                       sender              Object              I           Form control
         '                       e                   Object              I           Event argument
         '******************************************************************************************************
-        Dim ms As Long = DateTime.Now.Ticks
+        Dim lStartTicks As Long = DateTime.Now.Ticks
         Dim iret As Integer
         Dim bret As Boolean
         Try
@@ -166,9 +166,9 @@ Public Class frmXSAll
                     ' Any file name containing .HLP, in any letter case, goes to WinHelp with the
                     ' topic as the search key. Every other file is opened by the shell with its
                     ' default program, and the topic is not used.
-                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, &H105, m_sHelpTopic)
+                    GeoRasNetConfig.WinHelpSearch(CInt(Me.Handle.ToInt64), m_sHelpFileName, WinHelpCommands.HELP_PARTIALKEY, m_sHelpTopic)
                 Else
-                    GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, 1, 1, 1)
+                    GeoRasNetConfig.ShellExecute(CInt(Me.Handle.ToInt64), "open", m_sHelpFileName, 1, 1, WindowShow.SW_SHOWNORMAL)
                 End If
                 Exit Sub
             End If
@@ -209,11 +209,11 @@ Public Class frmXSAll
 
         ' get form caption from the form parameters
         Dim pApPos As Point
-        Dim dTitle As String = ""
-        dTitle = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")
+        Dim sTitle As String = ""
+        sTitle = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")
         'Default form caption when no title is given
-        dTitle = IIf(dTitle = "", "Select input layers", dTitle)
-        Me.Text = dTitle
+        sTitle = IIf(sTitle = "", "Select input layers", sTitle)
+        Me.Text = sTitle
         ' pApPos is never assigned, so the returned point is (0,0).
         Return pApPos
     End Function

@@ -762,7 +762,7 @@ L1:
             Dim pProTable As ITable = Nothing
             Dim pProCursor As ICursor = Nothing
             Dim pProRow As IRow = Nothing
-            Dim sPnppfAlias As String
+            Dim sProfileAlias As String
             Dim hProfiles As System.Collections.Hashtable = New System.Collections.Hashtable()
             Dim Zarray As System.Collections.ArrayList = New System.Collections.ArrayList()
             Dim AliasArray As System.Collections.ArrayList = New System.Collections.ArrayList()
@@ -774,24 +774,24 @@ L1:
 
             While pProRow Is Nothing = False
                 sProfileName = pProRow.Value(pProTable.FindField(m_sProfileField))
-                sPnppfAlias = pProRow.Value(pProTable.FindField("Alias"))
+                sProfileAlias = pProRow.Value(pProTable.FindField("Alias"))
                 ' Each profile becomes a Double field on the cut line class. The profile name is
                 ' the field name and the Alias column is the field alias, so a profile name must
                 ' also be a valid field name. The Elevation values copied below land in these
                 ' fields.
-                MiscUtil.AddField1(GeoRasNetConfig.g_pXSectionFC, sProfileName, sPnppfAlias, False, esriFieldType.esriFieldTypeDouble, 10, 0, 100)
+                MiscUtil.AddField1(GeoRasNetConfig.g_pXSectionFC, sProfileName, sProfileAlias, False, esriFieldType.esriFieldTypeDouble, 10, 0, 100)
 
                 If Not GeoRasNetConfig.g_pStorAreaFC Is Nothing Then
-                    MiscUtil.AddField1(GeoRasNetConfig.g_pStorAreaFC, sProfileName, sPnppfAlias, False, esriFieldType.esriFieldTypeDouble, 10, 0, 100)
+                    MiscUtil.AddField1(GeoRasNetConfig.g_pStorAreaFC, sProfileName, sProfileAlias, False, esriFieldType.esriFieldTypeDouble, 10, 0, 100)
                 End If
 
                 Zarray.Add(sProfileName)
-                AliasArray.Add(sPnppfAlias)
+                AliasArray.Add(sProfileAlias)
 
                 ' Hashtable.Add throws if a profile name repeats in ProfileDefinition. That ends
                 ' the whole import in the outer Catch, after fields for the earlier profiles have
                 ' already been added.
-                hProfiles.Add(sProfileName, sPnppfAlias)
+                hProfiles.Add(sProfileName, sProfileAlias)
 
                 pProRow = pProCursor.NextRow    '3D w7 fix
             End While

@@ -669,7 +669,7 @@ Public Class clsMFloodLayerSetup
             pTmpLayer = pUtilsGen.GetpLayerByName(pMap, pDataset.Name, False)
             If pTmpLayer Is Nothing Then
                 pMap.AddLayer(pLayer)
-                'issue #80 position layer in map
+                'position layer in map
                 tinUtil.ExpandLayer(pLayer, False)
             End If
             Dim pContentsView As IContentsView
@@ -717,7 +717,7 @@ Public Class clsMFloodLayerSetup
             If pLayer Is Nothing Then
                 pRasLyr.Visible = False
                 pMap.AddLayer(CType(pRasLyr, ILayer))
-                'issue #80 position layer in map
+                'position layer in map
                 tinUtil.ExpandLayer(pRasLyr, False)
             End If
 

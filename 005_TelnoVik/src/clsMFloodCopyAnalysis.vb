@@ -591,9 +591,9 @@ CleanUp:
 			End If
 		Else
 			If GeoRasNetConfig.g_bTIN Then
-				AddTinToArcMap(GeoRasNetConfig.g_sTINFullName, GeoRasNetConfig.g_sAnalysisName, CType(m_pApp, IApplication))
+				AddTinToArcMap(GeoRasNetConfig.g_sTINFullName, GeoRasNetConfig.g_sAnalysisName, m_pApp)
 			Else
-				AddGridToArcMap(GeoRasNetConfig.g_sTINFullName, GeoRasNetConfig.g_sAnalysisName, CType(m_pApp, IApplication))
+				AddGridToArcMap(GeoRasNetConfig.g_sTINFullName, GeoRasNetConfig.g_sAnalysisName, m_pApp)
 			End If
 		End If
 

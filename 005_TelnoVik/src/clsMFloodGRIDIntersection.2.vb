@@ -508,7 +508,7 @@ Partial Public Class clsMFloodGRIDIntersection
                         pFloodLayer_2.FeatureClass = pFloodplainFC
                         pFloodLayer_2.Name = sFloodplainLayerName
                         map.AddLayer(CType(pFloodLayer_2, ESRI.ArcGIS.Carto.ILayer))
-                        tinUtil.ExpandLayer(CType(pFloodLayer_2, IFeatureLayer), False)
+                        tinUtil.ExpandLayer(pFloodLayer_2, False)
 
                         'Apply a symbology
                         ApplySymbology2Floodplain(pFloodLayer_2)

@@ -1749,7 +1749,7 @@ Public Class clsMFloodTINIntersection
         End If
 
         ' Existing layers are matched by dataset name, not by the alias given.
-        pExpLayer = ApConfig.pApProgMgr.pUtils.GetpLayerByDatasetName(pMap, CStr(pDs.Name), "")
+        pExpLayer = ApConfig.pApProgMgr.pUtils.GetpLayerByDatasetName(pMap, pDs.Name, "")
         If pExpLayer Is Nothing Then
             'try adding this to the 'top' of all layers so that it is visible.
             pMap.AddLayer(pTempLayer)

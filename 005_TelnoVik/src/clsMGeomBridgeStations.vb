@@ -444,7 +444,7 @@ L0:
         ' lfeatCount sets the progress range to match.
         If pSelSet.Count > 0 Then
 
-            CType(pSelSet, ISelectionSet).Search(Nothing, False, xCalcBCStationsCursor)
+            pSelSet.Search(Nothing, False, xCalcBCStationsCursor)
             lfeatCount = pSelSet.Count
 
         Else

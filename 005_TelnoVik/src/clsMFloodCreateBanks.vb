@@ -188,7 +188,7 @@ Public Class clsMFloodCreateBanks
 
         ' The cursor is only changed when g_iRunDebug is 0, which is why it is tested for Nothing
         ' before being reset at the end.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New MouseCursorClass()
             pMouseCursor.SetCursor(2)
         End If

@@ -334,7 +334,7 @@ Partial Public Class clsMFloodGRIDIntersection
             MiscUtil.AddMessage(sMsg, "Information", frmMsg.GxDEMsgsDGV)
             ' The busy cursor is set only outside debug runs. Finally restores it even when an
             ' early Return is taken.
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 pMxCursor = New ESRI.ArcGIS.Framework.MouseCursorClass
                 pMxCursor.SetCursor(2)
             End If
@@ -481,7 +481,7 @@ Partial Public Class clsMFloodGRIDIntersection
                     Return False
                 End If
 
-                If GeoRasNetConfig.g_iRunDebug = 0 Then
+                If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                     pMxCursor.SetCursor(0)
                     pMxCursor = Nothing
                 End If

@@ -287,7 +287,7 @@ ExitSub:
         'Error handling
         On Error GoTo ErrorHandler
         'set wait cursor
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMousePointer = New ESRI.ArcGIS.Framework.MouseCursor
             pMousePointer.SetCursor(2)
         End If
@@ -327,7 +327,7 @@ ExitSub:
             WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Execution time: " + CStr(nHrs) + " hr " + CStr(nMin) + " min " + CStr(nSec) + " s")
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMousePointer.SetCursor(0)
             pMousePointer = Nothing
         End If

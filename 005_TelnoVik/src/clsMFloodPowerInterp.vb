@@ -218,7 +218,7 @@ TerminateResources:
         Dim pMouseCursor As ESRI.ArcGIS.Framework.IMouseCursor
         ' The cursor is set and restored only when g_iRunDebug is 0, because pMouseCursor is
         ' assigned only then.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New ESRI.ArcGIS.Framework.MouseCursorClass
             pMouseCursor.SetCursor(2)
         End If
@@ -276,7 +276,7 @@ TerminateResources:
             MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Stream Power interpolation completed for all profiles")
             MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Execution time: " & iHr & " hr " & iMin & " min " & iSec & " s")
         End If
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(0)
             pMouseCursor = Nothing
         End If

@@ -308,7 +308,7 @@ Public NotInheritable Class clsMFloodStressInterp
 
             ' The wait cursor is changed only outside debug mode, and it is restored under the
             ' same condition at the end.
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 pMouseCursor = New MouseCursor
                 pMouseCursor.SetCursor(2)
             End If
@@ -380,7 +380,7 @@ Public NotInheritable Class clsMFloodStressInterp
                  " min " & nSeconds & " s")
             End If 'write log
 
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 pMouseCursor.SetCursor(0)
                 pMouseCursor = Nothing
             End If

@@ -875,7 +875,7 @@ Public Class clsMFloodTINIntersection
             Dim pMouseCursor1 As IMouseCursor
             ' The cursor is changed only when g_iRunDebug is 0. Otherwise pMouseCursor1 stays
             ' Nothing and the reset near the end is skipped.
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 pMouseCursor1 = New MouseCursor
                 pMouseCursor1.SetCursor(2)
             End If
@@ -1310,7 +1310,7 @@ Public Class clsMFloodTINIntersection
 
             'change mouse cursor
             Dim pMouseCursor1 As IMouseCursor
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 pMouseCursor1 = New MouseCursor
                 pMouseCursor1.SetCursor(2)
             End If

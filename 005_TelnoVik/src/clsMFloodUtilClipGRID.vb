@@ -324,7 +324,7 @@ errHandler:
 
         ' The cursor exists only when not debugging; the SetCursor call below must keep the same
         ' guard.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pCursor = New MouseCursorClass
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pCursor = New MouseCursorClass
         If (cApLayers Is Nothing) Then
             iStatus = 20003
             sMsg = "Problem with the input layers,Operation cancelled!"
@@ -343,7 +343,7 @@ errHandler:
 
                     MsgBox(sMsg, MsgBoxStyle.OkOnly, sTitle)
                 End If
-                If GeoRasNetConfig.g_iRunDebug = 0 Then pCursor.SetCursor(2)
+                If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pCursor.SetCursor(2)
                 m_pApp.StatusBar.Message(0) = "Clipping GRID ..."
 
 

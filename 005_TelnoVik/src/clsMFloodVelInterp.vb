@@ -257,7 +257,7 @@ Public NotInheritable Class clsMFloodVelInterp
 
         ' Cursor changes are skipped in debug runs; the same test guards restoring the cursor at
         ' the end.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New ESRI.ArcGIS.Framework.MouseCursor
             pMouseCursor.SetCursor(2)
         End If
@@ -313,7 +313,7 @@ Public NotInheritable Class clsMFloodVelInterp
             MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Velocity interpolation completed for all profiles")
             MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Execution time: " & hr & " hr " & min & " min " & sec & " s")
         End If
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(0)
             pMouseCursor = Nothing
         End If

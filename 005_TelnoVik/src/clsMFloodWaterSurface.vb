@@ -574,7 +574,7 @@ Public Class clsMFloodWaterSurface
                 g_bImported = True
             End If
 
-            If g_iRunDebug = 0 Then
+            If g_iRunDebug = DebugFlag.DebugOff Then
                 pMouseCursor = New MouseCursor
                 pMouseCursor.SetCursor(2)
             End If

@@ -367,7 +367,7 @@ ErrHand:
       Dim pSelSet As ISelectionSet
       Dim pIFeatureSelection As IFeatureSelection
 
-      If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor = New ESRI.ArcGIS.Framework.MouseCursor
+      If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor = New ESRI.ArcGIS.Framework.MouseCursor
 
       If cApLayers Is Nothing Then
         lSolveError = 20003
@@ -390,7 +390,7 @@ ErrHand:
         MsgBox(cSolveError, MsgBoxStyle.OkOnly, sTitle)
       End If
 
-      If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor.SetCursor(2)
+      If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor.SetCursor(2)
       m_pApp.StatusBar.Message(0) = "Extracting Blocked Obstruction positions..."
 
       Dim pHForm As frmBlockedObs
@@ -847,7 +847,7 @@ ErrHand:
       Dim XSHydroID As Integer, BlkHydroID As Integer
       Dim UserElevFlag As Boolean
 
-      If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor = New ESRI.ArcGIS.Framework.MouseCursor
+      If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor = New ESRI.ArcGIS.Framework.MouseCursor
 
       If cApLayers Is Nothing Then
         lSolveError = 20003
@@ -870,7 +870,7 @@ ErrHand:
         MsgBox(cSolveError, MsgBoxStyle.OkOnly, sTitle)
       End If
 
-      If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor.SetCursor(2)
+      If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor.SetCursor(2)
       m_pApp.StatusBar.Message(0) = "Extracting Blocked Obstruction positions..."
 
       Dim pHForm As frmBlockedObs

@@ -374,7 +374,7 @@ ErrHandler:
         ' The application, document, map and editor are rebound from the global manager on every
         ' run, so a silent call works without OnClick.
         Init(ApConfigWork.pApProgMgr.pApp)
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New esriFramework.MouseCursor
         End If
         If cApLayers Is Nothing Then
@@ -399,7 +399,7 @@ ErrHandler:
             MsgBox(strMsg, MsgBoxStyle.OkOnly, sTitle)
         End If
 
-        If (GeoRasNetConfig.g_iRunDebug = 0) Then
+        If (GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff) Then
             pMouseCursor.SetCursor(2)
         End If
         Dim uid As New esriSystem.UID
@@ -687,7 +687,7 @@ ErrHandler:
         Dim lFldCount As Integer
         Dim pFldIdxArray As esriSystem.ILongArray
         Init(ApConfigWork.pApProgMgr.pApp)
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New esriFramework.MouseCursor
         End If
         If cApLayers Is Nothing Then
@@ -712,7 +712,7 @@ ErrHandler:
             MsgBox(strMsg, MsgBoxStyle.OkOnly, sTitle)
         End If
 
-        If (GeoRasNetConfig.g_iRunDebug = 0) Then
+        If (GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff) Then
             pMouseCursor.SetCursor(2)
         End If
         Dim uid As New esriSystem.UID

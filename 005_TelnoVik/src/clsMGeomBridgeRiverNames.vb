@@ -331,7 +331,7 @@ ChWp:
         ' Reloads the application, map and editor so the method also works when called directly.
         Init(ApConfigWork.pApProgMgr.pApp)
         'set the wait mouse cursor
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor = New MouseCursor
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor = New MouseCursor
 
         If cApLayers Is Nothing Then
             iOperationKey = 20003
@@ -466,7 +466,7 @@ ChWp:
         End If
 
         ' The cursor exists only when g_iRunDebug is 0, the same guard used when it was created.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor.SetCursor(2)
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor.SetCursor(2)
         m_pApp.StatusBar.Message(0) = "Calculating RiverID and ReachID ..."
         'Define the edit workspace
         pAcesDS = pRiverFClass

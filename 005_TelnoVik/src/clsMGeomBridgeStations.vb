@@ -341,7 +341,7 @@ L0:
         ' again from the framework.
         Init(ApConfigWork.pApProgMgr.pApp)
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then mCursor = New MouseCursorClass
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then mCursor = New MouseCursorClass
 
         If cApLayers Is Nothing Then
             iErr = 20003
@@ -462,7 +462,7 @@ L0:
 
         ' mCursor exists only when g_iRunDebug is 0, so this guard must stay the same as the one
         ' where it is created.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then mCursor.SetCursor(2)
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then mCursor.SetCursor(2)
 
         m_pApp.StatusBar.Message(0) = "Calculating station for Cross-Sections..."
 

@@ -258,7 +258,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         ' The cursor exists only when g_iRunDebug is 0, and SetCursor below is guarded by the same
         ' test. Change both conditions together, or SetCursor runs on Nothing.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             ipMouseCursor = New ESRI.ArcGIS.Framework.MouseCursorClass
         End If
 
@@ -285,7 +285,7 @@ ErrorHandler:
             MsgBox(sDebug, vbOKOnly, sTitle)
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             ipMouseCursor.SetCursor(2)
         End If
         m_pApp.StatusBar.Message(0) = ""

@@ -274,7 +274,7 @@ Imports ESRI.APWR.ApFramework
         Dim iret As Integer
         Dim m_pCursor As IMouseCursor
         Try
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
 
                 m_pCursor = New MouseCursor
             End If
@@ -314,7 +314,7 @@ Imports ESRI.APWR.ApFramework
 
             ' This uses the same condition as the cursor creation above, so m_pCursor is never
             ' Nothing here.
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 m_pCursor.SetCursor(2)
             End If
             m_pApp.StatusBar.Message(0) = ""

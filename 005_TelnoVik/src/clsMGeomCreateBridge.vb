@@ -280,7 +280,7 @@ Imports ESRI.APWR.ApFramework
 
         Dim m_pCursor As IMouseCursor
         Try
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
 
                 m_pCursor = New MouseCursor
             End If
@@ -321,7 +321,7 @@ Imports ESRI.APWR.ApFramework
                 MsgBox(sLayerCrtBoundary, , sTitle)
             End If
 
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 ' Guarded by the same test that created m_pCursor, so the cursor object exists
                 ' whenever it is used.
                 m_pCursor.SetCursor(2)

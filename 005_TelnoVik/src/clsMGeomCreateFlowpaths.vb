@@ -326,7 +326,7 @@ Public Class clsMGeomCreateFlowpaths
 
             ' The wait cursor exists only when not in debug mode, so every use of theCursor
             ' must check the same condition.
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 theCursor = New MouseCursorClass()
             End If
 
@@ -417,7 +417,7 @@ Public Class clsMGeomCreateFlowpaths
                     theStepProg.Position = 0
                 End If
 
-                If GeoRasNetConfig.g_iRunDebug = 0 Then
+                If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                     theCursor.SetCursor(2)
                 End If
                 m_pApp.StatusBar().Message(0) = "Copying stream centerline to flowpath..."

@@ -337,7 +337,7 @@ errHandler:
 
         ' The cursor is created only outside debug runs. SetCursor below is guarded by the same
         ' test, so it is never called on Nothing.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New ESRI.ArcGIS.Framework.MouseCursor
         End If
 
@@ -367,7 +367,7 @@ errHandler:
         End If
 
         ' Show the wait cursor
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(2)
         End If
         m_pApp.StatusBar.Message(0) = ""

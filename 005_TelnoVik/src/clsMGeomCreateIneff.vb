@@ -317,7 +317,7 @@ ErrorHandler:
 
 
         ' The busy cursor is only used outside debug runs.
-        If g_iRunDebug = 0 Then
+        If g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New MouseCursor
         End If
 
@@ -346,7 +346,7 @@ ErrorHandler:
 
         ' Guarded like the creation above, because pMouseCursor stays Nothing when g_iRunDebug
         ' is not 0.
-        If g_iRunDebug = 0 Then
+        If g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(2)
         End If
 

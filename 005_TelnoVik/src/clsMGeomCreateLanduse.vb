@@ -238,7 +238,7 @@ ErrBranch:
 
         ' The cursor object exists only when g_iRunDebug is 0, so every later use must sit behind
         ' the same test.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New MouseCursor
         End If
         If cApLayers Is Nothing Then
@@ -260,7 +260,7 @@ ErrBranch:
                     MsgBox(sMsg, MsgBoxStyle.OkOnly, sTitle)
                 End If
 
-                If GeoRasNetConfig.g_iRunDebug = 0 Then
+                If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                     pMouseCursor.SetCursor(2)
                 End If
                 m_pApp.StatusBar.Message(0) = ""

@@ -290,7 +290,7 @@ ErrHandler:
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
         ' Create a hour glass cursor
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             ' The cursor is created and set only when g_iRunDebug is 0. Both places test the same
             ' flag and must stay in step, or pMouseCursor is Nothing at SetCursor.
             pMouseCursor = New MouseCursorClass
@@ -321,7 +321,7 @@ ErrHandler:
             MsgBox(sErrMsg, vbOKOnly, sTitle)
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(2)
         End If
         ' Clears any earlier status text before the layer is styled.

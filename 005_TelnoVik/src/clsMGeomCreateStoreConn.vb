@@ -307,7 +307,7 @@ ErrorHandler:
         Dim pCursor As ESRI.ArcGIS.Framework.IMouseCursor
         ' The wait cursor exists only when g_iRunDebug is 0. The SetCursor call below checks the
         ' same flag, so pCursor is never used while Nothing.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pCursor = New ESRI.ArcGIS.Framework.MouseCursorClass
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pCursor = New ESRI.ArcGIS.Framework.MouseCursorClass
 
         'Check input layers
         If cApLayers Is Nothing Then
@@ -337,7 +337,7 @@ ErrorHandler:
             MsgBox(sErrMsg, MsgBoxStyle.OkOnly, sTitle)
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pCursor.SetCursor(2)
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pCursor.SetCursor(2)
 
         ' Clears the first status bar pane before the layer is styled.
         m_pApp.StatusBar.Message(0) = ""

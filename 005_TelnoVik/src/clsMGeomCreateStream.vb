@@ -295,7 +295,7 @@ SubExit:
         Try
             ' The wait cursor exists only when g_iRunDebug is 0. SetCursor below checks the same
             ' flag.
-            If GeoRasNetConfig.g_iRunDebug = 0 Then pCursor = New ESRI.ArcGIS.Framework.MouseCursorClass
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pCursor = New ESRI.ArcGIS.Framework.MouseCursorClass
 
             'Check input layers
             If cApLayers Is Nothing Then
@@ -326,7 +326,7 @@ SubExit:
                 MsgBox(sErrMsg, MsgBoxStyle.OkOnly, sTitle)
             End If
 
-            If GeoRasNetConfig.g_iRunDebug = 0 Then pCursor.SetCursor(2)
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pCursor.SetCursor(2)
 
             m_pApp.StatusBar.Message(0) = ""
 

@@ -271,7 +271,7 @@ L0:
         Dim j As Integer
         ' The cursor is created under the same condition as its use below, so it is never used
         ' while Nothing.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor = New ESRI.ArcGIS.Framework.MouseCursor
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor = New ESRI.ArcGIS.Framework.MouseCursor
 
         ' Both an empty input and a missing input are logged and then go to L0.
         If cApLayers Is Nothing Then
@@ -298,7 +298,7 @@ L0:
             MsgBox(sErr, , sTitle)
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor.SetCursor(2)
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor.SetCursor(2)
         m_pApp.StatusBar.Message(0) = ""
 
         ' This tag must match the "TerrainLine" tag set in the layer attributes and in the field

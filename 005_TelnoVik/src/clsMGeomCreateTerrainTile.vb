@@ -263,7 +263,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         ' The same condition guards SetCursor below, so the cursor is never used while it is
         ' Nothing.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New MouseCursorClass
         End If
         Dim sErrInfo As String
@@ -293,7 +293,7 @@ ErrorHandler:
                     Next
                     MsgBox(sMsg, MsgBoxStyle.OkOnly, sTitle)
                 End If
-                If GeoRasNetConfig.g_iRunDebug = 0 Then
+                If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                     pMouseCursor.SetCursor(2)
                 End If
                 m_pApp.StatusBar.Message(0) = ""

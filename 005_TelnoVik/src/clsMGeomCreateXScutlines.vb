@@ -283,7 +283,7 @@ errHandler:
         Dim pInputLayer As ApLayer
         ' The cursor object exists only when g_iRunDebug is 0. The later SetCursor call must keep
         ' that same condition, or it runs on Nothing.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor = New MouseCursor
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor = New MouseCursor
 
         ' A Nothing or empty layer list is reported through errInput.
         If cApLayers Is Nothing Then
@@ -313,7 +313,7 @@ errHandler:
         End If
 
         ' set cursor to busy
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor.SetCursor(2)
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor.SetCursor(2)
 
         ' clear status bar
         m_pApp.StatusBar.Message(0) = ""

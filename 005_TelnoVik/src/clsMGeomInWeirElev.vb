@@ -464,7 +464,7 @@ errHandler:
         ' directly.
         Init(ApConfigWork.pApProgMgr.pApp)
 
-        If (GeoRasNetConfig.g_iRunDebug = 0) Then
+        If (GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff) Then
             m_Cursor = New ESRI.ArcGIS.Framework.MouseCursorClass()
         End If
 
@@ -491,7 +491,7 @@ errHandler:
             Next li
             MsgBox(sErrMsg, MsgBoxStyle.OkOnly, sTitle)
         End If
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             m_Cursor.SetCursor(2)
         End If
         Dim uid As New UIDClass
@@ -846,7 +846,7 @@ errHandlerC:
 
         Init(ApConfigWork.pApProgMgr.pApp)
 
-        If (GeoRasNetConfig.g_iRunDebug = 0) Then
+        If (GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff) Then
             m_Cursor = New ESRI.ArcGIS.Framework.MouseCursorClass()
         End If
 
@@ -873,7 +873,7 @@ errHandlerC:
             Next li
             MsgBox(sErrMsg, MsgBoxStyle.OkOnly, sTitle)
         End If
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             m_Cursor.SetCursor(2)
         End If
         Dim uid As New UIDClass

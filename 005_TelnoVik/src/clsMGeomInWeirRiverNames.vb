@@ -344,7 +344,7 @@ L0:
 
         ' The cursor object exists only when g_iRunDebug is 0, so the SetCursor call further down
         ' needs the same guard.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New MouseCursor
         End If
 
@@ -516,7 +516,7 @@ L0:
         End If
 
         'show progress
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(2)
         End If
 

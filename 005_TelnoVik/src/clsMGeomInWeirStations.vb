@@ -356,7 +356,7 @@ L0:
         Init(ApConfigWork.pApProgMgr.pApp)
 
         'CHG0551
-        If TelnoVik.GeoRasNetConfig.g_iRunDebug = 0 Then
+        If TelnoVik.GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             hjCursor = New MouseCursorClass
         End If
 
@@ -493,7 +493,7 @@ L0:
                                     End If
 
                                     'CHG0551
-                                    If TelnoVik.GeoRasNetConfig.g_iRunDebug = 0 Then
+                                    If TelnoVik.GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                                         hjCursor.SetCursor(2)
                                     End If
 

@@ -366,7 +366,7 @@ ErrorHandler:
 
         'set the cursor
         Dim pMouseCursor As IMouseCursor
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New MouseCursor
         End If
 
@@ -382,7 +382,7 @@ ErrorHandler:
         End If
 
         'first set cursor; used for user hints
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(2)
         End If
         m_pApp.StatusBar.Message(0) = "Extracting ineffective area positions..."
@@ -938,7 +938,7 @@ ErrorHandler:
 
         'set the cursor
         Dim pMouseCursor As IMouseCursor
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New MouseCursor
         End If
 
@@ -954,7 +954,7 @@ ErrorHandler:
         End If
 
         'first set cursor; used for user hints
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(2)
         End If
         m_pApp.StatusBar.Message(0) = "Extracting ineffective area positions..."

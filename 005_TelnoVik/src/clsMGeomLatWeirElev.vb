@@ -394,7 +394,7 @@ hell:
         Init(ApConfigWork.pApProgMgr.pApp)
 
         Dim pMouseCursor As IMouseCursor
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New MouseCursor
         End If
 
@@ -425,7 +425,7 @@ hell:
             MsgBox(sMessage, MsgBoxStyle.OkOnly, sTitle)
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(2)
 
         End If
@@ -784,7 +784,7 @@ hell:
         Init(ApConfigWork.pApProgMgr.pApp)
 
         Dim pMouseCursor As IMouseCursor
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New MouseCursor
         End If
 
@@ -816,7 +816,7 @@ hell:
             MsgBox(sMessage, MsgBoxStyle.OkOnly, sTitle)
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(2)
 
         End If

@@ -314,7 +314,7 @@ L0:
 
         ' pMouseCursor exists only when g_iRunDebug is 0, and SetCursor below is guarded by
         ' the same test. The two checks must stay paired.
-        If (TelnoVik.GeoRasNetConfig.g_iRunDebug = 0) Then
+        If (TelnoVik.GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff) Then
             pMouseCursor = New ESRI.ArcGIS.Framework.MouseCursor
         End If
 
@@ -463,7 +463,7 @@ L0:
             pStepProgressor.StepValue = 1
             pStepProgressor.Position = 0
         End If
-        If (TelnoVik.GeoRasNetConfig.g_iRunDebug = 0) Then
+        If (TelnoVik.GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff) Then
             pMouseCursor.SetCursor(2)
         End If
         m_pApp.StatusBar.Message(0) = "Calculating RiverCode and ReachCode..."

@@ -271,7 +271,7 @@ End Function
         ' m_pApp and m_pEditor are refreshed from the framework's application before the status
         ' bar and edit session are used.
         Call Init(ApConfigWork.pApProgMgr.pApp)
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New MouseCursor
         End If
         ' Each input check sets 20003 and a message, then jumps to L0 for reporting and cleanup.
@@ -408,7 +408,7 @@ End Function
             End With
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             ' pMouseCursor exists only when g_iRunDebug is 0, so the same test guards its use.
             pMouseCursor.SetCursor(2)
         End If

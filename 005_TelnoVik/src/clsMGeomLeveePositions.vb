@@ -442,7 +442,7 @@ ErrorHandler:
         ' reloaded before use.
         Init(ApConfigWork.pApProgMgr.pApp)
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor = New MouseCursorClass
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor = New MouseCursorClass
         If cApLayers Is Nothing Then
             k = 20003
             sResult = "Problem with the input layers,Operation cancelled!"
@@ -455,7 +455,7 @@ ErrorHandler:
             End If
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor.SetCursor(2)
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor.SetCursor(2)
         m_pApp.StatusBar.Message(0) = "Calculating Levee positions..."
 
 
@@ -895,7 +895,7 @@ ErrorHandler:
         ' reloaded before use.
         Init(ApConfigWork.pApProgMgr.pApp)
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor = New MouseCursorClass
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor = New MouseCursorClass
         If cApLayers Is Nothing Then
             k = 20003
             sResult = "Problem with the input layers,Operation cancelled!"
@@ -911,7 +911,7 @@ ErrorHandler:
         End If
 
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor.SetCursor(2)
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor.SetCursor(2)
         m_pApp.StatusBar.Message(0) = "Calculating Levee positions..."
 
         '----------GET DEM Surface

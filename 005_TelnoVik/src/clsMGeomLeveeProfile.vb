@@ -463,7 +463,7 @@ Exit_Proc:
         'initialize error variable
         Init(ApConfigWork.pApProgMgr.pApp)
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             IMouseCur = New MouseCursor
         End If
 
@@ -499,7 +499,7 @@ Exit_Proc:
             MsgBox(sMsg, MsgBoxStyle.OkOnly, sTitle)
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             Call IMouseCur.SetCursor(2)
         End If
 
@@ -1096,7 +1096,7 @@ errhandler:
         'initialize error variable
         Init(ApConfigWork.pApProgMgr.pApp)
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             IMouseCur = New MouseCursor
         End If
 
@@ -1132,7 +1132,7 @@ errhandler:
             MsgBox(sMsg, MsgBoxStyle.OkOnly, sTitle)
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             Call IMouseCur.SetCursor(2)
         End If
 

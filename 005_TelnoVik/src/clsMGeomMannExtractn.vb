@@ -318,7 +318,7 @@ L0:
 
         ' The busy cursor is created and set only when not in debug mode. Both statements check
         ' the same flag, so it is never used while unset.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             m_pMouseCursor = New MouseCursor
         End If
 
@@ -335,7 +335,7 @@ L0:
         End If
 
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             Call m_pMouseCursor.SetCursor(2)
         End If
 
@@ -840,7 +840,7 @@ L1:
         Dim J2 As Integer
         Dim k As Integer
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             m_pMouseCursor = New MouseCursor
         End If
 
@@ -857,7 +857,7 @@ L1:
         End If
 
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             Call m_pMouseCursor.SetCursor(2)
         End If
 

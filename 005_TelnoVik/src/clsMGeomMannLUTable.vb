@@ -261,7 +261,7 @@ L0:
         Dim lErr As Integer, lCounter As Integer
 
         pCustomForm = pHashtable("CustomForm")
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New MouseCursor
         End If
         If cApLayers Is Nothing Then
@@ -286,7 +286,7 @@ L0:
             MsgBox(m_strMsg, MsgBoxStyle.OkOnly, sTitle)
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(2)
         End If
         m_pApp.StatusBar.Message(0) = "Creating LU-Manning table..."

@@ -417,7 +417,7 @@ err1:
         Dim iRetVal As Integer
         Dim errmsg As String
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor = New MouseCursor
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor = New MouseCursor
 
         If cApLayers Is Nothing Then
             iRetVal = 20003
@@ -536,7 +536,7 @@ err1:
             pProgressB.Position = 0
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor.SetCursor(2)
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor.SetCursor(2)
 
         m_pApp.StatusBar.Message(0) = "Calculating Elevation Range for Storage Area..."
 
@@ -737,7 +737,7 @@ err1:
         Dim iRetVal As Integer
         Dim errmsg As String
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor = New MouseCursor
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor = New MouseCursor
 
         If cApLayers Is Nothing Then
             iRetVal = 20003
@@ -818,7 +818,7 @@ err1:
             pProgressB.Position = 0
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor.SetCursor(2)
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor.SetCursor(2)
 
         m_pApp.StatusBar.Message(0) = "Calculating Elevation Range for Storage Area..."
 

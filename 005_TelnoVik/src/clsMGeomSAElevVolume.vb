@@ -420,7 +420,7 @@ errHandler:
         On Error GoTo errHandler
         'set the application for central error handler
         Init(ApConfigWork.pApProgMgr.pApp)
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
 
             pMouseCursor = New MouseCursor
 
@@ -550,7 +550,7 @@ errHandler:
         pSbar = m_pApp.StatusBar()
         pPro = pSbar.ProgressBar
         pPro.Show()
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
 
             pMouseCursor.SetCursor(2)
 
@@ -878,7 +878,7 @@ errHandler:
         On Error GoTo errHandler
         'set the application for central error handler
         Init(ApConfigWork.pApProgMgr.pApp)
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
 
             pMouseCursor = New MouseCursor
 
@@ -1010,7 +1010,7 @@ errHandler:
             iTileCount = 1
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
 
             pMouseCursor.SetCursor(2)
 

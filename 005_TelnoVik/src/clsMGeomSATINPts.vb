@@ -368,7 +368,7 @@ ExitOperation:
 
 
         Dim pMouseCursor As ESRI.ArcGIS.Framework.IMouseCursor
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New ESRI.ArcGIS.Framework.MouseCursor
         End If
 
@@ -520,7 +520,7 @@ ExitOperation:
             selnum = pFeatureClass.FeatureCount(Nothing)
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(2)
         End If
         pStepProgressor.Show()
@@ -755,7 +755,7 @@ CloseandResetSA:
 
 
         Dim pMouseCursor As ESRI.ArcGIS.Framework.IMouseCursor
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New ESRI.ArcGIS.Framework.MouseCursor
         End If
 
@@ -864,7 +864,7 @@ CloseandResetSA:
         pStatusbar = m_pApp.StatusBar
         pStepProgressor = pStatusbar.ProgressBar
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(2)
         End If
         pStepProgressor.Show()

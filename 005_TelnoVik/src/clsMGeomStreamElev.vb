@@ -491,7 +491,7 @@ QuitWithErr:
         Dim pStepPro As IStepProgressor
         On Error GoTo ErrorHandler
         Init(ApConfigWork.pApProgMgr.pApp)
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pCursor = New MouseCursor
         End If
 
@@ -514,7 +514,7 @@ QuitWithErr:
 
         Dim riverIntersectCnt As Integer = 0 'number of intersected rivers in Find River Intersection with 2d grids
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pCursor.SetCursor(2)
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pCursor.SetCursor(2)
 
         Dim pSurface As ISurface
         Dim pNewFeature As IFeature
@@ -810,7 +810,7 @@ ErrorHandler:
         Dim pTerrainTileCursor As IFeatureCursor
         On Error GoTo ErrorHandler
         Init(ApConfigWork.pApProgMgr.pApp)
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pCursor = New MouseCursor
         End If
 
@@ -831,7 +831,7 @@ ErrorHandler:
 
         Dim riverIntersectCnt As Integer = 0 'number of intersected rivers in Find River Intersection with 2d grids
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pCursor.SetCursor(2)
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pCursor.SetCursor(2)
 
         Dim pNewFeature As IFeature
         Dim iCounter As Integer

@@ -296,7 +296,7 @@ L0:
 
         ' The busy cursor is created and set only when not debugging, so both uses are guarded by
         ' the same flag.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New ESRI.ArcGIS.Framework.MouseCursor
         End If
 
@@ -402,7 +402,7 @@ L0:
 
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(2)
         End If
 

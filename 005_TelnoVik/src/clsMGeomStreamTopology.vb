@@ -408,7 +408,7 @@ ErrorHandler:
 
         'Set mouse cursor
         Dim pMouseCursor As IMouseCursor
-        If g_iRunDebug = 0 Then
+        If g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New MouseCursor
         End If
 
@@ -630,7 +630,7 @@ ErrorHandler:
         pInFeature = pEnumFeature.NextFeature
 
         'Set the mouse cursor and status bar
-        If g_iRunDebug = 0 Then
+        If g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(2)
         End If
         m_pApp.StatusBar.Message(0) = "Generating river topology ..."

@@ -279,7 +279,7 @@ Cleanup:
         Dim pCursor As IMouseCursor
         ' pCursor exists only when g_iRunDebug is 0, so the SetCursor call below must keep the
         ' same guard.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pCursor = New MouseCursor
         End If
 
@@ -431,7 +431,7 @@ Cleanup:
         pStepPro = pStatusBar.ProgressBar
         pStepPro.Show()
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pCursor.SetCursor(2)
         End If
         m_pApp.StatusBar.Message(0) = "Calculating bank stations ..."

@@ -399,7 +399,7 @@ errHandler:
         ' CalcXSElevationsWk is public and can be called without the wrapper, so it sets up
         ' the application state itself.
         Init(ApConfigWork.pApProgMgr.pApp)
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             'set the hour glass (zoom) cursor
             pMouseCursor = New ESRI.ArcGIS.Framework.MouseCursor
         End If
@@ -429,7 +429,7 @@ errHandler:
 
         ' The cursor object exists only when g_iRunDebug is 0, so its use carries the same
         ' condition.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             'set the hour glass (zoom) cursor
             pMouseCursor.SetCursor(2)
         End If

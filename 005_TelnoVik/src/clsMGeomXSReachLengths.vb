@@ -645,7 +645,7 @@ ErrHandler:
         ' read, so the edit calls below use the current editor.
         Init(ApConfigWork.pApProgMgr.pApp)
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pCursor = New MouseCursorClass()
         End If
 
@@ -767,7 +767,7 @@ ErrHandler:
 
         pProgressor.Show()
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pCursor.SetCursor(2)
         End If
 

@@ -300,7 +300,7 @@ UserErr:
 
         Init(ApConfigWork.pApProgMgr.pApp)
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then ipCursor = New MouseCursor
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then ipCursor = New MouseCursor
 
         If cApLayers Is Nothing Then
             iReturn = 20003
@@ -425,7 +425,7 @@ UserErr:
                     pProgressBar.Position = 0
                 End If
                 'set cursor to hourglass        
-                If GeoRasNetConfig.g_iRunDebug = 0 Then
+                If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                     ipCursor.SetCursor(2)
                 End If
 

@@ -288,7 +288,7 @@ ErrHandlerWp:
         'If g_iRunDebug generate an InvalidCastException
         'when it tries to convert to IUID and IRow
         'Comment this out when debugging is not needed
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pMxCursor = New ESRI.ArcGIS.Framework.MouseCursor
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMxCursor = New ESRI.ArcGIS.Framework.MouseCursor
 
         Dim i As Integer
         Dim sTmpDescr As String
@@ -435,7 +435,7 @@ ErrHandlerWp:
         End If
 
         ' Uses the same debug test as the creation of pMxCursor above.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pMxCursor.SetCursor(2)
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMxCursor.SetCursor(2)
         m_pApp.StatusBar.Message(0) = "Calculating station for Cross-Sections..."
 
         'start edit

@@ -159,7 +159,7 @@ Public Class clsMFloodLayerSetup
                 MiscUtil.ApplyStretchRenderer2FloodRasterCatalog(m_pMap, m_pMXDoc)
             End If
             Dim iCurrentElevation As Integer = 5
-            MiscUtil.ApplySymbology2RASResultLayers(iCurrentElevation, m_sVelocityField, m_sIceField, 6, 4, m_pMap, m_pMXDoc)
+            MiscUtil.ApplySymbology2RASResultLayers(iCurrentElevation, m_sVelocityField, m_sIceField, g_iVelMarkerSize, g_iIceMarkerSize, m_pMap, m_pMXDoc)
 
         Catch ex As Exception
             MsgBox("Error in clsMFloodLayerSetup" & vbNewLine _

@@ -563,7 +563,7 @@ L0:
         Dim iLayerIndex As Integer
         iLayerIndex = 5
 
-        MiscUtil.ApplySymbology2RASResultLayers(iLayerIndex, m_sVelocityField, m_sIceField, 6, 4, m_pMap, m_pMXDoc)
+        MiscUtil.ApplySymbology2RASResultLayers(iLayerIndex, m_sVelocityField, m_sIceField, g_iVelMarkerSize, g_iIceMarkerSize, m_pMap, m_pMXDoc)
 
 
         If Not pCursor Is Nothing Then
@@ -1039,7 +1039,7 @@ L1:
             Dim iLayerIndex As Integer
             iLayerIndex = 5
 
-            MiscUtil.ApplySymbology2RASResultLayers(iLayerIndex, m_sVelocityField, m_sIceField, 6, 4, m_pMap, m_pMXDoc)
+            MiscUtil.ApplySymbology2RASResultLayers(iLayerIndex, m_sVelocityField, m_sIceField, g_iVelMarkerSize, g_iIceMarkerSize, m_pMap, m_pMXDoc)
             AddMessage("Layer symbology applied...")
 
             ' Symbology is applied before the terrain step on this path, so a slow or failed TIN

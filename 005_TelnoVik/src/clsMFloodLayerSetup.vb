@@ -158,8 +158,8 @@ Public Class clsMFloodLayerSetup
             Else
                 MiscUtil.ApplyStretchRenderer2FloodRasterCatalog(m_pMap, m_pMXDoc)
             End If
-            Dim iCurrentElevation As Integer = 5
-            MiscUtil.ApplySymbology2RASResultLayers(iCurrentElevation, m_sVelocityField, m_sIceField, g_iVelMarkerSize, g_iIceMarkerSize, m_pMap, m_pMXDoc)
+            Dim iClassNum As Integer = 5
+            MiscUtil.ApplySymbology2RASResultLayers(iClassNum, m_sVelocityField, m_sIceField, g_iVelMarkerSize, g_iIceMarkerSize, m_pMap, m_pMXDoc)
 
         Catch ex As Exception
             MsgBox("Error in clsMFloodLayerSetup" & vbNewLine _

@@ -560,10 +560,10 @@ L0:
         If Not pCB Is Nothing Then pCB = Nothing
 
 
-        Dim iLayerIndex As Integer
-        iLayerIndex = 5
+        Dim iClassNum As Integer
+        iClassNum = 5
 
-        MiscUtil.ApplySymbology2RASResultLayers(iLayerIndex, m_sVelocityField, m_sIceField, g_iVelMarkerSize, g_iIceMarkerSize, m_pMap, m_pMXDoc)
+        MiscUtil.ApplySymbology2RASResultLayers(iClassNum, m_sVelocityField, m_sIceField, g_iVelMarkerSize, g_iIceMarkerSize, m_pMap, m_pMXDoc)
 
 
         If Not pCursor Is Nothing Then
@@ -1036,10 +1036,10 @@ L1:
 
             If Not pCB Is Nothing Then pCB = Nothing
 
-            Dim iLayerIndex As Integer
-            iLayerIndex = 5
+            Dim iClassNum As Integer
+            iClassNum = 5
 
-            MiscUtil.ApplySymbology2RASResultLayers(iLayerIndex, m_sVelocityField, m_sIceField, g_iVelMarkerSize, g_iIceMarkerSize, m_pMap, m_pMXDoc)
+            MiscUtil.ApplySymbology2RASResultLayers(iClassNum, m_sVelocityField, m_sIceField, g_iVelMarkerSize, g_iIceMarkerSize, m_pMap, m_pMXDoc)
             AddMessage("Layer symbology applied...")
 
             ' Symbology is applied before the terrain step on this path, so a slow or failed TIN

@@ -2534,9 +2534,9 @@ L0:
         Dim pLayer As ILayer
         Dim i As Integer
         Dim sName As String
-        Dim iSize As Integer
+        Dim iClassNum As Integer
         Dim pFromColor, pToColor As IColor
-        iSize = 5
+        iClassNum = 5
 
         For i = 0 To m_pMap.LayerCount - 1
             pLayer = m_pMap.Layer(i)
@@ -2654,13 +2654,13 @@ L0:
                             pFromColor = ApConfigWork.pApProgMgr.pUtils.GetRGBColor(0, 255, 0)
                             pToColor = ApConfigWork.pApProgMgr.pUtils.GetRGBColor(255, 0, 0)
                             'apply velocity symbology to records
-                            ApplyGraduatedColorSymbology2PointLayer(pGeoFeatureLayer, m_sVelocityField, iSize, pFromColor, pToColor, esriSimpleMarkerStyle.esriSMSCircle, 8)
+                            ApplyGraduatedColorSymbology2PointLayer(pGeoFeatureLayer, m_sVelocityField, iClassNum, pFromColor, pToColor, esriSimpleMarkerStyle.esriSMSCircle, 8)
                             tinUtil.ExpandLayer(pLayer, False)
                         Case "IceThickness"
                             pFromColor = ApConfigWork.pApProgMgr.pUtils.GetRGBColor(225, 225, 225)
                             pToColor = ApConfigWork.pApProgMgr.pUtils.GetRGBColor(160, 170, 255)
                             'apply ice symbology to records
-                            ApplyGraduatedColorSymbology2PointLayer(pGeoFeatureLayer, m_sIceField, iSize, pFromColor, pToColor, esriSimpleMarkerStyle.esriSMSSquare, 6)
+                            ApplyGraduatedColorSymbology2PointLayer(pGeoFeatureLayer, m_sIceField, iClassNum, pFromColor, pToColor, esriSimpleMarkerStyle.esriSMSSquare, 6)
                             tinUtil.ExpandLayer(pLayer, False)
                     End Select
                 End If
@@ -2754,7 +2754,7 @@ L0:
     ''' Replaces the layer's renderer with graduated markers over equal intervals of strPopField1.
     ''' Colours run in HSV from pFromColor to pToColor. Any error leaves the old renderer in place.
     ''' </summary>
-    Private Sub ApplyGraduatedColorSymbology2PointLayer(ByVal m_pGeoFeatureLayer As IGeoFeatureLayer, _
+    Private Sub ApplyGraduatedColorSymbology2PointLayer(ByVal pGeoFeatureLayer As IGeoFeatureLayer, _
                                                         ByVal strPopField1 As String, _
                                                         ByVal numDesiredClasses As Integer, _
                                                         ByVal pFromColor As IColor, _
@@ -2765,7 +2765,7 @@ L0:
 
 
         Dim pTable As ITable
-        pTable = m_pGeoFeatureLayer
+        pTable = pGeoFeatureLayer
 
         Dim pClassify As IClassify
         Dim pTableHistogram As ITableHistogram
@@ -2845,7 +2845,7 @@ L0:
 
 
         Next
-        m_pGeoFeatureLayer.Renderer = pClassRen
+        pGeoFeatureLayer.Renderer = pClassRen
 
         Exit Sub
 L0:

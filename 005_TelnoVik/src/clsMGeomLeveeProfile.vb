@@ -1720,15 +1720,15 @@ errhandler:
     Private Sub AddField(ByVal pFeatureCls As IFeatureClass, ByVal sFieldName As String, _
          ByVal isN As Boolean, ByVal fieldType As esriFieldType, ByVal fieldLength As Integer, Optional ByVal fieldPrecision As Integer = 0, Optional ByVal fieldScale As Integer = 100)
 
-        Dim pddhydropar As IFieldEdit
-        Dim pHydrPpField As IField
+        Dim pFieldEdit As IFieldEdit
+        Dim pField As IField
 
         On Error GoTo ErrHandler
-        pddhydropar = New Field
+        pFieldEdit = New Field
 
-        With pddhydropar
+        With pFieldEdit
             .Name = sFieldName
-            CObj(pddhydropar).IsNull_2 = isN
+            CObj(pFieldEdit).IsNull_2 = isN
             .Type = fieldType
             .Length = fieldLength
             If fieldPrecision > 0 Then
@@ -1738,8 +1738,8 @@ errhandler:
                 .Scale = fieldScale
             End If
         End With
-        pHydrPpField = pddhydropar
-        pFeatureCls.AddField(pHydrPpField)
+        pField = pFieldEdit
+        pFeatureCls.AddField(pField)
         Exit Sub
 
 ErrHandler:

@@ -162,9 +162,9 @@ Exit Sub
     Dim sLayerWhere As String = ""
     Dim sLayerArea As String = "LateralStructures,River"
     Dim sLayersTag As String = "Lateral Structures ,Stream Centerline"
-    Dim sLayersBufms As String = "LateralStructures,StreamCenterline"
+    Dim sLayerAliases As String = "LateralStructures,StreamCenterline"
 
-    Dim aLayers As ArrayList = MiscUtil.Layers2ArrayList(sLayers, sLayerIDs, sLayerX, sLayerY, sLayerFrom, sLayerTo, sLayerWhere, sLayerArea, sLayersTag, sLayersBufms)
+    Dim aLayers As ArrayList = MiscUtil.Layers2ArrayList(sLayers, sLayerIDs, sLayerX, sLayerY, sLayerFrom, sLayerTo, sLayerWhere, sLayerArea, sLayersTag, sLayerAliases)
 
     Dim pParamNames As ArrayList
     Dim sTitle As String = "Stationing for Lateral Structures"

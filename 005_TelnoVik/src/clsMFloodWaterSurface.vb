@@ -382,10 +382,10 @@ Public Class clsMFloodWaterSurface
                 pTinEdit.InitNew(pExtent)
                 pTinEdit.SetSpatialReference(pSRef)
 
-                Dim atinEdytadvanced As ITinAdvanced2
+                Dim aTinAdvanced As ITinAdvanced2
                 Dim aTinEditEnd As ITinEdit
                 aTinEditEnd = pTinEdit
-                atinEdytadvanced = pTinEdit
+                aTinAdvanced = pTinEdit
 
                 m_pSbar.Message(0) = "Adding cutline to tin for profile " & sProfileName & " ..."
                 pTinEdit.StartEditing()
@@ -414,7 +414,7 @@ Public Class clsMFloodWaterSurface
                 m_pSbar.Message(0) = "Turning tin edges at end points of cutlines along the bounding polygon to hard for profile " & sProfileName & " ..."
 
                 Dim aPointCol As IPointCollection
-                atinEdytadvanced = pTinEdit
+                aTinAdvanced = pTinEdit
                 aPointCol = pFeature.ShapeCopy
                 Dim aStartPoint As IPoint
                 Dim aEndPoint As IPoint
@@ -450,7 +450,7 @@ Public Class clsMFloodWaterSurface
                             aTinEdge = New TinEdge
                             ' The nearest TIN edge to that midpoint is the one made hard; the
                             ' third argument only receives a distance and is not used afterwards.
-                            atinEdytadvanced.QueryNearestEdge(aPointTemp, aTinEdge, aHardEdge)
+                            aTinAdvanced.QueryNearestEdge(aPointTemp, aTinEdge, aHardEdge)
                             If Not aTinEdge.IsEmpty Then
                                 pTinEdit.SetEdgeType(aTinEdge.Index, esriTinEdgeType.esriTinHardEdge)
                             End If

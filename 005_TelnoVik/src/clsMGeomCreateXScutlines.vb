@@ -125,7 +125,7 @@ Public Class clsMGeomCreateXScutlines
                     m_sHelpTopic = pApProgMgr.GetFunctionParam(ApConfig.ConfigNodeName(""), "CreateXSCutLines", pApProgMgr.GetResString(ApKeyConstants.apConfigHelpTopic), "", "")
                     ' When the configuration has no help topic, the caption "XS Cut Lines" is used
                     ' instead.
-                    m_sHelpTopic = IIf(m_sHelpTopic = "", CType(Me.m_caption, String), m_sHelpTopic)
+                    m_sHelpTopic = IIf(m_sHelpTopic = "", Me.m_caption, m_sHelpTopic)
 
                     ' 0 means not silent, so the success or failure message box is shown.
                     CreateXSCutLinesWp(0)

@@ -126,7 +126,7 @@ Public Class clsMGeomExtract
                     m_sHelpTopic = pApProgMgr.GetFunctionParam(ApConfig.ConfigNodeName(""), "ExportGISData", pApProgMgr.GetResString(ApKeyConstants.apConfigHelpTopic), "", "")
                     ' When the configuration has no help topic, the caption "Export RAS Data" is
                     ' used instead.
-                    m_sHelpTopic = IIf(m_sHelpTopic = "", CType(Me.m_caption, String), m_sHelpTopic)
+                    m_sHelpTopic = IIf(m_sHelpTopic = "", Me.m_caption, m_sHelpTopic)
 
                     ' A new dialog is created on every click. The help settings, application,
                     ' document and map must be set before ShowDialog.

@@ -1020,15 +1020,15 @@ ErrHandler:
                             If pNextFeature3.OID <> pFirstFCLeftFeature.OID Then
                                 'because the previous flowpath OID has changed
 
-                                dLeftTravelLine = CType(pFeatureSeg.Length - pDistance, Double)
+                                dLeftTravelLine = pFeatureSeg.Length - pDistance
 
-                                pCurrentFeature.Value(iLLengthIndex) = CType(dLeftTravelLine + dTempLeftDist, Double)
+                                pCurrentFeature.Value(iLLengthIndex) = dLeftTravelLine + dTempLeftDist
 
                             Else
                                 'before and after flowapth indices are the same 
                                 'and the previous flowpath OID has not changed
 
-                                pCurrentFeature.Value(iLLengthIndex) = CType(pFeatureSeg.Length - pDistance - dLeftTravelLine, Double)
+                                pCurrentFeature.Value(iLLengthIndex) = pFeatureSeg.Length - pDistance - dLeftTravelLine
 
                                 dLeftTravelLine = dLeftTravelLine + pCurrentFeature.Value(iLLengthIndex)
 
@@ -1059,15 +1059,15 @@ ErrHandler:
                             If pNextFeature3.OID <> pFirstFCRightFeature.OID Then
                                 'because the previous flowpath OID has changed
 
-                                dRightTravelLine = CType(pFeatureSeg.Length - pDistance, Double)
+                                dRightTravelLine = pFeatureSeg.Length - pDistance
 
-                                pCurrentFeature.Value(iRLengthIndex) = CType(dRightTravelLine + dTempRightDist, Double)
+                                pCurrentFeature.Value(iRLengthIndex) = dRightTravelLine + dTempRightDist
                             Else
                                 'before and after flowapth indices are the same 
                                 'and the previous flowpath OID has not changed
 
 
-                                pCurrentFeature.Value(iRLengthIndex) = CType(pFeatureSeg.Length - pDistance - dRightTravelLine, Double)
+                                pCurrentFeature.Value(iRLengthIndex) = pFeatureSeg.Length - pDistance - dRightTravelLine
 
                                 dRightTravelLine = dRightTravelLine + pCurrentFeature.Value(iRLengthIndex)
 
@@ -1097,11 +1097,11 @@ ErrHandler:
                             bFirstChannelFlowpathFound = False
                         Else
                             If pNextFeature3.OID <> pFirstFCChannelFeature.OID Then
-                                dChannelTravelLine = CType(pFeatureSeg.Length - pDistance, Double)
+                                dChannelTravelLine = pFeatureSeg.Length - pDistance
 
-                                pCurrentFeature.Value(iChLengthIndex) = CType(dChannelTravelLine + dTempChannelDist, Double)
+                                pCurrentFeature.Value(iChLengthIndex) = dChannelTravelLine + dTempChannelDist
                             Else
-                                pCurrentFeature.Value(iChLengthIndex) = CType(pFeatureSeg.Length - pDistance - dChannelTravelLine, Double)
+                                pCurrentFeature.Value(iChLengthIndex) = pFeatureSeg.Length - pDistance - dChannelTravelLine
 
                                 dChannelTravelLine = dChannelTravelLine + pCurrentFeature.Value(iChLengthIndex)
 

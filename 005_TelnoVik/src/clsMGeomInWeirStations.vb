@@ -187,7 +187,7 @@ Public Class clsMGeomInWeirStations
 
         m_pApp = CType(hook, IApplication)
         m_pMXDoc = CType(m_pApp.Document, IMxDocument)
-        m_pMap = CType(m_pMXDoc.FocusMap, IMap)
+        m_pMap = m_pMXDoc.FocusMap
         m_pEditor = ApConfigWork.Editor
 
         If TelnoVik.GeoRasNetConfig.g_bXmlLoaded = False Then

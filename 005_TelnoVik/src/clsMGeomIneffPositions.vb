@@ -562,7 +562,7 @@ ErrorHandler:
 
         'Get the Input File and location
         pDataset = CType(pIAFeatClass, IDataset)
-        pWorkspace = CType(pDataset.Workspace, IWorkspace)
+        pWorkspace = pDataset.Workspace
         ' The edit session is opened on the ineffective area workspace. Rows created from here on
         ' are kept by StopEditing(True) at the end, or dropped by StopEditing(False) in the
         ' handler.
@@ -1136,7 +1136,7 @@ ErrorHandler:
 
         'Get the Input File and location
         pDataset = CType(pIAFeatClass, IDataset)
-        pWorkspace = CType(pDataset.Workspace, IWorkspace)
+        pWorkspace = pDataset.Workspace
         ' The edit session is opened on the ineffective area workspace. Rows created from here on
         ' are kept by StopEditing(True) at the end, or dropped by StopEditing(False) in the
         ' handler.

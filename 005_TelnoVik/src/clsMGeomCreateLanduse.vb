@@ -277,7 +277,7 @@ ErrBranch:
                 Dim pSSym As ILineSymbol = New SimpleLineSymbol
                 pSSym.Color = pColor
                 pSSym.Width = 1
-                Dim pSFillSym As ISimpleFillSymbol = ApConfigWork.pApProgMgr.pUtils.CreateSimpleFillSymbol(CType(pColor, Object), CType(pSSym, Object), CType(esriSimpleFillStyle.esriSFSSolid, Object))
+                Dim pSFillSym As ISimpleFillSymbol = ApConfigWork.pApProgMgr.pUtils.CreateSimpleFillSymbol(pColor, pSSym, esriSimpleFillStyle.esriSFSSolid)
                 ' The cast assumes the new layer carries a simple renderer; any other renderer
                 ' raises an error into ErrorHandler.
                 Dim pSRend As ISimpleRenderer = CType(m_pResultsGFLayer.Renderer, ISimpleRenderer)

@@ -2000,18 +2000,18 @@ L0:
         ' Create Stress Features(points)
         Dim pFC As IFeatureClass
 
-        Dim m_sIceFCName As String
-        m_sIceFCName = "Stress"
+        Dim sStressFCName As String
+        sStressFCName = "Stress"
 
         Dim pFDS As IFeatureDataset
         pFDS = GeoRasNetConfig.g_pXSectionFC.FeatureDataset
         Dim pWorkspace As IWorkspace
         pWorkspace = m_pWS
-        pFC = ApConfigWork.pApProgMgr.pUtils.GetpFeatureClassInWorkspace(pWorkspace, m_sIceFCName)
+        pFC = ApConfigWork.pApProgMgr.pUtils.GetpFeatureClassInWorkspace(pWorkspace, sStressFCName)
         Dim pTab As ITable
 
         If pFC Is Nothing Then
-            pFC = ApConfigWork.pApProgMgr.pUtils.CreateDatasetFeatureClass(pFDS, m_sIceFCName, esriFeatureType.esriFTSimple, esriGeometryType.esriGeometryPoint, Nothing)
+            pFC = ApConfigWork.pApProgMgr.pUtils.CreateDatasetFeatureClass(pFDS, sStressFCName, esriFeatureType.esriFTSimple, esriGeometryType.esriGeometryPoint, Nothing)
         Else
             pTab = pFC
             pTab.DeleteSearchedRows(Nothing)
@@ -2191,18 +2191,18 @@ L0:
         ' Create Power Features(points)
         Dim pFC As IFeatureClass
 
-        Dim m_sIceFCName As String
-        m_sIceFCName = "Power"
+        Dim sPowerFCName As String
+        sPowerFCName = "Power"
 
         Dim pFDS As IFeatureDataset
         pFDS = GeoRasNetConfig.g_pXSectionFC.FeatureDataset
         Dim pWorkspace As IWorkspace
         pWorkspace = m_pWS
-        pFC = ApConfigWork.pApProgMgr.pUtils.GetpFeatureClassInWorkspace(pWorkspace, m_sIceFCName)
+        pFC = ApConfigWork.pApProgMgr.pUtils.GetpFeatureClassInWorkspace(pWorkspace, sPowerFCName)
         Dim pTab As ITable
 
         If pFC Is Nothing Then
-            pFC = ApConfigWork.pApProgMgr.pUtils.CreateDatasetFeatureClass(pFDS, m_sIceFCName, esriFeatureType.esriFTSimple, esriGeometryType.esriGeometryPoint, Nothing)
+            pFC = ApConfigWork.pApProgMgr.pUtils.CreateDatasetFeatureClass(pFDS, sPowerFCName, esriFeatureType.esriFTSimple, esriGeometryType.esriGeometryPoint, Nothing)
         Else
             pTab = pFC
             pTab.DeleteSearchedRows(Nothing)

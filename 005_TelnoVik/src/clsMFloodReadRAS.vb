@@ -450,7 +450,7 @@ L0:
 
 
             GeoRasNetConfig.g_pProfileTable = GetTable(pFWS, "ProfileDefinition")
-            pDS = ApConfigWork.pApProgMgr.pUtils.GetDatasetByName(0, "", "", "RasResults", esriDatasetType.esriDTFeatureDataset, pFWS)
+            pDS = ApConfigWork.pApProgMgr.pUtils.GetDatasetByName(ApGxDatasetWorkType.esriGxAny, "", "", "RasResults", esriDatasetType.esriDTFeatureDataset, pFWS)
 
             If Not pDS Is Nothing Then
 
@@ -692,7 +692,7 @@ L1:
                 ' below.
                 GeoRasNetConfig.g_pProfileTable = GetTable(pFWS, "ProfileDefinition")
 
-                pDS = ApConfigWork.pApProgMgr.pUtils.GetDatasetByName(0, "", "", "RasResults", esriDatasetType.esriDTFeatureDataset, pFWS)
+                pDS = ApConfigWork.pApProgMgr.pUtils.GetDatasetByName(ApGxDatasetWorkType.esriGxAny, "", "", "RasResults", esriDatasetType.esriDTFeatureDataset, pFWS)
 
                 If Not pDS Is Nothing Then
 

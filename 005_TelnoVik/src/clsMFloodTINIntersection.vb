@@ -1296,7 +1296,7 @@ Public Class clsMFloodTINIntersection
 
             'must have a holder bounding polygon
             Dim pRasResultsDS As IFeatureDataset
-            pRasResultsDS = ApConfig.pApProgMgr.pUtils.GetDatasetByName(0, "", "", "RasResults", esriDatasetType.esriDTFeatureDataset, myGDBWorkspace)
+            pRasResultsDS = ApConfig.pApProgMgr.pUtils.GetDatasetByName(ApGxDatasetWorkType.esriGxAny, "", "", "RasResults", esriDatasetType.esriDTFeatureDataset, myGDBWorkspace)
             ' HOLDER is copied into RasResults only when it is absent. When it is already there,
             ' g_pWorkBoundaryFC is not assigned in this method.
             If Not (MiscUtil.IsFeatureClassInDataset("HOLDER", pRasResultsDS)) Then

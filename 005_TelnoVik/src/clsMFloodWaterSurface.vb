@@ -563,7 +563,7 @@ Public Class clsMFloodWaterSurface
 
                 Dim pDS As IDataset
                 Dim pFDS As IFeatureDataset
-                pDS = ApConfigWork.pApProgMgr.pUtils.GetDatasetByName(0, "", "", "RasResults", esriDatasetType.esriDTFeatureDataset, pFeatureWorkspace)
+                pDS = ApConfigWork.pApProgMgr.pUtils.GetDatasetByName(ApGxDatasetWorkType.esriGxAny, "", "", "RasResults", esriDatasetType.esriDTFeatureDataset, pFeatureWorkspace)
                 pFDS = pDS
                 ' The working copy of the bounding polygons is created only when no class named
                 ' HOLDER is in the dataset yet.

@@ -809,7 +809,7 @@ errHandlerC:
 
         ' Stops without saving, so features already stored in this run, including after a user
         ' cancel, are discarded.
-        If m_pEditor.EditState <> 0 Then
+        If m_pEditor.EditState <> esriEditState.esriStateNotEditing Then
             m_pEditor.StopEditing(False)
         End If
         If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
@@ -1232,7 +1232,7 @@ errHandlerC:
 
         pStepProgressor.Hide()
 
-        If m_pEditor.EditState <> 0 Then
+        If m_pEditor.EditState <> esriEditState.esriStateNotEditing Then
             m_pEditor.StopEditing(False)
         End If
         If Not GeoRasNetConfig.g_oAppErr Is Nothing Then

@@ -136,7 +136,7 @@ Public Class clsMGeomIneffPositions
 
         If ApConfigWork.pApProgMgr Is Nothing Then
             ''set once: apProgMgr gets set when ApFramework is loaded
-            MsgBox("ApFramework is not loaded, load the framework and try again!", 0, Nothing)
+            MsgBox("ApFramework is not loaded, load the framework and try again!", MsgBoxStyle.OkOnly, Nothing)
             Exit Sub
         End If
         Call MiscUtil.GetPreProTerrainOptions()
@@ -289,7 +289,7 @@ Public Class clsMGeomIneffPositions
                     ' An error whose message is "20000" is not shown again here.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
                         vErr = Err.Description
-                        MsgBox(vErr & " " & sErr, 0, sTitle)
+                        MsgBox(vErr & " " & sErr, MsgBoxStyle.OkOnly, sTitle)
                     End If
                 End If
                 Exit Sub
@@ -313,9 +313,9 @@ Public Class clsMGeomIneffPositions
         'Report results
         If isilent = 0 Then
             If iErr = 0 Then
-                MsgBox("Ineffective area positions calculated successfully!", 0, sTitle)
+                MsgBox("Ineffective area positions calculated successfully!", MsgBoxStyle.OkOnly, sTitle)
             Else
-                MsgBox(m_err, 0, sTitle)
+                MsgBox(m_err, MsgBoxStyle.OkOnly, sTitle)
             End If
         End If
         Exit Sub
@@ -328,10 +328,10 @@ ErrorHandler:
         If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
             If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
                 vErr = Err.Description
-                MsgBox(vErr, 0, sTitle)
+                MsgBox(vErr, MsgBoxStyle.OkOnly, sTitle)
             End If
         Else
-            MsgBox(Err.Number & ", " & Err.Description, 0, sTitle)
+            MsgBox(Err.Number & ", " & Err.Description, MsgBoxStyle.OkOnly, sTitle)
         End If
     End Sub
 
@@ -1462,7 +1462,7 @@ ErrorHandler:
 
 ' After the message the function ends returning False, so that piece of the cut line is skipped.
 ErrorHandler:
-        MsgBox(Err.Number & ", " & Err.Description, 0, "IsWithin")
+        MsgBox(Err.Number & ", " & Err.Description, MsgBoxStyle.OkOnly, "IsWithin")
     End Function
 
     ''' <summary>

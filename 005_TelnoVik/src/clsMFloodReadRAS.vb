@@ -225,11 +225,11 @@ Public Class clsMFloodReadRAS
     ''' <summary>
     ''' Runs the classic import on the given application's focus map. Any error is swallowed.
     ''' </summary>
-    Public Sub ReadRASData(ByVal m_pApp As IApplication)
+    Public Sub ReadRASData(ByVal pApp As IApplication)
         On Error GoTo L0
 
-        If Not m_pApp Is Nothing Then
-            m_pMXDoc = CType(m_pApp.Document, IMxDocument)
+        If Not pApp Is Nothing Then
+            m_pMXDoc = CType(pApp.Document, IMxDocument)
             m_pMap = m_pMXDoc.FocusMap
             FloodReadRASNoAPFrameWk()
         End If

@@ -1714,7 +1714,7 @@ errHandler:
     End Sub
 
     'Accumulates for each elevation the depth and the count of the cells of a pixel block at or below it.
-    Private Sub CalcElevVol(ByVal Elevations() As Double, ByVal m_WorkingBlock As IPixelBlock3)
+    Private Sub CalcElevVol(ByVal Elevations() As Double, ByVal pWorkingBlock As IPixelBlock3)
         Dim iMaxCol As Integer
         Dim iMaxRow As Integer, iMaxSlice As Integer
         Dim dZ As Single
@@ -1724,8 +1724,8 @@ errHandler:
         Try
             For iCol = 0 To iMaxCol
                 For iRow = 0 To iMaxRow
-                    dZ = CSng(m_WorkingBlock.GetVal(0, iRow, iCol))
-                    If CInt(m_WorkingBlock.GetNoDataMaskVal(0, iRow, iCol)) = 1 Then
+                    dZ = CSng(pWorkingBlock.GetVal(0, iRow, iCol))
+                    If CInt(pWorkingBlock.GetNoDataMaskVal(0, iRow, iCol)) = 1 Then
                         For iSlice = 0 To iMaxSlice
                             dZVal = Elevations(iSlice)
                             'Test if the Z value is less than or equal to the current cell elevation value

@@ -355,7 +355,6 @@ L0:
         ' Set the current theme
         Init(ApConfigWork.pApProgMgr.pApp)
 
-        'CHG0551
         If TelnoVik.GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             hjCursor = New MouseCursorClass
         End If
@@ -403,7 +402,7 @@ L0:
                             sMsg = "No features found in inline structure layer."
                             lRet = 20003
                         Else
-                            'CHG0968 change to use HydroID only instead of FromStation tagname
+                            'use HydroID only instead of FromStation tagname
                             'to check HydroID for both river and inline structures layer 
                             Dim cTmpApField As ApField = cApLayerRiver.Fields.GetApFieldByTagName("HydroID")          'HydroID is required for river/stream
                             ' CheckHydroID returns 0 when every HydroID is valid and -99 when the
@@ -492,7 +491,6 @@ L0:
                                         pStepPro.Position = 0
                                     End If
 
-                                    'CHG0551
                                     If TelnoVik.GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                                         hjCursor.SetCursor(2)
                                     End If

@@ -1392,14 +1392,12 @@ ErrorHandler:
         On Error GoTo ErrorHandler
 
         ''create a new child node to be added
-        Dim xmlchildNode As XmlNode
         Dim xmlNodeElement As XmlElement
 
         xmlNodeElement = xmldoc.CreateElement(sChildNodeName)
-        xmlchildNode = xmlNodeElement
 
         '' Add the new node and return the added node
-        AddChildNode = pParentNode.AppendChild(xmlchildNode)
+        AddChildNode = pParentNode.AppendChild(xmlNodeElement)
 
         Exit Function
 

@@ -1077,11 +1077,9 @@ Errhand:
     Private Function AddChildNode(ByVal xmldoc As System.Xml.XmlDocument, ByVal sChildNodeName As String, ByVal pParentNode As System.Xml.XmlNode) As System.Xml.XmlNode
         'Returns null if fails                  
         On Error GoTo Errhand
-        Dim pnewChild As System.Xml.XmlNode
         Dim pNewElem As System.Xml.XmlElement
         pNewElem = xmldoc.CreateElement(sChildNodeName)
-        pnewChild = pNewElem
-        Return pParentNode.AppendChild(pnewChild)
+        Return pParentNode.AppendChild(pNewElem)
 Errhand:
         Return Nothing
     End Function

@@ -1356,11 +1356,9 @@ ErrorHandler:
         On Error GoTo ErrorHandler
 
         Dim xmlNewElement As XmlElement
-        Dim xmlOutNode As XmlNode
 
         xmlNewElement = xmldoc.CreateElement(sChildNodeName)
-        xmlOutNode = xmlNewElement
-        AddChildNode = pParentNode.AppendChild(xmlOutNode)
+        AddChildNode = pParentNode.AppendChild(xmlNewElement)
 
         Exit Function
 ErrorHandler:

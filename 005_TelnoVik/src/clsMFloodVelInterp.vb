@@ -1124,11 +1124,9 @@ ErrHandler:
     Private Function AddChildNode(ByVal xmldoc As XmlDocument, sChildNodeName As String, _
                             pParentNode As XmlNode) As XmlNode
         Dim pElement As XmlElement
-        Dim pNode As XmlNode
         On Error GoTo ErrHandler
         pElement = xmldoc.CreateElement(sChildNodeName)
-        pNode = pElement
-        AddChildNode = pParentNode.AppendChild(pNode)
+        AddChildNode = pParentNode.AppendChild(pElement)
         Exit Function
 ErrHandler:
     End Function

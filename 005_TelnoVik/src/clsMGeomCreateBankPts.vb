@@ -207,9 +207,9 @@ Public NotInheritable Class clsMGeomCreateBankPts
                 GoTo ExitSub
             End If
 
-            Dim pAftworksLayers As ApLayers = CType(pApLayers.GetValue(0), ApLayers)
+            Dim cApLayers As ApLayers = CType(pApLayers.GetValue(0), ApLayers)
 
-            If pAftworksLayers Is Nothing Then
+            If cApLayers Is Nothing Then
                 sErr = "Problem with input themes.  Operation cancelled!"
                 GeoRasNetConfig.g_oAppErr = CType(pApLayers.GetValue(1), ApError)
                 If Not GeoRasNetConfig.g_oAppErr Is Nothing Then

@@ -213,10 +213,10 @@ ErrHandler:
             GoTo ErrHandler
         End If
 
-        Dim pConalayers As ApLayers
-        pConalayers = CType(cApLayersResults.GetValue(0), ApLayers)
+        Dim cApLayers As ApLayers
+        cApLayers = CType(cApLayersResults.GetValue(0), ApLayers)
 
-        If pConalayers Is Nothing Then
+        If cApLayers Is Nothing Then
             m_err = "Problem with input themes.  Operation cancelled!"
             GeoRasNetConfig.g_oAppErr = CType(cApLayersResults.GetValue(1), ApError)
             If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
@@ -232,7 +232,7 @@ ErrHandler:
         End If
 
         Dim iFlag As Integer
-        iFlag = CalcXSBankStationsWk(ApConfigWork.pApProgMgr, pConalayers, sTitle)
+        iFlag = CalcXSBankStationsWk(ApConfigWork.pApProgMgr, cApLayers, sTitle)
 
         ' AndAlso binds tighter than OrElse, so this exits quietly on a user cancel (20000) in any
         ' mode, or on success only in silent mode.

@@ -252,7 +252,7 @@ ErrHandler:
         '* Layers and other parameters, comma separated lists
         Dim iapLayerStr As String, iapFieldStr As String, iapFieldTypeStr As String
         Dim iapFieldLenStr As String, iapFieldPrecStr As String
-        Dim iapFieldDefValStr As String, iapFieldNulalowStr As String, iapFieldAllowValStr As String
+        Dim iapFieldDefValStr As String, iapFieldNullAllowStr As String, iapFieldAllowValStr As String
         Dim iapParamValueStr As String
         Dim label2DisplayStr As String
 
@@ -280,7 +280,7 @@ ErrHandler:
             If GeoRasNetConfig.g_bIsTINPrePro Then
                 iapFieldPrecStr = "0,4,0"
                 iapFieldDefValStr = "3,7,3"
-                iapFieldNulalowStr = ""
+                iapFieldNullAllowStr = ""
                 iapFieldAllowValStr = ""
                 iapFieldStr = "InlineStructures,TerrainTin,InlineStructures3D"
                 label2DisplayStr = "Inline Structures, Terrain TIN, Inline Structures Profiles"
@@ -288,7 +288,7 @@ ErrHandler:
             Else
                 iapFieldPrecStr = "0,1,0"
                 iapFieldDefValStr = "3,7,3"
-                iapFieldNulalowStr = ""
+                iapFieldNullAllowStr = ""
                 iapFieldAllowValStr = ""
                 iapFieldStr = "InlineStructures,TerrainDEM,InlineStructures3D"
                 label2DisplayStr = "Inline Structures, Terrain DEM, Inline Structures Profiles"
@@ -297,7 +297,7 @@ ErrHandler:
         Else
             iapFieldPrecStr = "0,0,0"
             iapFieldDefValStr = "3,4,3"
-            iapFieldNulalowStr = ""
+            iapFieldNullAllowStr = ""
             iapFieldAllowValStr = ""
             iapFieldStr = "InlineStructures,TerrainTiles,InlineStructures3D"
             label2DisplayStr = "Inline Structures, Terrain Tiles, Inline Structures Profiles"
@@ -307,7 +307,7 @@ ErrHandler:
         Dim aData As ArrayList
 
         aData = MiscUtil.Layers2ArrayList(iapLayerStr, iapFieldTypeStr, iapFieldLenStr, _
-        iapFieldPrecStr, iapFieldDefValStr, iapFieldNulalowStr, iapFieldAllowValStr, _
+        iapFieldPrecStr, iapFieldDefValStr, iapFieldNullAllowStr, iapFieldAllowValStr, _
         iapFieldStr, label2DisplayStr, _
          iapParamValueStr)
 

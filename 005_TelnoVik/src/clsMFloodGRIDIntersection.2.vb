@@ -507,7 +507,7 @@ Partial Public Class clsMFloodGRIDIntersection
                         pFloodLayer_2 = New ESRI.ArcGIS.Carto.FeatureLayer
                         pFloodLayer_2.FeatureClass = pFloodplainFC
                         pFloodLayer_2.Name = sFloodplainLayerName
-                        map.AddLayer(CType(pFloodLayer_2, ESRI.ArcGIS.Carto.ILayer))
+                        map.AddLayer(pFloodLayer_2)
                         tinUtil.ExpandLayer(pFloodLayer_2, False)
 
                         'Apply a symbology

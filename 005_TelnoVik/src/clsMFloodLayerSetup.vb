@@ -659,7 +659,7 @@ Public Class clsMFloodLayerSetup
             pTinEdit = CType(pTinAdv, ITinEdit)
             pTinLyr = New TinLayerClass
             pTinLyr.Dataset = CType(pTinEdit, ESRI.ArcGIS.Geodatabase.ITin)
-            pLayer = CType(pTinLyr, ILayer)
+            pLayer = pTinLyr
 
             pDataset = CType(pTinEdit, IDataset)
             pLayer.Name = pDataset.Name
@@ -716,7 +716,7 @@ Public Class clsMFloodLayerSetup
             ' state.
             If pLayer Is Nothing Then
                 pRasLyr.Visible = False
-                pMap.AddLayer(CType(pRasLyr, ILayer))
+                pMap.AddLayer(pRasLyr)
                 'position layer in map
                 tinUtil.ExpandLayer(pRasLyr, False)
             End If

@@ -1339,7 +1339,7 @@ errHandlerC:
                     Dim NewTriangelVertex As IPoint
                     NewTriangelVertex = New PointClass
                     ' Each index names a TIN node, and its point carries the node's Z.
-                    pTinAdv.QueryElementAsGeometry(ESRI.ArcGIS.Geodatabase.esriTinElementType.esriTinNode, TriangleIndexArray.Element(TileIndex), CType(NewTriangelVertex, IGeometry))
+                    pTinAdv.QueryElementAsGeometry(ESRI.ArcGIS.Geodatabase.esriTinElementType.esriTinNode, TriangleIndexArray.Element(TileIndex), NewTriangelVertex)
 
                     MultiPatchPtCol.AddPoint(NewTriangelVertex)
                 Next TileIndex

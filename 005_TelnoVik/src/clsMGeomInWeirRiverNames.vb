@@ -569,7 +569,7 @@ L0:
             Dim pStrPb As IFeature
             ' The search is non-recycling, so pStrPb stays usable after its cursor is released
             ' just below.
-            pFC = featClassStreamsPb.Search(CType(pSFltr, IQueryFilter), False)
+            pFC = featClassStreamsPb.Search(pSFltr, False)
             pStrPb = pFC.NextFeature
             If Not pFC Is Nothing Then
                 MiscUtil.ReleaseComObject(pFC)

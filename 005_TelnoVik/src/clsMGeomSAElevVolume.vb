@@ -1618,7 +1618,7 @@ errHandler:
             pPolyFC = dbUtil.CreateShapefile(System.IO.Path.GetTempPath(), sTempShapefileName, esriGeometryType.esriGeometryPolygon, False, False, CType(pSAFC, IGeoDataset).SpatialReference)
 
             pProfilePolyFeature = pPolyFC.CreateFeature
-            pProfilePolyFeature.Shape = CType(pSAPoly, IGeometry)
+            pProfilePolyFeature.Shape = pSAPoly
             pProfilePolyFeature.Store()
             pExtractOp.in_mask_data = pPolyFC
 
@@ -1668,7 +1668,7 @@ errHandler:
             pPolyFC = dbUtil.CreateShapefile(System.IO.Path.GetTempPath(), sTempShapefileName, esriGeometryType.esriGeometryPolygon, False, False, CType(pSAFC, IGeoDataset).SpatialReference)
 
             pProfilePolyFeature = pPolyFC.CreateFeature
-            pProfilePolyFeature.Shape = CType(pSAPoly, IGeometry)
+            pProfilePolyFeature.Shape = pSAPoly
             pProfilePolyFeature.Store()
             pExtractOp.in_mask_data = pPolyFC
 
@@ -1707,7 +1707,7 @@ errHandler:
         ul = New DblPnt
         Do Until pCurPixelBlock Is Nothing
             ul.SetCoords(uOffsetX, uOffsetY)
-            pOutRawPixel.Write(ul, CType(pCurPixelBlock, IPixelBlock))
+            pOutRawPixel.Write(ul, pCurPixelBlock)
             pCurPixelBlock = CType(pPixelBlockCursor.NextBlock(uOffsetX, uOffsetY, uSizeX, uSizeY), IPixelBlock3)
         Loop
         pOutRawPixel.ReturnCache(_cache)

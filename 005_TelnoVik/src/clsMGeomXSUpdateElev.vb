@@ -354,7 +354,7 @@ errHandler:
             For i = 0 To pPoints.PointCount - 1
                 Dim pOnCurve As IPoint = New Point
                 Dim dAlong As Double, dFromCurve As Double, bRight As Boolean
-                CType(pProfile, ICurve).QueryPointAndDistance(esriSegmentExtension.esriNoExtension, pPoints.Point(i), False, pOnCurve, dAlong, dFromCurve, bRight)
+                pProfile.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, pPoints.Point(i), False, pOnCurve, dAlong, dFromCurve, bRight)
                 alStations.Add(dAlong)
             Next
             pLimit = pCur.NextFeature

@@ -158,8 +158,8 @@ Public Class clsMFloodLayerSetup
             Else
                 MiscUtil.ApplyStretchRenderer2FloodRasterCatalog(m_pMap, m_pMXDoc)
             End If
-            Dim iCurrentElevation As Integer = 5
-            MiscUtil.ApplySymbology2RASResultLayers(iCurrentElevation, m_sVelocityField, m_sIceField, 6, 4, m_pMap, m_pMXDoc)
+            Dim iClassNum As Integer = 5
+            MiscUtil.ApplySymbology2RASResultLayers(iClassNum, m_sVelocityField, m_sIceField, g_iVelMarkerSize, g_iIceMarkerSize, m_pMap, m_pMXDoc)
 
         Catch ex As Exception
             MsgBox("Error in clsMFloodLayerSetup" & vbNewLine _
@@ -659,7 +659,7 @@ Public Class clsMFloodLayerSetup
             pTinEdit = CType(pTinAdv, ITinEdit)
             pTinLyr = New TinLayerClass
             pTinLyr.Dataset = CType(pTinEdit, ESRI.ArcGIS.Geodatabase.ITin)
-            pLayer = CType(pTinLyr, ILayer)
+            pLayer = pTinLyr
 
             pDataset = CType(pTinEdit, IDataset)
             pLayer.Name = pDataset.Name
@@ -669,7 +669,7 @@ Public Class clsMFloodLayerSetup
             pTmpLayer = pUtilsGen.GetpLayerByName(pMap, pDataset.Name, False)
             If pTmpLayer Is Nothing Then
                 pMap.AddLayer(pLayer)
-                'issue #80 position layer in map
+                'position layer in map
                 tinUtil.ExpandLayer(pLayer, False)
             End If
             Dim pContentsView As IContentsView
@@ -716,8 +716,8 @@ Public Class clsMFloodLayerSetup
             ' state.
             If pLayer Is Nothing Then
                 pRasLyr.Visible = False
-                pMap.AddLayer(CType(pRasLyr, ILayer))
-                'issue #80 position layer in map
+                pMap.AddLayer(pRasLyr)
+                'position layer in map
                 tinUtil.ExpandLayer(pRasLyr, False)
             End If
 

@@ -225,11 +225,11 @@ Public Class clsMFloodReadRAS
     ''' <summary>
     ''' Runs the classic import on the given application's focus map. Any error is swallowed.
     ''' </summary>
-    Public Sub ReadRASData(ByVal m_pApp As IApplication)
+    Public Sub ReadRASData(ByVal pApp As IApplication)
         On Error GoTo L0
 
-        If Not m_pApp Is Nothing Then
-            m_pMXDoc = CType(m_pApp.Document, IMxDocument)
+        If Not pApp Is Nothing Then
+            m_pMXDoc = CType(pApp.Document, IMxDocument)
             m_pMap = m_pMXDoc.FocusMap
             FloodReadRASNoAPFrameWk()
         End If
@@ -450,7 +450,7 @@ L0:
 
 
             GeoRasNetConfig.g_pProfileTable = GetTable(pFWS, "ProfileDefinition")
-            pDS = ApConfigWork.pApProgMgr.pUtils.GetDatasetByName(0, "", "", "RasResults", esriDatasetType.esriDTFeatureDataset, pFWS)
+            pDS = ApConfigWork.pApProgMgr.pUtils.GetDatasetByName(ApGxDatasetWorkType.esriGxAny, "", "", "RasResults", esriDatasetType.esriDTFeatureDataset, pFWS)
 
             If Not pDS Is Nothing Then
 
@@ -560,10 +560,10 @@ L0:
         If Not pCB Is Nothing Then pCB = Nothing
 
 
-        Dim iLayerIndex As Integer
-        iLayerIndex = 5
+        Dim iClassNum As Integer
+        iClassNum = 5
 
-        MiscUtil.ApplySymbology2RASResultLayers(iLayerIndex, m_sVelocityField, m_sIceField, 6, 4, m_pMap, m_pMXDoc)
+        MiscUtil.ApplySymbology2RASResultLayers(iClassNum, m_sVelocityField, m_sIceField, g_iVelMarkerSize, g_iIceMarkerSize, m_pMap, m_pMXDoc)
 
 
         If Not pCursor Is Nothing Then
@@ -692,7 +692,7 @@ L1:
                 ' below.
                 GeoRasNetConfig.g_pProfileTable = GetTable(pFWS, "ProfileDefinition")
 
-                pDS = ApConfigWork.pApProgMgr.pUtils.GetDatasetByName(0, "", "", "RasResults", esriDatasetType.esriDTFeatureDataset, pFWS)
+                pDS = ApConfigWork.pApProgMgr.pUtils.GetDatasetByName(ApGxDatasetWorkType.esriGxAny, "", "", "RasResults", esriDatasetType.esriDTFeatureDataset, pFWS)
 
                 If Not pDS Is Nothing Then
 
@@ -762,7 +762,7 @@ L1:
             Dim pProTable As ITable = Nothing
             Dim pProCursor As ICursor = Nothing
             Dim pProRow As IRow = Nothing
-            Dim sPnppfAlias As String
+            Dim sProfileAlias As String
             Dim hProfiles As System.Collections.Hashtable = New System.Collections.Hashtable()
             Dim Zarray As System.Collections.ArrayList = New System.Collections.ArrayList()
             Dim AliasArray As System.Collections.ArrayList = New System.Collections.ArrayList()
@@ -774,24 +774,24 @@ L1:
 
             While pProRow Is Nothing = False
                 sProfileName = pProRow.Value(pProTable.FindField(m_sProfileField))
-                sPnppfAlias = pProRow.Value(pProTable.FindField("Alias"))
+                sProfileAlias = pProRow.Value(pProTable.FindField("Alias"))
                 ' Each profile becomes a Double field on the cut line class. The profile name is
                 ' the field name and the Alias column is the field alias, so a profile name must
                 ' also be a valid field name. The Elevation values copied below land in these
                 ' fields.
-                MiscUtil.AddField1(GeoRasNetConfig.g_pXSectionFC, sProfileName, sPnppfAlias, False, esriFieldType.esriFieldTypeDouble, 10, 0, 100)
+                MiscUtil.AddField1(GeoRasNetConfig.g_pXSectionFC, sProfileName, sProfileAlias, False, esriFieldType.esriFieldTypeDouble, 10, 0, 100)
 
                 If Not GeoRasNetConfig.g_pStorAreaFC Is Nothing Then
-                    MiscUtil.AddField1(GeoRasNetConfig.g_pStorAreaFC, sProfileName, sPnppfAlias, False, esriFieldType.esriFieldTypeDouble, 10, 0, 100)
+                    MiscUtil.AddField1(GeoRasNetConfig.g_pStorAreaFC, sProfileName, sProfileAlias, False, esriFieldType.esriFieldTypeDouble, 10, 0, 100)
                 End If
 
                 Zarray.Add(sProfileName)
-                AliasArray.Add(sPnppfAlias)
+                AliasArray.Add(sProfileAlias)
 
                 ' Hashtable.Add throws if a profile name repeats in ProfileDefinition. That ends
                 ' the whole import in the outer Catch, after fields for the earlier profiles have
                 ' already been added.
-                hProfiles.Add(sProfileName, sPnppfAlias)
+                hProfiles.Add(sProfileName, sProfileAlias)
 
                 pProRow = pProCursor.NextRow    '3D w7 fix
             End While
@@ -1036,10 +1036,10 @@ L1:
 
             If Not pCB Is Nothing Then pCB = Nothing
 
-            Dim iLayerIndex As Integer
-            iLayerIndex = 5
+            Dim iClassNum As Integer
+            iClassNum = 5
 
-            MiscUtil.ApplySymbology2RASResultLayers(iLayerIndex, m_sVelocityField, m_sIceField, 6, 4, m_pMap, m_pMXDoc)
+            MiscUtil.ApplySymbology2RASResultLayers(iClassNum, m_sVelocityField, m_sIceField, g_iVelMarkerSize, g_iIceMarkerSize, m_pMap, m_pMXDoc)
             AddMessage("Layer symbology applied...")
 
             ' Symbology is applied before the terrain step on this path, so a slow or failed TIN
@@ -2000,18 +2000,18 @@ L0:
         ' Create Stress Features(points)
         Dim pFC As IFeatureClass
 
-        Dim m_sIceFCName As String
-        m_sIceFCName = "Stress"
+        Dim sStressFCName As String
+        sStressFCName = "Stress"
 
         Dim pFDS As IFeatureDataset
         pFDS = GeoRasNetConfig.g_pXSectionFC.FeatureDataset
         Dim pWorkspace As IWorkspace
         pWorkspace = m_pWS
-        pFC = ApConfigWork.pApProgMgr.pUtils.GetpFeatureClassInWorkspace(pWorkspace, m_sIceFCName)
+        pFC = ApConfigWork.pApProgMgr.pUtils.GetpFeatureClassInWorkspace(pWorkspace, sStressFCName)
         Dim pTab As ITable
 
         If pFC Is Nothing Then
-            pFC = ApConfigWork.pApProgMgr.pUtils.CreateDatasetFeatureClass(pFDS, m_sIceFCName, esriFeatureType.esriFTSimple, esriGeometryType.esriGeometryPoint, Nothing)
+            pFC = ApConfigWork.pApProgMgr.pUtils.CreateDatasetFeatureClass(pFDS, sStressFCName, esriFeatureType.esriFTSimple, esriGeometryType.esriGeometryPoint, Nothing)
         Else
             pTab = pFC
             pTab.DeleteSearchedRows(Nothing)
@@ -2191,18 +2191,18 @@ L0:
         ' Create Power Features(points)
         Dim pFC As IFeatureClass
 
-        Dim m_sIceFCName As String
-        m_sIceFCName = "Power"
+        Dim sPowerFCName As String
+        sPowerFCName = "Power"
 
         Dim pFDS As IFeatureDataset
         pFDS = GeoRasNetConfig.g_pXSectionFC.FeatureDataset
         Dim pWorkspace As IWorkspace
         pWorkspace = m_pWS
-        pFC = ApConfigWork.pApProgMgr.pUtils.GetpFeatureClassInWorkspace(pWorkspace, m_sIceFCName)
+        pFC = ApConfigWork.pApProgMgr.pUtils.GetpFeatureClassInWorkspace(pWorkspace, sPowerFCName)
         Dim pTab As ITable
 
         If pFC Is Nothing Then
-            pFC = ApConfigWork.pApProgMgr.pUtils.CreateDatasetFeatureClass(pFDS, m_sIceFCName, esriFeatureType.esriFTSimple, esriGeometryType.esriGeometryPoint, Nothing)
+            pFC = ApConfigWork.pApProgMgr.pUtils.CreateDatasetFeatureClass(pFDS, sPowerFCName, esriFeatureType.esriFTSimple, esriGeometryType.esriGeometryPoint, Nothing)
         Else
             pTab = pFC
             pTab.DeleteSearchedRows(Nothing)
@@ -2534,9 +2534,9 @@ L0:
         Dim pLayer As ILayer
         Dim i As Integer
         Dim sName As String
-        Dim iSize As Integer
+        Dim iClassNum As Integer
         Dim pFromColor, pToColor As IColor
-        iSize = 5
+        iClassNum = 5
 
         For i = 0 To m_pMap.LayerCount - 1
             pLayer = m_pMap.Layer(i)
@@ -2654,13 +2654,13 @@ L0:
                             pFromColor = ApConfigWork.pApProgMgr.pUtils.GetRGBColor(0, 255, 0)
                             pToColor = ApConfigWork.pApProgMgr.pUtils.GetRGBColor(255, 0, 0)
                             'apply velocity symbology to records
-                            ApplyGraduatedColorSymbology2PointLayer(pGeoFeatureLayer, m_sVelocityField, iSize, pFromColor, pToColor, esriSimpleMarkerStyle.esriSMSCircle, 8)
+                            ApplyGraduatedColorSymbology2PointLayer(pGeoFeatureLayer, m_sVelocityField, iClassNum, pFromColor, pToColor, esriSimpleMarkerStyle.esriSMSCircle, 8)
                             tinUtil.ExpandLayer(pLayer, False)
                         Case "IceThickness"
                             pFromColor = ApConfigWork.pApProgMgr.pUtils.GetRGBColor(225, 225, 225)
                             pToColor = ApConfigWork.pApProgMgr.pUtils.GetRGBColor(160, 170, 255)
                             'apply ice symbology to records
-                            ApplyGraduatedColorSymbology2PointLayer(pGeoFeatureLayer, m_sIceField, iSize, pFromColor, pToColor, esriSimpleMarkerStyle.esriSMSSquare, 6)
+                            ApplyGraduatedColorSymbology2PointLayer(pGeoFeatureLayer, m_sIceField, iClassNum, pFromColor, pToColor, esriSimpleMarkerStyle.esriSMSSquare, 6)
                             tinUtil.ExpandLayer(pLayer, False)
                     End Select
                 End If
@@ -2754,7 +2754,7 @@ L0:
     ''' Replaces the layer's renderer with graduated markers over equal intervals of strPopField1.
     ''' Colours run in HSV from pFromColor to pToColor. Any error leaves the old renderer in place.
     ''' </summary>
-    Private Sub ApplyGraduatedColorSymbology2PointLayer(ByVal m_pGeoFeatureLayer As IGeoFeatureLayer, _
+    Private Sub ApplyGraduatedColorSymbology2PointLayer(ByVal pGeoFeatureLayer As IGeoFeatureLayer, _
                                                         ByVal strPopField1 As String, _
                                                         ByVal numDesiredClasses As Integer, _
                                                         ByVal pFromColor As IColor, _
@@ -2765,7 +2765,7 @@ L0:
 
 
         Dim pTable As ITable
-        pTable = m_pGeoFeatureLayer
+        pTable = pGeoFeatureLayer
 
         Dim pClassify As IClassify
         Dim pTableHistogram As ITableHistogram
@@ -2845,7 +2845,7 @@ L0:
 
 
         Next
-        m_pGeoFeatureLayer.Renderer = pClassRen
+        pGeoFeatureLayer.Renderer = pClassRen
 
         Exit Sub
 L0:

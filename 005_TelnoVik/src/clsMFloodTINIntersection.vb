@@ -875,7 +875,7 @@ Public Class clsMFloodTINIntersection
             Dim pMouseCursor1 As IMouseCursor
             ' The cursor is changed only when g_iRunDebug is 0. Otherwise pMouseCursor1 stays
             ' Nothing and the reset near the end is skipped.
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 pMouseCursor1 = New MouseCursor
                 pMouseCursor1.SetCursor(2)
             End If
@@ -1296,7 +1296,7 @@ Public Class clsMFloodTINIntersection
 
             'must have a holder bounding polygon
             Dim pRasResultsDS As IFeatureDataset
-            pRasResultsDS = ApConfig.pApProgMgr.pUtils.GetDatasetByName(0, "", "", "RasResults", esriDatasetType.esriDTFeatureDataset, myGDBWorkspace)
+            pRasResultsDS = ApConfig.pApProgMgr.pUtils.GetDatasetByName(ApGxDatasetWorkType.esriGxAny, "", "", "RasResults", esriDatasetType.esriDTFeatureDataset, myGDBWorkspace)
             ' HOLDER is copied into RasResults only when it is absent. When it is already there,
             ' g_pWorkBoundaryFC is not assigned in this method.
             If Not (MiscUtil.IsFeatureClassInDataset("HOLDER", pRasResultsDS)) Then
@@ -1310,7 +1310,7 @@ Public Class clsMFloodTINIntersection
 
             'change mouse cursor
             Dim pMouseCursor1 As IMouseCursor
-            If GeoRasNetConfig.g_iRunDebug = 0 Then
+            If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
                 pMouseCursor1 = New MouseCursor
                 pMouseCursor1.SetCursor(2)
             End If
@@ -1749,7 +1749,7 @@ Public Class clsMFloodTINIntersection
         End If
 
         ' Existing layers are matched by dataset name, not by the alias given.
-        pExpLayer = ApConfig.pApProgMgr.pUtils.GetpLayerByDatasetName(pMap, CStr(pDs.Name), "")
+        pExpLayer = ApConfig.pApProgMgr.pUtils.GetpLayerByDatasetName(pMap, pDs.Name, "")
         If pExpLayer Is Nothing Then
             'try adding this to the 'top' of all layers so that it is visible.
             pMap.AddLayer(pTempLayer)

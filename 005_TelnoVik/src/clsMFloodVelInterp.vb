@@ -257,7 +257,7 @@ Public NotInheritable Class clsMFloodVelInterp
 
         ' Cursor changes are skipped in debug runs; the same test guards restoring the cursor at
         ' the end.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New ESRI.ArcGIS.Framework.MouseCursor
             pMouseCursor.SetCursor(2)
         End If
@@ -313,7 +313,7 @@ Public NotInheritable Class clsMFloodVelInterp
             MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Velocity interpolation completed for all profiles")
             MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Execution time: " & hr & " hr " & min & " min " & sec & " s")
         End If
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(0)
             pMouseCursor = Nothing
         End If
@@ -1124,11 +1124,9 @@ ErrHandler:
     Private Function AddChildNode(ByVal xmldoc As XmlDocument, sChildNodeName As String, _
                             pParentNode As XmlNode) As XmlNode
         Dim pElement As XmlElement
-        Dim pNode As XmlNode
         On Error GoTo ErrHandler
         pElement = xmldoc.CreateElement(sChildNodeName)
-        pNode = pElement
-        AddChildNode = pParentNode.AppendChild(pNode)
+        AddChildNode = pParentNode.AppendChild(pElement)
         Exit Function
 ErrHandler:
     End Function

@@ -125,7 +125,7 @@ Public Class clsMGeomCreateXScutlines
                     m_sHelpTopic = pApProgMgr.GetFunctionParam(ApConfig.ConfigNodeName(""), "CreateXSCutLines", pApProgMgr.GetResString(ApKeyConstants.apConfigHelpTopic), "", "")
                     ' When the configuration has no help topic, the caption "XS Cut Lines" is used
                     ' instead.
-                    m_sHelpTopic = IIf(m_sHelpTopic = "", CType(Me.m_caption, String), m_sHelpTopic)
+                    m_sHelpTopic = IIf(m_sHelpTopic = "", Me.m_caption, m_sHelpTopic)
 
                     ' 0 means not silent, so the success or failure message box is shown.
                     CreateXSCutLinesWp(0)
@@ -283,7 +283,7 @@ errHandler:
         Dim pInputLayer As ApLayer
         ' The cursor object exists only when g_iRunDebug is 0. The later SetCursor call must keep
         ' that same condition, or it runs on Nothing.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor = New MouseCursor
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor = New MouseCursor
 
         ' A Nothing or empty layer list is reported through errInput.
         If cApLayers Is Nothing Then
@@ -313,7 +313,7 @@ errHandler:
         End If
 
         ' set cursor to busy
-        If GeoRasNetConfig.g_iRunDebug = 0 Then pMouseCursor.SetCursor(2)
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor.SetCursor(2)
 
         ' clear status bar
         m_pApp.StatusBar.Message(0) = ""

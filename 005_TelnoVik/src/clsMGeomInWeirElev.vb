@@ -252,7 +252,7 @@ ErrHandler:
         '* Layers and other parameters, comma separated lists
         Dim iapLayerStr As String, iapFieldStr As String, iapFieldTypeStr As String
         Dim iapFieldLenStr As String, iapFieldPrecStr As String
-        Dim iapFieldDefValStr As String, iapFieldNulalowStr As String, iapFieldAllowValStr As String
+        Dim iapFieldDefValStr As String, iapFieldNullAllowStr As String, iapFieldAllowValStr As String
         Dim iapParamValueStr As String
         Dim label2DisplayStr As String
 
@@ -280,7 +280,7 @@ ErrHandler:
             If GeoRasNetConfig.g_bIsTINPrePro Then
                 iapFieldPrecStr = "0,4,0"
                 iapFieldDefValStr = "3,7,3"
-                iapFieldNulalowStr = ""
+                iapFieldNullAllowStr = ""
                 iapFieldAllowValStr = ""
                 iapFieldStr = "InlineStructures,TerrainTin,InlineStructures3D"
                 label2DisplayStr = "Inline Structures, Terrain TIN, Inline Structures Profiles"
@@ -288,7 +288,7 @@ ErrHandler:
             Else
                 iapFieldPrecStr = "0,1,0"
                 iapFieldDefValStr = "3,7,3"
-                iapFieldNulalowStr = ""
+                iapFieldNullAllowStr = ""
                 iapFieldAllowValStr = ""
                 iapFieldStr = "InlineStructures,TerrainDEM,InlineStructures3D"
                 label2DisplayStr = "Inline Structures, Terrain DEM, Inline Structures Profiles"
@@ -297,7 +297,7 @@ ErrHandler:
         Else
             iapFieldPrecStr = "0,0,0"
             iapFieldDefValStr = "3,4,3"
-            iapFieldNulalowStr = ""
+            iapFieldNullAllowStr = ""
             iapFieldAllowValStr = ""
             iapFieldStr = "InlineStructures,TerrainTiles,InlineStructures3D"
             label2DisplayStr = "Inline Structures, Terrain Tiles, Inline Structures Profiles"
@@ -307,7 +307,7 @@ ErrHandler:
         Dim aData As ArrayList
 
         aData = MiscUtil.Layers2ArrayList(iapLayerStr, iapFieldTypeStr, iapFieldLenStr, _
-        iapFieldPrecStr, iapFieldDefValStr, iapFieldNulalowStr, iapFieldAllowValStr, _
+        iapFieldPrecStr, iapFieldDefValStr, iapFieldNullAllowStr, iapFieldAllowValStr, _
         iapFieldStr, label2DisplayStr, _
          iapParamValueStr)
 
@@ -464,7 +464,7 @@ errHandler:
         ' directly.
         Init(ApConfigWork.pApProgMgr.pApp)
 
-        If (GeoRasNetConfig.g_iRunDebug = 0) Then
+        If (GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff) Then
             m_Cursor = New ESRI.ArcGIS.Framework.MouseCursorClass()
         End If
 
@@ -491,7 +491,7 @@ errHandler:
             Next li
             MsgBox(sErrMsg, MsgBoxStyle.OkOnly, sTitle)
         End If
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             m_Cursor.SetCursor(2)
         End If
         Dim uid As New UIDClass
@@ -809,7 +809,7 @@ errHandlerC:
 
         ' Stops without saving, so features already stored in this run, including after a user
         ' cancel, are discarded.
-        If m_pEditor.EditState <> 0 Then
+        If m_pEditor.EditState <> esriEditState.esriStateNotEditing Then
             m_pEditor.StopEditing(False)
         End If
         If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
@@ -846,7 +846,7 @@ errHandlerC:
 
         Init(ApConfigWork.pApProgMgr.pApp)
 
-        If (GeoRasNetConfig.g_iRunDebug = 0) Then
+        If (GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff) Then
             m_Cursor = New ESRI.ArcGIS.Framework.MouseCursorClass()
         End If
 
@@ -873,7 +873,7 @@ errHandlerC:
             Next li
             MsgBox(sErrMsg, MsgBoxStyle.OkOnly, sTitle)
         End If
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             m_Cursor.SetCursor(2)
         End If
         Dim uid As New UIDClass
@@ -1232,7 +1232,7 @@ errHandlerC:
 
         pStepProgressor.Hide()
 
-        If m_pEditor.EditState <> 0 Then
+        If m_pEditor.EditState <> esriEditState.esriStateNotEditing Then
             m_pEditor.StopEditing(False)
         End If
         If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
@@ -1339,7 +1339,7 @@ errHandlerC:
                     Dim NewTriangelVertex As IPoint
                     NewTriangelVertex = New PointClass
                     ' Each index names a TIN node, and its point carries the node's Z.
-                    pTinAdv.QueryElementAsGeometry(ESRI.ArcGIS.Geodatabase.esriTinElementType.esriTinNode, TriangleIndexArray.Element(TileIndex), CType(NewTriangelVertex, IGeometry))
+                    pTinAdv.QueryElementAsGeometry(ESRI.ArcGIS.Geodatabase.esriTinElementType.esriTinNode, TriangleIndexArray.Element(TileIndex), NewTriangelVertex)
 
                     MultiPatchPtCol.AddPoint(NewTriangelVertex)
                 Next TileIndex

@@ -344,7 +344,7 @@ L0:
 
         ' The cursor object exists only when g_iRunDebug is 0, so the SetCursor call further down
         ' needs the same guard.
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New MouseCursor
         End If
 
@@ -516,7 +516,7 @@ L0:
         End If
 
         'show progress
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(2)
         End If
 
@@ -569,7 +569,7 @@ L0:
             Dim pStrPb As IFeature
             ' The search is non-recycling, so pStrPb stays usable after its cursor is released
             ' just below.
-            pFC = featClassStreamsPb.Search(CType(pSFltr, IQueryFilter), False)
+            pFC = featClassStreamsPb.Search(pSFltr, False)
             pStrPb = pFC.NextFeature
             If Not pFC Is Nothing Then
                 MiscUtil.ReleaseComObject(pFC)

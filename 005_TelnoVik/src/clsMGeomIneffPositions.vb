@@ -136,7 +136,7 @@ Public Class clsMGeomIneffPositions
 
         If ApConfigWork.pApProgMgr Is Nothing Then
             ''set once: apProgMgr gets set when ApFramework is loaded
-            MsgBox("ApFramework is not loaded, load the framework and try again!", 0, Nothing)
+            MsgBox("ApFramework is not loaded, load the framework and try again!", MsgBoxStyle.OkOnly, Nothing)
             Exit Sub
         End If
         Call MiscUtil.GetPreProTerrainOptions()
@@ -289,7 +289,7 @@ Public Class clsMGeomIneffPositions
                     ' An error whose message is "20000" is not shown again here.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
                         vErr = Err.Description
-                        MsgBox(vErr & " " & sErr, 0, sTitle)
+                        MsgBox(vErr & " " & sErr, MsgBoxStyle.OkOnly, sTitle)
                     End If
                 End If
                 Exit Sub
@@ -313,9 +313,9 @@ Public Class clsMGeomIneffPositions
         'Report results
         If isilent = 0 Then
             If iErr = 0 Then
-                MsgBox("Ineffective area positions calculated successfully!", 0, sTitle)
+                MsgBox("Ineffective area positions calculated successfully!", MsgBoxStyle.OkOnly, sTitle)
             Else
-                MsgBox(m_err, 0, sTitle)
+                MsgBox(m_err, MsgBoxStyle.OkOnly, sTitle)
             End If
         End If
         Exit Sub
@@ -328,10 +328,10 @@ ErrorHandler:
         If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
             If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
                 vErr = Err.Description
-                MsgBox(vErr, 0, sTitle)
+                MsgBox(vErr, MsgBoxStyle.OkOnly, sTitle)
             End If
         Else
-            MsgBox(Err.Number & ", " & Err.Description, 0, sTitle)
+            MsgBox(Err.Number & ", " & Err.Description, MsgBoxStyle.OkOnly, sTitle)
         End If
     End Sub
 
@@ -366,7 +366,7 @@ ErrorHandler:
 
         'set the cursor
         Dim pMouseCursor As IMouseCursor
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New MouseCursor
         End If
 
@@ -382,7 +382,7 @@ ErrorHandler:
         End If
 
         'first set cursor; used for user hints
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(2)
         End If
         m_pApp.StatusBar.Message(0) = "Extracting ineffective area positions..."
@@ -562,7 +562,7 @@ ErrorHandler:
 
         'Get the Input File and location
         pDataset = CType(pIAFeatClass, IDataset)
-        pWorkspace = CType(pDataset.Workspace, IWorkspace)
+        pWorkspace = pDataset.Workspace
         ' The edit session is opened on the ineffective area workspace. Rows created from here on
         ' are kept by StopEditing(True) at the end, or dropped by StopEditing(False) in the
         ' handler.
@@ -938,7 +938,7 @@ ErrorHandler:
 
         'set the cursor
         Dim pMouseCursor As IMouseCursor
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New MouseCursor
         End If
 
@@ -954,7 +954,7 @@ ErrorHandler:
         End If
 
         'first set cursor; used for user hints
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor.SetCursor(2)
         End If
         m_pApp.StatusBar.Message(0) = "Extracting ineffective area positions..."
@@ -1136,7 +1136,7 @@ ErrorHandler:
 
         'Get the Input File and location
         pDataset = CType(pIAFeatClass, IDataset)
-        pWorkspace = CType(pDataset.Workspace, IWorkspace)
+        pWorkspace = pDataset.Workspace
         ' The edit session is opened on the ineffective area workspace. Rows created from here on
         ' are kept by StopEditing(True) at the end, or dropped by StopEditing(False) in the
         ' handler.
@@ -1462,7 +1462,7 @@ ErrorHandler:
 
 ' After the message the function ends returning False, so that piece of the cut line is skipped.
 ErrorHandler:
-        MsgBox(Err.Number & ", " & Err.Description, 0, "IsWithin")
+        MsgBox(Err.Number & ", " & Err.Description, MsgBoxStyle.OkOnly, "IsWithin")
     End Function
 
     ''' <summary>

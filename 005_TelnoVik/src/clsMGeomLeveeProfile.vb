@@ -463,7 +463,7 @@ Exit_Proc:
         'initialize error variable
         Init(ApConfigWork.pApProgMgr.pApp)
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             IMouseCur = New MouseCursor
         End If
 
@@ -499,7 +499,7 @@ Exit_Proc:
             MsgBox(sMsg, MsgBoxStyle.OkOnly, sTitle)
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             Call IMouseCur.SetCursor(2)
         End If
 
@@ -1096,7 +1096,7 @@ errhandler:
         'initialize error variable
         Init(ApConfigWork.pApProgMgr.pApp)
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             IMouseCur = New MouseCursor
         End If
 
@@ -1132,7 +1132,7 @@ errhandler:
             MsgBox(sMsg, MsgBoxStyle.OkOnly, sTitle)
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             Call IMouseCur.SetCursor(2)
         End If
 
@@ -1720,15 +1720,15 @@ errhandler:
     Private Sub AddField(ByVal pFeatureCls As IFeatureClass, ByVal sFieldName As String, _
          ByVal isN As Boolean, ByVal fieldType As esriFieldType, ByVal fieldLength As Integer, Optional ByVal fieldPrecision As Integer = 0, Optional ByVal fieldScale As Integer = 100)
 
-        Dim pddhydropar As IFieldEdit
-        Dim pHydrPpField As IField
+        Dim pFieldEdit As IFieldEdit
+        Dim pField As IField
 
         On Error GoTo ErrHandler
-        pddhydropar = New Field
+        pFieldEdit = New Field
 
-        With pddhydropar
+        With pFieldEdit
             .Name = sFieldName
-            CObj(pddhydropar).IsNull_2 = isN
+            CObj(pFieldEdit).IsNull_2 = isN
             .Type = fieldType
             .Length = fieldLength
             If fieldPrecision > 0 Then
@@ -1738,8 +1738,8 @@ errhandler:
                 .Scale = fieldScale
             End If
         End With
-        pHydrPpField = pddhydropar
-        pFeatureCls.AddField(pHydrPpField)
+        pField = pFieldEdit
+        pFeatureCls.AddField(pField)
         Exit Sub
 
 ErrHandler:

@@ -420,7 +420,7 @@ errHandler:
         On Error GoTo errHandler
         'set the application for central error handler
         Init(ApConfigWork.pApProgMgr.pApp)
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
 
             pMouseCursor = New MouseCursor
 
@@ -550,7 +550,7 @@ errHandler:
         pSbar = m_pApp.StatusBar()
         pPro = pSbar.ProgressBar
         pPro.Show()
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
 
             pMouseCursor.SetCursor(2)
 
@@ -878,7 +878,7 @@ errHandler:
         On Error GoTo errHandler
         'set the application for central error handler
         Init(ApConfigWork.pApProgMgr.pApp)
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
 
             pMouseCursor = New MouseCursor
 
@@ -1010,7 +1010,7 @@ errHandler:
             iTileCount = 1
         End If
 
-        If GeoRasNetConfig.g_iRunDebug = 0 Then
+        If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
 
             pMouseCursor.SetCursor(2)
 
@@ -1618,7 +1618,7 @@ errHandler:
             pPolyFC = dbUtil.CreateShapefile(System.IO.Path.GetTempPath(), sTempShapefileName, esriGeometryType.esriGeometryPolygon, False, False, CType(pSAFC, IGeoDataset).SpatialReference)
 
             pProfilePolyFeature = pPolyFC.CreateFeature
-            pProfilePolyFeature.Shape = CType(pSAPoly, IGeometry)
+            pProfilePolyFeature.Shape = pSAPoly
             pProfilePolyFeature.Store()
             pExtractOp.in_mask_data = pPolyFC
 
@@ -1668,7 +1668,7 @@ errHandler:
             pPolyFC = dbUtil.CreateShapefile(System.IO.Path.GetTempPath(), sTempShapefileName, esriGeometryType.esriGeometryPolygon, False, False, CType(pSAFC, IGeoDataset).SpatialReference)
 
             pProfilePolyFeature = pPolyFC.CreateFeature
-            pProfilePolyFeature.Shape = CType(pSAPoly, IGeometry)
+            pProfilePolyFeature.Shape = pSAPoly
             pProfilePolyFeature.Store()
             pExtractOp.in_mask_data = pPolyFC
 
@@ -1707,14 +1707,14 @@ errHandler:
         ul = New DblPnt
         Do Until pCurPixelBlock Is Nothing
             ul.SetCoords(uOffsetX, uOffsetY)
-            pOutRawPixel.Write(ul, CType(pCurPixelBlock, IPixelBlock))
+            pOutRawPixel.Write(ul, pCurPixelBlock)
             pCurPixelBlock = CType(pPixelBlockCursor.NextBlock(uOffsetX, uOffsetY, uSizeX, uSizeY), IPixelBlock3)
         Loop
         pOutRawPixel.ReturnCache(_cache)
     End Sub
 
     'Accumulates for each elevation the depth and the count of the cells of a pixel block at or below it.
-    Private Sub CalcElevVol(ByVal Elevations() As Double, ByVal m_WorkingBlock As IPixelBlock3)
+    Private Sub CalcElevVol(ByVal Elevations() As Double, ByVal pWorkingBlock As IPixelBlock3)
         Dim iMaxCol As Integer
         Dim iMaxRow As Integer, iMaxSlice As Integer
         Dim dZ As Single
@@ -1724,8 +1724,8 @@ errHandler:
         Try
             For iCol = 0 To iMaxCol
                 For iRow = 0 To iMaxRow
-                    dZ = CSng(m_WorkingBlock.GetVal(0, iRow, iCol))
-                    If CInt(m_WorkingBlock.GetNoDataMaskVal(0, iRow, iCol)) = 1 Then
+                    dZ = CSng(pWorkingBlock.GetVal(0, iRow, iCol))
+                    If CInt(pWorkingBlock.GetNoDataMaskVal(0, iRow, iCol)) = 1 Then
                         For iSlice = 0 To iMaxSlice
                             dZVal = Elevations(iSlice)
                             'Test if the Z value is less than or equal to the current cell elevation value

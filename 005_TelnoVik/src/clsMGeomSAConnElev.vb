@@ -1193,7 +1193,7 @@ ErrCleanup:
         Dim pTinValueFilter As ITinValueFilter
 
         pTinValueFilter = New TinValueFilter
-        pTinValueFilter.ActiveBound = esriTinBoundType.esriTinInteriorDataBound
+        pTinValueFilter.ActiveBound = esriTinBoundType.esriTinUniqueValue
         pTinValueFilter.UniqueValue = p
         ' When the interpolated polygon has no parts, n is -1 and the loop is skipped. The empty
         ' result then becomes Nothing at 1147.

@@ -139,8 +139,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Enum
 
     Public Enum esriTinBoundType
-        esriTinUniqueValue = 0
-        esriTinInteriorDataBound = 2
+        esriTinUniqueValue = 2
     End Enum
 
     Public Enum esriTinEdgeType

@@ -188,11 +188,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Property ActiveBound As esriTinBoundType = esriTinBoundType.esriTinUniqueValue Implements ITinValueFilter.ActiveBound
         Public Property UniqueValue As Double Implements ITinValueFilter.UniqueValue
         Friend Function Passes(ByVal tin As Tin, ByVal tri As Integer) As Boolean
-            Dim tag = tin.TriTag(tri)
-            Select Case ActiveBound
-                Case esriTinBoundType.esriTinUniqueValue : Return tag = UniqueValue
-                Case Else : Return tin.InsideData(tri)
-            End Select
+            Return tin.TriTag(tri) = UniqueValue
         End Function
     End Class
 

@@ -1305,7 +1305,7 @@ errHandlerC:
         Dim tinFilter As ITinValueFilter
         tinFilter = New TinValueFilterClass
 
-        tinFilter.ActiveBound = 2
+        tinFilter.ActiveBound = esriTinBoundType.esriTinUniqueValue
 
         tinFilter.UniqueValue = TagValue
 

@@ -1148,7 +1148,7 @@ ErrorHandler:
         Dim pGeomColl As IGeometryCollection = New MultiPatch
 
         Dim pTinVaFi As ITinValueFilter = New TinValueFilter
-        pTinVaFi.ActiveBound = CType(2, esriTinBoundType)
+        pTinVaFi.ActiveBound = esriTinBoundType.esriTinUniqueValue
         pTinVaFi.UniqueValue = nGenTagID
 
         'iterate the polygon and get rings to build multiple rings in the output multipatch
@@ -1158,7 +1158,7 @@ ErrorHandler:
             ' emptied at the end of each pass.
             pMapGColl.AddGeometry(pPolygonGColl.Geometry(iGeo)) ' insert and add
 
-            pTinFdEd.AddPolygonZ(pMapGColl, CType(2, esriTinEdgeType), nGenTagID, 0, 0, pTinTri)
+            pTinFdEd.AddPolygonZ(pMapGColl, esriTinEdgeType.esriTinHardEdge, nGenTagID, 0, 0, pTinTri)
 
             Dim pTinPoly As ITinPolygon
             pTinPoly = pTinAdv.ExtractPolygon(pTinTri, pTinVaFi, False)

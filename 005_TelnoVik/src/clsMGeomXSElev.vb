@@ -1099,7 +1099,7 @@ errHandler2:
         pFeatureSeed.UseTagValue = True
         pgeofeature = New MultiPatch
         pTinValFilter = New TinValueFilter
-        pTinValFilter.ActiveBound = CType(2, esriTinBoundType)
+        pTinValFilter.ActiveBound = esriTinBoundType.esriTinUniqueValue
         pTinValFilter.UniqueValue = iTag
         For i = 0 To iPolyCount
             ' Generate a polygon for each ring
@@ -1108,7 +1108,7 @@ errHandler2:
             ' pNewCol holds one ring at a time. It is emptied through ppath after each ring,
             ' so each ring is added and extracted on its own.
             pNewCol.AddGeometry(pColl.Geometry(i))
-            pTinEdit.AddPolygonZ(pNewCol, CType(2, esriTinEdgeType), iTag, 0, 0, pFeatureSeed)
+            pTinEdit.AddPolygonZ(pNewCol, esriTinEdgeType.esriTinHardEdge, iTag, 0, 0, pFeatureSeed)
 
             ' ** Convert the output polygon to triangle strips
             ' Extract the polygon

@@ -1183,7 +1183,7 @@ L1:
             ' Only a file with a RAS2GIS root is imported. A GxDE file has no Case here and is
             ' skipped by the Georas test below, so ImportESRIXML returns False without importing
             ' it.
-            m_DataFormat = IsXmlBogus(sExportXML)
+            m_DataFormat = GetXmlDataFormat(sExportXML)
             Select Case m_DataFormat
 
                 Case DataFormatType.Georas
@@ -1269,7 +1269,7 @@ L1:
 
     End Function
 
-    Private Function IsXmlBogus(ByVal XmlUri As String) As DataFormatType
+    Private Function GetXmlDataFormat(ByVal XmlUri As String) As DataFormatType
         Try
 
             ' Decides the export format from the root element. Any read or parse error reports

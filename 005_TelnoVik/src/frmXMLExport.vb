@@ -375,7 +375,7 @@ Public Class frmXMLExport
     ''' document that also contains WorkspaceDefinition is Georas. A file that cannot be read or
     ''' parsed shows the exception and also returns unknown.
     ''' </summary>
-    Private Function IsXmlBogus(ByVal XmlUri As String) As DataFormatType
+    Private Function GetXmlDataFormat(ByVal XmlUri As String) As DataFormatType
         Try
             Dim xmlDoc As New Xml.XPath.XPathDocument(System.Xml.XmlReader.Create(XmlUri))
             Dim xmlNavigator As Xml.XPath.XPathNavigator

@@ -183,7 +183,7 @@ Public Class frmXMLImport
     ''' WorkspaceDefinition element anywhere means GxDE. The checks run in that order. A file
     ''' that cannot be read or parsed shows the exception and falls through to unknown.
     ''' </summary>
-    Private Function IsXmlBogus(ByVal XmlUri As String) As DataFormatType
+    Private Function GetXmlDataFormat(ByVal XmlUri As String) As DataFormatType
         Try
             Dim document As XPathDocument
             document = New XPathDocument(XmlReader.Create(XmlUri))

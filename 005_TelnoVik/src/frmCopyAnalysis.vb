@@ -342,7 +342,7 @@ Public Class frmCopyAnalysis
             ' Symbology is applied to the focus map, which is the analysis map when
             ' AddRASOutputDataToArcMap had to create it.
             m_pMap = m_pMxDoc.FocusMap
-            MiscUtil.ApplySymbology2RASResultLayers(iClassNum, m_sVelocityField, m_sIceField, 6, 4, m_pMap, m_pMxDoc)
+            MiscUtil.ApplySymbology2RASResultLayers(iClassNum, m_sVelocityField, m_sIceField, g_iVelMarkerSize, g_iIceMarkerSize, m_pMap, m_pMxDoc)
             'set form for new analysis variables
             Dim pActConfigNode As Xml.XmlNode
             Dim pSelectNode As Xml.XmlNode

@@ -50,8 +50,8 @@ End Namespace
 Namespace ESRI.ArcGIS.GeoAnalyst
 
     Public Enum esriRasterEnvSettingEnum
-        esriRasterEnvMinOf = 1
-        esriRasterEnvMaxOf = 2
+        esriRasterEnvMinOf = 2
+        esriRasterEnvMaxOf = 1
         esriRasterEnvValue = 3
         esriRasterEnvIntersectionOf = 4
         esriRasterEnvUnionOf = 5

@@ -149,9 +149,9 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Enum
 
     Public Enum esriTinElementType
-        esriTinNode = 1
-        esriTinEdge = 2
-        esriTinTriangle = 3
+        esriTinNode = 0
+        esriTinEdge = 1
+        esriTinTriangle = 2
     End Enum
 
     Public Enum esriTinSelectionType
@@ -163,19 +163,19 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Enum
 
     Public Enum esriTinSurfaceType
-        esriTinMassPoint = 0
+        esriTinMassPoint = 18
         esriTinHardLine = 1
-        esriTinSoftLine = 2
-        esriTinHardClip = 3
-        esriTinSoftClip = 4
-        esriTinHardErase = 5
-        esriTinSoftErase = 6
-        esriTinHardReplace = 7
-        esriTinSoftReplace = 8
-        esriTinHardValueFill = 9
-        esriTinSoftValueFill = 10
-        esriTinZLessHardLine = 11
-        esriTinZLessSoftLine = 12
+        esriTinSoftLine = 9
+        esriTinHardClip = 2
+        esriTinSoftClip = 10
+        esriTinHardErase = 3
+        esriTinSoftErase = 11
+        esriTinHardReplace = 4
+        esriTinSoftReplace = 12
+        esriTinHardValueFill = 5
+        esriTinSoftValueFill = 13
+        esriTinZLessHardLine = 6
+        esriTinZLessSoftLine = 14
         esriTinMask = 13
     End Enum
 

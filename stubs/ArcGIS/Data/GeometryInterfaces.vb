@@ -32,7 +32,7 @@ Namespace ESRI.ArcGIS.Geometry
         esriGeometry2Dimension = 4
         esriGeometry25Dimension = 5
         esriGeometry3Dimension = 6
-        esriGeometryNoDimension = 0
+        esriGeometryNoDimension = -1
     End Enum
 
     Public Enum esriSegmentExtension

@@ -119,12 +119,11 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Enum
 
     Public Enum esriRasterizationType
-        esriElevationAsRaster = 0
-        esriElevationAsRasterOnly = 0
-        esriSlopeDegreesAsRaster = 1
-        esriSlopePercentAsRaster = 2
-        esriAspectAsRaster = 3
-        esriHillshadeAsRaster = 4
+        esriDegreeSlopeAsRaster = 0
+        esriPercentageSlopeAsRaster = 1
+        esriDegreeAspectAsRaster = 2
+        esriElevationAsRaster = 3
+        esriHillShadeAsRaster = 4
     End Enum
 
     Public Enum esriPlaneReferenceType

@@ -940,9 +940,9 @@ errHand:
             gpExtNew = New GPExtent
             ' Exactly one of these four lines applies, depending on which of the extent and snap
             ' raster were supplied.
-            If pExtentDataset Is Nothing And pSnapRasterDataset Is Nothing Then gpExtNew.SetExtent(esriGPExtentEnum.esriGPExtentDefault)
+            If pExtentDataset Is Nothing And pSnapRasterDataset Is Nothing Then gpExtNew.SetExtent(esriGPExtentEnum.esriGPExtentUnknown)
             If pExtentDataset IsNot Nothing And pSnapRasterDataset Is Nothing Then gpExtNew.SetExtent(esriGPExtentEnum.esriGPExtentMaxOf, pExtentDataset)
-            If pExtentDataset Is Nothing And pSnapRasterDataset IsNot Nothing Then gpExtNew.SetExtent(esriGPExtentEnum.esriGPExtentDefault, , pSnapRasterDataset)
+            If pExtentDataset Is Nothing And pSnapRasterDataset IsNot Nothing Then gpExtNew.SetExtent(esriGPExtentEnum.esriGPExtentUnknown, , pSnapRasterDataset)
             If pExtentDataset IsNot Nothing And pSnapRasterDataset IsNot Nothing Then gpExtNew.SetExtent(esriGPExtentEnum.esriGPExtentMaxOf, pExtentDataset, pSnapRasterDataset)
             getParam = 8
             pGpEnv = gpEnvMgr.FindEnvironment("extent")

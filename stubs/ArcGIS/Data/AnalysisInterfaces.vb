@@ -127,12 +127,10 @@ End Namespace
 Namespace ESRI.ArcGIS.Geoprocessing
 
     Public Enum esriGPExtentEnum
-        esriGPExtentDefault = 0
-        esriGPExtentUnionOf = 1
-        esriGPExtentIntersectionOf = 2
-        esriGPExtentMaxOf = 3
-        esriGPExtentMinOf = 4
-        esriGPExtentValue = 5
+        esriGPExtentUnknown = 0
+        esriGPExtentMaxOf = 1
+        esriGPExtentMinOf = 2
+        esriGPExtentValue = 3
     End Enum
 
     Public Interface IGPValue

@@ -856,7 +856,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Implements IGPExtent
         Friend Envelope As IEnvelope
         Public Sub SetExtent(ByVal extentType As esriGPExtentEnum, Optional ByVal extentDataset As Object = Nothing, Optional ByVal snapDataset As Object = Nothing) Implements IGPExtent.SetExtent
-            If extentType = esriGPExtentEnum.esriGPExtentDefault OrElse extentDataset Is Nothing Then
+            If extentType = esriGPExtentEnum.esriGPExtentUnknown OrElse extentDataset Is Nothing Then
                 Envelope = Nothing : Text = "DEFAULT"
             ElseIf TypeOf extentDataset Is IEnvelope Then
                 Envelope = DirectCast(extentDataset, IEnvelope)

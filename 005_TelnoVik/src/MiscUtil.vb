@@ -570,7 +570,7 @@ L0:
 				Dim pProps As I3DProperties
 				pProps = pLyrExt.Extension(lExt)
 				If Not pProps Is Nothing Then
-					If pProps.BaseOption = esriBaseOption.esriBaseOptionSurface Then
+					If pProps.BaseOption = esriBaseOption.esriBaseSurface Then
 						If Not pProps.BaseSurface Is Nothing Then
 							GetCurrentSurface = pProps.BaseSurface
 							bFound = True

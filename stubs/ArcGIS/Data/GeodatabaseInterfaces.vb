@@ -132,9 +132,9 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Enum
 
     Public Enum esriBaseOption
-        esriBaseOptionNone = 0
-        esriBaseOptionConstant = 1
-        esriBaseOptionSurface = 2
+        esriBaseExpression = 0
+        esriBaseSurface = 1
+        esriBaseShape = 2
     End Enum
 
     Public Enum esriTinBoundType

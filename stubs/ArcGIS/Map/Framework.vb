@@ -39,11 +39,10 @@ Namespace ESRI.ArcGIS.Framework
     End Interface
 
     Public Enum esriAnimations
-        esriAnimationOther = 0
+        esriAnimationDrawing = 0
         esriAnimationPrinting = 1
-        esriAnimationDrawing = 2
-        esriAnimationLoad = 3
-        esriAnimationSaving = 4
+        esriAnimationOther = 2
+        esriAnimationLast = 3
     End Enum
 
     ''' <summary>

@@ -609,7 +609,7 @@ err1:
                 pGeoDataset = pTinLayer.Dataset
                 pTin2 = pGeoDataset
                 pTinSel = pTin2
-                pTinSel.SelectByArea(esriTinElementType.esriTinNode, pFeature.Shape, False, True, CType(0, esriTinSelectionType))
+                pTinSel.SelectByArea(esriTinElementType.esriTinNode, pFeature.Shape, False, True, esriTinSelectionType.esriTinSelectionNew)
                 pEnumNode = pTinSel.GetSelection(esriTinElementType.esriTinNode)
                 iSelectedElementCnt = pTinSel.SelectedElementCount(esriTinElementType.esriTinNode)
 
@@ -953,7 +953,7 @@ err1:
                     Dim pNode2 As ITinNode
 
                     pTinSel = pTin2
-                    pTinSel.SelectByArea(esriTinElementType.esriTinNode, pFeature.Shape, False, True, CType(0, esriTinSelectionType))
+                    pTinSel.SelectByArea(esriTinElementType.esriTinNode, pFeature.Shape, False, True, esriTinSelectionType.esriTinSelectionNew)
                     pEnumNode = pTinSel.GetSelection(esriTinElementType.esriTinNode)
                     iSelectedElementCnt = pTinSel.SelectedElementCount(esriTinElementType.esriTinNode)
 

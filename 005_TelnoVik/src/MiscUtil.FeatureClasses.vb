@@ -36,15 +36,14 @@ Partial Public Class MiscUtil
 
         Dim pOutWSName As IWorkspaceName = New WorkspaceName
 
-        ' The values 0, 1 and 2 are file system, local database and remote database workspaces.
         ' Any local database is treated as Access.
-        If pWS.WorkspaceFactory.WorkspaceType = 1 Then   'misc 'access
+        If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriLocalDatabaseWorkspace Then   'misc 'access
             pOutWSName.WorkspaceFactoryProgID = "esriDataSourcesGDB.AccessWorkspaceFactory.1"
         End If
-        If pWS.WorkspaceFactory.WorkspaceType = 0 Then   'file
+        If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriFileSystemWorkspace Then   'file
             pOutWSName.WorkspaceFactoryProgID = "esriDataSourcesFile.ShapefileWorkspaceFactory.1"
         End If
-        If pWS.WorkspaceFactory.WorkspaceType = 2 Then   'sde
+        If pWS.WorkspaceFactory.WorkspaceType = esriWorkspaceType.esriRemoteDatabaseWorkspace Then   'sde
             pOutWSName.WorkspaceFactoryProgID = "esriDataSourcesGDB.SdeWorkspaceFactory.1"
         End If
 

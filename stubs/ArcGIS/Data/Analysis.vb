@@ -175,7 +175,6 @@ Namespace ESRI.ArcGIS.GeoAnalyst
         ''' <summary>The unnamed results written to disk (base paths): temporary, as in ArcGIS: deleted by
         ''' DeleteTemporaryRasters or at the end of the process.</summary>
         Private Shared ReadOnly s_temporary As New List(Of String)
-        Private Shared s_hooked As Boolean
         Private m_cellType As esriRasterEnvSettingEnum = esriRasterEnvSettingEnum.esriRasterEnvMaxOf
         Private m_cell As Double
         Private m_extType As esriRasterEnvSettingEnum = esriRasterEnvSettingEnum.esriRasterEnvIntersectionOf
@@ -325,16 +324,16 @@ Namespace ESRI.ArcGIS.GeoAnalyst
                 Loop While File.Exists(base & ".flt")
                 outG.Save(base)
                 SyncLock s_temporary
-                    If Not s_hooked Then
-                        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub(s, e) DeleteTemporaryRasters()
-                        s_hooked = True
-                    End If
                     s_temporary.Add(base)
                 End SyncLock
                 Return New Raster(New RasterDataset(ws, base))
             End If
             Return result
         End Function
+
+        Shared Sub New()
+            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub(s, e) DeleteTemporaryRasters()
+        End Sub
 
         ''' <summary>Deletes the temporary results written so far (a job keeps a result by saving it under
         ''' a name, which writes a copy); False when one could not be deleted.</summary>

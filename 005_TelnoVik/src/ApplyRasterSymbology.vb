@@ -128,6 +128,7 @@ Public NotInheritable Class ApplyRasterSymbology
     End Sub
 
     Public Overrides Sub OnClick()
+        Dim pform As frmRenderRaster = Nothing
         Try
             ' Config, document and focus map are read again on every click, so the command acts on
             ' the map that is active at click time, not at load time.
@@ -135,7 +136,7 @@ Public NotInheritable Class ApplyRasterSymbology
             m_pMXDoc = m_pApp.Document
             m_pMap = m_pMXDoc.FocusMap
 
-            Dim pform As New frmRenderRaster()
+            pform = New frmRenderRaster()
             ' The form receives the map before it is shown, so its layer choices come from this
             ' map.
             pform.AppMap = m_pMap
@@ -160,6 +161,7 @@ Public NotInheritable Class ApplyRasterSymbology
         Catch ex As Exception
             MsgBox("Failed to Symbolized rasters!", vbOKOnly, m_sTitle)
         Finally
+            If pform IsNot Nothing Then pform.Dispose()
         End Try
     End Sub
 
@@ -200,6 +202,7 @@ Public NotInheritable Class ApplyRasterSymbology
             Dim MaxValue As Double
             Dim minVal As Double
             Dim MinValue As Double
+            Dim bSeeded As Boolean = False
 
             Dim pStatusBar As IStatusBar = m_pApp.StatusBar
             pStepPro = pStatusBar.ProgressBar
@@ -222,7 +225,7 @@ Public NotInheritable Class ApplyRasterSymbology
                     pRasterLayer = m_pUtils.GetpRasterLayer(m_pMap, sRaster, False)
                 Next
 
-                ' Only band 0 statistics are used. The range is seeded from layer 0 and widened by
+                ' Only band 0 statistics are used. The range is seeded from the first raster layer and widened by
                 ' later raster layers. Example: ranges 10..50 and 5..40 give MinValue 5 and
                 ' MaxValue 50.
                 MinValue = 0
@@ -237,9 +240,10 @@ Public NotInheritable Class ApplyRasterSymbology
                         pRasBandColl = pGeoDataset
                         pRasBand = pRasBandColl.Item(0)
                         pRasStat = pRasBand.Statistics
-                        If (i = 0) Then
+                        If Not bSeeded Then
                             MaxValue = pRasStat.Maximum
                             MinValue = pRasStat.Minimum
+                            bSeeded = True
                         Else
                             maxVal = pRasStat.Maximum
                             If (maxVal > MaxValue) Then
@@ -290,7 +294,7 @@ Public NotInheritable Class ApplyRasterSymbology
                         pRasterLayer = pGrid
                         Try
                             If pform.NewRasterClassification = True Then
-                                AssignRenderer2Raster(pRasterClassifyRen, pRasterLayer)
+                                AssignRenderer2Raster(CType(New ObjectCopy().Copy(pRasterClassifyRen), IRasterClassifyColorRampRenderer), pRasterLayer)
                             Else
                                 AssignRenderer2Raster1(pRasterRen, pRasterLayer)
                             End If
@@ -312,7 +316,7 @@ txtExit:
         Catch ex As Exception
             MsgBox(ex.ToString())
         Finally
-            pCursor.SetCursor(0)
+            If pCursor IsNot Nothing Then pCursor.SetCursor(0)
             pCursor = Nothing
             pStepPro.Hide()
             pStepPro = Nothing
@@ -371,13 +375,14 @@ txtExit:
                 End If
 
                 pStepPro.Message = "Processing grids ..."
+                If pRasterRen Is Nothing Then GoTo txtExit
                 ' GridCollection is read by integer key, so its keys must run from 0 to Count-1.
                 For i = 0 To colRasterFiles.Count - 1
                     sRaster = colRasterFiles.Item(i)
                     pRasterLayer = GetSelectedRasterLayer(sRaster, m_pMap)
                     If Not pRasterLayer Is Nothing Then
                         pRasterRen = pRLayer.Renderer
-                        AssignRenderer2Raster1(pRasterRen, pRasterLayer)
+                        AssignRenderer2Raster1(CType(New ObjectCopy().Copy(pRasterRen), IRasterRenderer), pRasterLayer)
 
                         tinUtil.ExpandLayer(pRasterLayer, True)
                     End If

@@ -256,6 +256,31 @@ Namespace ESRI.ArcGIS.esriSystem
         Function Clone() As IClone
     End Interface
 
+    Public Interface IObjectCopy
+        Function Copy(ByVal pInObject As Object) As Object
+    End Interface
+
+    ''' <summary>
+    ''' Copy makes an object of the same class with the same values; the lists it holds are new lists
+    ''' of the same items (symbols, colours, rasters and other objects it holds are shared).
+    ''' </summary>
+    Public Class ObjectCopy
+        Implements IObjectCopy
+        Public Function Copy(ByVal pInObject As Object) As Object Implements IObjectCopy.Copy
+            Const flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic
+            Dim c As Object = GetType(Object).GetMethod("MemberwiseClone", flags).Invoke(pInObject, Nothing)
+            Dim t As Type = c.GetType()
+            Do While t IsNot Nothing
+                For Each f As Reflection.FieldInfo In t.GetFields(flags Or Reflection.BindingFlags.DeclaredOnly)
+                    Dim v As Object = f.GetValue(c)
+                    If TypeOf v Is Collections.IList AndAlso Not TypeOf v Is Array Then f.SetValue(c, Activator.CreateInstance(v.GetType(), v))
+                Next
+                t = t.BaseType
+            Loop
+            Return c
+        End Function
+    End Class
+
     Public Interface IName
         Function Open() As Object
     End Interface

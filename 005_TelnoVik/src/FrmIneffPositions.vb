@@ -153,6 +153,8 @@ Public Class frmIneffPositions
 
         sHelpTopic = dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, "")
         sHelpFileName = dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, "")
+        m_sHelpTopic = sHelpTopic
+        m_sHelpFileName = sHelpFileName
 
         ' Nothing for a Point gives (0, 0).
         Init = Nothing

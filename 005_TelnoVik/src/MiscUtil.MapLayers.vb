@@ -68,6 +68,7 @@ Partial Public Class MiscUtil
       createRasDs.number_of_bands = 1
       createRasDs.out_name = rasterName
       createRasDs.out_path = rasterPath
+      createRasDs.raster_spatial_reference = sRef
       ' The raster has one band of 32-bit floating point cells, so it can hold fractional values.
       createRasDs.pixel_type = "32_BIT_FLOAT"
 
@@ -172,10 +173,10 @@ Partial Public Class MiscUtil
       If useExtent Then
         Dim extent As String
         ' The extent environment takes "XMin YMin XMax YMax" separated by spaces, so an envelope
-        ' from (1000, 2000) to (1500, 2600) gives "1000 2000 1500 2600". CStr formats with the
-        ' current culture, so fractional coordinates use the locale's decimal separator.
-        extent = CStr(pEnv.XMin) & " " & CStr(pEnv.YMin) & " " & _
-                           CStr(pEnv.XMax) & " " & CStr(pEnv.YMax)
+        ' from (1000, 2000) to (1500, 2600) gives "1000 2000 1500 2600". The invariant culture is
+        ' used, so fractional coordinates always use a period as the decimal separator.
+        extent = pEnv.XMin.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & pEnv.YMin.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & _
+                           pEnv.XMax.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & pEnv.YMax.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
         geoProc.SetEnvironmentValue("extent", extent)
       End If
@@ -659,12 +660,12 @@ Partial Public Class MiscUtil
       'scroll thru the layers to count the number of features
       For LyrIdx = 0 To pMap.LayerCount - 1
 
-        ' The type test comes before the group test, so a layer is entered as a group only when it
-        ' also implements IFeatureLayer. Children are filtered by the same type at each level.
+        ' Group layers pass the type test so that they are entered; other layers must implement
+        ' IFeatureLayer. Children are filtered by the same type at each level.
         pLyr = pMap.Layer(LyrIdx)
 
         'check if a feature layer
-        If TypeOf pLyr Is IFeatureLayer Then
+        If TypeOf pLyr Is IFeatureLayer OrElse TypeOf pLyr Is IGroupLayer Then
 
           'if a group layer
           If TypeOf pLyr Is IGroupLayer Then
@@ -678,7 +679,7 @@ Partial Public Class MiscUtil
               pLyr2 = pCpLyr.Layer(LyrIdx2)
 
               'check if a feature layer
-              If TypeOf pLyr2 Is IFeatureLayer Then
+              If TypeOf pLyr2 Is IFeatureLayer OrElse TypeOf pLyr2 Is IGroupLayer Then
 
                 'if a group layer
                 If TypeOf pLyr2 Is IGroupLayer Then
@@ -765,7 +766,7 @@ Partial Public Class MiscUtil
         pLyr = pMap.Layer(LyrIdx)
 
         'check if a raster layer
-        If TypeOf pLyr Is IRasterLayer Then
+        If TypeOf pLyr Is IRasterLayer OrElse TypeOf pLyr Is IGroupLayer Then
 
           'if a group layer
           If TypeOf pLyr Is IGroupLayer Then
@@ -779,7 +780,7 @@ Partial Public Class MiscUtil
               pLyr2 = pCpLyr.Layer(LyrIdx2)
 
               'check if a raster layer
-              If TypeOf pLyr2 Is IRasterLayer Then
+              If TypeOf pLyr2 Is IRasterLayer OrElse TypeOf pLyr2 Is IGroupLayer Then
 
                 'if a group layer
                 If TypeOf pLyr2 Is IGroupLayer Then
@@ -866,7 +867,7 @@ Partial Public Class MiscUtil
         pLyr = pMap.Layer(LyrIdx)
 
         'check if a tin layer
-        If TypeOf pLyr Is ITinLayer Then
+        If TypeOf pLyr Is ITinLayer OrElse TypeOf pLyr Is IGroupLayer Then
 
           'if a group layer
           If TypeOf pLyr Is IGroupLayer Then
@@ -880,7 +881,7 @@ Partial Public Class MiscUtil
               pLyr2 = pCpLyr.Layer(LyrIdx2)
 
               'check if a tin layer
-              If TypeOf pLyr2 Is ITinLayer Then
+              If TypeOf pLyr2 Is ITinLayer OrElse TypeOf pLyr2 Is IGroupLayer Then
 
                 'if a group layer
                 If TypeOf pLyr2 Is IGroupLayer Then
@@ -967,7 +968,7 @@ Partial Public Class MiscUtil
         pLyr = pMap.Layer(LyrIdx)
 
         'check if a terrain layer
-        If TypeOf pLyr Is ITerrainLayer Then
+        If TypeOf pLyr Is ITerrainLayer OrElse TypeOf pLyr Is IGroupLayer Then
 
           'if a group layer
           If TypeOf pLyr Is IGroupLayer Then
@@ -981,7 +982,7 @@ Partial Public Class MiscUtil
               pLyr2 = pCpLyr.Layer(LyrIdx2)
 
               'check if a terrain layer
-              If TypeOf pLyr2 Is ITerrainLayer Then
+              If TypeOf pLyr2 Is ITerrainLayer OrElse TypeOf pLyr2 Is IGroupLayer Then
 
                 'if a group layer
                 If TypeOf pLyr2 Is IGroupLayer Then

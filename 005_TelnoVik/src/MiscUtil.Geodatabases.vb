@@ -17,7 +17,7 @@ Partial Public Class MiscUtil
 
     ''' <summary>
     ''' Returns the first raster catalog layer whose name matches sLayer, ignoring case. It looks at
-    ''' top-level layers and up to two levels inside catalog layers that are also group layers.
+    ''' top-level layers and up to two levels inside group layers.
     ''' Returns Nothing when nothing matches or on any error.
     ''' </summary>
     Public Shared Function GetRasterCatalogLayerFromMap(ByVal pMap As IMap, _
@@ -36,17 +36,17 @@ Partial Public Class MiscUtil
             For i = 0 To pMap.LayerCount - 1
                 pLayer = pMap.Layer(i)
 
-                ' Top-level layers that do not implement IRasterCatalogLayer are skipped entirely,
-                ' so ordinary group layers are never searched.
-                If TypeOf pLayer Is IRasterCatalogLayer Then
+                ' Group layers pass the type test so that they are entered; other layers must
+                ' implement IRasterCatalogLayer.
+                If TypeOf pLayer Is IRasterCatalogLayer OrElse TypeOf pLayer Is IGroupLayer Then
                     If TypeOf pLayer Is IGroupLayer Then
                         pGroupLayer = pLayer
                         pCompLayer = pLayer
                         For j = 0 To pCompLayer.Count - 1
                             pLayer2 = pCompLayer.Layer(j)
-                            If TypeOf pLayer2 Is IRasterCatalogLayer Then
-                                ' A layer that is both a catalog and a group is only searched
-                                ' inside; its own name is not compared.
+                            If TypeOf pLayer2 Is IRasterCatalogLayer OrElse TypeOf pLayer2 Is IGroupLayer Then
+                                ' A group layer is only searched inside; its own name is not
+                                ' compared.
                                 If TypeOf pLayer2 Is IGroupLayer Then
                                     pGroupLayer2 = pLayer2
                                     pCompLayer2 = pLayer2
@@ -444,6 +444,7 @@ Partial Public Class MiscUtil
             ' Trailing "\" lets file and folder names be appended by plain concatenation.
             SourcePath = If(SourcePath.EndsWith("\"), SourcePath, SourcePath + "\")
             DestinationPath = If(DestinationPath.EndsWith("\"), DestinationPath, DestinationPath + "\")
+            ret = True
             If Directory.Exists(SourcePath) Then
                 If Not Directory.Exists(DestinationPath) Then
                     Directory.CreateDirectory(DestinationPath)
@@ -467,7 +468,6 @@ Partial Public Class MiscUtil
                 End Try
             End If
 
-            ret = True
         Catch generatedExceptionName As Exception
             ret = False
         End Try

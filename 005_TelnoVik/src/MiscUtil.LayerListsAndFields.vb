@@ -520,6 +520,7 @@ L0:
         Dim pRasterStatistics As IRasterStatistics
         Dim pRaster As IRaster
         Dim MaxValue, MinValue As Double
+        Dim bFirstRaster As Boolean = True
 
         Dim FloodLayers As Collection
         Dim current As Integer
@@ -552,7 +553,8 @@ L0:
                     pRasterBand = pRasterBandCollection.Item(0)
 
                     pRasterStatistics = pRasterBand.Statistics
-                    If i = 0 Then
+                    If bFirstRaster Then
+                        bFirstRaster = False
                         MaxValue = pRasterStatistics.Maximum
                         MinValue = pRasterStatistics.Minimum
                     Else

@@ -258,12 +258,13 @@ ErrHandler:
         ' CreateRamp reports success through this ByRef flag; the value is not read afterwards.
         pAlgColorRamp.CreateRamp(bTrue)
 
+        pClassRen.Break(0) = MinVal
         ' With NumOfClass = 0 the loop body never runs and the renderer has no classes.
         For iClass = 0 To pClassRen.ClassCount - 1
             pClassSym = New SimpleFillSymbol
             pClassSym.Color = pAlgColorRamp.Color(iClass)
             pClassRen.Symbol(iClass) = pClassSym
-            pClassRen.Break(iClass) = (MaxVal - MinVal) / (iClass + 1)
+            pClassRen.Break(iClass + 1) = MinVal + (MaxVal - MinVal) * (iClass + 1) / NumOfClass
             pClassRen.Label(iClass) = "Class" & iClass
             pClassSym = Nothing
         Next
@@ -447,9 +448,9 @@ ErrHandler:
             pFromColor = New RgbColor
             pToColor = New RgbColor
 
-            ' Only a Nothing LayerType falls back to Floodplain. The default "" matches none of
-            ' the type tests below, and neither does any other unknown value.
-            If LayerType Is Nothing Then LayerType = "Floodplain"
+            ' A Nothing or empty LayerType falls back to Floodplain. Any other unknown value
+            ' matches none of the type tests below.
+            If LayerType Is Nothing OrElse LayerType = "" Then LayerType = "Floodplain"
 
             If UCase(LayerType) = UCase("Floodplain") Then
                 pFromColor.RGB = RGB(160, 200, 255)
@@ -467,13 +468,13 @@ ErrHandler:
             End If
 
             If UCase(LayerType) = UCase("Stress") Then
-                pFromColor.RGB = Drawing.Color.LightPink.ToArgb()
-                pToColor.RGB = Drawing.Color.DarkMagenta.ToArgb()
+                pFromColor.RGB = Drawing.ColorTranslator.ToWin32(Drawing.Color.LightPink)
+                pToColor.RGB = Drawing.ColorTranslator.ToWin32(Drawing.Color.DarkMagenta)
             End If
 
             If UCase(LayerType) = UCase("Power") Then
-                pFromColor.RGB = Drawing.Color.LightYellow.ToArgb()
-                pToColor.RGB = Drawing.Color.Khaki.ToArgb()
+                pFromColor.RGB = Drawing.ColorTranslator.ToWin32(Drawing.Color.LightYellow)
+                pToColor.RGB = Drawing.ColorTranslator.ToWin32(Drawing.Color.Khaki)
             End If
 
             pAlgColorRamp = New AlgorithmicColorRamp

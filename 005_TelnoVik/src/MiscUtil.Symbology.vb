@@ -271,11 +271,11 @@ Partial Public Class MiscUtil
             ' yields exactly one colour per class.
             colorRamp.Size = iNumClasses
             'Assign the from color
-            fromRGBColor.RGB = GetARGBColor(FromColor)
+            fromRGBColor.RGB = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.FromArgb(GetARGBColor(FromColor)))
             colorRamp.FromColor = fromRGBColor
 
             'Assign the to color
-            fromRGBColor.RGB = GetARGBColor(ToColor)
+            fromRGBColor.RGB = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.FromArgb(GetARGBColor(ToColor)))
             colorRamp.ToColor = fromRGBColor
             Dim ok As Boolean = False
             colorRamp.CreateRamp(ok)
@@ -403,8 +403,8 @@ errhandler:
         'Select dissolve field
         pGPParam = parameters.Element(2)
         pParamEdit = pGPParam
-        ' Features are grouped on the GRIDCODE field, so the input must have it.
-        pParamEdit.Value = pGPParam.DataType.CreateValue("GRIDCODE")
+        ' Features are grouped on the given dissolve field, so the input must have it.
+        pParamEdit.Value = pGPParam.DataType.CreateValue(dissolveField)
 
 
         ' validate the parameters

@@ -165,9 +165,9 @@ Partial Public Class MiscUtil
             ' a message and a Nothing result.
             pGCS = pSpatialReferenceFactory.CreateSpatialReference(pGeometryCoordinateSystem.FactoryCode)
             pDCS_folder = New GPCoordinateSystemClass
-            ' The same rebuilt spatial reference is used for both the raster and the geometry
-            ' coordinate system.
-            pDCS_folder.SpatialReference = pGCS ' raster coord sys
+            ' The raster coordinate system is used when given; otherwise the rebuilt spatial
+            ' reference is used for both the raster and the geometry coordinate system.
+            pDCS_folder.SpatialReference = If(pRasterCoordinateSystem, pGCS) ' raster coord sys
             pGCS_folder = New GPSpatialReferenceClass
             pGCS_folder.SpatialReference = pGCS ' geometry coord sys
 
@@ -220,7 +220,7 @@ Partial Public Class MiscUtil
                 If Not TileEnvelope Is Nothing Then
                     ' The extent environment takes "XMin YMin XMax YMax" separated by spaces, e.g.
                     ' "100 200 300 400". Only this geoprocessor instance uses it.
-                    Dim extent As String = TileEnvelope.XMin.ToString & " " & TileEnvelope.YMin.ToString & " " & TileEnvelope.XMax.ToString & " " & TileEnvelope.YMax.ToString
+                    Dim extent As String = TileEnvelope.XMin.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & TileEnvelope.YMin.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & TileEnvelope.XMax.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & TileEnvelope.YMax.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     gp.SetEnvironmentValue("extent", extent)
                 End If
 
@@ -239,8 +239,10 @@ Partial Public Class MiscUtil
 
                 'refresh the raster catalog to remove layers read lock'
                 UpdateFootprints(rasterCatalog)
+                Return True
             Catch ex As Exception
                 MsgBox(ex.Message)
+                Return False
             Finally
                 gp = Nothing
             End Try
@@ -248,6 +250,7 @@ Partial Public Class MiscUtil
             ' This message only appears if the inner handler itself fails; normal tool errors are
             ' reported by the inner catch.
             MsgBox("Failed to add raster to catalog at " & vbLf & InputRasterCatalogPath)
+            Return False
         End Try
     End Function
 
@@ -416,9 +419,16 @@ Partial Public Class MiscUtil
 
             'Draw it
             ipDC = g.GetHdc
-            ipSymbol.SetupDC(ipDC.ToInt32, ipTransformation)
-            ipSymbol.Draw(ipGeometry)
-            ipSymbol.ResetDC()
+            Try
+                ipSymbol.SetupDC(ipDC.ToInt32, ipTransformation)
+                ipSymbol.Draw(ipGeometry)
+                ipSymbol.ResetDC()
+            Catch
+                g.ReleaseHdc(ipDC)
+                g.Dispose()
+                bm.Dispose()
+                Throw
+            End Try
             g.ReleaseHdc(ipDC)
 
             g.Dispose()
@@ -495,7 +505,18 @@ Partial Public Class MiscUtil
             pActiveView = pMxDoc.ActiveView
 
             Dim pExportFile As IExport
-            pExportFile = New ExportJPEGClass()
+            Select Case UCase(sImageType).TrimStart("."c)
+                Case "PNG"
+                    pExportFile = New ExportPNGClass()
+                Case "TIF", "TIFF"
+                    pExportFile = New ExportTIFFClass()
+                Case "BMP"
+                    pExportFile = New ExportBMPClass()
+                Case "GIF"
+                    pExportFile = New ExportGIFClass()
+                Case Else
+                    pExportFile = New ExportJPEGClass()
+            End Select
             pExportFile.ExportFileName = sFullImageName
             pExportFile.Resolution = iResolution
 
@@ -511,12 +532,16 @@ Partial Public Class MiscUtil
             ' StartExporting returns the device context to draw into. FinishExporting writes the
             ' file, and Cleanup releases the exporter afterwards.
             Dim ipHdc As Integer = pExportFile.StartExporting
-            pActiveView.Output(ipHdc, CInt(pExportFile.Resolution), ipExportRect, ipEnvelope, Nothing)
+            Try
+                pActiveView.Output(ipHdc, CInt(pExportFile.Resolution), ipExportRect, ipEnvelope, Nothing)
 
-            pExportFile.FinishExporting()
-            pExportFile.Cleanup()
+                pExportFile.FinishExporting()
+            Finally
+                pExportFile.Cleanup()
+            End Try
 
         Catch ex As Exception
+            MsgBox("Failed to export raster to image " & sFullImageName & vbLf & ex.Message)
         End Try
     End Sub
 
@@ -643,12 +668,11 @@ Partial Public Class MiscUtil
 
     Public Shared Function GetTempFileName(ByVal sRasterName As String) As String
         Dim s As String
-        ' Path.GetTempFileName creates an empty file and returns its full path. Combine with an
-        ' absolute second path returns that path, so strPath ends up equal to s.
-        s = IO.Path.GetTempFileName()
+        ' A unique name starting with the raster name is chosen in the temp folder; no file is
+        ' created.
         Dim strPath As String = IO.Path.GetTempPath()
+        s = GetUniqueFileName(strPath, sRasterName, "")
         strPath = IO.Path.Combine(strPath, s)
-        MsgBox(strPath)
         Return strPath
     End Function
 

@@ -97,5 +97,47 @@ Namespace ESRI.ArcGIS.Output
         End Property
     End Class
 
+    Public Class ExportPNG
+        Inherits ExportBase
+        Protected Overrides ReadOnly Property Format As ImageFormat
+            Get
+                Return ImageFormat.Png
+            End Get
+        End Property
+    End Class
+
+    Public Class ExportPNGClass
+        Inherits ExportPNG
+    End Class
+
+    Public Class ExportTIFF
+        Inherits ExportBase
+        Protected Overrides ReadOnly Property Format As ImageFormat
+            Get
+                Return ImageFormat.Tiff
+            End Get
+        End Property
+    End Class
+
+    Public Class ExportTIFFClass
+        Inherits ExportTIFF
+    End Class
+
+    Public Class ExportGIF
+        Inherits ExportBase
+        Protected Overrides ReadOnly Property Format As ImageFormat
+            Get
+                Return ImageFormat.Gif
+            End Get
+        End Property
+    End Class
+
+    Public Class ExportGIFClass
+        Inherits ExportGIF
+    End Class
+
+    Public Class ExportBMPClass
+        Inherits ExportBMP
+    End Class
 
 End Namespace

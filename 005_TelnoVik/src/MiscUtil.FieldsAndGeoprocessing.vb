@@ -34,6 +34,8 @@ Partial Public Class MiscUtil
 #Region "Shared Methods"
 
 #Region "TelnoVik Icon"
+    Private Declare Function DestroyIcon Lib "user32" (ByVal hIcon As IntPtr) As Boolean
+
     Public Shared Function GetRASIcon() As Icon
         Dim frmRes As New frmResource
         Try
@@ -47,7 +49,11 @@ Partial Public Class MiscUtil
             ' after the form is disposed below.
             lIcon = bmpIcons.GetHicon
 
-            GetRASIcon = Icon.FromHandle(lIcon)
+            GetRASIcon = CType(Icon.FromHandle(lIcon).Clone(), Icon)
+            Try
+                DestroyIcon(lIcon)
+            Catch ex As EntryPointNotFoundException
+            End Try
         Catch ex As Exception
             GetRASIcon = Nothing
         Finally
@@ -171,6 +177,7 @@ Partial Public Class MiscUtil
             Dim sResult As Object
             sResult = pGeoProcessor.Execute(pCopyTIN, Nothing)
 
+            pTin = GetTinFromPath(out_data)
             Return pTin
         Catch ex As Exception
             MsgBox(ex.Message)

@@ -263,13 +263,15 @@ eh:
         ' Any failure above ends up here. Extraction is retried with the polygon cut down to its
         ' longest ring(s), which drops holes and other parts. PolygonCleanUp removes those rings
         ' from pPolygon itself.
+        Dim nErrNumber As Integer = Err.Number
+        Dim sErrDescription As String = Err.Description
         On Error Resume Next
         Dim pUsedPoly As IPolygon = PolygonCleanUp(pPolygon)
 
         pOutRaster = pExOp.Polygon(pRaster, pUsedPoly, True)
 
         extractByPolygon1 = pOutRaster
-        MsgBox("ExtractByPolygon1:" & CStr(Err.Number) & ", " & Err.Description, MsgBoxStyle.OkOnly)
+        MsgBox("ExtractByPolygon1:" & CStr(nErrNumber) & ", " & sErrDescription, MsgBoxStyle.OkOnly)
 
     End Function
     ''' <summary>
@@ -486,6 +488,7 @@ eh:
     Public Overloads Shared Function ExtractUsingGP(ByVal pDEMLayer As ILayer, _
                                          ByVal pSAPoly As IPolygon, _
                                          ByVal pSAFC As IFeatureClass) As IGeoDataset
+        Dim pMaskDS As IDataset = Nothing
         Dim pExtractMask As ESRI.ArcGIS.SpatialAnalystTools.ExtractByMask
         Dim gp As ESRI.ArcGIS.Geoprocessor.Geoprocessor
         Try
@@ -504,6 +507,7 @@ eh:
             ' The tool takes a dataset as its mask, so the polygon is written to a temporary
             ' shapefile that uses the study-area feature class's spatial reference.
             pFC = dbUtil.CreateShapefile(System.IO.Path.GetTempPath, strFN, esriGeometryType.esriGeometryPolygon, False, False, CType(pSAFC, IGeoDataset).SpatialReference)
+            pMaskDS = CType(pFC, IDataset)
             Dim pFeat As IFeature = pFC.CreateFeature
             pFeat.Shape = pSAPoly
             pFeat.Store()
@@ -522,6 +526,14 @@ eh:
             Return Nothing
         Finally
             pExtractMask = Nothing
+            If pMaskDS IsNot Nothing Then
+                Try
+                    pMaskDS.Delete()
+                Catch
+                End Try
+                MiscUtil.ReleaseComObject(pMaskDS)
+                pMaskDS = Nothing
+            End If
             gp = Nothing
         End Try
     End Function
@@ -531,6 +543,7 @@ eh:
     Public Overloads Shared Function ExtractUsingGP(ByVal pDEMLayerPath As String, _
                                          ByVal pSAPoly As IPolygon, _
                                          ByVal pSAFC As IFeatureClass) As IGeoDataset
+        Dim pMaskDS As IDataset = Nothing
         Dim pExtractMask As ESRI.ArcGIS.SpatialAnalystTools.ExtractByMask
         Dim gp As ESRI.ArcGIS.Geoprocessor.Geoprocessor
         Try
@@ -546,6 +559,7 @@ eh:
             Dim pFC As IFeatureClass = Nothing
             Dim strFN As String = GetUniqueFileName(System.IO.Path.GetTempPath, "spoly", ".shp")
             pFC = dbUtil.CreateShapefile(System.IO.Path.GetTempPath, strFN, esriGeometryType.esriGeometryPolygon, False, False, CType(pSAFC, IGeoDataset).SpatialReference)
+            pMaskDS = CType(pFC, IDataset)
             Dim pFeat As IFeature = pFC.CreateFeature
             pFeat.Shape = pSAPoly
             pFeat.Store()
@@ -561,6 +575,14 @@ eh:
             Return Nothing
         Finally
             pExtractMask = Nothing
+            If pMaskDS IsNot Nothing Then
+                Try
+                    pMaskDS.Delete()
+                Catch
+                End Try
+                MiscUtil.ReleaseComObject(pMaskDS)
+                pMaskDS = Nothing
+            End If
             gp = Nothing
         End Try
     End Function

@@ -122,7 +122,7 @@ L0:
 	End Sub
 
 	Public Shared Function CalcZFactor(ByVal pGDS As IGeoDataset, _
-		ByVal dFactor As Double) As Boolean
+		ByRef dFactor As Double) As Boolean
 
 		On Error GoTo L0
 		CalcZFactor = False
@@ -464,7 +464,7 @@ L0:
 			pTrkCan.Progressor.Hide()
 		Else
 			Dim pAnimProg As IAnimationProgressor
-			pAnimProg = pTrkCan.Progressor
+			pAnimProg = pApp.StatusBar.ProgressAnimation
 			pAnimProg.Stop()
 		End If
 		pApp.StatusBar.Message(0) = ""

@@ -92,9 +92,11 @@ Public Class clsHelpGeoRASDoc
             Dim help_P As String
             Dim helpFile As String
 
-            ' Every "bin" in the lowercased path becomes "doc", so c:\georas\bin maps to
+            ' The last "bin" in the lowercased path becomes "doc", so c:\georas\bin maps to
             ' c:\georas\doc.
-            help_P = ApConfig.AppPath.ToLower.Replace("bin", "doc")
+            help_P = ApConfig.AppPath.ToLower
+            Dim binPos As Integer = help_P.LastIndexOf("bin")
+            If binPos >= 0 Then help_P = help_P.Remove(binPos, 3).Insert(binPos, "doc")
             helpFile = IO.Path.Combine(help_P, m_sHelpFile)
 
 
@@ -110,6 +112,7 @@ Public Class clsHelpGeoRASDoc
 
         Catch ex As Exception
             Debug.Print(ex.Message)
+            MessageBox.Show("Failed to open help file: " & ex.Message, "TelnoVik")
         Finally
         End Try
     End Sub

@@ -141,6 +141,7 @@ Public NotInheritable Class clsMFloodCopyAnalysis
 
 			' Assigning a new form to the WithEvents field moves the UpdatePSetupVars handler to
 			' the new instance, so each click starts from a fresh dialog.
+			If (Not m_pFrmCopyAnalysis Is Nothing) Then m_pFrmCopyAnalysis.Dispose()
 			m_pFrmCopyAnalysis = Nothing
 			m_pFrmCopyAnalysis = New frmCopyAnalysis
 
@@ -774,6 +775,7 @@ errorhandler:
 		End If
 
 errorhandler:
+		MsgBox("error in GetFeatureClass..." & vbNewLine & Err.Description)
 		GoTo Cleanup
 
 Cleanup:

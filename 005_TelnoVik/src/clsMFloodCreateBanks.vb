@@ -172,13 +172,14 @@ Public Class clsMFloodCreateBanks
         On Error GoTo ErrHandler
         Dim pMouseCursor As IMouseCursor
         ' The cut-line class is cached in the shared config and looked up in the focus map only
-        ' while that cache is empty. If no XSCutlines layer exists, reading FeatureClass fails
-        ' into ErrHandler instead of reaching the message below.
+        ' while that cache is empty. If no XSCutlines layer exists, the message below is shown.
         If GeoRasNetConfig.g_pXSectionFC Is Nothing Then
             Dim pXcutLayer As IFeatureLayer
             pXcutLayer = m_pUtils.GetpLayerByFeatureClassName(m_pMap, "XSCutlines", False)
 
-            GeoRasNetConfig.g_pXSectionFC = pXcutLayer.FeatureClass
+            If Not pXcutLayer Is Nothing Then
+                GeoRasNetConfig.g_pXSectionFC = pXcutLayer.FeatureClass
+            End If
             If GeoRasNetConfig.g_pXSectionFC Is Nothing Then
                 MsgBox("Cross cutlines not found in the focus map, exiting", vbOKOnly, "Create Bank Points Layer")
                 Return -99
@@ -230,9 +231,6 @@ Public Class clsMFloodCreateBanks
         Else
             Dim pBankPointTable As ITable
             pBankPointTable = pBankPointFC
-            ' A null filter deletes every existing row. The class is emptied and refilled rather
-            ' than recreated, so a layer already in the map keeps pointing at it.
-            pBankPointTable.DeleteSearchedRows(Nothing)
 
             pBankPointLayer = m_pUtils.GetpLayerByDatasetName(m_pMap, pBankPointFC.AliasName, pBankPointWksp.PathName)
         End If
@@ -260,9 +258,11 @@ Public Class clsMFloodCreateBanks
 
         m_pEditor = ApConfigWork.Editor()
 
+        Dim bStartedEdit As Boolean = False
         If m_pEditor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateNotEditing Then
             ' Starts editing the bank-point workspace only when no edit session is open at all.
             m_pEditor.StartEditing(pBankPointWksp)
+            bStartedEdit = True
         End If
 
         Dim pXSecFCCursor As IFeatureCursor
@@ -274,12 +274,19 @@ Public Class clsMFloodCreateBanks
         Dim lXSCutsCount As Integer
         lXSCutsCount = GeoRasNetConfig.g_pXSectionFC.FeatureCount(Nothing)
 
-        ' Nothing is written for an empty cut-line class, but by this point an existing bank-point
-        ' class has already been emptied.
+        ' Nothing is written or deleted for an empty cut-line class.
         If lXSCutsCount = 0 Then
             MsgBox("No features found in the XS Cutline layer, exiting", vbOKOnly, "Read RAS Data")
+            MiscUtil.ReleaseComObject(pXSecFCCursor)
+            pXSecFCCursor = Nothing
+            If bStartedEdit Then m_pEditor.StopEditing(False)
+            If Not pMouseCursor Is Nothing Then pMouseCursor.SetCursor(0)
             Return -99
         End If
+
+        ' A null filter deletes every existing row. The class is emptied and refilled rather
+        ' than recreated, so a layer already in the map keeps pointing at it.
+        CType(pBankPointFC, ITable).DeleteSearchedRows(Nothing)
 
         pXSecFCFeature = pXSecFCCursor.NextFeature
         Dim sAttributeVal As String
@@ -353,12 +360,14 @@ Public Class clsMFloodCreateBanks
 
             pXSecFCFeature = pXSecFCCursor.NextFeature
         End While
-        ' Saves and ends the edit session even when it was already open before this command ran.
-        If m_pEditor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+        MiscUtil.ReleaseComObject(pXSecFCCursor)
+        pXSecFCCursor = Nothing
+        ' Saves and ends the edit session only when this command started it.
+        If bStartedEdit AndAlso m_pEditor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
             m_pEditor.StopEditing(True)
         End If
 
-        If m_pEditor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+        If bStartedEdit AndAlso m_pEditor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
             m_pEditor.StopEditing(True)
         End If
 
@@ -383,6 +392,10 @@ Public Class clsMFloodCreateBanks
         End If
         Return 0
 ErrHandler:
+        MsgBox("Error while creating bank points: " & Err.Description, vbOKOnly, "Read RAS Data")
+        If Not pXSecFCCursor Is Nothing Then MiscUtil.ReleaseComObject(pXSecFCCursor)
+        If bStartedEdit Then m_pEditor.StopEditing(False)
+        If Not pMouseCursor Is Nothing Then pMouseCursor.SetCursor(0)
         Return -99
     End Function
 

@@ -21,7 +21,7 @@ Public Class clsMFloodCreateOptLyr
         If Not regTmp Is Nothing Then
             ' CreateSubKey opens the key if it already exists, so registering twice adds no
             ' duplicate.
-            regTmp.CreateSubKey(sToolbarName)              'Add key to toolbar
+            regTmp.CreateSubKey(sToolbarName).Close()              'Add key to toolbar
             regTmp.Close()
         End If
     End Sub
@@ -38,7 +38,7 @@ Public Class clsMFloodCreateOptLyr
 
         ' A missing key leaves the ArcCatalog entry alone, and Unregister above has already run.
         If Not regTmp Is Nothing Then
-            regTmp.DeleteSubKey(sToolbarName)
+            regTmp.DeleteSubKey(sToolbarName, False)
             regTmp.Close()
         End If
     End Sub

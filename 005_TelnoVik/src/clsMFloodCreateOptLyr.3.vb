@@ -2,9 +2,9 @@ Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.ADF.CATIDs
 
 ''' <summary>
-''' Menu with a single item. The Guid and the first ComClass ID must stay the same value.
+''' Menu with a single item. Its class ID is the first ComClass ID.
 ''' </summary>
-<ClassInterface(ClassInterfaceType.None), Guid("22A4C6AC-8816-4221-87BE-F52BB8A802D1"), ComClass("22A4C6AC-8816-4221-87BE-F52BB8A802D1", "A779AE98-684F-48A6-9779-2F636C81B46E", "7105597F-3F17-4AEC-9BFF-C353157F2ED9")> _
+<ComClass("22A4C6AC-8816-4221-87BE-F52BB8A802D1", "A779AE98-684F-48A6-9779-2F636C81B46E", "7105597F-3F17-4AEC-9BFF-C353157F2ED9")> _
 Public Class clsMFloodCreateOptLyr
     Implements ESRI.ArcGIS.SystemUI.IMenuDef
 
@@ -25,7 +25,7 @@ Public Class clsMFloodCreateOptLyr
         RegKeyAU = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKey, True)
         ' The catalog entry is written only when the current user's settings key already exists.
         If Not RegKeyAU Is Nothing Then
-            Call RegKeyAU.CreateSubKey(resources)
+            Call RegKeyAU.CreateSubKey(resources).Close()
             RegKeyAU.Close()
         End If
     End Sub
@@ -38,8 +38,7 @@ Public Class clsMFloodCreateOptLyr
         Dim RegKeyAU As Microsoft.Win32.RegistryKey
         RegKeyAU = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKey, True)
         If Not RegKeyAU Is Nothing Then
-            ' Throws when the entry is absent.
-            Call RegKeyAU.DeleteSubKey(resources)
+            Call RegKeyAU.DeleteSubKey(resources, False)
             RegKeyAU.Close()
         End If
     End Sub

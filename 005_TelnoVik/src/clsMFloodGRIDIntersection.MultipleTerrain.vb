@@ -297,6 +297,10 @@ Partial Public Class clsMFloodGRIDIntersection
             pWSFact = Nothing
             TableMdla = Nothing
             pDepthLayer = Nothing
+            If pCursor1 IsNot Nothing Then
+                MiscUtil.ReleaseComObject(pCursor1)
+                pCursor1 = Nothing
+            End If
         End Try
 
     End Function
@@ -369,8 +373,6 @@ Partial Public Class clsMFloodGRIDIntersection
                     If UCase(sLayerName) = UCase(pCntLayer.Name) Then
                         pLayer = pCntLayer
                         Exit Do
-                    Else
-                        MsgBox("raster: " & pCntLayer.Name)
                     End If
                 End If
                 pCntLayer = pEnumLayer.Next
@@ -404,7 +406,7 @@ Partial Public Class clsMFloodGRIDIntersection
 
             If GeoRasNetConfig.g_bIsTiled Then
                 GetTerrainGrid = CType(GeoRasNetConfig.g_pTerrainTileFC, IGeoDataset)
-                Return Nothing
+                Exit Function
             End If
 
             If GeoRasNetConfig.g_bTIN Then

@@ -467,7 +467,11 @@ Partial Public Class clsMFloodGRIDIntersection
         Dim pRow As IRow
 
         Try
-            pWSP = GeoRasNetConfig.g_pXSectionFC.FeatureDataset.Workspace
+            pWSP = CType(GeoRasNetConfig.g_pXSectionFC, IDataset).Workspace
+            If (GeoRasNetConfig.g_pProfileTable Is Nothing) Then
+                GetWaterGRIDAlias = ""
+                Exit Function
+            End If
             lTempAliasField = GeoRasNetConfig.g_pProfileTable.FindField(ccAlias)
             If lTempAliasField < 0 Then
                 GetWaterGRIDAlias = ""

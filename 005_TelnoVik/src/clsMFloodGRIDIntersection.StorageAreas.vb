@@ -228,8 +228,13 @@ Partial Public Class clsMFloodGRIDIntersection
             If Not pFClass Is Nothing Then
                 pDataset = pFClass
                 If pDataset.CanDelete = True Then
-                    pDataset.Delete()
-                    GetShapeFile = False
+                    Try
+                        pDataset.Delete()
+                        GetShapeFile = False
+                    Catch exDelete As Exception
+                        GetShapeFile = True
+                        MsgBox("Failed to delete residual 'FDTEMP' shapefile at the location: " & vbLf & GeoRasNetConfig.g_sOutDirFullName & vbLf & "Delete it manually from ArcCatalog, and retry floodplain delineation", MsgBoxStyle.Information, "Floodplain Delineation")
+                    End Try
                 Else
                     GetShapeFile = True
                     MsgBox("Failed to delete residual 'FDTEMP' shapefile at the location: " & vbLf & GeoRasNetConfig.g_sOutDirFullName & vbLf & "Delete it manually from ArcCatalog, and retry floodplain delineation", MsgBoxStyle.Information, "Floodplain Delineation")

@@ -79,6 +79,7 @@ Partial Public Class clsMFloodGRIDIntersection
                 pF.Store()
                 pBPFeature = pSAFeatureCursor.NextFeature
             Loop
+            MiscUtil.ReleaseComObject(pSAFeatureCursor)
             pSAFeatureCursor = Nothing
             If Not pSA Is Nothing Then
                 'Insert storage area features into Mask Feature Class here
@@ -90,6 +91,7 @@ Partial Public Class clsMFloodGRIDIntersection
                     pF.Store()
                     pBPFeature = pSAFeatureCursor.NextFeature
                 Loop
+                MiscUtil.ReleaseComObject(pSAFeatureCursor)
                 pSAFeatureCursor = Nothing
             End If
             pFLoad.LoadOnlyMode = False
@@ -184,6 +186,9 @@ Partial Public Class clsMFloodGRIDIntersection
                 pGeometry1 = pTileTopoOp.Intersect(pTopoOp, esriGeometryDimension.esriGeometry2Dimension)
                 If pGeometry1.IsEmpty Then
                     MsgBox("Failed to find intersection of bounding polygon and tile feature OID " & pTileFeature.OID)
+                    If Not pWorkspaceEdit Is Nothing Then
+                        pWorkspaceEdit.StopEditing(False)
+                    End If
                     Return Nothing
                 End If
             End If
@@ -216,7 +221,7 @@ Partial Public Class clsMFloodGRIDIntersection
     ''' </summary>
     Private Sub RemoveTempRasters(ByVal isTiled As Boolean, Optional ByVal sProfilename As String = Nothing)
         Dim pRasWS As IRasterWorkspace = Nothing
-        Dim pWSFactory As IWorkspaceFactory
+        Dim pWSFactory As IWorkspaceFactory = New RasterWorkspaceFactory
         Try
             pRasWS = pWSFactory.OpenFromFile(GeoRasNetConfig.g_sOutDirFullName, 0)
             Me.RemoveRastersWildCard(pRasWS, "raster")
@@ -241,8 +246,7 @@ Partial Public Class clsMFloodGRIDIntersection
             End If
             If Not GeoRasNetConfig.g_bIsTiled Then
                 pRasWS = pWSFactory.OpenFromFile(GeoRasNetConfig.g_sOutDirFullName, 0)
-                Me.RemoveRastersWildCard(pRasWS, "s")
-                Me.RemoveRastersWildCard(pRasWS, "w")
+                Me.RemoveRastersWildCard(pRasWS, "wsgrid")
                 Me.RemoveRastersWildCard(pRasWS, "raster")
             End If
         Catch ex As Exception

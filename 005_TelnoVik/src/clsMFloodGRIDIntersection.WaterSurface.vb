@@ -395,6 +395,8 @@ Partial Public Class clsMFloodGRIDIntersection
                 End If
             End If
 
+            If pGeoDS2 Is Nothing Then Exit Function
+
             ' pFL keeps a handle on the undissolved FDTemp class so it can still be deleted after
             ' the dissolve replaces pFLay.
             pFL = New FeatureLayer
@@ -492,6 +494,7 @@ Partial Public Class clsMFloodGRIDIntersection
         Dim pTable As ITable
         Dim pQFilter As IQueryFilter
         Dim pField As IField
+        Dim bStartedEdit As Boolean = False
 
         Try
             ' The geodatabase workspace is opened once and cached for later calls.
@@ -503,7 +506,10 @@ Partial Public Class clsMFloodGRIDIntersection
             pWSE = pWS
             ' An edit session is only started when one is not already open, and it is started
             ' without undo/redo.
-            If Not pWSE.IsBeingEdited Then pWSE.StartEditing(False)
+            If Not pWSE.IsBeingEdited Then
+                pWSE.StartEditing(False)
+                bStartedEdit = True
+            End If
             pFCursor = pFloodFC.Search(Nothing, False)
             pFeature = pFCursor.NextFeature
             i = 0
@@ -542,13 +548,13 @@ Partial Public Class clsMFloodGRIDIntersection
             pTable = pFloodFC
             pTable.DeleteSearchedRows(pQFilter)
 
-            If Not pWSE Is Nothing Then pWSE.StopEditing(True)
+            If Not pWSE Is Nothing AndAlso bStartedEdit Then pWSE.StopEditing(True)
             UnionFloodPolygons4Tile = pFloodFC
 
         Catch ex As Exception
-            ' Edits are discarded on failure, so the original polygons remain when the union or
-            ' delete throws.
-            If Not pWSE Is Nothing Then pWSE.StopEditing(False)
+            ' Edits of a session started here are discarded on failure, so the original polygons
+            ' remain when the union or delete throws.
+            If Not pWSE Is Nothing AndAlso bStartedEdit Then pWSE.StopEditing(False)
             MsgBox("Failed to union flood polygons for profile " & m_sProfileName & vbLf & ex.ToString, , m_sTitle)
             UnionFloodPolygons4Tile = Nothing
             Exit Function

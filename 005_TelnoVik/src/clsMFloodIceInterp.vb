@@ -249,7 +249,7 @@ Public NotInheritable Class clsMFloodIceInterp
                 If bDone = True Then
                     MsgBox("Ice mapping completed successfully!", MsgBoxStyle.OkOnly, "TelnoVik")
                 Else
-                    If m_Error.Length > 0 Then
+                    If Not String.IsNullOrEmpty(m_Error) Then
                         MsgBox(m_Error, MsgBoxStyle.OkOnly, "TelnoVik")
                     Else
                         MsgBox("Failed to complete ice mapping successfully!", MsgBoxStyle.OkOnly, "TelnoVik")
@@ -259,8 +259,14 @@ Public NotInheritable Class clsMFloodIceInterp
 
             fSys = Nothing
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, "TelnoVik")
         Finally
             GeoRasNetConfig.g_velIceProfiles = False
+
+            If Not TStream Is Nothing Then
+                TStream.Close()
+                TStream = Nothing
+            End If
 
             ' The dialog is disposed on every path, including when an exception was caught.
             If Not m_pFrmProfileSelect Is Nothing Then
@@ -377,6 +383,7 @@ ErrorHandler:
         ' states.
         whereClause = "Processed = 2"
         pProfileCollection = GetProfileCollection(pFeatWS, whereClause)
+        If pProfileCollection Is Nothing Then Return False
 
         If pProfileCollection.Count = 0 Then
             MsgBox("No flow profile found with floodplain delineated", MsgBoxStyle.OkOnly, m_sTitle)
@@ -577,8 +584,6 @@ ErrorHandler:
 
             WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Starting to convert float point data to ESRI grid for profile " & sProfileName & "...")
 
-            ' A failed conversion is only logged; the loop still goes on to the layer steps for
-            ' this profile.
             pRasDataset = MiscUtil.Float2GridGP(m_pApp, sIceFullPath, sIceGridName, GeoRasNetConfig.g_sOutDirFullName)
 
             If Not pRasDataset Is Nothing Then
@@ -587,6 +592,7 @@ ErrorHandler:
             Else
                 WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Failed to convert float point data to ESRI grid for profile " & sProfileName & "...")
                 pSbar.Message(0) = "Failed to convert float point data to ESRI grid for profile " & sProfileName
+                Return False
             End If
 
             Dim sAlias As String
@@ -745,6 +751,7 @@ ErrorHandler:
 
             whereClause = "Processed = 2"
             pProfileCollection = GetProfileCollection(pFeatWS, whereClause)
+            If pProfileCollection Is Nothing Then Return False
 
             If pProfileCollection.Count = 0 Then
                 MsgBox("No flow profile found with floodplain delineated", MsgBoxStyle.OkOnly, m_sTitle)
@@ -994,19 +1001,20 @@ ErrorHandler:
                             WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Failed to find Ice grid in float point format for profile " & sProfileName & "...")
 
                             CreateIceSurface4Tile = False
+                            Call MiscUtil.ReleaseComObject(pFCurTile)
                             Exit Function
                         End If
 
                         sVelGrdName = "i" & sProfileName & "_" & CStr(nPolyID)
 
-                        'must use g_sOutDirFullName
-                        sIceProfFullPath = FixDirectoryName(GeoRasNetConfig.g_sOutDirFullName) & sVelGrdName
+                        'must use the profile folder, where the tile grid is written
+                        sIceProfFullPath = FixDirectoryName(sVelocityPath) & sVelGrdName
 
                         'check if the grid already exists
                         If Directory.Exists(sIceProfFullPath) = True Then
                             'not safe to delete the file, use a different file name
-                            sVelGrdName = m_pUtils.GetUniqueFileName(GeoRasNetConfig.g_sOutDirFullName, "i" & sProfileName)
-                            sIceProfFullPath = FixDirectoryName(GeoRasNetConfig.g_sOutDirFullName) & sVelGrdName
+                            sVelGrdName = m_pUtils.GetUniqueFileName(sVelocityPath, "i" & sProfileName & "_" & CStr(nPolyID))
+                            sIceProfFullPath = FixDirectoryName(sVelocityPath) & sVelGrdName
                         End If
 
                         WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Starting to convert float point data to ESRI grid for profile " & sProfileName & "...")
@@ -1096,7 +1104,7 @@ ErrorHandler:
                     pSbar.Message(0) = "Adding Ice raster catalog to map for profile " & sProfileName & "..."
                     Dim pRasCatLyr As ILayer
                     pRasCatLyr = MiscUtil.AddRasterCatalog(m_pMxDoc, m_pMap, pRasCat, WaterGrid, True, ccIce, m_bDrawLayers)
-                    pRasCatLyr.Name = WaterGrid
+                    If Not pRasCatLyr Is Nothing Then pRasCatLyr.Name = WaterGrid
                     If bLogFileExists Then
                         If Not pRasCatLyr Is Nothing Then
                             WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Ice raster catalog added to map.")
@@ -1262,7 +1270,10 @@ ErrorHandler:
             pFeatClass = m_pUtils.GetpFeatureClassInWorkspace(pFeatWS, sTmpName)
 
             If Not pFeatClass Is Nothing Then
-                Call Floodplain2XML(xmldoc, xmlTransElem, sShortName, pFeatClass)
+                If Not Floodplain2XML(xmldoc, xmlTransElem, sShortName, pFeatClass) Then
+                    MsgBox("Failed to write floodplain boundary for profile " & sShortName, MsgBoxStyle.OkOnly, "RAS Postprocessing")
+                    Exit Function
+                End If
             End If
             pRow = pCur.NextRow()
         End While
@@ -1361,6 +1372,7 @@ ErrorHandler:
             Next
             pFeature = pFeatCursor.NextFeature
         End While
+        Floodplain2XML = True
 
 ' Execution also falls through into this label after the loop, so the references below are
 ' released on the normal path and on error alike.
@@ -1789,6 +1801,7 @@ ErrorHandler:
                     MsgBox("Ice interpolation requires tiled grids." & vbLf & _
                             "Convert TINs to grids and try again!", MsgBoxStyle.OkOnly, m_sTitle)
                     WriteParametersXML4Tile = False
+                    Call MiscUtil.ReleaseComObject(pFCurTile)
                     Exit Function
                 End If
 
@@ -1802,6 +1815,7 @@ ErrorHandler:
                     YMin = pGDSTile.Extent.YMin
                 Else
                     MsgBox("Failed to get terrain tile layer at:" & vbLf & sTileFolder, MsgBoxStyle.OkOnly, m_sTitle)
+                    Call MiscUtil.ReleaseComObject(pFCurTile)
                     Exit Function
                 End If
 
@@ -2045,12 +2059,22 @@ ErrorHandler:
             Else
                 GetWaterGRIDAlias = ""
             End If
+            pRow = Nothing
+            Call MiscUtil.ReleaseComObject(pCur)
+            pCur = Nothing
         Else
             Exit Function
         End If
 
+        Call MiscUtil.ReleaseComObject(pTable)
+        pTable = Nothing
+
         Exit Function
 ErrorHandler:
+        If Not pTable Is Nothing Then
+            Call MiscUtil.ReleaseComObject(pTable)
+            pTable = Nothing
+        End If
         GetWaterGRIDAlias = ""
 
         Exit Function
@@ -2109,7 +2133,7 @@ ErrorHandler:
     ''' <summary>
     ''' Checks that the RAS export XML holds at least one IceThicknessData element under a cross
     ''' section. Returns False with m_Error set when there is none; a file that fails to load also
-    ''' returns False but leaves m_Error unchanged.
+    ''' returns False and sets m_Error to the load error.
     ''' </summary>
     Private Function IsIceDataInXML(ByVal RasXMLFile As String) As Boolean
 
@@ -2134,7 +2158,7 @@ ErrorHandler:
             End If
 
         Catch ex As Exception
-
+            m_Error = ex.Message
             Return False
         End Try
     End Function

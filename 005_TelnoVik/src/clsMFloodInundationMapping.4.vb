@@ -19,13 +19,12 @@ Public Class clsMFloodInundationMapping
         Dim regKey3 As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subkey, True)
 
         If Not (regKey3 Is Nothing) Then
-            regKey3.CreateSubKey(toolbarName)
+            regKey3.CreateSubKey(toolbarName).Close()
             regKey3.Close()
         End If
     End Sub
     ''' <summary>
-    ''' Reverses Reg. DeleteSubKey throws when the toolbar subkey is missing, and Close is then
-    ''' skipped.
+    ''' Reverses Reg. A missing toolbar subkey is ignored, and the key is still closed.
     ''' </summary>
     <ComUnregisterFunction()> Public Shared Sub Unreg(ByVal regKey As String)
         ESRI.ArcGIS.Utility.CATIDs.MxCommandBars.Unregister(regKey)
@@ -35,7 +34,7 @@ Public Class clsMFloodInundationMapping
         Dim regKey3 As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subkey, True)
 
         If Not (regKey3 Is Nothing) Then
-            regKey3.DeleteSubKey(toolbarName)
+            regKey3.DeleteSubKey(toolbarName, False)
             regKey3.Close()
         End If
     End Sub

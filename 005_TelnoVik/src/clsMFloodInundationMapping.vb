@@ -20,13 +20,14 @@ Public Class clsMFloodInundationMapping
         Const sRegPathToolbars As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim regToolbarsKey As RegistryKey = Registry.CurrentUser.OpenSubKey(sRegPathToolbars, True)
         If (Not regToolbarsKey Is Nothing) Then
-            regToolbarsKey.CreateSubKey(mxtbCurrent)
+            Using regSubKey As RegistryKey = regToolbarsKey.CreateSubKey(mxtbCurrent)
+            End Using
             regToolbarsKey.Close()
         End If
     End Sub
 
     ''' <summary>
-    ''' Undoes Reg. DeleteSubKey raises an error if the CLSID subkey is absent.
+    ''' Undoes Reg. An absent CLSID subkey is ignored.
     ''' </summary>
     <ComUnregisterFunction()> Public Shared Sub Unreg(ByVal regKey As String)
         ESRI.ArcGIS.ADF.CATIDs.MxCommandBars.Unregister(regKey)
@@ -34,7 +35,7 @@ Public Class clsMFloodInundationMapping
         Const sRegPathToolbars As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim regToolbarsKey As RegistryKey = Registry.CurrentUser.OpenSubKey(sRegPathToolbars, True)
         If (Not regToolbarsKey Is Nothing) Then
-            regToolbarsKey.DeleteSubKey(mxtbCurrent)
+            regToolbarsKey.DeleteSubKey(mxtbCurrent, False)
             regToolbarsKey.Close()
         End If
     End Sub

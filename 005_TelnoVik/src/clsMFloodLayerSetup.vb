@@ -133,6 +133,7 @@ Public Class clsMFloodLayerSetup
 
             ' A new form is made on every click. Assigning it to the WithEvents field moves the
             ' UpdatePSetupVars handler to the new instance.
+            If m_pFrmPostSetup IsNot Nothing Then m_pFrmPostSetup.Dispose()
             m_pFrmPostSetup = Nothing
             m_pFrmPostSetup = New frmPostSetup
             m_pFrmPostSetup.cmdOK.Enabled = True
@@ -153,6 +154,9 @@ Public Class clsMFloodLayerSetup
             cursor.SetCursor(2)
 
             Dim iCurrentDEM As Integer = 5
+            m_pMap = m_pMXDoc.FocusMap
+            Dim pAnalysisMap As IMap = ApConfigWork.pApProgMgr.pUtils.GetMapByName(m_pMXDoc, g_sAnalysisName)
+            If pAnalysisMap IsNot Nothing Then m_pMap = pAnalysisMap
             If Not g_bIsTiled Then
                 MiscUtil.ApplyStretchRenderer(m_pMap, m_pMXDoc)
             Else

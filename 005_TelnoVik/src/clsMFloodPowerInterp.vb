@@ -202,8 +202,13 @@ Public NotInheritable Class clsMFloodPowerInterp
 
             fSys = Nothing
         Catch ex As Exception
+            MsgBox(ex.Message, vbOKOnly, m_sTitle)
         Finally
             GeoRasNetConfig.g_velIceProfiles = False
+            If Not TStream Is Nothing Then
+                TStream.Close()
+                TStream = Nothing
+            End If
             m_pGDBWS = Nothing
             If Not m_pFrmProfileSelect Is Nothing Then
                 m_pFrmProfileSelect.Dispose()
@@ -297,6 +302,7 @@ Errhand:
         ' If the ProfileDefinition table or its fields are missing, this is Nothing. Reading Count
         ' then raises an error that lands in Errhand.
         Dim colProfiles As Collection = GetProfileCollection(pGDBWS, whereClause)
+        If colProfiles Is Nothing Then Return False
         If colProfiles.Count = 0 Then
             MsgBox("No flow profile found with floodplain delineated", vbOKOnly, m_sTitle)
             MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "No flow profile found with floodplain delineated")
@@ -448,8 +454,6 @@ Errhand:
                 sFullRasterName = MiscUtil.FixDirectoryName(GeoRasNetConfig.g_sOutDirFullName) & sFileName
             End If
             MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Starting to convert float point data to ESRI grid for profile " & sProfile & "...")
-            ' A failed conversion is only logged. The loop continues and the later add-to-map step
-            ' finds no raster to open.
             pRaster = MiscUtil.Float2GridGP(m_pApp, sWaterGrid, sFileName, GeoRasNetConfig.g_sOutDirFullName)
             If Not pRaster Is Nothing Then
                 MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Successfully converted float point data to ESRI grid for profile " & sProfile & "...")
@@ -457,6 +461,7 @@ Errhand:
             Else
                 MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Failed to convert float point data to ESRI grid for profile " & sProfile & "...")
                 pSbar.Message(0) = "Failed to convert float point data to ESRI grid for profile " & sProfile
+                Return False
             End If
             ' The layer name is "p " plus the profile's Description. For Description "100yr" this
             ' gives "p 100yr". With no matching row the alias is "" and the name is "p " with a
@@ -505,10 +510,10 @@ Errhand:
         Dim lightColor As ESRI.ArcGIS.Display.IColor
         ' The colour ramp runs from LightYellow to Khaki.
         lightColor = New ESRI.ArcGIS.Display.RgbColor
-        lightColor.RGB = System.Drawing.Color.LightYellow.ToArgb
+        lightColor.RGB = System.Drawing.ColorTranslator.ToWin32(System.Drawing.Color.LightYellow)
         Dim darkColor As ESRI.ArcGIS.Display.IColor
         darkColor = New ESRI.ArcGIS.Display.RgbColor
-        darkColor.RGB = System.Drawing.Color.Khaki.ToArgb
+        darkColor.RGB = System.Drawing.ColorTranslator.ToWin32(System.Drawing.Color.Khaki)
         If m_bAddLayers Then
             If Not GeoRasNetConfig.g_bIsTiled Then
                 ' The stretch renderer is applied to the layers listed in pLayerColl by name.
@@ -560,6 +565,7 @@ Errhand:
             End If
             Dim whereClause As String = "Processed = 2"
             Dim colProfiles As Collection = GetProfileCollection(pGDBWS, whereClause)
+            If colProfiles Is Nothing Then Return False
             If colProfiles.Count = 0 Then
                 MsgBox("No flow profile found with floodplain delineated", vbOKOnly, m_sTitle)
                 MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "No flow profile found with floodplain delineated")
@@ -757,6 +763,8 @@ Errhand:
                             pSbar.Message(0) = "Float point Stream Power raster found for profile " & sProfile & "..."
                             MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Failed to find Stream Power grid in float point format for profile " & sProfile & "...")
                             CreateVelSurface4Tile = False
+                            MiscUtil.ReleaseComObject(pFCursor)
+                            pFCursor = Nothing
                             GoTo TidyUpAndExit
                         End If
                         sFileName = "p" & sProfile & "_" & iTileID
@@ -839,7 +847,7 @@ Errhand:
                 If m_bAddLayers Then
                     pSbar.Message(0) = "Adding Stream Power raster catalog to map for profile " & sProfile & "..."
                     pRCatLayer = MiscUtil.AddRasterCatalog(m_pMxDoc, m_pMap, rasterCatalog, sLayerName, True, ccVelocity, Me.m_bDrawLayers)
-                    pRCatLayer.Name = sLayerName
+                    If Not pRCatLayer Is Nothing Then pRCatLayer.Name = sLayerName
                     If bLogFileExists Then
                         If Not pRCatLayer Is Nothing Then
                             MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Stream Power raster catalog added to map.")
@@ -855,10 +863,10 @@ Errhand:
             'Apply Stretch symbology
             Dim lightColor As ESRI.ArcGIS.Display.IColor
             lightColor = New ESRI.ArcGIS.Display.RgbColor
-            lightColor.RGB = System.Drawing.Color.LightYellow.ToArgb
+            lightColor.RGB = System.Drawing.ColorTranslator.ToWin32(System.Drawing.Color.LightYellow)
             Dim darkColor As ESRI.ArcGIS.Display.IColor
             darkColor = New ESRI.ArcGIS.Display.RgbColor
-            darkColor.RGB = System.Drawing.Color.Khaki.ToArgb
+            darkColor.RGB = System.Drawing.ColorTranslator.ToWin32(System.Drawing.Color.Khaki)
             If m_bAddLayers Then
                 MiscUtil.ApplyStretchRenderer2VelRasterCatalog(m_pMap, m_pMxDoc, pLayerColl, lightColor, darkColor, ccPower)
                 pSbar.Message(0) = "Symbology applied to Stream Power GRIDs "
@@ -1053,6 +1061,9 @@ Errhand:
 ' Normal completion falls through into this label as well, so the cursor release runs on both
 ' paths.
 Errhand:
+        If Err.Number <> 0 Then
+            MsgBox("Floodplain2XML " & vbLf & Err.Description, vbOKOnly, m_sTitle)
+        End If
         If Not pCursor Is Nothing Then
             MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
@@ -1385,6 +1396,8 @@ TidyUpAndExit:
                     MsgBox("Stream power interpolation requires tiled grids." & vbLf & _
                             "Convert TINs to grids and try again!", vbOKOnly, m_sTitle)
                     WriteParametersXML4Tile = False
+                    MiscUtil.ReleaseComObject(pFCursor)
+                    pFCursor = Nothing
                     GoTo TidyUpAndExit
                 End If
                 If iFlag = 0 Then
@@ -1398,6 +1411,8 @@ TidyUpAndExit:
                     dLowerLeftY = pGDS.Extent.YMin
                 Else
                     MsgBox("Failed to get terrain tile layer at:" & vbLf & sLocationDir, vbOKOnly, m_sTitle)
+                    MiscUtil.ReleaseComObject(pFCursor)
+                    pFCursor = Nothing
                     GoTo TidyUpAndExit
                 End If
 
@@ -1667,6 +1682,7 @@ Errhand:
                 Return True
             End If
         Catch ex As Exception
+            m_Error = "Failed to read Stream Power data from XML: " & ex.Message
             Return False
         End Try
     End Function

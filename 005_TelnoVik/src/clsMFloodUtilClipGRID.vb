@@ -265,7 +265,7 @@ Public Class clsMFloodUtilClipGRID
         If pApLayers Is Nothing Then
             GeoRasNetConfig.g_oAppErr = pcollection.GetValue(CStr(1))
             If Not GeoRasNetConfig.g_oAppErr Is Nothing AndAlso GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                MsgBox(Err.Description & " Problem with input themes.  Operation cancelled!", MsgBoxStyle.OkOnly, sTitle)
+                MsgBox(GeoRasNetConfig.g_oAppErr.ToString() & " Problem with input themes.  Operation cancelled!", MsgBoxStyle.OkOnly, sTitle)
             End If
             Return 20000
         End If
@@ -391,6 +391,7 @@ errHandler:
                             End If
                             If Not pFeatCursor Is Nothing Then
                                 pFeature = pFeatCursor.NextFeature
+                                MiscUtil.ReleaseComObject(pFeatCursor)
                             End If
 
                             If Not pFeature Is Nothing Then
@@ -489,8 +490,7 @@ errHandler:
 
     ''' <summary>
     ''' Walks every layer, including those inside group layers, and returns the first raster layer
-    ''' whose name matches ignoring case. Returns Nothing when none matches or on error. Each
-    ''' non-matching raster layer shows a message box.
+    ''' whose name matches ignoring case. Returns Nothing when none matches or on error.
     ''' </summary>
     Private Function GetRasterLayer(ByVal pMap As ESRI.ArcGIS.Carto.IMap, ByVal sLayerName As String) As ILayer
         On Error GoTo ErrHandler
@@ -504,8 +504,6 @@ errHandler:
                 If UCase(sLayerName) = UCase(tpLayer.Name) Then
                     GetRasterLayer = tpLayer
                     Exit Function
-                Else
-                    MsgBox("raster: " & tpLayer.Name)
                 End If
             End If
             tpLayer = myEnumLayer.Next

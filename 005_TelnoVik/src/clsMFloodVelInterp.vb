@@ -229,9 +229,13 @@ Public NotInheritable Class clsMFloodVelInterp
             fSys = Nothing
 
         Catch ex As Exception
-
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, "TelnoVik")
         Finally
             GeoRasNetConfig.g_velIceProfiles = False
+            If Not TStream Is Nothing Then
+                TStream.Close()
+                TStream = Nothing
+            End If
             ' Clearing the cached workspace makes the next run reopen the geodatabase instead of
             ' reusing one from a previous document.
             m_pGDBWS = Nothing
@@ -496,7 +500,7 @@ ErrHandler:
             Else
                 MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Failed to convert float point data to ESRI grid for profile " & sLayerName & "...")
                 pSbar.Message(0) = "Failed to convert float point data to ESRI grid for profile " & sLayerName
-
+                Return False
             End If
             ' The alias comes from the Description field of ProfileDefinition. That lookup depends
             ' on g_pProfileTable having been opened earlier, by GetProfileCollection or WriteXML.
@@ -604,6 +608,10 @@ ErrHandler:
             Dim pFCollection As Collection
 
             pFCollection = GetProfileCollection(pGDBWS, WhereClause)
+            If pFCollection Is Nothing Then
+                CreateVelSurface4Tile = False
+                Exit Function
+            End If
             If pFCollection.Count = 0 Then
                 MsgBox("No flow profile found with floodplain delineated", MsgBoxStyle.OkOnly, m_sTitle)
                 MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "No flow profile found with floodplain delineated")
@@ -812,6 +820,10 @@ ErrHandler:
                             pSbar.Message(0) = "Float point velocity raster found for profile " & sLayerName & "..."
                             MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Failed to find velocity grid in float point format for profile " & sLayerName & "...")
                             CreateVelSurface4Tile = False
+                            If Not pFeatCur Is Nothing Then
+                                MiscUtil.ReleaseComObject(pFeatCur)
+                                pFeatCur = Nothing
+                            End If
                             Exit Function
                         End If
 
@@ -887,7 +899,7 @@ ErrHandler:
                 If m_bAddLayers Then
                     pSbar.Message(0) = "Adding velocity raster catalog to map for profile " & sLayerName & "..."
                     pRL = MiscUtil.AddRasterCatalog(m_pMxDoc, m_pMap, pRasCat, "v " + sGenericWaterGridAlias, True, ccVelocity, m_bDrawLayers)
-                    pRL.Name = "v " + sGenericWaterGridAlias
+                    If Not pRL Is Nothing Then pRL.Name = "v " + sGenericWaterGridAlias
                     If bLogFileExists Then
                         If Not pRL Is Nothing Then
                             MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Velocity raster catalog added to map.")
@@ -1096,6 +1108,9 @@ ErrHandler:
 ' Normal completion falls through into this label as well. The cursor is therefore released on
 ' both the success and the error path.
 ErrHandler:
+        If Err.Number <> 0 Then
+            MsgBox("Floodplain2XML " & vbLf & Err.Description, MsgBoxStyle.OkOnly, m_sTitle)
+        End If
         If Not pFCursor Is Nothing Then
             MiscUtil.ReleaseComObject(pFCursor)
             pFCursor = Nothing
@@ -1468,6 +1483,8 @@ ErrHandler:
                 If record = 1 Then
                     Call MsgBox("Velocity interpolation requires tiled grids." + vbLf + "Convert TINs to grids and try again!", MsgBoxStyle.OkOnly, m_sTitle)
                     WriteParametersXML4Tile = False
+                    MiscUtil.ReleaseComObject(pFeatCur)
+                    pFeatCur = Nothing
                     Exit Function
                 End If
 
@@ -1481,6 +1498,8 @@ ErrHandler:
                     dLLY = pGDS.Extent.YMin
                 Else
                     MsgBox("Failed to get terrain tile layer at:" + vbLf + dirVal, vbOKOnly, m_sTitle)
+                    MiscUtil.ReleaseComObject(pFeatCur)
+                    pFeatCur = Nothing
                     Exit Function
 
                 End If
@@ -1733,7 +1752,6 @@ ErrHandler:
             xMLDoc.Load(RasXMLFile)
             Dim XMLXpath As String = "/RAS2GIS/CrossSections/CrossSection/Velocities"
             Dim pNodes As XmlNodeList = xMLDoc.SelectNodes(XMLXpath)
-            ' Only this case sets m_Error; a load exception returns False with m_Error unchanged.
             If pNodes.Count = 0 Then
                 m_Error = "No velocity data found in XML, exiting!"
                 Return False
@@ -1741,6 +1759,7 @@ ErrHandler:
             Return True
 
         Catch ex As Exception
+            m_Error = ex.Message
             Return False
         End Try
     End Function

@@ -125,6 +125,9 @@ Public Class clsMFloodWaterSurface
             GeoRasNetConfig.initConfig("TelnoVik.xml", False, "Ap", 0, "")
 
             m_pUtils = New ApUtilsGen
+            If Not m_pFrmProfileSelect Is Nothing Then
+                m_pFrmProfileSelect.Dispose()
+            End If
             m_pFrmProfileSelect = New frmProfileSelect
 
             '' ''get a reference to the current map document
@@ -523,6 +526,7 @@ Public Class clsMFloodWaterSurface
         Dim pFeatureWorkspace As IFeatureWorkspace
         Dim blnSubDir As Boolean
         Dim pMouseCursor As IMouseCursor
+        Dim bStartedEdit As Boolean = False
         Try
 
             GeoRasNetConfig.g_bProfileProcessed = False
@@ -614,6 +618,7 @@ Public Class clsMFloodWaterSurface
                 ' running is reused.
                 If m_pEditor.EditState = esriEditState.esriStateNotEditing Then
                     m_pEditor.StartEditing(pFeatureWorkspace)
+                    bStartedEdit = True
                 End If
 
                 Dim pEnumProfiles As IDictionaryEnumerator
@@ -678,16 +683,17 @@ Public Class clsMFloodWaterSurface
                 pMouseCursor.SetCursor(0)
             End If
             pMouseCursor = Nothing
-            If Not m_pEditor Is Nothing Then
+            If bStartedEdit Then
                 ' Edits made during the loop are saved on normal completion and discarded if an
                 ' exception escapes.
                 m_pEditor.StopEditing(True)
             End If
 
         Catch ex As Exception
-            If Not m_pEditor Is Nothing Then
+            If bStartedEdit Then
                 m_pEditor.StopEditing(False)
             End If
+            MsgBox("Failed to generate water surface:" & vbCrLf & ex.Message, MsgBoxStyle.OkOnly, m_sTitle)
         Finally
 
 

@@ -32,7 +32,7 @@ Public Class clsMGeomAttLevees
     Dim regCatalog As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(mCatPal, True)
     If Not regCatalog Is Nothing Then
       ' CreateSubKey opens the key if it already exists, so registering twice does not fail.
-      regCatalog.CreateSubKey(RegKey2)
+      regCatalog.CreateSubKey(RegKey2).Close()
       regCatalog.Close()
     End If
   End Sub
@@ -51,9 +51,9 @@ Public Class clsMGeomAttLevees
     Dim RegKey2 As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
     Dim regCatalog As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(mCatPal, True)
     If Not regCatalog Is Nothing Then
-      ' The one-argument DeleteSubKey throws if the subkey is missing, e.g. when the settings key
-      ' was absent at registration, and also throws if the subkey has children.
-      regCatalog.DeleteSubKey(RegKey2)
+      ' A missing subkey, e.g. when the settings key was absent at registration, is ignored;
+      ' DeleteSubKey still throws if the subkey has children.
+      regCatalog.DeleteSubKey(RegKey2, False)
       regCatalog.Close()
     End If
   End Sub
@@ -131,7 +131,7 @@ Public Class clsMGeomAttXSCutlines
     Dim RegKey2 As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
     Dim regCatalog As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(mCatPal, True)
     If Not regCatalog Is Nothing Then
-      regCatalog.CreateSubKey(RegKey2)
+      regCatalog.CreateSubKey(RegKey2).Close()
       regCatalog.Close()
     End If
   End Sub
@@ -146,7 +146,7 @@ Public Class clsMGeomAttXSCutlines
     Dim RegKey2 As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
     Dim regCatalog As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(mCatPal, True)
     If Not regCatalog Is Nothing Then
-      regCatalog.DeleteSubKey(RegKey2)
+      regCatalog.DeleteSubKey(RegKey2, False)
       regCatalog.Close()
     End If
   End Sub
@@ -225,7 +225,7 @@ Public Class clsMGeomAttStream
     Dim RegKey2 As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
     Dim regCatalog As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(mCatPal, True)
     If Not regCatalog Is Nothing Then
-      regCatalog.CreateSubKey(RegKey2)
+      regCatalog.CreateSubKey(RegKey2).Close()
       regCatalog.Close()
     End If
   End Sub
@@ -240,7 +240,7 @@ Public Class clsMGeomAttStream
     Dim RegKey2 As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
     Dim regCatalog As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(mCatPal, True)
     If Not regCatalog Is Nothing Then
-      regCatalog.DeleteSubKey(RegKey2)
+      regCatalog.DeleteSubKey(RegKey2, False)
       regCatalog.Close()
     End If
   End Sub
@@ -250,17 +250,17 @@ Public Class clsMGeomAttStream
   Public Sub GetItemInfo(ByVal pos As Integer, ByVal itemDef As IItemDef) Implements _
      ESRI.ArcGIS.SystemUI.IMenuDef.GetItemInfo
     Select Case pos
-      Case 1
+      Case 0
         itemDef.ID = "TelnoVik.clsMGeomStreamTopology"
         itemDef.Group = False   'first in this group
-      Case 2
+      Case 1
         itemDef.ID = "TelnoVik.clsMGeomStreamLengths"
         itemDef.Group = False
-      Case 3
+      Case 2
         itemDef.ID = "TelnoVik.clsMGeomStreamElev"
         ' The elevation and All items each start a new group after the topology and lengths items.
         itemDef.Group = True
-      Case 4
+      Case 3
         itemDef.ID = "TelnoVik.clsMGeomStreamAll"
         itemDef.Group = True
     End Select
@@ -269,7 +269,7 @@ Public Class clsMGeomAttStream
   Public ReadOnly Property ItemCount() As Integer Implements _
                                            ESRI.ArcGIS.SystemUI.IMenuDef.ItemCount
     Get
-      ItemCount = 5
+      ItemCount = 4
     End Get
   End Property
 
@@ -308,7 +308,7 @@ Public Class clsMGeomAttIneff
     Dim RegKey2 As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
     Dim regCatalog As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(mCatPal, True)
     If Not regCatalog Is Nothing Then
-      regCatalog.CreateSubKey(RegKey2)
+      regCatalog.CreateSubKey(RegKey2).Close()
       regCatalog.Close()
     End If
   End Sub
@@ -323,7 +323,7 @@ Public Class clsMGeomAttIneff
     Dim RegKey2 As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
     Dim regCatalog As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(mCatPal, True)
     If Not regCatalog Is Nothing Then
-      regCatalog.DeleteSubKey(RegKey2)
+      regCatalog.DeleteSubKey(RegKey2, False)
       regCatalog.Close()
     End If
   End Sub
@@ -382,7 +382,7 @@ Public Class clsMGeomAttInWeir
     Dim RegKey2 As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
     Dim regCatalog As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(mCatPal, True)
     If Not regCatalog Is Nothing Then
-      regCatalog.CreateSubKey(RegKey2)
+      regCatalog.CreateSubKey(RegKey2).Close()
       regCatalog.Close()
     End If
   End Sub
@@ -397,7 +397,7 @@ Public Class clsMGeomAttInWeir
     Dim RegKey2 As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
     Dim regCatalog As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(mCatPal, True)
     If Not regCatalog Is Nothing Then
-      regCatalog.DeleteSubKey(RegKey2)
+      regCatalog.DeleteSubKey(RegKey2, False)
       regCatalog.Close()
     End If
   End Sub
@@ -468,7 +468,7 @@ Public Class clsMGeomAttLatWeir
     Dim RegKey2 As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
     Dim regCatalog As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(mCatPal, True)
     If Not regCatalog Is Nothing Then
-      regCatalog.CreateSubKey(RegKey2)
+      regCatalog.CreateSubKey(RegKey2).Close()
       regCatalog.Close()
     End If
   End Sub
@@ -483,7 +483,7 @@ Public Class clsMGeomAttLatWeir
     Dim RegKey2 As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
     Dim regCatalog As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(mCatPal, True)
     If Not regCatalog Is Nothing Then
-      regCatalog.DeleteSubKey(RegKey2)
+      regCatalog.DeleteSubKey(RegKey2, False)
       regCatalog.Close()
     End If
   End Sub

@@ -23,7 +23,7 @@ Public Class clsMGeomAttStream
         ' OpenSubKey returns Nothing when the key is absent, and then no subkey is created.
         Dim oKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Keyy, True)
         If Not oKey Is Nothing Then
-            oKey.CreateSubKey(tmpStr)
+            oKey.CreateSubKey(tmpStr).Close()
             oKey.Close()
         End If
     End Sub
@@ -37,8 +37,8 @@ Public Class clsMGeomAttStream
         Dim Keyy As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim oKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Keyy, True)
         If Not oKey Is Nothing Then
-            ' Throws if the subkey does not exist.
-            oKey.DeleteSubKey(tmpStr)
+            ' A subkey that does not exist is ignored.
+            oKey.DeleteSubKey(tmpStr, False)
             oKey.Close()
         End If
     End Sub
@@ -56,17 +56,17 @@ Public Class clsMGeomAttStream
     ''' </summary>
     Public Sub GetItemInfo(ByVal pos As Integer, ByVal itemDef As ESRI.ArcGIS.SystemUI.IItemDef) Implements ESRI.ArcGIS.SystemUI.IMenuDef.GetItemInfo
         Select Case pos
-            Case 1
+            Case 0
                 itemDef.ID = "TelnoVik.clsMGeomStreamTopology"
                 itemDef.Group = False
-            Case 2
+            Case 1
                 itemDef.ID = "TelnoVik.clsMGeomStreamLengths"
                 itemDef.Group = False
-            Case 3
+            Case 2
                 itemDef.ID = "TelnoVik.clsMGeomStreamElev"
                 ' Group = True draws a separator above this item, starting a new group.
                 itemDef.Group = True
-            Case 4
+            Case 3
                 itemDef.ID = "TelnoVik.clsMGeomStreamAll"
                 itemDef.Group = True
         End Select
@@ -77,7 +77,7 @@ Public Class clsMGeomAttStream
     ''' </summary>
     Public ReadOnly Property ItemCount() As Integer Implements ESRI.ArcGIS.SystemUI.IMenuDef.ItemCount
         Get
-            ItemCount = 5
+            ItemCount = 4
         End Get
     End Property
 

@@ -34,7 +34,7 @@ Public Class clsMGeomAttStream
         ' Nothing here means this user has no catalog settings key yet. The premier toolbar entry
         ' is then skipped without raising an error.
         If (Not key Is Nothing) Then
-            key.CreateSubKey(sName)
+            key.CreateSubKey(sName).Close()
             key.Close()
         End If
     End Sub
@@ -56,7 +56,7 @@ Public Class clsMGeomAttStream
         keyBar = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyBar, True)
         If (Not key Is Nothing) Then
-            key.DeleteSubKey(sName)
+            key.DeleteSubKey(sName, False)
             key.Close()
         End If
     End Sub
@@ -77,18 +77,18 @@ Public Class clsMGeomAttStream
 
     Public Sub GetItemInfo(ByVal pos As Integer, ByVal itemDef As ESRI.ArcGIS.SystemUI.IItemDef) Implements ESRI.ArcGIS.SystemUI.IMenuDef.GetItemInfo
         Select Case pos
-            Case 1
+            Case 0
                 itemDef.ID = "TelnoVik.clsMGeomStreamTopology"
                 itemDef.Group = False
-            Case 2
+            Case 1
                 itemDef.ID = "TelnoVik.clsMGeomStreamLengths"
                 itemDef.Group = False
-            Case 3
+            Case 2
                 itemDef.ID = "TelnoVik.clsMGeomStreamElev"
-                ' Group = True places a separator above this item. Case 4 sets it too, so
+                ' Group = True places a separator above this item. Case 3 sets it too, so
                 ' elevations and the run-all command sit in separate groups.
                 itemDef.Group = True
-            Case 4
+            Case 3
                 itemDef.ID = "TelnoVik.clsMGeomStreamAll"
                 itemDef.Group = True
         End Select
@@ -96,7 +96,7 @@ Public Class clsMGeomAttStream
 
     Public ReadOnly Property ItemCount() As Integer Implements ESRI.ArcGIS.SystemUI.IMenuDef.ItemCount
         Get
-            ItemCount = 5
+            ItemCount = 4
         End Get
     End Property
 

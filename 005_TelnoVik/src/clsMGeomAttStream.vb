@@ -59,7 +59,7 @@ Public Const EventsId As String = "A80577FA-E9B1-492C-AC7B-C85D75043627"
     Public Sub GetItemInfo(ByVal pos As Integer, ByVal itemDef As IItemDef) Implements IMenuDef.GetItemInfo
         ' The host calls this once per position from 0 to ItemCount - 1 and then reads ID and
         ' Group from itemDef.
-        Select Case pos
+        Select Case pos + 1
             Case 1
                 itemDef.ID = "TelnoVik.clsMGeomStreamTopology"
                 itemDef.Group = False
@@ -79,7 +79,7 @@ Public Const EventsId As String = "A80577FA-E9B1-492C-AC7B-C85D75043627"
     Public ReadOnly Property ItemCount() As Integer Implements IMenuDef.ItemCount
         Get
             ' The host uses this value to decide how many positions to request.
-            Return 5
+            Return 4
         End Get
     End Property
 

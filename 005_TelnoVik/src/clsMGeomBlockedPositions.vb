@@ -260,7 +260,7 @@ ErrorHandler:
                 If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                     ' A message of "20000" marks a user cancel, which ends without a message.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                        sErr = Err.Description
+                        sErr = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(sErr & " " & sMsg, MsgBoxStyle.OkOnly, sTitle)
                     End If
                 End If
@@ -530,12 +530,9 @@ ErrHand:
             sUserElev(j, 2) = sElev
             pRow = pBOTableCur.NextRow
           Next
+          If Not pBOTableCur Is Nothing Then MiscUtil.ReleaseComObject(pBOTableCur) : pBOTableCur = Nothing
         End If
       End If
-
-      ' Every existing row is removed, so user elevations must be captured above before this runs.
-      ' The table is always rebuilt from scratch, not updated.
-      pBOTable.DeleteSearchedRows(Nothing)
 
       '***** The Blocked Obstructions feature is now Intersected with the Terrain Layer to query the elevation of the
       '***** crossing point.  For the Blocked Positions table, store the XS ID, Blocked Obs ID, the fractional positions
@@ -545,6 +542,9 @@ ErrHand:
       pWorkspace = pBODataset.Workspace
       '***** Start Editing
       m_pEditor.StartEditing(pWorkspace)
+      ' Every existing row is removed, so user elevations must be captured above before this runs.
+      ' The table is always rebuilt from scratch, not updated.
+      pBOTable.DeleteSearchedRows(Nothing)
       pTrackCancel = New CancelTracker
       pStatusBar = m_pApp.StatusBar
       pStepProg = pStatusBar.ProgressBar
@@ -976,10 +976,9 @@ ErrHand:
             sUserElev(j, 2) = sElev
             pRow = pBOTableCur.NextRow
           Next
+          If Not pBOTableCur Is Nothing Then MiscUtil.ReleaseComObject(pBOTableCur) : pBOTableCur = Nothing
         End If
       End If
-
-      pBOTable.DeleteSearchedRows(Nothing)
 
       '***** The Blocked Obstructions feature is now Intersected with the Terrain Layer to query the elevation of the
       '***** crossing point.  For the Blocked Positions table, store the XS ID, Blocked Obs ID, the fractional positions
@@ -989,6 +988,7 @@ ErrHand:
       pWorkspace = pBODataset.Workspace
       '***** Start Editing
       m_pEditor.StartEditing(pWorkspace)
+      pBOTable.DeleteSearchedRows(Nothing)
       pTrackCancel = New CancelTracker
       pStatusBar = m_pApp.StatusBar
       pStepProg = pStatusBar.ProgressBar
@@ -1025,6 +1025,7 @@ ErrHand:
         iNumSecs = 1
       End If
 
+      iFeatCount = pBlockedObsFC.FeatureCount(Nothing)
       If iFeatCount > 0 Then
         pStepProg.MaxRange = iFeatCount
         pStepProg.MinRange = 0
@@ -1067,9 +1068,9 @@ ErrHand:
         pSpaFilter = New SpatialFilter
         With pSpaFilter
           .Geometry = pCurTileFeature.Shape
-          ' The shape field name is taken from the tile class instead of the hard-coded name used
-          ' for the cross-section search.
-          .GeometryField = UCase(pTerrainFC.ShapeFieldName)
+          ' The shape field name is taken from the obstruction class instead of the hard-coded name
+          ' used for the cross-section search.
+          .GeometryField = UCase(pBlockedObsFC.ShapeFieldName)
           .SpatialRel = esriSpatialRelEnum.esriSpatialRelContains
         End With
 
@@ -1221,6 +1222,7 @@ ErrHand:
       If Not pFeatureCur Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCur) : pFeatureCur = Nothing
       If Not pFeatureCur1 Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCur1) : pFeatureCur1 = Nothing
 
+      If Not pFeatureCurTile Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCurTile) : pFeatureCurTile = Nothing
       m_pEditor.StopEditing(True)
       BlockedObsPositionsWk4TerrainTiles = Err.Number
       pStepProg.Hide()
@@ -1232,6 +1234,7 @@ ErrHand:
       If Not pFeatureCur Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCur) : pFeatureCur = Nothing
       If Not pFeatureCur1 Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCur1) : pFeatureCur1 = Nothing
 
+      If Not pFeatureCurTile Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCurTile) : pFeatureCurTile = Nothing
       BlockedObsPositionsWk4TerrainTiles = Err.Number
       If Not pStepProg Is Nothing Then pStepProg.Hide()
       If m_pEditor.EditState <> esriEditState.esriStateNotEditing Then

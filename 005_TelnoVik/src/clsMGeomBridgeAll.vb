@@ -368,7 +368,7 @@ ErrHandler:
             If GeoRasNetConfig.g_oAppErr Is Nothing = False Then
                 'dlgHelper.ShowDialog returns "20000" when the user cancels the dialog
                 If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                    sErrDesc = Err.Description
+                    sErrDesc = GeoRasNetConfig.g_oAppErr.ToString()
                     MsgBox(sErrDesc & " " & sRes, vbOKOnly, ApplicationName)
                 End If
             End If

@@ -313,7 +313,7 @@ errorHandler:
                 GeoRasNetConfig.g_oAppErr = pColApLayerPairs.GetValue(CStr(1))
                 If Not (GeoRasNetConfig.g_oAppErr Is Nothing) Then
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                        Dim atmp As String = Err.Description
+                        Dim atmp As String = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(atmp + " " + msg, MsgBoxStyle.OkOnly, m_sTitle)
                     End If
                 End If
@@ -326,6 +326,7 @@ errorHandler:
                 Else
                     irtn = CalcBCElevationsWk4TerrainTiles(pApProgMgr, pApLayer, m_sTitle)
                 End If
+                CalcBCElevationsWp = irtn
                 ' 20000 marks a cancel or an error already reported, so no result box is shown.
                 ' Any other non-zero code shows m_errMsg, which the worker filled in its error
                 ' handler.
@@ -341,8 +342,8 @@ errorHandler:
                 End If
             End If
         End If
-        ' On the normal path Err.Number is 0, so 0 means success to callers.
-        CalcBCElevationsWp = Err.Number
+        ' On the normal path Err.Number is 0, so the worker's code is returned to callers.
+        If Err.Number <> 0 Then CalcBCElevationsWp = Err.Number
         If Not m_pUniqueIDExt Is Nothing Then
             m_pUniqueIDExt.DisableEvent(False)
         End If
@@ -490,11 +491,11 @@ ErrHandler:
 
         Dim pWS As esriGeoDatabase.IWorkspace
         pWS = CType(pGC3DB, esriGeoDatabase.IDataset).Workspace
+        Dim pGC As esriGeoDatabase.IFeatureClass = pGCBridge
+        Call dbUtil.CopyFeatureClassFields(pGC, m_pOutFClass, lFldCount, pFldIdxArray)
         ' The editor session is opened on the output workspace. Every failure after this point
         ' reaches ErrHandler, which stops it without saving.
         m_pEditor.StartEditing(pWS)
-        Dim pGC As esriGeoDatabase.IFeatureClass = pGCBridge
-        Call dbUtil.CopyFeatureClassFields(pGC, m_pOutFClass, lFldCount, pFldIdxArray)
 
         Dim pFCursor As esriGeoDatabase.IFeatureCursor
         pFCursor = pGC.Search(Nothing, False)
@@ -502,15 +503,16 @@ ErrHandler:
         pFeat = pFCursor.NextFeature
 
         Dim eGeomType As esriGeometry.esriGeometryType = m_pOutFClass.ShapeType
-        ' A polygon output class is treated as multipatch, so polygon bridges can be triangulated
-        ' against a TIN.
+        ' A polygon output class is mapped to multipatch in eGeomType. The path choice below
+        ' reads the output class shape type itself.
         If eGeomType = esriGeometry.esriGeometryType.esriGeometryPolygon Then
             eGeomType = esriGeometry.esriGeometryType.esriGeometryMultiPatch
         End If
 
-        ' The multipatch path needs an ITinAdvanced2, so it is taken only for polygon output over
-        ' a TIN. Raster surfaces and line output go through InterpolateShape.
-        Dim bMultPatch As Boolean = eGeomType = esriGeometry.esriGeometryType.esriGeometryMultiPatch And TypeOf pC2 Is esriGeoDatabase.ITin
+        ' The multipatch path needs an ITinAdvanced2 and a multipatch output class, so it is taken
+        ' only for multipatch output over a TIN. Raster surfaces, line and polygon output go
+        ' through InterpolateShape.
+        Dim bMultPatch As Boolean = m_pOutFClass.ShapeType = esriGeometry.esriGeometryType.esriGeometryMultiPatch And TypeOf pC2 Is esriGeoDatabase.ITin
 
         Dim pTrackCancel As esriSystem.ITrackCancel
         pTrackCancel = New esriDisplay.CancelTracker
@@ -817,12 +819,11 @@ ErrHandler:
 
         Dim pWS As esriGeoDatabase.IWorkspace
         pWS = CType(pGC3DB, esriGeoDatabase.IDataset).Workspace
-        m_pEditor.StartEditing(pWS)
-
         Dim pGC As esriGeoDatabase.IFeatureClass
         pGC = pGCBridge
 
         Call dbUtil.CopyFeatureClassFields(pGC, m_pOutFClass, lFldCount, pFldIdxArray)
+        m_pEditor.StartEditing(pWS)
 
 
         Dim pGeomTypeT As esriGeometry.esriGeometryType = m_pOutFClass.ShapeType
@@ -906,7 +907,9 @@ ErrHandler:
                 pTIN = dbUtil.OpenTin(sDirectory, sTileName)
                 pGDS = pTIN
                 pCC = pGDS
+                m_pInputSurfGDS = pGDS
             End If
+            bMultPatch = m_pOutFClass.ShapeType = esriGeometry.esriGeometryType.esriGeometryMultiPatch And TypeOf pCC Is esriGeoDatabase.ITin
 
             pSpatFilter = New esriGeoDatabase.SpatialFilter
             With pSpatFilter
@@ -975,6 +978,10 @@ ErrHandler:
             End If
 
         Next
+        If Not pTileCursor Is Nothing Then
+            MiscUtil.ReleaseComObject(pTileCursor)
+            pTileCursor = Nothing
+        End If
         m_pEditor.StopEditing(True)
         CalcBCElevationsWk4TerrainTiles = Err.Number
         pStepPro.Hide()
@@ -996,6 +1003,10 @@ ErrHandler:
         End If
         CalcBCElevationsWk4TerrainTiles = Err.Number
         If CalcBCElevationsWk4TerrainTiles = 0 Then CalcBCElevationsWk4TerrainTiles = lErrCode
+        If Not pTileCursor Is Nothing Then
+            MiscUtil.ReleaseComObject(pTileCursor)
+            pTileCursor = Nothing
+        End If
         If Not pStepPro Is Nothing Then pStepPro.Hide()
         If m_pEditor.EditState <> esriEditor.esriEditState.esriStateNotEditing Then
             m_pEditor.StopEditing(False)
@@ -1023,10 +1034,12 @@ ErrHandler:
         ' Editing happens in memory so the hard edges added for each part never reach the TIN on
         ' disk. The StopEditing(False) after the loop throws them away.
         pTinEdit.StartInMemoryEditing()
+        Try
         Dim pSurface As esriGeoDatabase.ISurface = pTinAdv
 
         Dim pOutPoly As esriGeometry.IPolygon = InterpolateShape(pSurface, pInPoly)
         If pOutPoly Is Nothing Then
+            CType(pTinEdit, esriGeoDatabase.ITinEdit).StopEditing(False)
             Return Nothing
         End If
 
@@ -1115,6 +1128,10 @@ ErrHandler:
         ' interpolation and writes no feature.
         If pOutGeom.IsEmpty Then pOutGeomColl = Nothing
         Return pOutGeomColl
+        Catch
+            CType(pTinEdit, esriGeoDatabase.ITinEdit).StopEditing(False)
+            Throw
+        End Try
 
     End Function ' PolygonToMultiPatch
 

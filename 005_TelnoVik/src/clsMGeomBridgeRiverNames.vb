@@ -115,7 +115,7 @@ Public Class clsMGeomBridgeRiverNames
         m_sHelpTopic = IIf(m_sHelpTopic = "", m_caption, m_sHelpTopic)
 
         ' Any open edit session is closed first because the worker opens its own session on the
-        ' river workspace.
+        ' bridge workspace.
         If m_pEditor.EditState = esriEditState.esriStateEditing Then
             If MsgBox("Do you want to save edits?", MsgBoxStyle.YesNo, "Assign River/ReachID to XS Cutlines") = MsgBoxResult.Yes Then
                 m_pEditor.StopEditing(True)
@@ -130,7 +130,7 @@ Public Class clsMGeomBridgeRiverNames
 
         Exit Sub
 ErrorHandler:
-
+        MsgBox(CStr(Err.Number) & ", " & Err.Description, MsgBoxStyle.OkOnly, m_toolTip)
     End Sub
 
     Public Overrides ReadOnly Property Enabled() As Boolean
@@ -263,11 +263,12 @@ ch:
         cApLayers = cLayers.GetValue(CStr(0))
         If cApLayers Is Nothing Then
             ApWrapperInfo = "Problem with input themes.  Operation cancelled!"
+            iResult = 20001
             GeoRasNetConfig.g_oAppErr = cLayers.GetValue(CStr(1))
             If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                 ' An error whose message is "20000" is not shown again.
                 If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                    sDebugInfo = Err.Description
+                    sDebugInfo = GeoRasNetConfig.g_oAppErr.ToString()
                     MsgBox(sDebugInfo & " " & ApWrapperInfo, MsgBoxStyle.OkOnly, sOperationName)
                 End If
             End If
@@ -285,7 +286,7 @@ ch:
                 End If
             End If
         End If
-        CalcBCRiverReachIDWp = Err.Number
+        CalcBCRiverReachIDWp = iResult
         Exit Function
 ' CheckErr falls through into ChWp, so the return code and message below are still set after the
 ' framework error handler runs.
@@ -307,7 +308,8 @@ ChWp:
 #Region "The Work Mode Toolkit"
     ''' <summary>
     ''' Worker: writes river and reach codes onto bridge features inside one edit session. Returns
-    ''' Err.Number; on failure the text for the caller is left in m_err and all edits are discarded.
+    ''' Err.Number, or a failed check's code (20000 on a cancel); on failure the text for the caller
+    ''' is left in m_err and all edits are discarded.
     ''' </summary>
     Public Function CalcBCRiverReachIDWk(ByVal pApProgMgr As ApProgworkMgr, ByVal cApLayers As ApLayers, ByVal sTitle As String) As Integer
         Dim pMouseCursor As IMouseCursor
@@ -425,8 +427,8 @@ ChWp:
 
         pRcApField = pRiverApLayer.Fields.GetApFieldByTagName("RiverCode")
         pRhApField = pRiverApLayer.Fields.GetApFieldByTagName("ReachCode")
-        pXsRcApField = pRiverApLayer.Fields.GetApFieldByTagName("RiverCode")
-        pXsRhApField = pRiverApLayer.Fields.GetApFieldByTagName("ReachCode")
+        pXsRcApField = pXsApLayer.Fields.GetApFieldByTagName("RiverCode")
+        pXsRhApField = pXsApLayer.Fields.GetApFieldByTagName("ReachCode")
 
         ' Index 1 fields belong to the river class and index 2 fields to the bridge class.
         ' FindField returns -1 when a name is missing.
@@ -469,7 +471,7 @@ ChWp:
         If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then pMouseCursor.SetCursor(2)
         m_pApp.StatusBar.Message(0) = "Calculating RiverID and ReachID ..."
         'Define the edit workspace
-        pAcesDS = pRiverFClass
+        pAcesDS = pXsFClass
         pWorkspace = pAcesDS.Workspace
         'Start editing the workspace
         m_pEditor.StartEditing(pWorkspace)
@@ -526,12 +528,14 @@ ChWp:
             End If
 
             'update rivercode and reachcode in bridge layer
-            sRvRcIdx = CStr(pRiverFound.Value(pXsRcIdx1))
-            sRvRhIdx = CStr(pRiverFound.Value(pXsRhIdx1))
-            pAcesFeat.Value(pXsRcIdx2) = sRvRcIdx
-            pAcesFeat.Value(pXsRhIdx2) = sRvRhIdx
-            ' Stored values become permanent only when StopEditing(True) runs after the loop.
-            pAcesFeat.Store()
+            If Not pRiverFound Is Nothing Then
+                sRvRcIdx = CStr(pRiverFound.Value(pXsRcIdx1))
+                sRvRhIdx = CStr(pRiverFound.Value(pXsRhIdx1))
+                pAcesFeat.Value(pXsRcIdx2) = sRvRcIdx
+                pAcesFeat.Value(pXsRhIdx2) = sRvRhIdx
+                ' Stored values become permanent only when StopEditing(True) runs after the loop.
+                pAcesFeat.Store()
+            End If
 
             'Get the next bridge feature
             pAcesFeat = pFeatCur.NextFeature
@@ -554,7 +558,7 @@ ChWp:
         Exit Function
 ' Falls through to ChWk so cursors are released and edits are discarded on every error.
 CheckErr:
-        GeoRasNetConfig.ApErrorHandler(20001, "CalcBCRiverReachWk", sDebugInfo)
+        GeoRasNetConfig.ApErrorHandler(iOperationKey, "CalcBCRiverReachWk", sDebugInfo)
 ChWk:
         If Not pFeatCur Is Nothing Then
             MiscUtil.ReleaseComObject(pFeatCur)
@@ -570,7 +574,9 @@ ChWk:
             m_pEditor.StopEditing(False)
         End If
         CalcBCRiverReachIDWk = Err.Number
-        progressBar.Hide()
+        ' A check or a cancel returns its own code (20000 for a cancel, which callers keep silent).
+        If iOperationKey <> 0 Then CalcBCRiverReachIDWk = iOperationKey
+        If Not progressBar Is Nothing Then progressBar.Hide()
         If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
             ' An error whose message is "20000" leaves m_err unchanged.
             If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then

@@ -232,7 +232,7 @@ L0:
             If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                 ' An application error whose message is the cancel code 20000 gets no message box.
                 If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                    Dim sErr As String = Err.Description
+                    Dim sErr As String = GeoRasNetConfig.g_oAppErr.ToString()
                     ' ReSharper disable LocalizableElement
                     MsgBox(sErr & " " & sMsg, vbOKOnly, sFrom)
                     ' ReSharper restore LocalizableElement
@@ -466,8 +466,8 @@ L0:
 
         m_pApp.StatusBar.Message(0) = "Calculating station for Cross-Sections..."
 
-        ' get river workspace and start editing
-        pDataset = CType(xRiverFC, IDataset)
+        ' get bridge workspace and start editing
+        pDataset = CType(xBCFC, IDataset)
         pWork = pDataset.Workspace
         ' Every Store in the loop runs inside this edit session. Only the normal path saves, at
         ' StopEditing(True). Any jump to L0 or L1 discards the session, so a failure on one bridge
@@ -507,6 +507,11 @@ L0:
             End If
 
             Dim xRiverFeature As IFeature = xCursor.NextFeature
+            If xRiverFeature Is Nothing Then
+                sMsg = "The Bridges/Culverts feature does not intersect any river feature!" & vbNewLine & "Bridges/Culverts Line OID = " & xFeature.OID
+                iErr = 20003
+                GoTo L0
+            End If
 
             xTopoOp = CType(xRiverFeature.Shape, ITopologicalOperator)
             ' A 0-dimension intersect of two polylines yields their crossing points as a point

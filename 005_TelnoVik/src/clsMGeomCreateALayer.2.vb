@@ -24,7 +24,7 @@ Public Class clsMGeomCreateALayer
         ' silently not created.
         Dim oKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Keyy, True)
         If Not oKey Is Nothing Then
-            oKey.CreateSubKey(tmpStr)
+            oKey.CreateSubKey(tmpStr).Close()
             oKey.Close()
         End If
     End Sub
@@ -38,9 +38,9 @@ Public Class clsMGeomCreateALayer
         Dim Keyy As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim oKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Keyy, True)
         If Not oKey Is Nothing Then
-            ' DeleteSubKey throws when the subkey does not exist, as happens when Reg found no
+            ' DeleteSubKey does not throw when the subkey does not exist, as happens when Reg found no
             ' PremierToolbars key.
-            oKey.DeleteSubKey(tmpStr)
+            oKey.DeleteSubKey(tmpStr, False)
             oKey.Close()
         End If
     End Sub

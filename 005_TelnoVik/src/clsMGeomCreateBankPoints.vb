@@ -275,7 +275,7 @@ Public NotInheritable Class clsMGeomCreateBankPoints
             Return True
         End If
 
-        If Err.Number <> ApFramework9.ApErrorCode.eNoError Then
+        If Not pLayer Is Nothing Then
             If isilent = 0 Then
                 If Err.Number = 0 Then
                     MsgBox("BankPoints layer created successfully!" & vbLf & "Complete layer by digitizing features.", MsgBoxStyle.OkOnly, sCaption)

@@ -216,7 +216,7 @@ Public NotInheritable Class clsMGeomCreateBankPts
                     ' An error whose message equals "20000" is not reported to the user.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
                         Dim strErrTmp As String
-                        strErrTmp = Err.Description
+                        strErrTmp = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(strErrTmp & " " & sErr, MsgBoxStyle.OkOnly, sHelpTopic)
                     End If
                 End If

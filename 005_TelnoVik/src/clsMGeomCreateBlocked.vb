@@ -231,7 +231,7 @@ Imports ESRI.APWR.ApFramework
                     ' message box.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then  'user cancelled
 
-                        Dim msg2 As String = Err.Description
+                        Dim msg2 As String = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(msg2 & " " & MsgToUser, , sTitle)
 
                         Exit Sub
@@ -303,11 +303,12 @@ Imports ESRI.APWR.ApFramework
 
             Dim sLayerCrtBlocked As String = ""
             If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
+                pALayerCrtBlocked = cApLayers.GetApLayerByTagName("BlockedObs")
                 iLayerCount = cApLayers.Count()
                 For l = 0 To iLayerCount
                     l = l + 1
                     sLayerCrtBlocked = sLayerCrtBlocked & "Layer" & l & "=" & pALayerCrtBlocked.TagName & vbLf
-                    sLayerCrtBlocked = sLayerCrtBlocked & pALayerCrtBlocked.ToString()("  ") & vbLf
+                    sLayerCrtBlocked = sLayerCrtBlocked & "  " & pALayerCrtBlocked.ToString() & vbLf
                 Next
                 MsgBox(sLayerCrtBlocked, , sTitle)
             End If

@@ -239,7 +239,7 @@ Imports ESRI.APWR.ApFramework
                     ' "20000" is the user-cancel code. A cancel ends the command quietly.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then  'user cancelled
 
-                        Dim msg2 As String = Err.Description
+                        Dim msg2 As String = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(msg2 & " " & MsgToUser, , sTitle)
 
                         Exit Sub
@@ -313,10 +313,10 @@ Imports ESRI.APWR.ApFramework
             Dim sLayerCrtBoundary As String = ""
             If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
                 iLayerCount = cApLayers.Count()
-                For l = 0 To iLayerCount
-                    l = l + 1
+                pALayerCrtBoundary = cApLayers.GetApLayerByTagName("Bridges")
+                For l = 1 To iLayerCount
                     sLayerCrtBoundary = sLayerCrtBoundary & "Layer" & l & "=" & pALayerCrtBoundary.TagName & vbLf
-                    sLayerCrtBoundary = sLayerCrtBoundary & pALayerCrtBoundary.ToString()("  ") & vbLf
+                    sLayerCrtBoundary = sLayerCrtBoundary & "  " & pALayerCrtBoundary.ToString() & vbLf
                 Next
                 MsgBox(sLayerCrtBoundary, , sTitle)
             End If

@@ -270,7 +270,7 @@ Public Class clsMGeomCreateInWeir
             If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                 ' An application error whose message is "20000" is not shown to the user.
                 If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                    sErrDesc = Err.Description
+                    sErrDesc = GeoRasNetConfig.g_oAppErr.ToString()
                     MsgBox(sErrDesc & " " & sMsg,
                            MsgBoxStyle.OkOnly, sTitle)
                 End If
@@ -357,8 +357,8 @@ errHandler:
 
         '*** Set up debug environement
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-            For i = 0 To cApLayers.Count
-                i = i + 1
+            pAplayer = cApLayers.GetApLayerByTagName("InlineStructures")
+            For i = 1 To cApLayers.Count
                 sOut = sOut & "Layer" & CStr(i) & "=" & pAplayer.TagName & vbNewLine
                 sOut = sOut & pAplayer.ToString("  ") & vbNewLine
             Next i

@@ -247,7 +247,7 @@ ExitSub:
                     ' A g_oAppErr message of "20000" suppresses the box, the same code the
                     ' caller treats as a silent exit.
                     If Not g_oAppErr.Message = CStr(20000) Then
-                        Dim Description As String = Err.Description
+                        Dim Description As String = g_oAppErr.ToString()
                         MsgBox(Description + " " + sErrorContinue, vbOKOnly, sTitle)
                     End If
                 End If

@@ -187,7 +187,7 @@ CommandExit:
                     ' shown.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
                         'Standard MessageBox, there is no global error handler in this tool.
-                        Dim PromptText As String = Err.Description
+                        Dim PromptText As String = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(PromptText & " " & sMsg, , sCaption)
                     End If
                 End If
@@ -252,10 +252,11 @@ ErrBranch:
 
                 'list the layers if in debug mode
                 If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
+                    pApLayer = cApLayers.GetApLayerByTagName("LandUse")
                     For iCnt = 0 To cApLayers.Count
                         iCnt = iCnt + 1
                         sMsg = sMsg & "Layer" & CStr(iCnt) & "=" & pApLayer.TagName & vbCrLf
-                        sMsg = sMsg & pApLayer.ToString().Chars("  ") & vbCrLf
+                        sMsg = sMsg & "  " & pApLayer.ToString() & vbCrLf
                     Next
                     MsgBox(sMsg, MsgBoxStyle.OkOnly, sTitle)
                 End If

@@ -232,7 +232,7 @@ Public Class clsMGeomCreateLatWeir
             ' An error whose message is 20000 is not shown; any other is.
             If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                 If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                    sErrMsg = Err.Description
+                    sErrMsg = GeoRasNetConfig.g_oAppErr.ToString()
                     MsgBox(sErrMsg & " " & sBaseDirectory, , sTitle)
                 End If
             End If
@@ -313,6 +313,7 @@ ErrHandler:
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
             Dim j As Integer
 
+            oApLayer = cApLayers.GetApLayerByTagName("LateralStructures")
             For j = 0 To cApLayers.Count()
                 j = j + 1
                 sErrMsg = sErrMsg & "Layer" & j & "=" & oApLayer.TagName & vbCr & vbLf

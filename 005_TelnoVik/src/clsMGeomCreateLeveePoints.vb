@@ -239,7 +239,7 @@ Public Class clsMGeomCreateLeveePoints
                 ' 20000 is not shown; any other is.
                 If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                        sErrMsg = Err.Description
+                        sErrMsg = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(sErrMsg & " " & sBaseDirectory, , sTitle)
                     End If
                 End If

@@ -191,7 +191,7 @@ Public Class clsMGeomCreateLevees
                 ' the sub also ends without any message.
                 If GeoRasNetConfig.g_oAppErr Is Nothing = False Then
                     If GeoRasNetConfig.g_oAppErr.Message <> "20000" Then
-                        Dim serr As String = Err.Description
+                        Dim serr As String = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(serr & " " & sMsg, vbOKOnly, sTitle)
                         Exit Sub
                     End If
@@ -278,10 +278,11 @@ ErrorHandler:
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
             Dim sDebug As String
             Dim i As Integer
+            pApLayer = cApLayers.GetApLayerByTagName("Levees")
             For i = 0 To cApLayers.Count
                 i = i + 1
                 sDebug = sDebug + "Layer" & i & "=" & pApLayer.TagName & vbCrLf
-                sDebug = sDebug & pApLayer.ToString.Chars("  ") & vbCrLf
+                sDebug = sDebug & "  " & pApLayer.ToString & vbCrLf
             Next
             MsgBox(sDebug, vbOKOnly, sTitle)
         End If

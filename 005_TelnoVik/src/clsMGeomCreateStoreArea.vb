@@ -280,10 +280,10 @@ ErrorHandler:
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
             Dim sDebug As String
             Dim i As Integer
-            For i = 0 To cApLayers.Count
-                i = i + 1
+            pApLayer = cApLayers.GetApLayerByTagName("StorArea")
+            For i = 1 To cApLayers.Count
                 sDebug = sDebug + "Layer" & i & "=" & pApLayer.TagName & vbCrLf
-                sDebug = sDebug & pApLayer.ToString.Chars("  ") & vbCrLf
+                sDebug = sDebug & "  " & pApLayer.ToString & vbCrLf
             Next
             MsgBox(sDebug, vbOKOnly, sTitle)
         End If

@@ -254,7 +254,7 @@ SubExit:
                     ' An error whose Message is "20000" gets no message box, the same convention
                     ' the return value 20000 follows below.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                        Dim sErrVal As String = Err.Description
+                        Dim sErrVal As String = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(sErrVal & " " & sErrMsg, MsgBoxStyle.OkOnly, sTitle)
                     End If
                 End If
@@ -282,11 +282,11 @@ SubExit:
 ErrorHandler:
         If GeoRasNetConfig.g_oAppErr Is Nothing = False Then
             If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                Dim sErrVal As String = Err.Description
+                Dim sErrVal As String = IIf(Err.Number = 0, sErrMsg, Err.Description)
                 MsgBox(sErrVal, MsgBoxStyle.OkOnly, sTitle)
             End If
         Else
-            MsgBox(CStr(Err.Number) & ", " & Err.Description, MsgBoxStyle.OkOnly, sTitle)
+            MsgBox(IIf(Err.Number = 0, sErrMsg, CStr(Err.Number) & ", " & Err.Description), MsgBoxStyle.OkOnly, sTitle)
         End If
     End Sub
 
@@ -297,7 +297,8 @@ ErrorHandler:
     ''' <remarks></remarks>
     Private Function CreateStorConnLayerWk(ByVal pApProgMgr As ApProgworkMgr, ByVal cApLayers As ApLayers, ByVal sTitle As String) As Integer
 
-        ' Both exits return Err.Number, so the result is zero unless a runtime error was raised.
+        ' Both exits return Err.Number, or lErrNo when an input check fails without a runtime error,
+        ' so the result is zero only on success.
         On Error GoTo ErrorHandler
 
         Dim sErrMsg As String, sErrVal As String
@@ -327,12 +328,12 @@ ErrorHandler:
         'For debugging
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
             Dim I As Integer
-            Dim ApLayer As ApLayer
+            Dim ApLayer As ApLayer = cApLayers.GetApLayerByTagName("SAConnections")
             For I = 0 To cApLayers.Count
                 I = I + 1
 
                 sErrMsg = sErrMsg & "Layer" & I & "=" & ApLayer.TagName & vbNewLine
-                sErrMsg = sErrMsg & ApLayer.ToString().Chars(CInt("  ")) & vbNewLine
+                sErrMsg = sErrMsg & "  " & ApLayer.ToString() & vbNewLine
             Next
             MsgBox(sErrMsg, MsgBoxStyle.OkOnly, sTitle)
         End If
@@ -369,7 +370,7 @@ SubExit:
         Exit Function
 
 ErrorHandler:
-        CreateStorConnLayerWk = Err.Number
+        CreateStorConnLayerWk = IIf(Err.Number = 0, lErrNo, Err.Number)
         If GeoRasNetConfig.g_oAppErr Is Nothing = False Then
             If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
                 sErrVal = Err.Description

@@ -248,7 +248,7 @@ SubExit:
                 If GeoRasNetConfig.g_oAppErr Is Nothing = False Then
                     ' An error whose Message is "20000" gets no message box.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                        Dim sErrVal As String = Err.Description
+                        Dim sErrVal As String = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(sErrVal & " " & sErrMsg, MsgBoxStyle.OkOnly, sTitle)
                     End If
                 End If
@@ -316,12 +316,11 @@ SubExit:
             'For debugging
             If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
                 Dim I As Integer
-                Dim ApLayer As ApLayer
-                For I = 0 To cApLayers.Count
-                    I = I + 1
+                Dim ApLayer As ApLayer = cApLayers.GetApLayerByTagName("Stream2d")
+                For I = 0 To cApLayers.Count - 1
 
-                    sErrMsg = sErrMsg & "Layer" & I & "=" & ApLayer.TagName & vbNewLine
-                    sErrMsg = sErrMsg & ApLayer.ToString().Chars(CInt("  ")) & vbNewLine
+                    sErrMsg = sErrMsg & "Layer" & (I + 1) & "=" & ApLayer.TagName & vbNewLine
+                    sErrMsg = sErrMsg & "  " & ApLayer.ToString() & vbNewLine
                 Next
                 MsgBox(sErrMsg, MsgBoxStyle.OkOnly, sTitle)
             End If

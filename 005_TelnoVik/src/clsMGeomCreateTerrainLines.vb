@@ -225,7 +225,7 @@ Public NotInheritable Class clsMGeomCreateTerrainLines
             GeoRasNetConfig.g_oAppErr = CType(lTerrainLineFeatureLayers.GetValue(1), ApError)
             If (GeoRasNetConfig.g_oAppErr Is Nothing) = False Then
                 If Not GeoRasNetConfig.g_oAppErr.Message = CStr(20000) Then
-                    Dim myerr = Err.Description
+                    Dim myerr = GeoRasNetConfig.g_oAppErr.ToString()
                     MsgBox(myerr & " " & sErr, MsgBoxStyle.OkOnly, sTitle)
                 End If
             End If
@@ -289,10 +289,11 @@ L0:
         Dim i As Integer
         Dim pApLayer As ApLayer
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
+            pApLayer = cApLayers.GetApLayerByTagName("TerrainLine")
             For i = 0 To cApLayers.Count
                 i += 1
                 sErr &= "Layer" & CStr(i) & "=" & pApLayer.TagName & vbNewLine
-                sErr &= pApLayer.ToString.Chars("  ") & vbNewLine
+                sErr &= "  " & pApLayer.ToString & vbNewLine
             Next i
 
             MsgBox(sErr, , sTitle)
@@ -334,7 +335,7 @@ L0:
         Exit Function
 L0:
         'module level Error handler
-        CreateTerrainLineLayerWk = Err.Number
+        CreateTerrainLineLayerWk = IIf(Err.Number <> 0, Err.Number, j)
 
         If (GeoRasNetConfig.g_oAppErr Is Nothing) = False Then
             If Not GeoRasNetConfig.g_oAppErr.Message = CStr(20000) Then

@@ -216,7 +216,7 @@ Public NotInheritable Class clsMGeomCreateTerrainTile
                 If GeoRasNetConfig.g_oAppErr IsNot Nothing Then
                     ' An error message equal to 20000 suppresses the message box.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                        sErrDesc = Err.Description
+                        sErrDesc = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(sErrDesc & " " & sMsg, MsgBoxStyle.OkOnly, sTitle)
                     End If
                 End If
@@ -286,9 +286,9 @@ ErrorHandler:
                 Dim pRenderer As ISimpleRenderer
                 Dim pFillSymbol As ISimpleFillSymbol
                 If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-                    For iIndex = 0 To cApLayers.Count
-                        iIndex = iIndex + 1
-                        sMsg = sMsg & "Layer" & CStr(iIndex) & "=" & pApLayer.TagName & vbCrLf
+                    For iIndex = 0 To cApLayers.Count - 1
+                        pApLayer = cApLayers.GetApLayerByTagName("TerrainTiles")
+                        sMsg = sMsg & "Layer" & CStr(iIndex + 1) & "=" & pApLayer.TagName & vbCrLf
                         sMsg = sMsg & pApLayer.ToString("  ") & vbCrLf
                     Next
                     MsgBox(sMsg, MsgBoxStyle.OkOnly, sTitle)

@@ -229,7 +229,7 @@ Public Class clsMGeomCreateXScutlines
                 If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                     ' A g_oAppErr whose message is "20000" produces no message box.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                        Dim m_sApErrorMsg As String = Err.Description
+                        Dim m_sApErrorMsg As String = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(m_sApErrorMsg & " " & "Problem with input themes.  Operation cancelled!", vbOKOnly, sCreateLayer)
                     End If
                 End If
@@ -304,10 +304,11 @@ errHandler:
             Dim sDebug As String
             Dim i As Integer
 
+            pInputLayer = cApLayers.GetApLayerByTagName("XSCutLines")
             For i = 0 To cApLayers.Count
                 i = i + 1
                 sDebug = sDebug & "Layer" & i & "=" & pInputLayer.TagName & vbCrLf
-                sDebug = sDebug & pInputLayer.ToString().Chars(CInt("  ")) & vbCrLf
+                sDebug = sDebug & pInputLayer.ToString() & "  " & vbCrLf
             Next
             MsgBox(sDebug, vbOKOnly, sTitle)
         End If
@@ -355,9 +356,10 @@ errHandler:
         If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
             If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
                 Dim m_sApErrorMsg As String = Err.Description
+                MsgBox(m_sApErrorMsg, vbOKOnly, sTitle)
             End If
         Else
-
+            MsgBox(Err.Number & ", " & Err.Description, vbOKOnly, sTitle)
         End If
         Return iLastError
     End Function

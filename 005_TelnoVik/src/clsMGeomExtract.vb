@@ -130,7 +130,7 @@ Public Class clsMGeomExtract
 
                     ' A new dialog is created on every click. The help settings, application,
                     ' document and map must be set before ShowDialog.
-                    Dim aForm As New frmXMLExport
+                    Using aForm As New frmXMLExport
 
                     ' set variables for help topic
                     aForm.FormHelpFile = GeoRasNetConfig.g_sHelpFileName
@@ -146,6 +146,7 @@ Public Class clsMGeomExtract
                     ' Modal: blocks until the user closes the dialog.
                     aForm.ShowDialog()
                     If aForm.OK = False Then Exit Sub
+                    End Using
                 End If
             End If
 

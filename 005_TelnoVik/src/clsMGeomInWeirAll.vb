@@ -339,7 +339,7 @@ ErrorHandler:         MsgBox(Err.Number & ", " & Err.Description)
 					' An error whose message is 20000 closes the batch without any message
 					' box.
 					If g_oAppErr.Message <> CStr(20000) Then
-						Dim sMsg As String = Err.Description
+						Dim sMsg As String = g_oAppErr.ToString()
 						MsgBox(sMsg & " " & sErrMsg, MsgBoxStyle.OkOnly, sOpName)
 					End If
 				End If

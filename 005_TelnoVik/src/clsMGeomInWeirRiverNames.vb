@@ -283,7 +283,7 @@ L0:
             If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                 ' A stored message of "20000" is the user-cancel code, so no box is shown for it.
                 If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                    sReturn = Err.Description
+                    sReturn = GeoRasNetConfig.g_oAppErr.ToString()
                     MsgBox(sReturn & " " & sError, MsgBoxStyle.OkOnly, sTitle)
                 End If
             End If
@@ -454,14 +454,13 @@ L0:
         Dim pApFieldSRCode As ApField
         Dim pApFieldSReachCode As ApField
 
-        ' The InlineStructures field indexes are looked up with the Stream2d layer's RiverCode and
-        ' ReachCode field names, so the structure layer must carry fields with exactly those
-        ' names.
+        ' The InlineStructures field indexes are looked up with the InlineStructures layer's own
+        ' RiverCode and ReachCode field names.
         pApFieldRCode = layerStreamsPb.Fields.GetApFieldByTagName("RiverCode")
         pApFieldRechCode = layerStreamsPb.Fields.GetApFieldByTagName("ReachCode")
 
-        pApFieldSRCode = layerStreamsPb.Fields.GetApFieldByTagName("RiverCode")
-        pApFieldSReachCode = layerStreamsPb.Fields.GetApFieldByTagName("ReachCode")
+        pApFieldSRCode = layerStructuresPb.Fields.GetApFieldByTagName("RiverCode")
+        pApFieldSReachCode = layerStructuresPb.Fields.GetApFieldByTagName("ReachCode")
 
         Dim iRiverIDx As Integer
         Dim iReachIDx As Integer
@@ -524,9 +523,9 @@ L0:
 
         Dim pStFeatureClass As IDataset
         Dim pWs As IWorkspace
-        pStFeatureClass = featClassStreamsPb
+        pStFeatureClass = featClassInlineStrPb
         pWs = pStFeatureClass.Workspace
-        ' The edit session is opened on the workspace of the stream feature class. On success it
+        ' The edit session is opened on the workspace of the inline structure class. On success it
         ' is saved only after every structure is stored. On cancel or error L1 stops it without
         ' saving.
         m_pEditor.StartEditing(pWs)
@@ -563,8 +562,7 @@ L0:
             End With
             Dim lFeatCount As Integer
             ' The matches are counted before the search so that more than one intersecting river
-            ' can be rejected. With none, pStrPb is Nothing, the Value read raises an error, and
-            ' the run ends at L1.
+            ' can be rejected. With none, pStrPb is Nothing and the structure is left as it is.
             lFeatCount = featClassStreamsPb.FeatureCount(pSFltr)
             Dim pStrPb As IFeature
             ' The search is non-recycling, so pStrPb stays usable after its cursor is released
@@ -585,11 +583,13 @@ L0:
             End If
             Dim lR As String
             Dim lD As String
-            lR = CStr(pStrPb.Value(iRiverIDx))
-            lD = CStr(pStrPb.Value(iReachIDx))
-            pStFeat.Value(iDRiverIDx) = lR
-            pStFeat.Value(iDReachIDx) = lD
-            pStFeat.Store()
+            If Not pStrPb Is Nothing Then
+                lR = CStr(pStrPb.Value(iRiverIDx))
+                lD = CStr(pStrPb.Value(iReachIDx))
+                pStFeat.Value(iDRiverIDx) = lR
+                pStFeat.Value(iDReachIDx) = lD
+                pStFeat.Store()
+            End If
             pStFeat = pInlFeatCursor.NextFeature
         Loop
 
@@ -631,7 +631,7 @@ L1:
 
         CalcIWRiverReachIDWk = Err.Number
         'hide progress
-        pProgressor.Hide()
+        If Not pProgressor Is Nothing Then pProgressor.Hide()
         ' When the stored error message is "20000", m_err is left unchanged.
         If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
             If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then

@@ -303,7 +303,7 @@ L0:
             If Not TelnoVik.GeoRasNetConfig.g_oAppErr Is Nothing Then
                 ' A message of "20000" is taken as a cancel and is not reported again.
                 If TelnoVik.GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                    sErr = Err.Description
+                    sErr = TelnoVik.GeoRasNetConfig.g_oAppErr.ToString()
                     MsgBox(sErr & " " & sMsg, , sTitle)
                 End If
             End If
@@ -499,9 +499,9 @@ L0:
 
                                     ' Start editing the data and assign new values
                                     '----------------------------------------------
-                                    Dim pDataset As IDataset = pFeatRiver
+                                    Dim pDataset As IDataset = pFeatInlineStr
                                     Dim pWorkspace As IWorkspace = pDataset.Workspace
-                                    ' The edit session is opened on the river feature class's
+                                    ' The edit session is opened on the inline structure class's
                                     ' workspace. The Store calls on the structures happen inside
                                     ' this session and are committed or discarded with it.
                                     m_pEditor.StartEditing(pWorkspace)
@@ -560,6 +560,12 @@ L0:
                                         If Not pRiverFeatCur Is Nothing Then
                                             MiscUtil.ReleaseComObject(pRiverFeatCur)
                                             pRiverFeatCur = Nothing
+                                        End If
+
+                                        If pNewRiverFeat Is Nothing Then
+                                            sMsg = "The Inline Structures feature does not intersect any river feature!" & vbCrLf & "Inline Structures Line OID = " & pNewStrucLine.OID
+                                            lRet = 20003
+                                            GoTo L0
                                         End If
 
                                         pRiverFeatTopo = CType(pNewRiverFeat.Shape, ITopologicalOperator)

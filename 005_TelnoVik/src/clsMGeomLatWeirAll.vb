@@ -342,7 +342,7 @@ EarlyReturn:
                 ' An error message of "20000" is treated as needing no report, matching the 20000
                 ' result code that the three steps accept.
                 If Not GeoRasNetConfig.g_oAppErr.Message = CStr(20000) Then
-                    Dim sTypeOfProblem As String = Err.Description
+                    Dim sTypeOfProblem As String = GeoRasNetConfig.g_oAppErr.ToString()
                     MsgBox(sTypeOfProblem & " " & sRetMsg, , strToolName)
                     Exit Sub
                 End If

@@ -318,11 +318,12 @@ ProcError:
             clsApLayers = clsLayers.GetValue(0)
             If clsApLayers Is Nothing Then
                 pErrorMsg = "Problem with input themes.  Operation cancelled!"
+                lRetVal = 20000
                 GeoRasNetConfig.g_oAppErr = clsLayers.GetValue(1)
                 If GeoRasNetConfig.g_oAppErr IsNot Nothing Then
                     ' The message "20000" marks a silent outcome, so no dialog is shown for it.
                     If GeoRasNetConfig.g_oAppErr.Message <> "20000" Then
-                        sErrDesc = Err.Description
+                        sErrDesc = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(sErrDesc & " " & pErrorMsg, vbOKOnly, sTitle)
                     End If
                 End If
@@ -546,9 +547,10 @@ hell:
         pDs = pLStr3DFClass
         pWs = pDs.Workspace
         ' The edit session is opened on the workspace of the output class. Fields are copied
-        ' before any feature is created and before the target field indexes are looked up below.
-        m_pEditor.StartEditing(pWs)
+        ' before it starts, before any feature is created and before the target field indexes are
+        ' looked up below.
         dbUtil.CopyFeatureClassFields(pLStrFClass, m_pOutFClass, lkIncr, pFieldIndexes)
+        m_pEditor.StartEditing(pWs)
 
         Dim pLStrFCursor As IFeatureCursor
         ' With a non-recycling cursor, each fetched feature is its own object.
@@ -561,11 +563,8 @@ hell:
 
         Dim pFeatureType As esriGeometryType
         pFeatureType = m_pOutFClass.ShapeType()
-        ' Polygon output is treated as multipatch. The multipatch path is taken only when the
-        ' surface is a TIN; a raster surface always goes through shape interpolation.
-        If pFeatureType = esriGeometryType.esriGeometryPolygon Then
-            pFeatureType = esriGeometryType.esriGeometryMultiPatch
-        End If
+        ' The multipatch path is taken only for a multipatch output class over a TIN; a raster
+        ' surface and line or polygon output go through shape interpolation.
         Dim bUseMultiPatch As Boolean
 
         bUseMultiPatch = pFeatureType = esriGeometryType.esriGeometryMultiPatch And TypeOf pSurface Is ITin
@@ -901,8 +900,8 @@ hell:
         pDs = pLStr3DFClass
         pWs = pDs.Workspace
 
-        m_pEditor.StartEditing(pWs)
         dbUtil.CopyFeatureClassFields(pLStrFClass, m_pOutFClass, lkIncr, pFieldIndexes)
+        m_pEditor.StartEditing(pWs)
         Dim pLStrFCursor As IFeatureCursor
         pLStrFCursor = pLStrFClass.Search(Nothing, False)
 
@@ -913,9 +912,6 @@ hell:
 
         Dim pFeatureType As esriGeometryType
         pFeatureType = m_pOutFClass.ShapeType()
-        If pFeatureType = esriGeometryType.esriGeometryPolygon Then
-            pFeatureType = esriGeometryType.esriGeometryMultiPatch
-        End If
         Dim bUseMultiPatch As Boolean
 
         bUseMultiPatch = pFeatureType = esriGeometryType.esriGeometryMultiPatch And TypeOf pSurface Is ITin
@@ -1046,7 +1042,9 @@ hell:
                 pTin = dbUtil.OpenTin(sTerrainTileDirectory, sTerrainTileName)
                 pSurfaceG = pTin
                 pSurface = pSurfaceG
+                m_pInputSurfGDS = pSurfaceG
             End If
+            bUseMultiPatch = pFeatureType = esriGeometryType.esriGeometryMultiPatch And TypeOf pSurface Is ITin
 
 
             'get features from layer in the filtered tile
@@ -1162,6 +1160,11 @@ hell:
             m_pUniqueIDExt.DisableEvent(False)
         End If
 
+        If pTileFeatCur IsNot Nothing Then
+            MiscUtil.ReleaseComObject(pTileFeatCur)
+            pTileFeatCur = Nothing
+        End If
+
         CalcLWElevationsWk4TerrainTiles = Err.Number
 
         If pStepProgressor IsNot Nothing Then pStepProgressor.Hide()
@@ -1202,7 +1205,10 @@ hell:
         Dim pPoly As IPolygon
         pPoly = MiscUtil.InterpolateShape(pSurfaceG, pInPoly)
 
-        If pPoly Is Nothing Then Return Nothing
+        If pPoly Is Nothing Then
+            CType(pTinEdit, ITinEdit).StopEditing(False)
+            Return Nothing
+        End If
 
         Dim pPolyColl As IGeometryCollection
         pPolyColl = pPoly

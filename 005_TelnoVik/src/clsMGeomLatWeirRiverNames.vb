@@ -255,7 +255,7 @@ L0:
                     ' box is shown for it.
                     If (TelnoVik.GeoRasNetConfig.g_oAppErr.Message <> CStr(20000)) Then
                         Dim er As String
-                        er = Err.Description
+                        er = TelnoVik.GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(er & " " & sNextLine, vbOKOnly, sTitle)
                     End If
                 End If
@@ -468,10 +468,10 @@ L0:
         End If
         m_pApp.StatusBar.Message(0) = "Calculating RiverCode and ReachCode..."
         pDataset = pRiverFeatureClass
-        pWS = pDataset.Workspace
+        pWS = CType(pLWFeatureClass, IDataset).Workspace
         pFLGeoDataset = pDataset
-        ' The edit session is opened on the river class's workspace. Every Store on a lateral
-        ' structure below happens inside this session.
+        ' The edit session is opened on the lateral structure class's workspace. Every Store on a
+        ' lateral structure below happens inside this session.
         m_pEditor.StartEditing(pWS)
         pMxApp = m_pApp
         ' The tracker is checked once per feature, so a cancel takes effect before the next
@@ -509,7 +509,7 @@ L0:
             End If
             'Make sure that Field used for ReachCode is not Null
             If (MiscUtil.IsDataNull(pRiverFeature, lStream2dRiverCodeFldIdx) Or MiscUtil.IsDataNull(pRiverFeature, lStream2dReachCodeFldIdx)) Then
-                lErrorNum = 20000
+                lErrorNum = 20003
                 sErrorDescription = vbCrLf & "ReachCode and RiverCode attributes are not populated " & vbCrLf & _
                 "for River feature OID = " & pRiverFeature.OID
                 GoTo CalcLWRiverReachError
@@ -545,7 +545,7 @@ L0:
 ' The error is reported through ApErrorHandler, and execution then falls through into the cleanup
 ' at L1.
 CalcLWRiverReachError:
-        TelnoVik.GeoRasNetConfig.ApErrorHandler(20001, "CalcLWRiverReachWk", sErrorDescription)
+        TelnoVik.GeoRasNetConfig.ApErrorHandler(lErrorNum, "CalcLWRiverReachWk", sErrorDescription)
 L1:
         If Not pLWFeatureCursor Is Nothing Then
             MiscUtil.ReleaseComObject(pLWFeatureCursor)
@@ -557,6 +557,8 @@ L1:
             m_pEditor.StopEditing(False)
         End If
         CalcLWRiverReachIDWk = Err.Number
+        ' A check or a cancel returns its own code (20000 for a cancel, which callers keep silent).
+        If lErrorNum <> 0 Then CalcLWRiverReachIDWk = lErrorNum
         If Not pStepProgressor Is Nothing Then
             pStepProgressor.Hide()
         End If

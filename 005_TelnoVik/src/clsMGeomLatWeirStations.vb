@@ -200,7 +200,7 @@ Exit Sub
             If Not (GeoRasNetConfig.g_oAppErr Is Nothing) Then
                 ' A message of "20000" marks a user cancel, so nothing is shown.
                 If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                    sErr = Err.Description
+                    sErr = GeoRasNetConfig.g_oAppErr.ToString()
                     MsgBox(sErr & " " & sMsg, , sTitle)
                 End If
             End If
@@ -415,9 +415,9 @@ End Function
 
         m_pApp.StatusBar.Message(0) = "Calculating stations for Lateral Structures..."
 
-        ' The edit session is started on the river class's workspace. Structure Store calls below
+        ' The edit session is started on the lateral structure class's workspace. Structure Store calls below
         ' are made inside that session.
-        pDataset = pFeatureClass
+        pDataset = pFeatureClass2
         pWorkspace = pDataset.Workspace
         pGeoDataset = pDataset
         'Start edits

@@ -150,7 +150,7 @@ Public Class clsMGeomLeveeAll
                     m_enabled = False
                 End If
             End If
-            Return True
+            Return m_enabled
         End Get
     End Property
 
@@ -325,7 +325,7 @@ L0:
                     ' An error whose message is "20000" suppresses the message box. The routine
                     ' still exits without running either tool.
                     If Not CBool(GeoRasNetConfig.g_oAppErr.Message = CStr(20000)) Then
-                        sErrDesc = Err.Description
+                        sErrDesc = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(sErrDesc & " " & sResult, MsgBoxStyle.OkOnly, sTitle)
                     End If
                 End If

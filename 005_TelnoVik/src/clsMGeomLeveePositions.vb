@@ -363,7 +363,7 @@ ErrorHandler:
                 If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                     ' Error message 20000 is the silent code, so no message box is raised for it.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                        MsgBox(Err.Description & " " & sResult, , sTitle)
+                        MsgBox(GeoRasNetConfig.g_oAppErr.ToString() & " " & sResult, , sTitle)
                     End If
                 End If
             Else
@@ -1149,14 +1149,18 @@ ErrorHandler:
                 pSpatialFilter = New SpatialFilter
                 With pSpatialFilter
                     .Geometry = feature.Shape
-                    ' The tile's own shape field name is used here in upper case.
-                    .GeometryField = UCase(pTerrainTileFeaCls.ShapeFieldName)
+                    ' The levee class's own shape field name is used here in upper case.
+                    .GeometryField = UCase(pLev3DFeaCls.ShapeFieldName)
                     ' Contains only matches levees lying wholly inside this tile polygon. A levee
                     ' that spans two tiles is contained by neither, so it gets no rows.
                     .SpatialRel = esriSpatialRelEnum.esriSpatialRelContains
                 End With
                 ' In tiled mode the levee cursor is replaced for each tile. Which levees are
                 ' processed then depends on the tile search, not on the layer selection.
+                If Not (pCursor Is Nothing) Then
+                    MiscUtil.ReleaseComObject(pCursor)
+                    pCursor = Nothing
+                End If
                 pCursor = pLev3DFeaCls.Search(pSpatialFilter, False)
 
             End If
@@ -1404,6 +1408,11 @@ ErrorHandler:
         If Not (pCursor Is Nothing) Then
             MiscUtil.ReleaseComObject(pCursor)
             pCursor = Nothing
+        End If
+
+        If Not (pTerrainTileCursor Is Nothing) Then
+            MiscUtil.ReleaseComObject(pTerrainTileCursor)
+            pTerrainTileCursor = Nothing
         End If
 
         LeveePositionsWk4TerrainTiles = Err.Number

@@ -353,7 +353,7 @@ ErrHandler: MsgBox(Err.Number & ", " & Err.Description)
                     ' box.
                     If Not (GeoRasNetConfig.g_oAppErr.Message = CStr(20000)) Then
                         Dim sErrMsg As String
-                        sErrMsg = Err.Description
+                        sErrMsg = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(sErrMsg & " " & sMsg, MsgBoxStyle.OkOnly, sTag)
                     End If
                 End If
@@ -648,14 +648,14 @@ Exit_Proc:
         pInDataset = pLeveesFClass
         pInWorkspace = pInDataset.Workspace
 
-        ' All 3D features are written inside this edit session on the levee workspace. It is
-        ' saved only at the normal end and discarded on any error or cancel.
-        m_pEditor.StartEditing(pInWorkspace)
-
         pInFC = m_pInputGDS
         ' Missing attribute fields are added to the output class before any feature is
         ' created, because the copy loop looks up each output field by name.
         CopyFeatureClassFields(pInFC, m_pOutFClass, lStart2DCopyFieldIndex, lCopied2DShpFieldIndexes)
+
+        ' All 3D features are written inside this edit session on the levee workspace. It is
+        ' saved only at the normal end and discarded on any error or cancel.
+        m_pEditor.StartEditing(pInWorkspace)
 
         pQFilter = New QueryFilter
         ' Levee shapes are returned in the levee class's own spatial reference.
@@ -1291,10 +1291,10 @@ errhandler:
         pInDataset = pLeveesFClass
         pInWorkspace = pInDataset.Workspace
 
-        m_pEditor.StartEditing(pInWorkspace)
-
         pInFC = m_pInputGDS
         CopyFeatureClassFields(pInFC, m_pOutFClass, lStart2DCopyFieldIndex, lCopied2DShpFieldIndexes)
+
+        m_pEditor.StartEditing(pInWorkspace)
 
         pQFilter = New QueryFilter
         pQFilter.OutputSpatialReference("Shape") = m_pInputGDS.SpatialReference
@@ -1380,13 +1380,17 @@ errhandler:
                     'Select the levees that lie within the tile extent
                     .Geometry = pTerrainTileFeature.Shape
                     ' The shape field name is upper-cased before being set on the filter.
-                    .GeometryField = UCase(pTerrainTilesFClass.ShapeFieldName)
+                    .GeometryField = UCase(pLeveesFClass.ShapeFieldName)
                     ' Contains, not intersects, so a levee crossing a tile edge is not drawn
                     ' from a partial surface.
                     .SpatialRel = esriSpatialRelEnum.esriSpatialRelContains
                 End With
 
                 ' query the Levees based on the Tile Extent
+                If Not (pCursor Is Nothing) Then
+                    Call MiscUtil.ReleaseComObject(pCursor)
+                    pCursor = Nothing
+                End If
                 pCursor = pLeveesFClass.Search(pSpFilter, False)
 
             End If
@@ -1666,11 +1670,10 @@ errhandler:
     ''' <summary>
     ''' Adds to the output class, as a clone, every input attribute field it lacks, skipping
     ''' geometry, OID and the shape length and area fields. It collects the input indexes of all
-    ''' attribute fields. Both result parameters are passed ByVal, so the values set here are
-    ''' not seen by the caller.
+    ''' attribute fields.
     ''' </summary>
     Private Sub CopyFeatureClassFields(ByVal pInFC As IFeatureClass, ByVal pOutFC As IFeatureClass, _
-            ByVal lOutStartFieldIndex As Integer, ByVal pCopiedFieldIndexes As ILongArray)
+            ByRef lOutStartFieldIndex As Integer, ByRef pCopiedFieldIndexes As ILongArray)
 
         Dim OutFields As IFields
         Dim InFields As IFields
@@ -1799,6 +1802,8 @@ ErrHandler:
         Do Until pFeat Is Nothing
             If MiscUtil.IsDataNull(pFeat, iFieldIndex) Then
                 CheckHydroID = pFeat.OID
+                Call MiscUtil.ReleaseComObject(pFCurs)
+                pFCurs = Nothing
                 Exit Function
 
             End If

@@ -251,7 +251,7 @@ Imports esriCarto = ESRI.ArcGIS.Carto
                 ' it.
                 If Not GeoRasNetConfig.g_oAppErr.Message = CStr(20000) Then
                     Dim sDummy As String
-                    sDummy = Err.Description
+                    sDummy = GeoRasNetConfig.g_oAppErr.ToString()
                     MsgBox(sDummy + " " + sErrReturn, MsgBoxStyle.OkOnly, sTitle)
                 End If
             End If
@@ -415,17 +415,17 @@ L0:
 
         iLandUse = pFtrCls.FindField(sLUFieldName)
         If m_XSManning.optLUManTab.Checked Then
-            ' Both checks run before StartEditing, so returning -1 here leaves no edit session
+            ' Both checks run before StartEditing, so returning here leaves no edit session
             ' open. The field chosen on the form must exist under the same name in both the
             ' land-use layer and the LUManning table.
             If (iLandUse < 0) Then
                 MsgBox("Failed to find landuse field " & sLUFieldName & " in landuse layer", MsgBoxStyle.OkOnly, "TelnoVik")
-                Return (-1)
+                Return (20000)
             End If
             iLUCodeLookup = pMaTab.FindField(GeoRasNetConfig.g_sLUFieldName)
             If (iLUCodeLookup < 0) Then
                 MsgBox("Failed to find landuse field " & sLUFieldName & " in LUManning table", MsgBoxStyle.OkOnly, "TelnoVik")
-                Return (-1)
+                Return (20000)
             End If
             inValueLookup = pMaTab.FindField(pApFldNValueLookup.Name)
         End If
@@ -696,13 +696,13 @@ L0:
                             pFtrCursorLandUse = Nothing
                         End If
 
-                        OID = pFtrLU.OID
-
                         If pFtrLU Is Nothing Then
                             sErrMsg = "Land Use layer's extent is deficient!" & vbLf & "Check XS cutline feature OID: " & pFtrXs.OID
-                            Val = 20000
+                            Val = 20003
                             GoTo L0
                         End If
+
+                        OID = pFtrLU.OID
 
                         If m_XSManning.optLUManTab.Checked Then
                             ' Only the first related lookup row is read. When several lookup rows
@@ -711,8 +711,14 @@ L0:
                             RltdRows.Reset()
                             pRow = RltdRows.Next
 
+                            If pRow Is Nothing Then
+                                Val = 20003
+                                sErrMsg = vbCrLf & "N_Value attribute is not found for landuse feature OID = " & pFtrLU.OID
+                                GoTo L0
+                            End If
+
                             If MiscUtil.IsDataNull(pRow, inValueLookup) Then
-                                Val = 20000
+                                Val = 20003
                                 sErrMsg = vbCrLf & "N_Value attribute is not found for LU-Manning OID = " & pRow.OID
                                 GoTo L0
                             End If
@@ -790,9 +796,13 @@ L1:
             pFtrCursorXS = Nothing
         End If
 
-        ExtractNValuesWk = Err.Number
+        If Val = 20000 Then
+            ExtractNValuesWk = Val
+        Else
+            ExtractNValuesWk = Err.Number
+        End If
 
-        m_Step.Hide()
+        If Not m_Step Is Nothing Then m_Step.Hide()
 
         If Not m_pEditor.EditState = esriEditState.esriStateNotEditing Then
             m_pEditor.StopEditing(False)
@@ -809,12 +819,12 @@ L1:
         End If
         ' This error code gets a message that names the land-use and cut-line features being
         ' processed when it occurred.
-        If Err.Number = -2147220968 Then
+        If Err.Number = -2147220968 AndAlso Not pFtrLU Is Nothing AndAlso Not pFtrXs Is Nothing Then
             m_err = "Topological operation failed due to non-simple geometries of following features:" & vbLf & _
                     "Landuse feautre OID " & pFtrLU.OID & vbLf & _
                     "XS feature OID " & pFtrXs.OID
-        Else
-            m_err = "Operation failed on geometries of following features: " & vbLf & _
+        ElseIf Not pFtrLU Is Nothing AndAlso Not pFtrXs Is Nothing Then
+            m_err = m_err & vbLf & "Operation failed on geometries of following features: " & vbLf & _
                     "Landuse feautre OID " & pFtrLU.OID & vbLf & _
                     "XS feature OID " & pFtrXs.OID & vbLf & _
                     "Err.Number " & CStr(Err.Number)

@@ -210,7 +210,7 @@ L0:
                 ' An error whose message is "20000" has already been reported, so it gets no
                 ' second box.
                 If GeoRasNetConfig.g_oAppErr.Message <> CType(20000, String) Then
-                    Dim scap As String = Err.Description
+                    Dim scap As String = GeoRasNetConfig.g_oAppErr.ToString()
                     MsgBox(scap & " " & sMsg, MsgBoxStyle.OkOnly, ParamList)
                 End If
             End If

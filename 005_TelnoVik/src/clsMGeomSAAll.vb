@@ -388,13 +388,13 @@ ErrorHandler:
                 ' When no layers come back, a "20000" message exits with nothing shown. When there
                 ' is no g_oAppErr at all, it also exits with nothing shown.
                 If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                    Dim sErrMsg As String = Err.Description
+                    Dim sErrMsg As String = GeoRasNetConfig.g_oAppErr.ToString()
                     MsgBox(sErrMsg & " " & sErr, MsgBoxStyle.OkOnly, sToolName)
                 Else
-                    Exit Sub
+                    GoTo NormEnd
                 End If
             End If
-            Exit Sub
+            GoTo NormEnd
         End If
         ' The three steps run in this fixed order on the same oLayers. Each runs only if the one
         ' before returned 0 or 20000.
@@ -479,6 +479,7 @@ ErrorHandler:
             MsgBox(CStr(Err.Number) & ", " & Err.Description, MsgBoxStyle.OkOnly, sToolName)
         End If
 NormEnd:
+        If frmDialog IsNot Nothing Then frmDialog.Dispose()
     End Sub
 #End Region
 

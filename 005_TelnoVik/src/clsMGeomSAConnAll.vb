@@ -274,7 +274,7 @@ ErrorHandler:
             Exit Sub
         Else
             ' An empty topic falls back to the caption on the next line.
-            m_sHelpTopic = ApConfigWork.pApProgMgr.GetFunctionParam(ApConfig.ConfigNodeName(""), "SACElevations", ApConfigWork.pApProgMgr.GetResString(ApConfigWork.ApKeyConstants.ceHelpTopic), "", "") ' help topic id is stored as HelpTopic param in ArcMap mxt file 
+            m_sHelpTopic = ApConfigWork.pApProgMgr.GetFunctionParam(ApConfig.ConfigNodeName(""), "SACAll", ApConfigWork.pApProgMgr.GetResString(ApConfigWork.ApKeyConstants.ceHelpTopic), "", "") ' help topic id is stored as HelpTopic param in ArcMap mxt file 
             m_sHelpTopic = IIf(m_sHelpTopic = "", m_caption, m_sHelpTopic)
         End If
         Exit Sub
@@ -437,7 +437,7 @@ ErrHandler:
                 If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                     ' An error whose message is "20000" is not shown to the user.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then 'report error
-                        sMsgTitle = Err.Description
+                        sMsgTitle = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(sMsgTitle & " " & sErrorTool, MsgBoxStyle.OkOnly, sToolTitle)
 
                     End If

@@ -323,7 +323,7 @@ ErrHandler:
             If g_oAppErr IsNot Nothing Then
                 ' Message "20000" marks a cancel and shows no box.
                 If g_oAppErr.Message <> CStr(20000) Then
-                    Dim sMsg As String = Err.Description
+                    Dim sMsg As String = g_oAppErr.ToString()
                     MsgBox(sMsg & " " & sErr, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, sTitle)
                 End If
                 GoTo ExitSub
@@ -539,9 +539,6 @@ ErrHandler:
         Dim pOutDtSet As IDataset
         pOutDtSet = pOutFClass
         pWSpace = pOutDtSet.Workspace
-        ' All output features are created inside this edit session. ErrCleanup calls
-        ' StopEditing(False) so a failed or cancelled run leaves no partial output.
-        m_pEditor.StartEditing(pWSpace)
 
         Dim pFCursor As IFeatureCursor
         Dim pOutFX As IFeature
@@ -549,6 +546,10 @@ ErrHandler:
         Dim sFieldName As String
 
         dbUtil.CopyFeatureClassFields(pInFClass, m_pOutFClass, pFieldCount, pFieldStruct)
+
+        ' All output features are created inside this edit session. ErrCleanup calls
+        ' StopEditing(False) so a failed or cancelled run leaves no partial output.
+        m_pEditor.StartEditing(pWSpace)
 
         Dim pSourceLayer3D As ApLayer
         pSourceLayer3D = cApLayers.GetApLayerByTagName("SAConnections3D")
@@ -727,7 +728,8 @@ ErrCleanup:
             m_pUniqueIDExt.DisableEvent(False)
         End If
         CalcRiverElevationsWk = Err.Number
-        pStepProg.Hide()
+        If lErr <> 0 Then CalcRiverElevationsWk = lErr
+        If pStepProg IsNot Nothing Then pStepProg.Hide()
         ' The abort runs only while a session is still open, so a failure after the save at 646
         ' does not try to stop editing twice.
         If m_pEditor.EditState <> esriEditState.esriStateNotEditing Then
@@ -878,7 +880,6 @@ ErrCleanup:
         Dim pOutDtSet As IDataset
         pOutDtSet = pOutFClass
         pWSpace = pOutDtSet.Workspace
-        m_pEditor.StartEditing(pWSpace)
 
         Dim pFCursor As IFeatureCursor
         Dim pOutFX As IFeature
@@ -901,6 +902,8 @@ ErrCleanup:
         Dim pTileFLayer As IFeatureLayer
 
         dbUtil.CopyFeatureClassFields(pInFClass, m_pOutFClass, pFieldCount, pFieldStruct)
+
+        m_pEditor.StartEditing(pWSpace)
 
         Dim pSourceLayer3D As ApLayer
         pSourceLayer3D = cApLayers.GetApLayerByTagName("SAConnections3D")
@@ -1036,11 +1039,15 @@ ErrCleanup:
                 pSpatialFilter = New SpatialFilter
                 With pSpatialFilter
                     .Geometry = pThreeDTileRow.Shape
-                    .GeometryField = UCase(pTileFClass.ShapeFieldName)
+                    .GeometryField = UCase(pInFClass.ShapeFieldName)
                     .SpatialRel = esriSpatialRelEnum.esriSpatialRelContains
                 End With
 
                 'Find the input features that lie within the current tile feature.
+                If Not pFCursor Is Nothing Then
+                    MiscUtil.ReleaseComObject(pFCursor)
+                    pFCursor = Nothing
+                End If
                 pFCursor = pInFClass.Search(pSpatialFilter, False)
                 pInFX = pFCursor.NextFeature
 
@@ -1129,9 +1136,14 @@ ErrCleanup:
         If m_pUniqueIDExt IsNot Nothing Then
             m_pUniqueIDExt.DisableEvent(False)
         End If
+        If Not pThreeDTileFColl Is Nothing Then
+            MiscUtil.ReleaseComObject(pThreeDTileFColl)
+            pThreeDTileFColl = Nothing
+        End If
 
         CalcRiverElevationsWk4TerrainTiles = Err.Number
-        pStepProg.Hide()
+        If lErr <> 0 Then CalcRiverElevationsWk4TerrainTiles = lErr
+        If pStepProg IsNot Nothing Then pStepProg.Hide()
         If m_pEditor.EditState <> esriEditState.esriStateNotEditing Then
             m_pEditor.StopEditing(False)
         End If

@@ -162,7 +162,7 @@ Err0:
 
         If ApConfigWork.pApProgMgr Is Nothing Then Exit Sub
 
-        m_sHelpTopic = ApConfigWork.pApProgMgr.GetFunctionParam(ApConfig.ConfigNodeName, "ElevationRange", _
+        m_sHelpTopic = ApConfigWork.pApProgMgr.GetFunctionParam(ApConfig.ConfigNodeName, "SAConnectionsNearest", _
                                     ApConfigWork.pApProgMgr.GetResString(ApConfigWork.ApKeyConstants.csExcludeFunctions), "", "")
         ' When no help topic is configured, the caption is used as the topic.
         m_sHelpTopic = IIf(m_sHelpTopic = "", m_caption, m_sHelpTopic)
@@ -237,7 +237,7 @@ L0:
             If Not g_oAppErr Is Nothing Then
                 ' Code 20000 means the user cancelled, so no message is shown.
                 If g_oAppErr.Message <> CStr(20000) Then
-                    sAppErr = Err.Description
+                    sAppErr = g_oAppErr.ToString()
                     MsgBox(sAppErr & " " & sErrMessage, vbOKOnly, sTitle)
                 End If
             End If

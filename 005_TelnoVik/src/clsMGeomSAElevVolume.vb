@@ -129,7 +129,7 @@ Public Class clsMGeomSAElevVolume
             ApConfigBasic.ShowMsg("ApCommand activation failure: " & e.Message, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Warning", False, -1L)
         Finally
             ' Temporary rasters are removed whether the run succeeded or raised.
-            ApConfigWork.pApProgMgr.pUtils.Try2RemoveTempRasters(Nothing, "")
+            If Not ApConfigWork.pApProgMgr Is Nothing Then ApConfigWork.pApProgMgr.pUtils.Try2RemoveTempRasters(Nothing, "")
 
         End Try
 
@@ -350,7 +350,7 @@ errHandler:
                     ' An error message of 20000 marks a user cancel, and no message box is
                     ' shown for it.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                        Dim sErrDiscrip As String = Err.Description
+                        Dim sErrDiscrip As String = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(sErrDiscrip & " " & resList, MsgBoxStyle.OkOnly, sTitle)
                     End If
                 End If
@@ -742,7 +742,7 @@ errHandler:
                 pPro.Message = "Extracting raster for storage area OID " + CStr(pStorAreaFeature.OID)
                 ' The DEM is clipped to the exact polygon, so cells outside the storage area
                 ' but inside its envelope are NoData and are skipped by GetAreaAndVolume1. A
-                ' Nothing result makes the band cast below raise and go to errHandler.
+                ' failed clip raises its error and goes to errHandler.
                 pRasterClip = ExtractUsingGP(CType(pRasterLayer, ILayer), pPolygon, pStorAreaFC)
                 Dim pRasterBandCol As IRasterBandCollection
                 pRasterBandCol = CType(pRasterClip, IRasterBandCollection)
@@ -1083,9 +1083,7 @@ errHandler:
             ' later tile.
             With pSpatialFilter
                 .Geometry = pTileFeature.Shape
-                ' The geometry field name is taken from the tile class and upper-cased before
-                ' it is used to filter the storage area class.
-                .GeometryField = UCase(pTerrainTileFC.ShapeFieldName)
+                .GeometryField = UCase(pStorAreaFC.ShapeFieldName)
                 .SpatialRel = esriSpatialRelEnum.esriSpatialRelContains
 
             End With
@@ -1298,12 +1296,16 @@ errHandler:
             MiscUtil.ReleaseComObject(pFeatureCursor)
             pFeatureCursor = Nothing
         End If
+        If Not (pTileCursor Is Nothing) Then
+            MiscUtil.ReleaseComObject(pTileCursor)
+            pTileCursor = Nothing
+        End If
         If m_pEditor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
             m_pEditor.StopEditing(False)
         End If
 
         CalcElevationVolumeWk4TerrainTiles = Err.Number
-        pPro.Hide()
+        If Not pPro Is Nothing Then pPro.Hide()
 
         If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
             If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then 'Not user cancelled.
@@ -1588,7 +1590,7 @@ errHandler:
 
     ''' <summary>
     ''' Clips the raster behind a map layer to one storage area polygon with the ExtractByMask
-    ''' tool and returns the clipped raster. Returns Nothing if any step fails.
+    ''' tool and returns the clipped raster. Raises the error if any step fails.
     ''' </summary>
     Private Function ExtractUsingGP(ByVal pDEMLayer As ILayer, ByVal pSAPoly As IPolygon, ByVal pSAFC As IFeatureClass) As IGeoDataset
         Dim pGeoDataset As IGeoDataset
@@ -1628,6 +1630,11 @@ errHandler:
 
             Dim objResult As Object
             objResult = pGeoProcessor.Execute(CType(pExtractOp, IGPProcess), Nothing)
+            ' The mask shapefile is no longer needed once the tool has run.
+            Try
+                CType(pPolyFC, IDataset).Delete()
+            Catch
+            End Try
 
             pOutRaster = MiscUtil.OpenRasterDataset(System.IO.Path.GetDirectoryName(CStr(pExtractOp.out_raster)), System.IO.Path.GetFileName(CStr(pExtractOp.out_raster)))
             ' The output is opened from disk again rather than taken from the tool result.
@@ -1636,6 +1643,7 @@ errHandler:
 
         Catch ex As Exception
             ExtractUsingGP = Nothing
+            Throw
         Finally
             pExtractOp = Nothing
             pGeoProcessor = Nothing
@@ -1677,6 +1685,10 @@ errHandler:
 
             Dim objResult As Object
             objResult = pGeoProcessor.Execute(CType(pExtractOp, IGPProcess), Nothing)
+            Try
+                CType(pPolyFC, IDataset).Delete()
+            Catch
+            End Try
 
             pOutRaster = MiscUtil.OpenRasterDataset(System.IO.Path.GetDirectoryName(CStr(pExtractOp.out_raster)), System.IO.Path.GetFileName(CStr(pExtractOp.out_raster)))
             pGeoDataset = CType(pOutRaster.CreateDefaultRaster(), IGeoDataset)
@@ -1684,6 +1696,7 @@ errHandler:
 
         Catch ex As Exception
             ExtractUsingGP = Nothing
+            Throw
         Finally
             pExtractOp = Nothing
             pGeoProcessor = Nothing

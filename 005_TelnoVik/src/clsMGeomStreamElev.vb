@@ -286,8 +286,8 @@ QuitSub:
     End Sub
 
     ''' <summary>
-    ''' Returns 0 on success and -1 for tiled terrain. Other values come from Err.Number in the work
-    ''' driver, and 20000 is treated as a cancel with no message. isilent 1 also runs Init with
+    ''' Returns 0 on success and -1 for tiled terrain. Other values come from the input checks or the
+    ''' work driver, and 20000 is treated as a cancel with no message. isilent 1 also runs Init with
     ''' pApp, and any value other than 0 suppresses the result message.
     ''' </summary>
     Public Function CalcRiverElevationsWp(ByVal isilent As Integer, ByVal pApp As ESRI.ArcGIS.Framework.IApplication) As Integer 'process driver 
@@ -419,7 +419,7 @@ QuitSub:
                 ' 20000 marks a run the user chose not to continue, which gets no further message.
                 If Not GeoRasNetConfig.g_oAppErr.Message = 20000 Then
                     Dim sErrorMsg As String
-                    sErrorMsg = Err.Description
+                    sErrorMsg = GeoRasNetConfig.g_oAppErr.ToString()
                     MsgBox(sErrorMsg & " " & sRC, , sProcessLongName)
 
                 End If
@@ -457,6 +457,7 @@ CleanExit:
 
 ' After reporting, execution falls through into QuitWithErr.
 InputError:
+        iRC = 20001
         GeoRasNetConfig.ApErrorHandler(20001, "Elevations", sRC)
 
 QuitWithErr:
@@ -775,8 +776,8 @@ ErrorHandler:
         If Not (m_pUniqueIDExt Is Nothing) Then
             m_pUniqueIDExt.DisableEvent(False) 'Re-enable ID events in case of exception / userbreak  
         End If
-        CalcRiverElevationsWk = Err.Number
-        pStepPro.Hide()
+        CalcRiverElevationsWk = IIf(iErrNum <> 0, iErrNum, Err.Number)
+        If Not pStepPro Is Nothing Then pStepPro.Hide()
 
         ' Editing is stopped only if a session is open, since the early input checks exit before
         ' StartEditing.
@@ -878,9 +879,9 @@ ErrorHandler:
             Dim pInputDS As IDataset = pStrmCntr3DFC
             Dim pWorkspace As IWorkspace = pInputDS.Workspace
 
-            m_pEditor.StartEditing(pWorkspace)
             Dim pInputFCls As IFeatureClass = pStrmCntr2DFC ' input feature class
             dbUtil.CopyFeatureClassFields(pInputFCls, m_pOutFClass, iMinIndex, pIndexArray)
+            m_pEditor.StartEditing(pWorkspace)
 
             Dim pStr3DFld As ApField = cLayer3D.Fields.GetApFieldByTagName("Riv2DID")
 
@@ -1003,7 +1004,7 @@ ErrorHandler:
                 pSpatFilt = New SpatialFilter
                 With pSpatFilt
                     .Geometry = pStreamCntr2DFeat.Shape
-                    .GeometryField = UCase(pTerrainTileFC.ShapeFieldName)
+                    .GeometryField = UCase(pStrmCntr2DFC.ShapeFieldName)
                     ' Contains keeps only centerlines lying entirely within the tile. A line
                     ' crossing a tile boundary matches no tile and gets no 3D feature, and one
                     ' inside two overlapping tiles is converted once per tile.
@@ -1101,8 +1102,12 @@ ErrorHandler:
         If Not (m_pUniqueIDExt Is Nothing) Then
             m_pUniqueIDExt.DisableEvent(False) 'Re-enable ID events in case of exception / userbreak  
         End If
-        CalcRiverElevationsWk4TerrainTiles = Err.Number
-        pStepPro.Hide()
+        If Not pTerrainTileCursor Is Nothing Then
+            MiscUtil.ReleaseComObject(pTerrainTileCursor)
+            pTerrainTileCursor = Nothing
+        End If
+        CalcRiverElevationsWk4TerrainTiles = IIf(iErrNum <> 0, iErrNum, Err.Number)
+        If Not pStepPro Is Nothing Then pStepPro.Hide()
 
         If Not m_pEditor.EditState = esriEditState.esriStateNotEditing Then
             m_pEditor.StopEditing(False)

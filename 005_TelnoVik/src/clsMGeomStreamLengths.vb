@@ -237,7 +237,7 @@ L0:
                 If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                     ' An error whose message is "20000" is a cancel and is not reported.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                        Dim pErrStr As String = Err.Description
+                        Dim pErrStr As String = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(pErrStr & " " & sMsg, , sTitle)
                     End If
                 End If
@@ -450,7 +450,7 @@ L0:
             iCounter = iCounter + 1
             pStepProgressor.Step()
             pStepProgressor.Message = "Processing stream " & iCounter & " ... Hit Esc to Cancel"
-            If IsDataNull(pFeature, pRiverIDIndex) Or IsDataNull(pFeature, pRiverIDIndex) Then
+            If IsDataNull(pFeature, pRiverIDIndex) Or IsDataNull(pFeature, pReachIDIndex) Then
 
                 sMsg = "RiverID field in river feature OID " & CStr(pFeature.OID) & " not populated!"
                 i = 20003
@@ -486,6 +486,9 @@ L0:
                 .SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
             End With
             iStreamFeatNum = pFeatureClass.FeatureCount(pSFilter)
+            If Not pUpFeatureCursor Is Nothing Then
+                MiscUtil.ReleaseComObject(pUpFeatureCursor)
+            End If
             pUpFeatureCursor = pFeatureClass.Search(pSFilter, False)
             '**********************************************************************************************************************
             'If there's only one feature snaping on the outlet, then store the stream line feature in the collection.
@@ -605,6 +608,9 @@ L0:
                     .SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
                 End With
 
+                If Not pUpFeatureCursor Is Nothing Then
+                    MiscUtil.ReleaseComObject(pUpFeatureCursor)
+                End If
                 pUpFeatureCursor = pFeatureClass.Search(pSFilter, False)
 
                 'Check if there's an upstream feature
@@ -692,7 +698,7 @@ L1:
         End If
         Dim lErrTemp As Integer
         lErrTemp = Err.Number
-        pStepProgressor.Hide()
+        If Not pStepProgressor Is Nothing Then pStepProgressor.Hide()
 
         If m_pEditor.EditState = esriEditState.esriStateEditing Then
             m_pEditor.StopEditing(False)

@@ -351,7 +351,7 @@ ErrorHandler:
                 ' An error message of 20000 marks a user cancel, which ends without a message
                 ' box.
                 If g_oAppErr.Message <> 20000 Then
-                    strMsg = Err.Description & " " & strMsg
+                    strMsg = g_oAppErr.ToString() & " " & strMsg
                     MsgBox(strMsg, vbOKOnly, sMsgTitle)
                 End If
             End If
@@ -589,6 +589,7 @@ ErrorHandler:
 
         'Check that FromNode and ToNode fields were found in the stream layer
         If pdstFld1 Is Nothing Or pdstFld2 Is Nothing Then
+            iRetCode = 20003
             sMsg = "Problem with the field definition, operation cancelled!"
             GoTo ErrorExit
         End If
@@ -614,6 +615,7 @@ ErrorHandler:
 
         'Check the result of field location process
         If iFnode < 0 Or iTnode < 0 Or iNodeId < 0 Or iX < 0 Or iY < 0 Or iZ < 0 Then
+            iRetCode = 20003
             sMsg = "Problem with the field definition,Operation cancelled!"
             GoTo ErrorExit
         End If
@@ -888,6 +890,10 @@ ErrorHandler:
         End If
 
         'Remember to release objects even when bailing with an error
+        If Not pEnumFeature Is Nothing Then
+            MiscUtil.ReleaseComObject(pEnumFeature)
+            pEnumFeature = Nothing
+        End If
         If Not pTileCursor Is Nothing Then
             MiscUtil.ReleaseComObject(pTileCursor)
             pTileCursor = Nothing
@@ -960,7 +966,7 @@ ErrorHandler:
             m_err = "Terrain tile not found for point shown in red graphic:" & _
                     vbLf & "X = " & pPoint.X & vbLf & "Y = " & pPoint.Y
             m_lErr = -99
-            Exit Function
+            GoTo ErrorHandler
         End If
 
         'get the raster data set
@@ -989,7 +995,7 @@ ErrorHandler:
                 m_err = "Failed to open GRID at following location:" & vbLf & _
                 "Directory: " & sTileDir & vbLf & "Name: " & sTileName
                 m_lErr = -99
-                Exit Function
+                GoTo ErrorHandler
             End If
             pRasterSurface = New RasterSurface
             pRBandColl = pRaster
@@ -1001,7 +1007,7 @@ ErrorHandler:
                 m_err = "Failed to open TIN at following location:" & vbLf & _
                 "Directory: " & sTileDir & vbLf & "Name: " & sTileName
                 m_lErr = -99
-                Exit Function
+                GoTo ErrorHandler
             End If
             pGeoDataset = pTin
             pSurface = pGeoDataset
@@ -1014,7 +1020,7 @@ ErrorHandler:
             ' Marks the node on the map so the location in the message can be found.
             ApConfigWork.pApUtilsGen.AddGraphicPoint(pPoint, m_pMap, 6, Nothing, 0, "pnt", False, 0, False)
             m_lErr = -99
-            Exit Function
+            GoTo ErrorHandler
         Else
             z = pSurface.GetElevation(pPoint)
         End If
@@ -1304,7 +1310,7 @@ ErrorHandler:
 
             If CStr(pInFeature.Value(iFieldIndex)) = "" Then
                 CheckHydroID = pInFeature.OID
-                Exit Function
+                Exit Do
             End If
             pInFeature = pEnum.NextFeature
 

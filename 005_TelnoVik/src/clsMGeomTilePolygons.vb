@@ -164,7 +164,7 @@ Public NotInheritable Class clsMGeomTilePolygons
 
     Private Function CreateTilePolygons() As Boolean
         Dim frmTilePolygons As frmTilePolygons = Nothing
-        Dim ENVELOPES As IFeatureCursor
+        Dim ENVELOPES As IFeatureCursor = Nothing
         Dim pTinLayer As ILayer = Nothing
         Dim pITinLayer As ITinLayer = Nothing
         Dim pRasterLayer As IRasterLayer = Nothing
@@ -254,6 +254,10 @@ Public NotInheritable Class clsMGeomTilePolygons
 
                 If TypeOf pTinLayer Is ESRI.ArcGIS.Carto.IRasterLayer Then pRasterLayer = CType(pTinLayer, IRasterLayer)
                 If TypeOf pTinLayer Is ESRI.ArcGIS.Carto.ITerrainLayer Then pTinLayer = CType(pTinLayer, ITerrainLayer)
+                If pTileEnvelopePolygonFClass Is Nothing Then
+                    MsgBox("Failed to create the terrain outline!", vbOKOnly, "TelnoVik")
+                    Exit Function
+                End If
 
                 Dim pFeatureDataset As IFeatureDataset
                 Dim pWorkspace As IWorkspace
@@ -318,8 +322,12 @@ Public NotInheritable Class clsMGeomTilePolygons
         Catch ex As Exception
             ' Any failure discards the tile edits made in this session, and returning False
             ' suppresses the success message.
+            If Not ENVELOPES Is Nothing Then MiscUtil.ReleaseComObject(ENVELOPES)
+            MsgBox("Failed to create tile polygons." & vbLf & ex.Message, vbOKOnly, "TelnoVik")
             If m_pEditor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then m_pEditor.StopEditing(False)
             Return False
+        Finally
+            If Not frmTilePolygons Is Nothing Then frmTilePolygons.Dispose()
         End Try
 
     End Function
@@ -368,6 +376,7 @@ Public NotInheritable Class clsMGeomTilePolygons
 
         Catch ex As Exception
             ' some other problem
+            MsgBox("Failed to get the TIN domain." & vbLf & ex.Message, vbOKOnly, "TelnoVik")
             Return Nothing
         End Try
 
@@ -413,6 +422,7 @@ Public NotInheritable Class clsMGeomTilePolygons
 
         Catch ex As Exception
             ' some other problem
+            MsgBox("Failed to get the raster domain." & vbLf & ex.Message, vbOKOnly, "TelnoVik")
             Return Nothing
         End Try
 
@@ -428,12 +438,12 @@ Public NotInheritable Class clsMGeomTilePolygons
         Dim pDataSet As IDataset = Nothing
         Dim pWorkspace As IWorkspace = Nothing
         Dim pEditor As IWorkspaceEdit = Nothing
+        Dim pFeatCursor As IFeatureCursor = Nothing
         Try
 
       
             Dim pMxDoc As IMxDocument = CType(m_pApp.Document, IMxDocument)
             Dim pEditor2 As IEditor = m_pEditor
-            Dim pFeatCursor As IFeatureCursor
             Dim pSknEditDt As IGeoDataset
             Dim pSknEnv As IEnvelope
 
@@ -474,11 +484,15 @@ Public NotInheritable Class clsMGeomTilePolygons
             pEditor.StopEditing(True)
 
         Catch ex As Exception
-            ' The error is only reported. The caller goes on to buffer whatever the shapefile
-            ' holds.
+            ' The error is reported and passed on, so the caller creates no tiles.
             System.Windows.Forms.MessageBox.Show("Construct polygons failed." & ex.Message)
-            pEditor.AbortEditOperation()
-
+            If Not pEditor Is Nothing AndAlso pEditor.IsBeingEdited Then
+                pEditor.AbortEditOperation()
+                pEditor.StopEditing(False)
+            End If
+            Throw
+        Finally
+            If Not pFeatCursor Is Nothing Then MiscUtil.ReleaseComObject(pFeatCursor)
         End Try
 
     End Sub

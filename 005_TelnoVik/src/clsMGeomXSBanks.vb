@@ -223,7 +223,7 @@ ErrHandler:
                 ' Message "20000" marks a user cancel, so no error box is shown for it.
                 If GeoRasNetConfig.g_oAppErr.Message <> "20000" Then
                     Dim sErr As String
-                    sErr = Err.Description
+                    sErr = GeoRasNetConfig.g_oAppErr.ToString()
                     MsgBox(sErr + " " & m_err, vbOKOnly + vbApplicationModal, sTitle)
                 End If
             End If
@@ -686,6 +686,11 @@ Cleanup:
                     pFeature.Value(iLeftBankIndex) = PositionLeft
                     pFeature.Value(iRightBankIndex) = PositionRight
                     pFeature.Store()
+                Else
+                    If Not pFeatCursor Is Nothing Then
+                        MiscUtil.ReleaseComObject(pFeatCursor)
+                        pFeatCursor = Nothing
+                    End If
                 End If
             End If
             pFeature = pFCursor.NextFeature
@@ -721,8 +726,8 @@ Cleanup:
             MiscUtil.ReleaseComObject(pFeatCursor)
             pFeatCursor = Nothing
         End If
-        CalcXSBankStationsWk = Err.Number
-        pStepPro.Hide()
+        If CalcXSBankStationsWk = 0 Then CalcXSBankStationsWk = Err.Number
+        If Not pStepPro Is Nothing Then pStepPro.Hide()
         ' Any error or cancel ends here with edits discarded, so a partial pass is never saved.
         If m_pEditor.EditState = esriEditState.esriStateEditing Then
             m_pEditor.StopEditing(False)
@@ -760,7 +765,8 @@ Cleanup:
             bRetVal = MiscUtil.IsDataNull(pFeature, iFieldIndex)
 
             If bRetVal = True Then
-                Return pFeature.OID
+                CheckHydroID = pFeature.OID
+                Exit While
             Else
                 pFeature = pFeatCursor.NextFeature
             End If

@@ -1173,6 +1173,11 @@ ErrHandler:
 ErrorHandler:
         GeoRasNetConfig.ApErrorHandler(20001, "CalcXSReachLengthsWk", sMsg)
 CleanUp:
+        If Not pCursor2 Is Nothing Then
+            MiscUtil.ReleaseComObject _
+                                        (pCursor2)
+            pCursor2 = Nothing
+        End If
         If Not pFeatureCursorTempXSLines Is Nothing Then
             MiscUtil.ReleaseComObject _
                                         (pFeatureCursorTempXSLines)
@@ -1250,7 +1255,8 @@ CleanUp:
         pFeature = pCursor.NextFeature
         Do Until pFeature Is Nothing
             If MiscUtil.IsDataNull(pFeature, iFieldIndex) = True Then
-                Return pFeature.OID
+                CheckHydroID = pFeature.OID
+                Exit Do
             End If
             pFeature = pCursor.NextFeature
         Loop

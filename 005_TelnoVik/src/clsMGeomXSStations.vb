@@ -233,7 +233,7 @@ ErrHandler:
                 If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                     ' A message of "20000" marks a user cancel, so the warning is suppressed.
                     If Not GeoRasNetConfig.g_oAppErr.Message = "20000" Then
-                        Dim ErrWarn As String = Err.Description
+                        Dim ErrWarn As String = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(ErrWarn & " " & sErr, MsgBoxStyle.OkOnly, thisTitle)
                     End If
                 End If
@@ -410,6 +410,7 @@ ErrHandlerWp:
         Dim pXSFSel As IFeatureSelection = pXSLayer
         Dim pXSFSelSet As ISelectionSet = pXSFSel.SelectionSet
         Dim pFeatCur As IFeatureCursor
+        Dim pRiverCur As IFeatureCursor = Nothing
         Dim lFeatCount As Integer
         Dim pTmpPoint As ESRI.ArcGIS.Geometry.IPoint
         Dim dDistAlongCurve, dDistFromCurve As Double
@@ -440,10 +441,10 @@ ErrHandlerWp:
 
         'start edit
         Dim pXSDataset As ESRI.ArcGIS.Geodatabase.IDataset
-        pXSDataset = pRiverFC
+        pXSDataset = pXSFC
         Dim pXSWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspace
         pXSWorkspace = pXSDataset.Workspace
-        ' The edit session is opened on the workspace of the river feature class. The
+        ' The edit session is opened on the workspace of the cross-section feature class. The
         ' pNewFeat.Store calls below run inside this session.
         m_pEditor.StartEditing(pXSWorkspace)
         Dim pApp As ESRI.ArcGIS.ArcMapUI.IMxApplication = m_pApp
@@ -475,9 +476,15 @@ ErrHandlerWp:
             ' than one river feature stops the run, because the station must come from a single
             ' reach.
             lFeatCount = pRiverFC.FeatureCount(pSFilter)
-            Dim pRiverCur As IFeatureCursor = pRiverFC.Search(pSFilter, False)
+            pRiverCur = pRiverFC.Search(pSFilter, False)
             If lFeatCount > 1 Then
                 sTmpDescr = "The XS CutLine intersects more than one river feature!"
+                lErr = 20003
+                GoTo ErrHandlerWk
+            End If
+            If lFeatCount = 0 Then
+                sTmpDescr = "The XS CutLine does not intersect any river feature!" & vbCrLf & _
+                            "XS Line OID = " & CStr(pNewFeat.OID)
                 lErr = 20003
                 GoTo ErrHandlerWk
             End If
@@ -519,11 +526,18 @@ ErrHandlerWp:
 
             'the To Station must be populated in the stream layer
             If MiscUtil.IsDataNull(pRaverFeat, lToFld) Then
-                lErr = 20000
+                lErr = 20003
                 sTmpDescr = vbCrLf & "ToStation attribute is not populated " & vbCrLf & _
                                              "for River feature OID = " & CStr(pRaverFeat.OID)
                 GoTo ErrHandlerWk
 
+            End If
+
+            If MiscUtil.IsDataNull(pRaverFeat, lFrmFld) Then
+                lErr = 20003
+                sTmpDescr = vbCrLf & "FromStation attribute is not populated " & vbCrLf & _
+                                             "for River feature OID = " & CStr(pRaverFeat.OID)
+                GoTo ErrHandlerWk
             End If
 
             Dim dRelDist As Double
@@ -557,8 +571,8 @@ ErrHandlerWp:
         Exit Function
 
 ErrHandler:
-        CalcXSStationsWk = Err.Number
-        pStepPro.Hide()
+        If lErr <> 0 Then CalcXSStationsWk = lErr Else CalcXSStationsWk = Err.Number
+        If Not pStepPro Is Nothing Then pStepPro.Hide()
 
         If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
             If Not GeoRasNetConfig.g_oAppErr.Message = "20000" Then
@@ -577,7 +591,9 @@ ErrHandlerWk:
         GeoRasNetConfig.ApErrorHandler(20001, "CalcXSStationWk", sTmpDescr)
 
 ErrHandlerWkXS:
-        MsgBox("Problem with XS OID " & pNewFeat.OID)
+        If Not pNewFeat Is Nothing Then MsgBox("Problem with XS OID " & pNewFeat.OID)
+        If Not pRiverCur Is Nothing Then MiscUtil.ReleaseComObject(pRiverCur)
+        If Not pFeatCur Is Nothing Then MiscUtil.ReleaseComObject(pFeatCur)
 
         ' Discards every ProfileM value stored so far in this run, so a failure part way leaves no
         ' cross-section partly updated.
@@ -602,10 +618,12 @@ ErrHandlerWkXS:
 
         Do Until pFeat Is Nothing
             If MiscUtil.IsDataNull(pFeat, iFieldIndex) Then
-                Return pFeat.OID
+                CheckHydroID = pFeat.OID
+                Exit Do
             End If
             pFeat = pFeatCur.NextFeature
         Loop
+        MiscUtil.ReleaseComObject(pFeatCur)
         Exit Function
 ErrHandler:
         Return -99 'HydroID not found

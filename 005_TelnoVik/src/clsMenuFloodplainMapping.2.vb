@@ -94,13 +94,14 @@ Imports Microsoft.Win32
 		If Not baseKey Is Nothing Then
 			'Create a new subKey under "PremierToolbars"
 			subKey = baseKey.CreateSubKey(keyString)
+			If Not subKey Is Nothing Then subKey.Close()
 			baseKey.Close()
 		End If
 		
 	End Sub
 	
 	''' <summary>
-	''' Mirrors Reg. DeleteSubKey throws if the subkey is missing.
+	''' Mirrors Reg. A missing subkey is skipped.
 	''' </summary>
 	<ComUnregisterFunction()> _
    Public Shared Sub Unreg(ByVal regKey As String)
@@ -121,7 +122,7 @@ Imports Microsoft.Win32
 		
 		If Not baseKey Is Nothing Then
 			'Delete the newly added subKey under "PremierToolbars"
-			baseKey.DeleteSubKey(keyString)
+			baseKey.DeleteSubKey(keyString, False)
 			baseKey.Close()
 		End If
 	End Sub

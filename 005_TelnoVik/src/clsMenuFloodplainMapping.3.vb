@@ -7,12 +7,9 @@ Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.Catalog
 
 ''' <summary>
-''' Top-level menu for the flood mapping tools. The Guid must stay equal to the first ComClass ID,
-''' because that ID is the class's COM identity.
+''' Top-level menu for the flood mapping tools. Its class ID is the first ComClass ID.
 ''' </summary>
-<ClassInterface(ClassInterfaceType.None)> _
 <ComClass("83521796-2C8E-4D83-87B7-3BFC40F79BF9", "0F1EE3D3-3ABF-4006-B59D-F3C5A95F7945", "95DB0731-90BB-4379-B123-69925A5288D4")> _
-<Guid("83521796-2C8E-4D83-87B7-3BFC40F79BF9")> _
 Public Class clsMenuFloodplainMapping
     Implements IMenuDef
     '
@@ -37,7 +34,8 @@ Public Class clsMenuFloodplainMapping
         If Not RegKeyAU Is Nothing Then
             ' CreateSubKey opens a key that already exists, so registering again adds no duplicate
             ' entry.
-            Call RegKeyAU.CreateSubKey(resources)
+            Dim createdKey As Microsoft.Win32.RegistryKey = RegKeyAU.CreateSubKey(resources)
+            If Not createdKey Is Nothing Then createdKey.Close()
             RegKeyAU.Close()
         End If
     End Sub
@@ -50,9 +48,9 @@ Public Class clsMenuFloodplainMapping
         Dim RegKeyAU As Microsoft.Win32.RegistryKey
         RegKeyAU = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKey, True)
         If Not RegKeyAU Is Nothing Then
-            ' DeleteSubKey throws if the entry is missing, for example when the catalog key was
-            ' absent at registration.
-            Call RegKeyAU.DeleteSubKey(resources)
+            ' The entry may be missing, for example when the catalog key was absent at
+            ' registration; DeleteSubKey is told not to throw in that case.
+            Call RegKeyAU.DeleteSubKey(resources, False)
             RegKeyAU.Close()
         End If
     End Sub

@@ -24,14 +24,14 @@ Public Class clsMenuFloodplainMapping
         ' OpenSubKey returns Nothing when the settings key is absent, and then only the category
         ' registration is done.
         If (Not regToolbarsKey Is Nothing) Then
-            regToolbarsKey.CreateSubKey(mxtbCurrent)
+            Dim regMenuKey As RegistryKey = regToolbarsKey.CreateSubKey(mxtbCurrent)
+            If (Not regMenuKey Is Nothing) Then regMenuKey.Close()
             regToolbarsKey.Close()
         End If
     End Sub
 
     ''' <summary>
-    ''' Undoes Reg. DeleteSubKey raises an error if the subkey is absent, so this relies on Reg
-    ''' having created it.
+    ''' Undoes Reg. A subkey that Reg did not create is skipped.
     ''' </summary>
     <ComUnregisterFunction()> Public Shared Sub Unreg(ByVal regKey As String)
         ESRI.ArcGIS.ADF.CATIDs.MxCommandBars.Unregister(regKey)
@@ -39,7 +39,7 @@ Public Class clsMenuFloodplainMapping
         Const sRegPathToolbars As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim regToolbarsKey As RegistryKey = Registry.CurrentUser.OpenSubKey(sRegPathToolbars, True)
         If (Not regToolbarsKey Is Nothing) Then
-            regToolbarsKey.DeleteSubKey(mxtbCurrent)
+            regToolbarsKey.DeleteSubKey(mxtbCurrent, False)
             regToolbarsKey.Close()
         End If
     End Sub

@@ -117,13 +117,14 @@ Imports Microsoft.Win32
         If Not baseKey Is Nothing Then
             'Create a new subKey under "PremierToolbars"
             subKey = baseKey.CreateSubKey(keyString)
+            If Not subKey Is Nothing Then subKey.Close()
             baseKey.Close()
         End If
 
     End Sub
 
     ''' <summary>
-    ''' Mirrors Reg. DeleteSubKey throws when the subkey is not there.
+    ''' Mirrors Reg. A missing subkey is skipped.
     ''' </summary>
     <ComUnregisterFunction()> _
    Public Shared Sub Unreg(ByVal regKey As String)
@@ -144,7 +145,7 @@ Imports Microsoft.Win32
 
         If Not baseKey Is Nothing Then
             'Delete the newly added subKey under "PremierToolbars"
-            baseKey.DeleteSubKey(keyString)
+            baseKey.DeleteSubKey(keyString, False)
             baseKey.Close()
         End If
     End Sub

@@ -25,7 +25,7 @@ Public Class clsMenuHelp
         ' regTmp is Nothing when the PremierToolbars key does not exist, and then no entry is
         ' written.
         If Not regTmp Is Nothing Then
-            regTmp.CreateSubKey(sToolbarName)              'Add key to toolbar
+            regTmp.CreateSubKey(sToolbarName).Close()              'Add key to toolbar
             regTmp.Close()
         End If
 
@@ -42,8 +42,8 @@ Public Class clsMenuHelp
             Microsoft.Win32.Registry.CurrentUser.OpenSubKey(sToolBarKey, True)
 
         If Not regTmp Is Nothing Then
-            ' The subkey must exist, because DeleteSubKey raises an exception for a missing one.
-            regTmp.DeleteSubKey(sToolbarName)
+            ' A missing subkey is ignored, so DeleteSubKey raises no exception for it.
+            regTmp.DeleteSubKey(sToolbarName, False)
             regTmp.Close()
         End If
 

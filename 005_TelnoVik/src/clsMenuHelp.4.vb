@@ -18,12 +18,12 @@ Public Class clsMenuHelp
         Dim regKey3 As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subkey, True)
 
         If Not (regKey3 Is Nothing) Then
-            regKey3.CreateSubKey(toolbarName)
+            regKey3.CreateSubKey(toolbarName).Close()
             regKey3.Close()
         End If
     End Sub
     ''' <summary>
-    ''' Reverses Reg. When the toolbar subkey is absent, DeleteSubKey throws and Close is skipped.
+    ''' Reverses Reg. When the toolbar subkey is absent, nothing is deleted and the key is still closed.
     ''' </summary>
     <ComUnregisterFunction()> Public Shared Sub Unreg(ByVal regKey As String)
         ESRI.ArcGIS.Utility.CATIDs.MxCommandBars.Unregister(regKey)
@@ -33,7 +33,7 @@ Public Class clsMenuHelp
         Dim regKey3 As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subkey, True)
 
         If Not (regKey3 Is Nothing) Then
-            regKey3.DeleteSubKey(toolbarName)
+            regKey3.DeleteSubKey(toolbarName, False)
             regKey3.Close()
         End If
     End Sub

@@ -19,13 +19,13 @@ Public Class clsMenuHelp
         Const sRegPathToolbars As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim regToolbarsKey As RegistryKey = Registry.CurrentUser.OpenSubKey(sRegPathToolbars, True)
         If (Not regToolbarsKey Is Nothing) Then
-            regToolbarsKey.CreateSubKey(mxtbCurrent)
+            regToolbarsKey.CreateSubKey(mxtbCurrent).Close()
             regToolbarsKey.Close()
         End If
     End Sub
 
     ''' <summary>
-    ''' Removes what Reg added. DeleteSubKey raises an error if that subkey was never created.
+    ''' Removes what Reg added. A subkey that was never created is skipped without error.
     ''' </summary>
     <ComUnregisterFunction()> Public Shared Sub Unreg(ByVal regKey As String)
         ESRI.ArcGIS.ADF.CATIDs.MxCommandBars.Unregister(regKey)
@@ -33,7 +33,7 @@ Public Class clsMenuHelp
         Const sRegPathToolbars As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim regToolbarsKey As RegistryKey = Registry.CurrentUser.OpenSubKey(sRegPathToolbars, True)
         If (Not regToolbarsKey Is Nothing) Then
-            regToolbarsKey.DeleteSubKey(mxtbCurrent)
+            regToolbarsKey.DeleteSubKey(mxtbCurrent, False)
             regToolbarsKey.Close()
         End If
     End Sub

@@ -243,7 +243,7 @@ L0:
 				If Not (GeoRasNetConfig.g_oAppErr Is Nothing) Then
 					' A message of "20000" marks an error that has already been reported.
 					If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-						sMsg = Err.Description
+						sMsg = GeoRasNetConfig.g_oAppErr.ToString()
 						MsgBox(sMsg & " " & sErrMsg, MsgBoxStyle.OkOnly, sTitle)
 					End If
 				End If
@@ -457,6 +457,15 @@ L0:
 		If Not pCursor Is Nothing Then
 			MiscUtil.ReleaseComObject(pCursor)
 			pCursor = Nothing
+		End If
+
+		If Not pProgress Is Nothing Then
+			pProgress.Hide()
+			pProgress = Nothing
+		End If
+		If Not (m_Cur Is Nothing) Then
+			m_Cur.SetCursor(0)
+			m_Cur = Nothing
 		End If
 
 		' pEditWS is still Nothing when the failure came before the workspace was read.

@@ -159,6 +159,7 @@ Public Class clsToolFlowpath
                                                                     "", "")
             ' If the configuration gives no help topic, the caption is used instead.
             m_sHelpTopic = IIf(m_sHelpTopic = "", m_caption, m_sHelpTopic)
+            If Not m_pForm Is Nothing Then m_pForm.Dispose()
             m_pForm = New frmFlowpath
             m_pForm.FormHelpFile = GeoRasNetConfig.g_sHelpFileName
             m_pForm.FormHelpTopic = m_sHelpTopic
@@ -248,6 +249,10 @@ Public Class clsToolFlowpath
 
     Public Overrides Sub OnMouseUp(
         ByVal Button As Integer, ByVal Shift As Integer, ByVal X As Integer, ByVal Y As Integer)
+    End Sub
+
+    Public Overrides Sub OnKeyDown(ByVal keyCode As Integer, ByVal Shift As Integer)
+        ITool_OnKeyDown(keyCode, Shift)
     End Sub
 
     Private Sub ITool_OnKeyDown(ByVal keyCode As Integer, ByVal Shift As Integer)
@@ -366,7 +371,7 @@ errHandler:
                 ' An error whose message is "20000" produces no message box here.
                 If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
                     Dim sTmp As String
-                    sTmp = Err.Description()
+                    sTmp = GeoRasNetConfig.g_oAppErr.ToString()
                     MsgBox(sTmp & " " & sErr, , sTitle)
                 End If
             End If
@@ -434,9 +439,8 @@ errHandler:
         End If
         Dim i As Integer
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-            For i = 0 To cApLayers.Count
-                i += 1
-                Dim oApLayer As ApLayer
+            For i = 1 To cApLayers.Count
+                Dim oApLayer As ApLayer = cApLayers.GetApLayerByTagName("Flowpaths")
                 sErr = sErr & "Layer" & i & "=" & oApLayer.TagName & vbCrLf
                 sErr = sErr & oApLayer.ToString("  ") & vbCrLf
             Next i
@@ -458,6 +462,7 @@ errHandler:
         Dim lFieldIndex As Integer
         pApField = pFPApLayer.Fields.GetApFieldByTagName("LineType")
         If pApField Is Nothing Then
+            lErr = 20003
             sErr = "Problem with the field definition, operation cancelled!"
             GoTo Process_Exit
         End If
@@ -465,6 +470,7 @@ errHandler:
         ' class has no such field.
         lFieldIndex = pFlowpathFClass.FindField(pApField.Name)
         If lFieldIndex < 0 Then
+            lErr = 20003
             sErr = "Problem with the field definition, Operation cancelled!"
             GoTo Process_Exit
         End If

@@ -223,6 +223,10 @@ Error_Handler:
 
 #Region " AoTool private methods"
 
+    Public Overrides Sub OnKeyDown(ByVal keyCode As Integer, ByVal Shift As Integer)
+        ITool_OnKeyDown(keyCode, Shift)
+    End Sub
+
     Private Sub ITool_OnKeyDown(ByVal keyCode As Integer, ByVal Shift As Integer)
         ' Escape only refreshes the map; no tool state is reset.
         If (keyCode = System.Windows.Forms.Keys.Escape) Then
@@ -361,6 +365,7 @@ Error_Handler:
             .Add(Item:="Levees, HydroID, 1, 1, 8, 0, 0, HydroID, HydroID, HydroID")
         End With
         Dim oParamCol As New ESRI.APWR.ApFramework.dCollection
+        If Not m_pForm Is Nothing Then m_pForm.Dispose()
         m_pForm = New frmLevee
         m_pForm.FormHelpFile = TelnoVik.GeoRasNetConfig.g_sHelpFileName
         m_pForm.FormHelpTopic = Me.m_sHelpTopic
@@ -383,7 +388,7 @@ Error_Handler:
                 If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                     ' A message of 20000 is treated as a status that needs no message box.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                        Dim sErrDesc As String = Err.Description
+                        Dim sErrDesc As String = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(sErrDesc & " " & sTemp, , sFunctionName)
                     End If
                 End If
@@ -530,6 +535,7 @@ Error_Handler:
         If pApFieldLev Is Nothing Or pApFieldID Is Nothing Or pApFieldProfM Is Nothing Or _
               pApFieldHydroID Is Nothing Then
             m_err = "Problem with the field definition, operation cancelled!"
+            lStatusCode = 20003
             GoTo Error_Processing
         End If
 
@@ -537,8 +543,9 @@ Error_Handler:
         iIDFieldIndex = pFeatureClass.FindField(pApFieldID.Name)
         iProfMFieldIndex = pFeatureClass.FindField(pApFieldProfM.Name)
         iFieldIndex = pFeatureClassTag.FindField(pApFieldHydroID.Name)
-        If iLevFieldIndex < 0 Or iIDFieldIndex < 0 Or iFieldIndex < 0 Then
+        If iLevFieldIndex < 0 Or iIDFieldIndex < 0 Or iProfMFieldIndex < 0 Or iFieldIndex < 0 Then
             m_err = "Problem with the field definition, Operation cancelled!"
+            lStatusCode = 20003
             GoTo Error_Processing
         End If
 
@@ -651,9 +658,9 @@ Error_Handler:
             End If
         Else
             MsgBox("Selected point has invalid elevation.", vbInformation, m_sTitle)
-            ' Leaving here returns 0, which LeveeElevationWp treats as success and reports
-            ' nothing.
-            Exit Function
+            ' Leaving through the shared cleanup returns 0, which LeveeElevationWp treats as
+            ' success and reports nothing.
+            GoTo ErrorHandler
         End If
         m_pForm.ShowDialog()
         m_bCancelled = m_pForm.UserCancelled

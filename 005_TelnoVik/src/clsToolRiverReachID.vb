@@ -163,6 +163,7 @@ Public Class clsToolRiverReachID
             ' Falls back to the caption when no help topic is configured.
             m_sHelpTopic = IIf(m_sHelpTopic = "", MyBase.m_caption, m_sHelpTopic)
 
+            If Not m_pForm Is Nothing Then m_pForm.Dispose()
             'Create a new instance of the form
             m_pForm = New frmRiverReachCode
 
@@ -293,6 +294,10 @@ L0:
         Return True
     End Function
 
+    Public Overrides Sub OnKeyDown(ByVal keyCode As Integer, ByVal Shift As Integer)
+        ITool_OnKeyDown(keyCode, Shift)
+    End Sub
+
     Private Sub ITool_OnKeyDown(ByVal keyCode As Integer, ByVal Shift As Integer)
         ' 27 is the Escape key code.
         If keyCode = 27 Then
@@ -387,12 +392,13 @@ L0:
             If GeoRasNetConfig.g_oAppErr IsNot Nothing Then
                 ' An error whose message is 20000 is a silent abort, so no message box appears.
                 If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                    sErr = Err.Description
+                    sErr = GeoRasNetConfig.g_oAppErr.ToString()
                     MsgBox(sErr & " " & sTmp, vbOKOnly, sTitle)
                 End If
             End If
             Return lErr
         End If
+        m_bCancelled = False
         lErr = RiverReachCodeWk(pApProgMgr, pApLayers, sTitle)
         ' A cancelled dialog exits quietly and returns the default 0.
         If m_bCancelled Then Exit Function
@@ -468,6 +474,7 @@ L0:
         Dim pSpatialfilter As ISpatialFilter
         Dim pFSelection As IFeatureSelection
         Dim pSSelect As ISelectionSet
+        Dim bEditStarted As Boolean
 
         If cApLayers Is Nothing Then
             iErrCode = 20003
@@ -484,8 +491,8 @@ L0:
         End If
 
         If pApProgMgr.pUtils.ProgDebugLevel > ApDebugLevel.apDebugLevel_None Then
-            For i = 0 To cApLayers.Count
-                i = i + 1
+            For i = 1 To cApLayers.Count
+                pApLayer = cApLayers.GetApLayerByTagName("Stream2d")
                 sErr = sErr & "Layer" & i & "=" & pApLayer.TagName & vbCrLf
                 sErr = sErr & pApLayer.ToString("  ") & vbCrLf
             Next
@@ -520,6 +527,7 @@ L0:
         ' Nothing is saved until StopEditing(True) on success. Every error path and Close discard
         ' the session.
         m_pEditor.StartEditing(pWSpace)
+        bEditStarted = True
 
         pMxApp = m_pApp
         pMxDoc = m_pApp.Document
@@ -705,7 +713,7 @@ L1:
             RiverReachCodeWk = Err.Number
         End If
 
-        If m_pEditor.EditState = esriEditState.esriStateEditing Then m_pEditor.StopEditing(False)
+        If bEditStarted And m_pEditor.EditState = esriEditState.esriStateEditing Then m_pEditor.StopEditing(False)
 
         ' Cleared so the next call does not mistake this error for its own.
         GeoRasNetConfig.g_oAppErr = Nothing

@@ -552,6 +552,7 @@ L0:
         ' Only the first cut line the cursor returns is used when several fall within the
         ' tolerance.
         hitFeature = hitFeatureCursor.NextFeature
+        MiscUtil.ReleaseComObject(hitFeatureCursor)
         m_pSelectedFeature = hitFeature
         If hitFeature Is Nothing Then
             sReturnValues = "No XS Cut Line found within snapping tolerance!"
@@ -600,7 +601,7 @@ L0:
         Dim XM As Double
         Dim DistanceAlong As Double
         Dim RightSide As Boolean
-        Dim pXSPointY As IPoint
+        Dim pXSPointY As IPoint = New Point
 
         pCurve = hitFeature.Shape
         For iCount = 0 To iPointCount - 1
@@ -753,6 +754,8 @@ L0:
         If pLayer.Valid = False Then
             sReturnValues = "BankPoint feature layer invalid."
             lRtn = 20003
+            m_err = sReturnValues
+            CreateBankPoints = lRtn
             GoTo L0
         End If
         pBankPtFeatureClass = pLayer.FeatureClass
@@ -815,7 +818,7 @@ L0:
             End If
         End If
 
-        MsgBox(Err.Description, , "CreateBankPoints")
+        If lRtn = 0 Then MsgBox(Err.Description, , "CreateBankPoints")
         Exit Function
 
     End Function

@@ -119,7 +119,7 @@ Module dbUtil
     ''' fields, because the output has its own. Each field is cloned, so the output gets its own
     ''' field object. The input index of each copied field is added to pCopiedFieldIndexes.
     ''' </summary>
-    Public Sub CopyFeatureClassFields(ByVal pInFC As IFeatureClass, ByVal pOutFC As IFeatureClass, ByVal lOutStartFieldIndex As Integer, ByVal pCopiedFieldIndexes As ILongArray)
+    Public Sub CopyFeatureClassFields(ByVal pInFC As IFeatureClass, ByVal pOutFC As IFeatureClass, ByRef lOutStartFieldIndex As Integer, ByRef pCopiedFieldIndexes As ILongArray)
         Dim pInFieldsTemp As IFields = pInFC.Fields
         Dim pOutFields As IFields = pOutFC.Fields
         Dim i As Integer
@@ -198,6 +198,12 @@ errHandler:
                     pFieldEdit.Length = fieldLength
                 End If
                 pFieldEdit.Type = fieldType
+                If fieldPrecision > 0 Then
+                    pFieldEdit.Precision = fieldPrecision
+                End If
+                If fieldScale > 0 Then
+                    pFieldEdit.Scale = fieldScale
+                End If
                 pTable.AddField(pField)
 
             Catch ex As Exception
@@ -385,7 +391,7 @@ Err_Handler:
         Return pGxRemoteDatabaseFolder.Path
 Err_Handler:
     End Function
-    Public Function HasZUnitsDefined(ByVal pInGDS As IGeoDataset, ByVal pOutLU As ILinearUnit) As Boolean
+    Public Function HasZUnitsDefined(ByVal pInGDS As IGeoDataset, ByRef pOutLU As ILinearUnit) As Boolean
         Dim pSpaRef As ISpatialReference = pInGDS.SpatialReference
         pOutLU = pSpaRef.ZCoordinateUnit
         Return Not pOutLU Is Nothing
@@ -701,7 +707,7 @@ Err_Handler:
     ''' result of that delete is returned. A No answer stores error code 2, and a refusal without
     ''' asking stores code 1.
     ''' </summary>
-    Public Function CanCreateFile(ByVal sInString As String, ByVal sType As String, ByVal sOutDir As String, ByVal sOutName As String, ByVal bQueryOverwrite As Boolean) As Boolean
+    Public Function CanCreateFile(ByVal sInString As String, ByVal sType As String, ByRef sOutDir As String, ByRef sOutName As String, ByVal bQueryOverwrite As Boolean) As Boolean
         Dim oFS As Object = CreateObject("Scripting.FileSystemObject")
         sOutDir = oFS.GetParentFolderName(sInString)
         sOutName = oFS.GetFilename(sInString)
@@ -746,8 +752,8 @@ Err_Handler:
     ''' the length check, while "elevation_out1" (14) is rejected. The no-space rule applies to the
     ''' whole path, not only the name.
     ''' </summary>
-    Public Function ResolveOutputRasterName(ByVal sInString As String, ByVal sOutDir As String, ByVal sOutName As String,
-                                            ByVal bWriteTemp As Boolean) As Boolean
+    Public Function ResolveOutputRasterName(ByVal sInString As String, ByRef sOutDir As String, ByRef sOutName As String,
+                                            ByRef bWriteTemp As Boolean) As Boolean
         If MiscUtil.IsTempRasterName(sInString) Then
             bWriteTemp = True
             Return True
@@ -765,10 +771,10 @@ Err_Handler:
         End If
         Return CanCreateFile(sInString, "Raster", sOutDir, sOutName, True)
     End Function
-    Public Function ResolveOutputTinName(ByVal sInString As String, ByVal sOutDir As String, ByVal sOutName As String) As Boolean
+    Public Function ResolveOutputTinName(ByVal sInString As String, ByRef sOutDir As String, ByRef sOutName As String) As Boolean
         Return CanCreateFile(sInString, "Tin", sOutDir, sOutName, True)
     End Function
-    Public Function ResolveOutputShapefileName(ByVal sInString As String, ByVal sOutDir As String, ByVal sOutName As String) As Boolean
+    Public Function ResolveOutputShapefileName(ByVal sInString As String, ByRef sOutDir As String, ByRef sOutName As String) As Boolean
         Dim oFS As Object = CreateObject("Scripting.FileSystemObject")
         Dim sExt As String = oFS.GetExtensionName(sInString)
         ' A bare name such as "rivers" becomes "rivers.shp", so the existence check in
@@ -776,7 +782,7 @@ Err_Handler:
         If sExt = "" Then sInString = sInString & ".shp"
         Return CanCreateFile(sInString, "Shapefile", sOutDir, sOutName, True)
     End Function
-    Public Function ResolveOutputFileName(ByVal sInString As String, ByVal sOutDir As String, ByVal sOutName As String) As Boolean
+    Public Function ResolveOutputFileName(ByVal sInString As String, ByRef sOutDir As String, ByRef sOutName As String) As Boolean
         Dim oFS As Object = CreateObject("Scripting.FileSystemObject")
         Return CanCreateFile(sInString, "FILE", sOutDir, sOutName, True)
     End Function
@@ -949,7 +955,7 @@ Err_Handler:
     ''' Same rules as CopyFeatureClassFields, but with no per-field handler, so the first failing
     ''' field stops the copy and raises to the caller.
     ''' </summary>
-    Public Sub CopyFieldsFromTable2FeatureClass(ByVal pInFC As ITable, ByVal pOutFC As IFeatureClass, ByVal lOutStartFieldIndex As Integer, ByVal pCopiedFieldIndexes As ILongArray)
+    Public Sub CopyFieldsFromTable2FeatureClass(ByVal pInFC As ITable, ByVal pOutFC As IFeatureClass, ByRef lOutStartFieldIndex As Integer, ByRef pCopiedFieldIndexes As ILongArray)
         Dim pInFieldsTemp As IFields = pInFC.Fields
         Dim pOutFields As IFields = pOutFC.Fields
         Dim i As Integer

@@ -132,6 +132,8 @@ Public Class frmBankPoints
         'help info
         sHelpTopic = dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, "")  'this is the html topic
         sHelpFileName = dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, "")  'this is the html file to launch
+        m_sHelpTopic = sHelpTopic
+        m_sHelpFileName = sHelpFileName
 
         Dim pt As Point
 

@@ -126,6 +126,8 @@ Public Class frmBridgesElev
         ' This is for the HELP button
         sHelpTopic = dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, "")
         sHelpFileName = dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, "")
+        m_sHelpTopic = sHelpTopic
+        m_sHelpFileName = sHelpFileName
 
         sTitle = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")
         sTitle = IIf(sTitle = "", "Select input layers", sTitle)

@@ -225,6 +225,7 @@ L0:
     Private Sub btnSliceFactor_Click(sender As Object, e As EventArgs) Handles btnSliceFactor.Click
         Dim sliceHelp = New frmSliceHelp()
         sliceHelp.ShowDialog()
+        sliceHelp.Dispose()
 
     End Sub
 

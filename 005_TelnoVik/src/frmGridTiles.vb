@@ -105,6 +105,7 @@ Public Class frmGridTiles
 
         'validate
         If (ValidateInputs() = False) Then
+            Me.m_bUserCancelled = True
             Exit Sub
         End If
 

@@ -143,6 +143,8 @@ Public Class frmLeveeProfile
         End If
         Me.sHelpTopic = dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, "")
         Me.sHelpFileName = dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, "")
+        Me.m_sHelpTopic = dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, "")
+        Me.m_sHelpFileName = dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, "")
         Dim sTitle As String
         sTitle = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")
         ' An empty title falls back to "Select input layers".

@@ -160,7 +160,11 @@ Partial Public Class frmPostSetup
                             Case "IsTiled"
                                 ' CBool accepts "True"/"False" in any case and numeric text, where
                                 ' nonzero means tiled.
-                                optTiled.Checked = CBool(ParamFCNode.InnerText)
+                                If CBool(ParamFCNode.InnerText) Then
+                                    optTiled.Checked = True
+                                Else
+                                    optSingle.Checked = True
+                                End If
 
                             Case "TerrainTile"
                                 txtFCName.Text = ParamFCNode.InnerText
@@ -288,7 +292,7 @@ Partial Public Class frmPostSetup
                 Dim dCellSize As Double
                 ' The cell size reaches listeners as an Integer. CInt rounds half to even, so
                 ' "20.5" becomes 20 and "21.5" becomes 22. A value beyond the Integer range
-                ' throws, the empty Catch swallows it, and the dialog stays open.
+                ' throws, the Catch reports it, and the dialog stays open.
                 dCellSize = CDbl(txtCellSize.Text)
                 RaiseEvent UpdatePSetupVars(False, OptNewAnalysis.Checked, txtNewAnalysisDesc.Text, txtRASOFileName.Text, optTIN.Checked, txtTINName.Text, txtGDBName.Text, txtDatasetName.Text, txtOutDirName.Text, CInt(dCellSize), txtFCName.Text, optTiled.Checked)
 
@@ -371,6 +375,7 @@ Partial Public Class frmPostSetup
             End If
 
         Catch ex As Exception
+            MsgBox("Error in frmPostSetup::cmdOK_Click..." & vbCrLf & ex.Message, , "Layer Setup")
         Finally
             If Not pMcursor Is Nothing Then
                 pMcursor.SetCursor(0)
@@ -512,6 +517,10 @@ Partial Public Class frmPostSetup
             If Len(Trim(txtTINName.Text)) > 0 Then
                 sTIN = txtTINName.Text
                 pDs = MiscUtil.GetDatasetFromArcCatalogPath(sTIN)
+                If pDs Is Nothing Then
+                    sReturn = "Terrain dataset not found at:" & vbLf & sTIN
+                    Return False
+                End If
                 If optDEM.Checked Then
                     If pDs.Type <> esriDatasetType.esriDTRasterDataset Then
                         sReturn = "Selected terrain dataset is not a GRID. " & vbLf & "Please select a GRID dataset."
@@ -587,11 +596,12 @@ erh:
                 .DefaultExt = "xml"
                 .CheckFileExists = True
                 .InitialDirectory = m_mxdPath
-                .ShowDialog()
+                If .ShowDialog() <> System.Windows.Forms.DialogResult.OK Then
+                    Exit Sub
+                End If
             End With
 
-            ' The dialog result is not checked, so the box takes whatever FileName holds once the
-            ' dialog closes.
+            ' The box takes the chosen FileName once the dialog closes with OK.
             txtRASOFileName.Text = OpenFileDialog1.FileName
 
 

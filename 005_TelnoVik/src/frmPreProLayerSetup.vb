@@ -267,7 +267,7 @@ Partial Public Class frmPreProLayerSetup
             Return m_bUpdateSym
         End Get
         Set(ByVal Value As Boolean)
-            m_bUpdateSym = False
+            m_bUpdateSym = Value
         End Set
     End Property
 

@@ -54,6 +54,7 @@ Public Class frmProfileSelect
     'before popping it up
     Private Sub Init()
         Dim psXSFC As String
+        Dim pCursor As ESRI.ArcGIS.Geodatabase.ICursor
         On Error GoTo errHandler
         GeoRasNetConfig.initConfig("TelnoVik.xml", False, "Ap", 0, "")
         ' Every load resets smoothing to checked and Generalize to False, so a choice only counts
@@ -191,7 +192,6 @@ Public Class frmProfileSelect
                 End If
             End If
 
-            Dim pCursor As ESRI.ArcGIS.Geodatabase.ICursor
             pCursor = GeoRasNetConfig.g_pProfileTable.Search(pQueryFilter, False)
             Dim pRow As ESRI.ArcGIS.Geodatabase.IRow
 
@@ -227,6 +227,10 @@ errHandler:
         If (Err.Number <> 0) Then
             MsgBox("Error in frmProfileSelect.Init" & _
                     vbLf & Err.Number & vbLf & Err.Description, , "RAS Postprocessing")
+        End If
+        If Not pCursor Is Nothing Then
+            MiscUtil.ReleaseComObject(pCursor)
+            pCursor = Nothing
         End If
     End Sub
     Private Sub Form_Unload(ByVal Cancel As Integer)
@@ -331,6 +335,8 @@ errHandler:
             ' Cancel disposes it instead.
             Me.Hide()
         Catch ex As Exception
+            m_ok = False
+            MsgBox("Error in frmProfileSelect.cmdOK_Click" & vbLf & ex.Message, , "RAS Postprocessing")
         End Try
     End Sub
 

@@ -215,7 +215,7 @@ errHandler:
                         ' FindFrame looks up the frame by the map object, so it runs before the
                         ' map is removed from pMaps.
                         pFrame = pGraphicCont.FindFrame(pMap)
-                        If pFrame Is Nothing Then Exit Sub
+                        If pFrame Is Nothing Then Exit For
                         pGraphicCont.DeleteElement(pFrame)
                         pMaps.Remove(pMap)
                         ' The For bound pMaps.Count - 1 is evaluated once. After Remove the

@@ -160,7 +160,7 @@ Public Class frmRenderRaster
                 MsgBox("Number of classes are invalid!", vbOKOnly, m_sTitle)
                 Exit Sub
 
-            ElseIf m_iNumClasses = 0 Then
+            ElseIf m_iNumClasses <= 0 Then
                 MsgBox("Check number of classes entered!", vbOKOnly, m_sTitle)
                 Exit Sub
             End If
@@ -184,6 +184,8 @@ Public Class frmRenderRaster
             Me.Hide()
 
         Catch ex As Exception
+
+            MsgBox("Number of classes are invalid!" & vbLf & ex.Message, MsgBoxStyle.Critical, m_sTitle)
 
         Finally
 

@@ -93,6 +93,7 @@ Public Class frmRiverReachCode
             ' name alone is accepted.
             If cboRiverCode.Text = "" And txtReachCode.Text = "" Then
                 sMsg = "Invalid RiverCode/ReachCode value!"
+                MsgBox(sMsg, MsgBoxStyle.Exclamation, sTitle)
                 Exit Sub
             End If
 

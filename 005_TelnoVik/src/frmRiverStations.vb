@@ -33,6 +33,7 @@ Public Class frmRiverStations
 
         Try
             m_bCancelled = True
+            m_bOK = False
             Me.Hide()
         Catch ex As Exception
             ApConfigBasic.ShowMsg(Me.GetType.ToString & ", " & ex.ToString, MsgBoxStyle.OkOnly, "", False, -1L)

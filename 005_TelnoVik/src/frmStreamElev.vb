@@ -149,6 +149,8 @@ Partial Public Class frmStreamElev
         End If
         sHelpTopic = dUserFormParams.GetValueString(ApConfigWork.K_HelpTopic, "")
         sHelpFileName = dUserFormParams.GetValueString(ApConfigWork.K_HelpFileName, "")
+        m_sHelpTopic = sHelpTopic
+        m_sHelpFileName = sHelpFileName
 
         sTitle = dUserFormParams.GetValueString(ApConfigWork.K_Title, "")
         ' An empty or missing title falls back to the default text.

@@ -84,7 +84,7 @@ Public Class frmTilePolygons
                 pLayer = m_pMap.Layer(i)
                 If TypeOf pLayer Is IFeatureLayer Then
                     pFLayer = pLayer
-                    If pFLayer.FeatureClass.ShapeType = esriGeometryType.esriGeometryPolyline Then
+                    If pFLayer.FeatureClass IsNot Nothing AndAlso pFLayer.FeatureClass.ShapeType = esriGeometryType.esriGeometryPolyline Then
                         Me.cboSplitLine.Items.Add(pFLayer.Name)
                     End If
                 End If
@@ -106,7 +106,7 @@ Public Class frmTilePolygons
                 pLayer = m_pMap.Layer(i)
                 If TypeOf pLayer Is IFeatureLayer Then
                     pFLayer = pLayer
-                    If pFLayer.FeatureClass.ShapeType = esriGeometryType.esriGeometryPolygon Then
+                    If pFLayer.FeatureClass IsNot Nothing AndAlso pFLayer.FeatureClass.ShapeType = esriGeometryType.esriGeometryPolygon Then
                         Me.cboTerrainTile.Items.Add(pFLayer.Name)
                     End If
                 End If
@@ -153,8 +153,8 @@ Public Class frmTilePolygons
                 Exit Sub
             End If
 
-            ' Only emptiness is checked; any non-empty text sets OK, numeric or not.
-            If Me.txtBuffer.Text.Length = 0 Then
+            ' The buffer distance must be present and numeric.
+            If Me.txtBuffer.Text.Length = 0 OrElse Not IsNumeric(Me.txtBuffer.Text) Then
                 MsgBox("Enter a buffer distance for tile polygons!", MsgBoxStyle.OkOnly, "GARNEMEX-GeoRAS")
                 Me.m_OK = False
                 Exit Sub

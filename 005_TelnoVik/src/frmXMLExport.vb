@@ -240,6 +240,8 @@ Public Class frmXMLExport
     Private Function ExportGDB2ESRIXML(ByVal sdllPath As String, ByVal sOutputDir As String _
                 , ByVal sExportXml As String) As Boolean
         Dim sError As String = Nothing
+        Dim _TempFile As String = Nothing
+        Dim _UpdatedControlFile As String = Nothing
 
         Try
             Dim _XDECaption As String = "Export RAS Data"
@@ -263,9 +265,10 @@ Public Class frmXMLExport
             AddMessage("Export control file: " & _ControlFilePath)
 
             'Create a duplicate control file with the ConfigNode name substituted
-            Dim _UpdatedControlFile As String = _
+            _TempFile = System.IO.Path.GetTempFileName
+            _UpdatedControlFile = _
                 System.IO.Path.Combine(System.IO.Path.GetTempPath(), _
-                    System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName) _
+                    System.IO.Path.GetFileNameWithoutExtension(_TempFile) _
                     & ".xml")
             ' GetTempFileName creates an empty .tmp file in the temp folder. Only its base name is
             ' reused here, with an .xml extension, so each run writes a distinct control file.
@@ -304,14 +307,17 @@ Public Class frmXMLExport
             _exportStream = New FileStream(_IntermediateXmlFile, FileMode.Create _
                                            , FileAccess.ReadWrite, FileShare.None)
 
-            AddMessage("Creating export workspace")
-            GxDEWSExportUtil.PrepareGxdeWorkspaces(_exporter.GDEWSExports)
-            AddMessage("Export workspace created")
+            Try
+                AddMessage("Creating export workspace")
+                GxDEWSExportUtil.PrepareGxdeWorkspaces(_exporter.GDEWSExports)
+                AddMessage("Export workspace created")
 
-            _bExportSucceed = _exporter.Export(_exportStream)
-            ' Closed before Transform reads this same file as input. The stream was opened with
-            ' FileShare.None, so no other open of the file succeeds while it is held.
-            _exportStream.Close()
+                _bExportSucceed = _exporter.Export(_exportStream)
+            Finally
+                ' Closed before Transform reads this same file as input. The stream was opened with
+                ' FileShare.None, so no other open of the file succeeds while it is held.
+                _exportStream.Close()
+            End Try
 
             If Not _bExportSucceed Then
                 With _exporter.Messages
@@ -366,6 +372,9 @@ Public Class frmXMLExport
             MsgBox("Failed to create intermediate ESRI XML file!" + ex.Message, vbOKOnly, "TelnoVik")
             AddMessage("Failed to create intermediate ESRI XML file! " + ex.Message)
             Return False
+        Finally
+            If _TempFile IsNot Nothing Then File.Delete(_TempFile)
+            If _UpdatedControlFile IsNot Nothing Then File.Delete(_UpdatedControlFile)
         End Try
     End Function
 
@@ -586,8 +595,9 @@ L0:
         End Set
     End Property
     Private Sub cmdFileLocation_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdFileLocation.Click
-        SaveFileDialog1.ShowDialog()
-        txtFileName.Text = SaveFileDialog1.FileName
+        If SaveFileDialog1.ShowDialog() = DialogResult.OK Then
+            txtFileName.Text = SaveFileDialog1.FileName
+        End If
 
     End Sub
 
@@ -627,6 +637,7 @@ L0:
                 Exit Sub
             End If
             bExportflag = False
+            cmdCancel.Enabled = False
             If radClassic.Checked Then
                 bExportflag = ExportRasData_Classic()
             Else
@@ -643,9 +654,13 @@ L0:
             End If
 
         Catch ex As Exception
+            statusTxt.Text = "Failed to export geodatabase to RAS SDF file!"
+            statusTxt.Update()
+            MsgBox("Failed to export geodatabase to RAS SDF file!" & vbLf & ex.Message, vbOKOnly, "TelnoVik")
             Exit Sub
 
         Finally
+            cmdCancel.Enabled = True
             ' Runs on every exit from the Try, including the empty-name Exit Sub and exceptions,
             ' so Cancel reads "Close" after the first OK click.
             cmdCancel.Text = "Close"

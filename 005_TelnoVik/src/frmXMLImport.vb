@@ -79,6 +79,7 @@ Public Class frmXMLImport
     ''' </summary>
     Private Function ExportGDB2ESRIXML(ByVal sdllPath As String, ByVal sOutputDir As String, _
                                    ByVal sExportXml As String) As Boolean
+        Dim sTempControlFile As String = Nothing
         Try
             Dim CaptionStr As String = "Export RAS Data"
             Dim ConfigNodeName As String = ApConfig.ConfigNodeName
@@ -90,8 +91,10 @@ Public Class frmXMLImport
             End If
 
             ' Create a temporary xml configuration file
-            Dim sTempControlFile As String = IO.Path.Combine(IO.Path.GetTempPath(), _
-                                               System.IO.Path.GetFileNameWithoutExtension(System.IO.Path.GetTempFileName) & ".xml")
+            Dim sTempName As String = System.IO.Path.GetTempFileName
+            File.Delete(sTempName)
+            sTempControlFile = IO.Path.Combine(IO.Path.GetTempPath(), _
+                                               System.IO.Path.GetFileNameWithoutExtension(sTempName) & ".xml")
 
             ' The control file is rewritten into a copy under the system temp folder, so
             ' NewRasControl.xml itself is left unchanged. The exporter loads that copy.
@@ -124,10 +127,13 @@ Public Class frmXMLImport
             Dim bExportSuccess As Boolean
             xmlFs = New FileStream(sOutputXmlFile, FileMode.Create, FileAccess.ReadWrite, FileShare.None)
 
-            bExportSuccess = pExporter.Export(xmlFs)
             ' The stream has to be closed before Transform reads the intermediate file, since
             ' it was opened with FileShare.None.
-            xmlFs.Close()
+            Try
+                bExportSuccess = pExporter.Export(xmlFs)
+            Finally
+                xmlFs.Close()
+            End Try
 
             ' On failure, each message, warning or error collected by the exporter gets its
             ' own box, in order.
@@ -176,6 +182,13 @@ Public Class frmXMLImport
         Catch ex As Exception
             MsgBox("Failed to create intermediate ESRI XML file!" & ex.Message, , "TelnoVik")
             Return False
+        Finally
+            If sTempControlFile IsNot Nothing Then
+                Try
+                    File.Delete(sTempControlFile)
+                Catch
+                End Try
+            End If
         End Try
     End Function
     ''' <summary>
@@ -186,7 +199,9 @@ Public Class frmXMLImport
     Private Function GetXmlDataFormat(ByVal XmlUri As String) As DataFormatType
         Try
             Dim document As XPathDocument
-            document = New XPathDocument(XmlReader.Create(XmlUri))
+            Using reader As XmlReader = XmlReader.Create(XmlUri)
+                document = New XPathDocument(reader)
+            End Using
             Dim xpNav As XPathNavigator = document.CreateNavigator()
             Dim iter As XPathNodeIterator
             ' use the xpath to find something specific for the GxDE format
@@ -402,6 +417,7 @@ Public Class frmXMLImport
             cmdOK.Enabled = False
             If txtFileName.Text.Length = 0 Then
                 MsgBox("Enter a name", , "TelnoVik")
+                cmdOK.Enabled = True
                 Exit Sub
             End If
 

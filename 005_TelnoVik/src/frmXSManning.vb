@@ -91,9 +91,10 @@ Public Class frmXSManning
                 End If
 
             Next
-            ' Throws if no numeric field is listed. The empty Catch then skips the land-use field
-            ' restore below.
-            cboFields.Text = cboFields.Items.Item(0)
+            ' The first numeric field, if any is listed, becomes the default selection.
+            If cboFields.Items.Count > 0 Then
+                cboFields.Text = cboFields.Items.Item(0)
+            End If
 
             'if landuse layer is changed, then refesh land use field combobox
             If GeoRasNetConfig.g_sLUFieldName IsNot Nothing Then
@@ -106,7 +107,7 @@ Public Class frmXSManning
             End If
 
         Catch ex As Exception
-
+            ApConfigBasic.ShowMsg(Me.GetType().ToString & ", " & ex.ToString, MsgBoxStyle.OkOnly, "", False, -1L)
         End Try
     End Sub
 

@@ -299,7 +299,7 @@ Public Class frmXSUpdateElev
             End If
 
         Catch ex As Exception
-
+            ESRI.APWR.ApFramework.ApConfigBasic.ShowMsg(Me.GetType.ToString + ", " + ex.ToString, MsgBoxStyle.OkOnly)
         End Try
 
     End Sub

@@ -75,9 +75,9 @@ Public Class GDataTableShape(Of ShapeType)
     End Function
 
     Public Sub ShowTableView(ByVal plot As GPlot)
-        ' The view and the plot are captured only on the first call. Later calls just reshow the
-        ' view and ignore the plot argument.
-        If _GDataTableView Is Nothing Then
+        ' The view and the plot are captured on the first call and again after the view has been
+        ' closed. Other calls just reshow the view and ignore the plot argument.
+        If _GDataTableView Is Nothing OrElse _GDataTableView.IsDisposed Then
             _GDataTableView = New GDataTableView()
             _Plot = plot
             _GDataTableView.ShowDataTable(Me)
@@ -89,9 +89,12 @@ Public Class GDataTableShape(Of ShapeType)
 
     Sub TableSelectionChanged(sender As Object, e As EventArgs)
         Dim i As Integer
-        ' Selection is copied by position, so grid row i must be table Rows(i).
+        ' Selection is copied through each grid row's bound item, so the grid order does not matter.
         For i = 0 To _GDataTableView.DataGridView.Rows.Count - 1
-            DirectCast(Rows(i), GDataRowShape(Of ShapeType)).Selected = _GDataTableView.DataGridView.Rows(i).Selected
+            Dim drv As DataRowView = TryCast(_GDataTableView.DataGridView.Rows(i).DataBoundItem, DataRowView)
+            If drv IsNot Nothing Then
+                DirectCast(drv.Row, GDataRowShape(Of ShapeType)).Selected = _GDataTableView.DataGridView.Rows(i).Selected
+            End If
         Next
         ' Redraws once, after every flag has been set.
         _Plot.RefreshPlot()

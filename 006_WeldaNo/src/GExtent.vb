@@ -250,10 +250,10 @@ Public Class GExtent
     Dim screenRatio As Double = plotRectangle.Height / plotRectangle.Width ' Screen ratio
     Dim adjustedDeltaX As Double
     Dim adjustedDeltaY As Double
-    Dim MaxX As Double
-    Dim MinX As Double
-    Dim MaxY As Double
-    Dim MinY As Double
+    Dim MaxX As Double = Me._MaxX
+    Dim MinX As Double = Me._MinX
+    Dim MaxY As Double = Me._MaxY
+    Dim MinY As Double = Me._MinY
     If Me.DeltaX <> 0.0 Then
       Dim extentRatio As Double = Me.DeltaY / Me.DeltaX ' Extent ratio
       Dim centPoint As IGPoint = Me.CenterPoint

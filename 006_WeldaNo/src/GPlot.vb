@@ -131,6 +131,7 @@ Partial Public Class GPlot
             g.SmoothingMode = SmoothingMode.AntiAlias
             g.FillPath(Brushes.Black, gp)
 
+            g.Dispose()
             btnorder = SetButtonProperties(_cmdSelect, _toolbarButtonSize, btnorder, True, "Set mouse mode to select mode")
 
             ' The handler is attached before Checked is set, so the initial check raises it and
@@ -168,6 +169,7 @@ Partial Public Class GPlot
             g.DrawArc(Pens.White, 1, 1, 12, 9, 180, 90)
             g.DrawArc(Pens.White, 2, 2, 9, 7, 0, 90)
 
+            g.Dispose()
             btnorder = SetButtonProperties(_cmdZoomIn, _toolbarButtonSize, btnorder, True, "Set mouse mode to draw zoom in window")
 
             AddHandler .CheckedChanged, AddressOf RadioButton_CheckedChanged
@@ -197,6 +199,7 @@ Partial Public Class GPlot
             g.DrawArc(Pens.White, 1, 1, 12, 9, 180, 90)
             g.DrawArc(Pens.White, 2, 2, 9, 7, 0, 90)
 
+            g.Dispose()
             btnorder = SetButtonProperties(_cmdZoomOut, _toolbarButtonSize, btnorder, True, "Set mouse mode to zoom out at click point")
 
             AddHandler .CheckedChanged, AddressOf RadioButton_CheckedChanged
@@ -232,6 +235,7 @@ Partial Public Class GPlot
             g.DrawLine(Pens.Black, 13, 13, 10, 10)
             g.DrawLine(Pens.Black, 11, 12, 12, 11)
 
+            g.Dispose()
             btnorder = SetButtonProperties(_cmdZoomHalve, _toolbarButtonSize, btnorder, True, "Zoom in to half of the current extents")
 
             AddHandler .Click, AddressOf Button_Click
@@ -265,6 +269,7 @@ Partial Public Class GPlot
             g.DrawLine(Pens.Black, 10, 10, 13, 13)
             g.DrawLine(Pens.Black, 11, 12, 12, 11)
 
+            g.Dispose()
             btnorder = SetButtonProperties(_cmdZoomDouble, _toolbarButtonSize, btnorder, True, "Zoom out to double current extents")
 
             AddHandler .Click, AddressOf Button_Click
@@ -298,6 +303,7 @@ Partial Public Class GPlot
             g.DrawLine(Pens.Black, 9, 2, 9, 5)
             g.DrawLine(Pens.Black, 12, 5, 12, 6)
 
+            g.Dispose()
             btnorder = SetButtonProperties(_cmdZoomPan, _toolbarButtonSize, btnorder, True, "Set mouse to pan mode")
 
             AddHandler .CheckedChanged, AddressOf RadioButton_CheckedChanged
@@ -335,6 +341,7 @@ Partial Public Class GPlot
             gp.AddLine(14, 7, 14, 9)
             g.FillPath(Brushes.Green, gp)
 
+            g.Dispose()
             btnorder = SetButtonProperties(_cmdZoomFull, _toolbarButtonSize, btnorder, True, "Reset view to full data extent")
 
             AddHandler .Click, AddressOf Button_Click
@@ -359,6 +366,7 @@ Partial Public Class GPlot
             g.DrawLine(Pens.White, 8, 12, 5, 9)
             g.DrawLine(Pens.White, 8, 11, 6, 9)
 
+            g.Dispose()
             btnorder = SetButtonProperties(_cmdZoomPrevious, _toolbarButtonSize, btnorder, False, "Zoom to previous extent")
 
             AddHandler .Click, AddressOf Button_Click
@@ -383,6 +391,7 @@ Partial Public Class GPlot
             g.DrawLine(Pens.White, 7, 12, 10, 9)
             g.DrawLine(Pens.White, 7, 11, 9, 9)
 
+            g.Dispose()
             btnorder = SetButtonProperties(_cmdZoomNext, _toolbarButtonSize, btnorder, False, "Zoom to next extent")
 
             AddHandler .Click, AddressOf Button_Click
@@ -415,6 +424,8 @@ Partial Public Class GPlot
             g.DrawLine(Pens.Gray, 1, 4, 4, 10)
             g.DrawLine(Pens.Gray, 6, 12, 14, 13)
 
+            g.Dispose()
+            gp.Dispose()
             btnorder = SetButtonProperties(_cmdZoomMeasure, _toolbarButtonSize, btnorder, True, "Set mouse to measure mode")
 
             AddHandler .CheckedChanged, AddressOf RadioButton_CheckedChanged
@@ -575,7 +586,7 @@ Partial Public Class GPlot
             End If
         Next
 
-        If PicControlDown Then
+        If PicControlDown AndAlso (Control.ModifierKeys And Keys.Control) = Keys.Control Then
             ' The output is two tab-separated rows, a header and the point, which paste as two
             ' columns.
             Dim header As String = "X" & vbTab & "Y" & vbCr

@@ -93,6 +93,8 @@ Public Class GPointLayer
             Dim gBitmap As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(bm)
             gBitmap.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.AntiAlias
             gBitmap.DrawEllipse(penBorder, penWidth \ 2, penWidth \ 2, diameter, diameter)
+            gBitmap.Dispose()
+            penBorder.Dispose()
             ' penWidth \ 2 is 0 for a width of 1, so r stays 2. Each stamp's top-left corner
             ' therefore sits 2 pixels up and left of the point's pixel.
             r += penWidth \ 2
@@ -112,6 +114,7 @@ Public Class GPointLayer
                     g.DrawImageUnscaled(bm, left, top)
                 End If
             Next
+            bm.Dispose()
         End If
     End Sub
 
@@ -124,6 +127,7 @@ Public Class GPointLayer
         Dim left As Integer = CInt(rectangle.Left + rectangle.Width * 0.5) - r
         Dim penBorder As New System.Drawing.Pen(System.Drawing.Color.Purple, 3)
         g.DrawEllipse(penBorder, left, top, diameter, diameter)
+        penBorder.Dispose()
     End Sub
     Public Overrides Function EditSymbol() As Boolean
         Return False

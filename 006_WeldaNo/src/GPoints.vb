@@ -31,7 +31,7 @@ Public Class GPoints
     ''' </summary>
     Public Sub New(ByVal filenameCSV As String)
         Me.New()
-        Dim sr As StreamReader = New StreamReader(filenameCSV)
+        Using sr As StreamReader = New StreamReader(filenameCSV)
         Dim x As String
 
         ' Blank lines are passed to GFactory.CreatePoint like any other line.
@@ -40,6 +40,7 @@ Public Class GPoints
             Me.Add(GFactory.CreatePoint(x))
         Loop
         sr.Close()
+        End Using
     End Sub
 
     ''' <summary>

@@ -69,7 +69,7 @@ Public Class GPolygonLayer
 
     Public Overrides Sub Plot(ByVal plot As GPlot, ByVal g As System.Drawing.Graphics)
         If plot.ExtentUsed.Intersects(Extent) Then
-            Dim pen As System.Drawing.Pen
+            Dim pen As System.Drawing.Pen = _Pen.Pen
             Dim polygon As GPolygon
             Dim dataRow As GDataRowShape(Of GPolygon)
             Dim part As GPolygonPart
@@ -114,7 +114,8 @@ Public Class GPolygonLayer
 
                 g.FillPath(_Brush, path)
                 ' The fill is drawn before the outline, so the outline stays on top.
-                g.DrawPath(_Pen.Pen, path)
+                g.DrawPath(pen, path)
+                path.Dispose()
             Next
         End If
     End Sub

@@ -682,7 +682,7 @@ Public Class GPolyline
           result.Add(Points(ii))
         End If
       Next
-      result.Add(EndPoint)
+      If Points.Count > 2 Then result.Add(EndPoint)
     End If
     Return result
   End Function

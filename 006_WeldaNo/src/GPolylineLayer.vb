@@ -91,6 +91,7 @@ Public Class GPolylineLayer
             pixelX = _Plot.GetPixelPointX(_SelectedPolylineNearPoint.Point.X)
             pixelY = _Plot.GetPixelPointY(_SelectedPolylineNearPoint.Point.Y)
             g.DrawString(Label, font, System.Drawing.Brushes.Violet, pixelX, pixelY)
+            font.Dispose()
           End If
           pnts = polyline.Points
           ' A polyline wholly inside the view is drawn in one DrawLines call, which needs at least

@@ -87,9 +87,9 @@ Public Class GSegment
         If Double.IsNaN(_StartPoint.Z) = False AndAlso Double.IsNaN(_EndPoint.Z) = False Then
             z = _StartPoint.Z + Me.DeltaZ * fraction
         End If
-        'Pass in a Double.NaN value if you do not want to interpolate a measured value.
+        'Pass in a Double.NaN value to interpolate the measured value from the end points.
         w = Double.NaN
-        If aW = Double.NaN Then
+        If Double.IsNaN(aW) Then
             If Double.IsNaN(_StartPoint.W) = False AndAlso Double.IsNaN(_EndPoint.W) = False Then
                 w = _StartPoint.W + Me.DeltaW * fraction
             End If

@@ -291,10 +291,13 @@ Public MustInherit Class GTools
     ''' Returns "" on success and an error message otherwise.
     ''' </summary>
     Public Shared Function RenameFile(ByVal currentFilename As String, ByVal newfilename As String) As String
-        ' File.Move throws when the target exists, so any existing target is deleted first.
+        ' File.Move throws when the target exists, so any existing target is moved aside first
+        ' and only deleted once the rename has succeeded.
+        Dim backupFilename As String = ""
         If System.IO.File.Exists(newfilename) Then
             Try
-                System.IO.File.Delete(newfilename)
+                backupFilename = newfilename & "." & Guid.NewGuid().ToString("N")
+                System.IO.File.Move(newfilename, backupFilename)
             Catch ex As Exception
                 Return "Error renaming file: unable to delete the existing file: " & newfilename
             End Try
@@ -302,8 +305,20 @@ Public MustInherit Class GTools
         Try
             System.IO.File.Move(currentFilename, newfilename)
         Catch ex As Exception
+            If backupFilename <> "" Then
+                Try
+                    System.IO.File.Move(backupFilename, newfilename)
+                Catch restoreEx As Exception
+                End Try
+            End If
             Return "Error renaming file: " & currentFilename & " to: " & newfilename
         End Try
+        If backupFilename <> "" Then
+            Try
+                System.IO.File.Delete(backupFilename)
+            Catch ex As Exception
+            End Try
+        End If
         Return ""
     End Function
 

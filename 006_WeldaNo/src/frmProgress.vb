@@ -46,6 +46,7 @@ Public Class frmProgress
         If FillWidth < pic.Width Then
             pict.FillRectangle(Brushes.White, FillWidth + 1, 0, pic.Width, pic.Height)
         End If
+        pict.Dispose()
 
 
     End Sub

@@ -399,12 +399,14 @@ Partial Public Class GGrid
                                 lastValue = _Matrix(c, r)
                                 ' Translate matrix value to new grayscale
                                 V = CInt((lastValue - _Minimum) * scale + bias)
+                                If b IsNot Nothing Then b.Dispose()
                                 b = New SolidBrush(Color.FromArgb(255, V, V, V))
                             End If
                             g.FillRectangle(b, PixelX(c), PixelY(r), PixelX(c + 1) - PixelX(c), PixelY(r + 1) - PixelY(r))
                         End If
                     Next
                 Next
+                If b IsNot Nothing Then b.Dispose()
 
                 ' Draw the polygon boundaries after the grid is finished    
                 If Not _BoundaryPolygon Is Nothing Then
@@ -440,6 +442,7 @@ Partial Public Class GGrid
                 msg &= "c" & _SelectedCell.Col.ToString & "r" & _SelectedCell.Row.ToString & " "
                 msg &= Format(_Matrix(_SelectedCell.Col, _SelectedCell.Row), "0.000")
                 g.DrawString(msg, myfont, Brushes.Violet, xPixel, yPixel)
+                myfont.Dispose()
             End If
         End If
     End Sub

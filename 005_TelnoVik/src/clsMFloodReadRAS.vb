@@ -1274,7 +1274,10 @@ L1:
 
             ' Decides the export format from the root element. Any read or parse error reports
             ' unknown.
-            Dim xPathDoc As XPath.XPathDocument = New XPath.XPathDocument(XmlReader.Create(XmlUri))
+            Dim xPathDoc As XPath.XPathDocument
+            Using reader As XmlReader = XmlReader.Create(XmlUri)
+                xPathDoc = New XPath.XPathDocument(reader)
+            End Using
 
             Dim xNav As XPath.XPathNavigator = xPathDoc.CreateNavigator()
             Dim geoExpr As XPath.XPathExpression = xNav.Compile("/RAS2GIS")

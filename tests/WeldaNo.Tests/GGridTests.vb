@@ -137,4 +137,12 @@ Public Class GGridTests
         Assert.Equal(115.0, Double.Parse(world(5)))
     End Sub
 
+    <Fact>
+    Public Sub RenameFileKeepsTheExistingTargetWhenTheSourceIsMissing()
+        Dim target As String = Path.GetTempFileName()
+        System.IO.File.WriteAllText(target, "grid")
+        Assert.NotEqual("", GTools.RenameFile(target & ".missing", target))
+        Assert.Equal("grid", System.IO.File.ReadAllText(target))
+    End Sub
+
 End Class

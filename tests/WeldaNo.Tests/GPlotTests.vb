@@ -57,6 +57,9 @@ Public Class GPlotTests
                 Assert.Equal("Creek", sel.Controls.OfType(Of DataGridView)().Single().Rows(0).Cells(1).Value)
             End Using
             view.Close()
+            ' Closed, the view opens again from the same menu.
+            lines.ContextMenu.Items(1).PerformClick()
+            Application.OpenForms.OfType(Of GDataTableView)().Single().Close()
 
             ' Pan: a drag of 40 pixels to the right moves the view left by 40 / scale.
             modes(3).Checked = True

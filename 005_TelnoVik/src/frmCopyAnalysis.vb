@@ -129,7 +129,11 @@ Public Class frmCopyAnalysis
                             Case "IsTiled"
                                 ' CBool accepts "True", "False" and numbers. Other text throws and
                                 ' ends the load at this field.
-                                optTiled.Checked = CBool(pChildNode.InnerText)
+                                If CBool(pChildNode.InnerText) Then
+                                    optTiled.Checked = True
+                                Else
+                                    optSingle.Checked = True
+                                End If
                                 ApConfigBasic.HashtableAddValue(m_AnalHash, "IsTiled", pChildNode.InnerText, False)
                             Case "TerrainTile"
                                 txtFCName.Text = pChildNode.InnerText
@@ -570,6 +574,10 @@ L0:
             If Len(Trim(txtTINName.Text)) > 0 Then
                 Dim sTinPath As String = txtTINName.Text
                 Dim pDataSet As IDataset = MiscUtil.GetDatasetFromArcCatalogPath(sTinPath)
+                If pDataSet Is Nothing Then
+                    sReturn = "Terrain dataset not found at:" & vbLf & sTinPath
+                    Return False
+                End If
                 If optDEM.Checked Then
                     If pDataSet.Type <> ESRI.ArcGIS.Geodatabase.esriDatasetType.esriDTRasterDataset Then
                         sReturn = "Selected terrain dataset is not a GRID. " & vbLf & _
@@ -634,11 +642,12 @@ L0:
                 .Title = "Select RAS GIS Export XML File"
                 .Filter = "RAS GIS Export XML File (*.xml)|*.xml"
                 .DefaultExt = "xml"
-                .ShowDialog()
+                If .ShowDialog() <> System.Windows.Forms.DialogResult.OK Then
+                    Exit Sub
+                End If
             End With
 
-            ' ShowDialog's result is ignored. On cancel FileName keeps its last value, which is
-            ' empty before the first pick.
+            ' The box takes the chosen FileName once the dialog closes with OK.
             txtRASOFileName.Text = OpenFileDialog1.FileName
 
         Catch ex As Exception

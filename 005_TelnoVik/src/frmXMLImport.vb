@@ -424,9 +424,11 @@ Public Class frmXMLImport
             ' OK is set before the event is raised, so handlers can already read it as True.
             OK = True
             'This is used to refresh the Arcmap after importing.
+            cmdCancel.Enabled = False
             RaiseEvent ImportRASData_Event()
         Catch ex As Exception
         Finally
+            cmdCancel.Enabled = True
         End Try
 
     End Sub

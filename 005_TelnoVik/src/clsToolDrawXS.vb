@@ -168,6 +168,10 @@ Public Class clsToolDrawXS
         Return True
     End Function
 
+    Public Overrides Sub OnKeyDown(ByVal keyCode As Integer, ByVal Shift As Integer)
+        ITool_OnKeyDown(keyCode, Shift)
+    End Sub
+
     Private Sub ITool_OnKeyDown(ByVal keyCode As Integer, ByVal Shift As Integer)
         ' 27 is the Escape key, and it only refreshes the map.
         If keyCode = 27 Then

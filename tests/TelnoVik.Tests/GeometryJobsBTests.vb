@@ -470,6 +470,22 @@ Public Class GeometryJobsBTests
     End Sub
 
     <Fact>
+    Public Sub RiverReachIDToolTellsOfAClickAwayAfterACancel()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using d As New Dialogs()
+            d.Answer("frmRiverReachCode", Sub(f) Press(f, "cmdCancel_Click"))
+            Dim tool As ITool = CType(ClickTool(host, "clsToolRiverReachID", 1450, 2205.5), ITool)
+            ' The same tool, clicked away from the river after the cancel.
+            Dim p As IPoint = New Point
+            p.PutCoords(1300, 2380)
+            Dim px, py As Integer
+            CType(host.Document.FocusMap, IActiveView).ScreenDisplay.DisplayTransformation.FromMapPoint(p, px, py)
+            tool.OnMouseDown(1, 0, px, py)
+            Assert.Contains("No river feature found", Assert.Single(d.Texts))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ProfileWindowAddsBothBankPointsAndAnswersAfterEachDialog()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         Using main As New ArcMapHost.MainForm(host), d As New Dialogs(closeWindows:=True)

@@ -384,6 +384,28 @@ Public Class GeometryJobsBTests
     End Sub
 
     <Fact>
+    Public Sub ExtractTerrainTilesClosedAfterAnInvalidOKExtractsNothing()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        AddFeature(host, "TerrainTiles", Box(1000, 2000, 1600, 2400))
+        Dim sLocation As String = Path.Combine(Path.GetTempPath(), "telnovik-geo-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(sLocation, "tiles"))
+        Using d As New Dialogs()
+            ' The folder exists, so OK is refused; the dialog is then closed from its title bar.
+            d.Answer("frmGridTiles", Sub(f)
+                                         CType(Ctl(f, "cboLocTiles"), ComboBox).SelectedItem = "TerrainTiles"
+                                         CType(Ctl(f, "cboTerrain"), ComboBox).SelectedItem = "TerrainTIN"
+                                         Ctl(f, "txtLocation").Text = sLocation
+                                         Ctl(f, "txtDirName").Text = "tiles"
+                                         Press(f, "cmdOK_Click")
+                                         f.Close()
+                                     End Sub)
+            Click(host, "clsMGeomExtractGridTin")
+            Assert.Contains("Directory already exists", Assert.Single(d.Texts))
+        End Using
+        Assert.Empty(Directory.GetFileSystemEntries(Path.Combine(sLocation, "tiles")))
+    End Sub
+
+    <Fact>
     Public Sub FlipReversesTheSelectedCutLines()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         Dim map As IMap = host.Document.FocusMap

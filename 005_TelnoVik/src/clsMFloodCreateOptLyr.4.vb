@@ -27,7 +27,7 @@ Public Class clsMFloodCreateOptLyr
 
         ' OpenSubKey returns Nothing when the key is absent, and then no entry is made.
         If Not (regKey3 Is Nothing) Then
-            regKey3.CreateSubKey(toolbarName)
+            regKey3.CreateSubKey(toolbarName).Close()
             regKey3.Close()
         End If
     End Sub
@@ -39,7 +39,7 @@ Public Class clsMFloodCreateOptLyr
         Dim regKey3 As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subkey, True)
 
         If Not (regKey3 Is Nothing) Then
-            regKey3.DeleteSubKey(toolbarName)
+            regKey3.DeleteSubKey(toolbarName, False)
             regKey3.Close()
         End If
     End Sub

@@ -28,7 +28,7 @@ Public Class clsMFloodUtilities
         RegKeyAU = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKey, True)
         ' Only the current user's catalog settings are changed, and only if that key exists.
         If Not RegKeyAU Is Nothing Then
-            Call RegKeyAU.CreateSubKey(resources)
+            Call RegKeyAU.CreateSubKey(resources).Close()
             RegKeyAU.Close()
         End If
     End Sub
@@ -41,8 +41,7 @@ Public Class clsMFloodUtilities
         Dim RegKeyAU As Microsoft.Win32.RegistryKey
         RegKeyAU = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKey, True)
         If Not RegKeyAU Is Nothing Then
-            ' Throws if the entry is absent.
-            Call RegKeyAU.DeleteSubKey(resources)
+            Call RegKeyAU.DeleteSubKey(resources, False)
             RegKeyAU.Close()
         End If
     End Sub

@@ -22,7 +22,7 @@ Public Class clsMFloodplainDelineation
 
         ' The handle is writable, and it is Nothing when the key is absent.
         If Not regTmp Is Nothing Then
-            regTmp.CreateSubKey(sToolbarName)              'Add key to toolbar
+            regTmp.CreateSubKey(sToolbarName).Close()              'Add key to toolbar
             regTmp.Close()
         End If
     End Sub
@@ -38,8 +38,7 @@ Public Class clsMFloodplainDelineation
             Microsoft.Win32.Registry.CurrentUser.OpenSubKey(sToolBarKey, True)
 
         If Not regTmp Is Nothing Then
-            ' Raises an exception when the subkey was never created.
-            regTmp.DeleteSubKey(sToolbarName)
+            regTmp.DeleteSubKey(sToolbarName, False)
             regTmp.Close()
         End If
     End Sub

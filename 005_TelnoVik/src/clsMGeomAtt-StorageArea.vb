@@ -26,7 +26,7 @@ Public Class clsMGeomAttStoreArea
     ' is skipped.
     Dim regCatalog As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(mCatPal, True)
     If Not regCatalog Is Nothing Then
-      regCatalog.CreateSubKey(RegKey2)
+      regCatalog.CreateSubKey(RegKey2).Close()
       regCatalog.Close()
     End If
   End Sub
@@ -41,9 +41,7 @@ Public Class clsMGeomAttStoreArea
     Dim RegKey2 As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
     Dim regCatalog As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(mCatPal, True)
     If Not regCatalog Is Nothing Then
-      ' Throws if the subkey does not exist, for instance when Reg skipped it because the settings
-      ' key was absent at that time.
-      regCatalog.DeleteSubKey(RegKey2)
+      regCatalog.DeleteSubKey(RegKey2, False)
       regCatalog.Close()
     End If
   End Sub
@@ -113,7 +111,7 @@ Public Class clsMGeomAttStoreAreaConn
     Dim RegKey2 As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
     Dim regCatalog As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(mCatPal, True)
     If Not regCatalog Is Nothing Then
-      regCatalog.CreateSubKey(RegKey2)
+      regCatalog.CreateSubKey(RegKey2).Close()
       regCatalog.Close()
     End If
   End Sub
@@ -128,7 +126,7 @@ Public Class clsMGeomAttStoreAreaConn
     Dim RegKey2 As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
     Dim regCatalog As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(mCatPal, True)
     If Not regCatalog Is Nothing Then
-      regCatalog.DeleteSubKey(RegKey2)
+      regCatalog.DeleteSubKey(RegKey2, False)
       regCatalog.Close()
     End If
   End Sub

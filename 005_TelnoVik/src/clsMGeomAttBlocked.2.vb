@@ -23,7 +23,7 @@ Public Class clsMGeomAttBlocked
 
         ' Only writes when the PremierToolbars key exists for the current user.
         If Not regTmp Is Nothing Then
-            regTmp.CreateSubKey(sToolbarName)              'Add key to toolbar
+            regTmp.CreateSubKey(sToolbarName).Close()              'Add key to toolbar
             regTmp.Close()
         End If
     End Sub
@@ -39,8 +39,7 @@ Public Class clsMGeomAttBlocked
             Microsoft.Win32.Registry.CurrentUser.OpenSubKey(sToolBarKey, True)
 
         If Not regTmp Is Nothing Then
-            ' DeleteSubKey expects the subkey to exist and raises an exception otherwise.
-            regTmp.DeleteSubKey(sToolbarName)
+            regTmp.DeleteSubKey(sToolbarName, False)
             regTmp.Close()
         End If
     End Sub

@@ -20,14 +20,13 @@ Public Class clsMGeomAttBlocked
         Const sRegPathToolbars As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim regToolbarsKey As RegistryKey = Registry.CurrentUser.OpenSubKey(sRegPathToolbars, True)
         If (Not regToolbarsKey Is Nothing) Then
-            regToolbarsKey.CreateSubKey(mxtbCurrent)
+            regToolbarsKey.CreateSubKey(mxtbCurrent).Close()
             regToolbarsKey.Close()
         End If
     End Sub
 
     ''' <summary>
-    ''' Reverses Reg. It depends on the CLSID subkey still being present, because DeleteSubKey
-    ''' throws otherwise.
+    ''' Reverses Reg. A missing CLSID subkey is skipped.
     ''' </summary>
     <ComUnregisterFunction()> Public Shared Sub Unreg(ByVal regKey As String)
         ESRI.ArcGIS.ADF.CATIDs.MxCommandBars.Unregister(regKey)
@@ -35,7 +34,7 @@ Public Class clsMGeomAttBlocked
         Const sRegPathToolbars As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim regToolbarsKey As RegistryKey = Registry.CurrentUser.OpenSubKey(sRegPathToolbars, True)
         If (Not regToolbarsKey Is Nothing) Then
-            regToolbarsKey.DeleteSubKey(mxtbCurrent)
+            regToolbarsKey.DeleteSubKey(mxtbCurrent, False)
             regToolbarsKey.Close()
         End If
     End Sub

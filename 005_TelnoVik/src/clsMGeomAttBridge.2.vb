@@ -22,7 +22,7 @@ Public Class clsMGeomAttBridge
 
         ' OpenSubKey returns Nothing for a missing key, and then no entry is written.
         If Not regTmp Is Nothing Then
-            regTmp.CreateSubKey(sToolbarName)              'Add key to toolbar
+            regTmp.CreateSubKey(sToolbarName).Close()              'Add key to toolbar
             regTmp.Close()
         End If
     End Sub
@@ -38,7 +38,7 @@ Public Class clsMGeomAttBridge
             Microsoft.Win32.Registry.CurrentUser.OpenSubKey(sToolBarKey, True)
 
         If Not regTmp Is Nothing Then
-            regTmp.DeleteSubKey(sToolbarName)
+            regTmp.DeleteSubKey(sToolbarName, False)
             regTmp.Close()
         End If
     End Sub

@@ -29,7 +29,7 @@ Public Class clsMGeomAttBridge
         RegKeyAU = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKey, True)
         ' Written only when the catalog settings key exists for the current user.
         If Not RegKeyAU Is Nothing Then
-            Call RegKeyAU.CreateSubKey(resources)
+            Call RegKeyAU.CreateSubKey(resources).Close()
             RegKeyAU.Close()
         End If
     End Sub
@@ -42,8 +42,7 @@ Public Class clsMGeomAttBridge
         Dim RegKeyAU As Microsoft.Win32.RegistryKey
         RegKeyAU = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKey, True)
         If Not RegKeyAU Is Nothing Then
-            ' Throws if the entry is missing.
-            Call RegKeyAU.DeleteSubKey(resources)
+            Call RegKeyAU.DeleteSubKey(resources, False)
             RegKeyAU.Close()
         End If
     End Sub

@@ -20,13 +20,13 @@ Public Class clsMGeomAttBridge
         Const sRegPathToolbars As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim regToolbarsKey As RegistryKey = Registry.CurrentUser.OpenSubKey(sRegPathToolbars, True)
         If (Not regToolbarsKey Is Nothing) Then
-            regToolbarsKey.CreateSubKey(mxtbCurrent)
+            regToolbarsKey.CreateSubKey(mxtbCurrent).Close()
             regToolbarsKey.Close()
         End If
     End Sub
 
     ''' <summary>
-    ''' Inverse of Reg. DeleteSubKey raises an error if the subkey is absent.
+    ''' Inverse of Reg. A missing subkey is skipped.
     ''' </summary>
     <ComUnregisterFunction()> Public Shared Sub Unreg(ByVal regKey As String)
         ESRI.ArcGIS.ADF.CATIDs.MxCommandBars.Unregister(regKey)
@@ -34,7 +34,7 @@ Public Class clsMGeomAttBridge
         Const sRegPathToolbars As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim regToolbarsKey As RegistryKey = Registry.CurrentUser.OpenSubKey(sRegPathToolbars, True)
         If (Not regToolbarsKey Is Nothing) Then
-            regToolbarsKey.DeleteSubKey(mxtbCurrent)
+            regToolbarsKey.DeleteSubKey(mxtbCurrent, False)
             regToolbarsKey.Close()
         End If
     End Sub

@@ -23,7 +23,7 @@ Public Class clsMGeomAttInWeir
 
         ' regTmp is Nothing when the key is missing, and then no entry is written.
         If Not regTmp Is Nothing Then
-            regTmp.CreateSubKey(sToolbarName)              'Add key to toolbar
+            regTmp.CreateSubKey(sToolbarName).Close()              'Add key to toolbar
             regTmp.Close()
         End If
     End Sub
@@ -39,8 +39,7 @@ Public Class clsMGeomAttInWeir
             Microsoft.Win32.Registry.CurrentUser.OpenSubKey(sToolBarKey, True)
 
         If Not regTmp Is Nothing Then
-            ' Raises an exception when no such subkey exists.
-            regTmp.DeleteSubKey(sToolbarName)
+            regTmp.DeleteSubKey(sToolbarName, False)
             regTmp.Close()
         End If
     End Sub

@@ -34,7 +34,7 @@ Public Class clsMGeomAttInWeir
         If (Not key Is Nothing) Then
             ' CreateSubKey opens the key when it already exists, so registering twice still leaves
             ' a single entry.
-            key.CreateSubKey(sName)
+            key.CreateSubKey(sName).Close()
             key.Close()
         End If
     End Sub
@@ -55,7 +55,7 @@ Public Class clsMGeomAttInWeir
         keyBar = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyBar, True)
         If (Not key Is Nothing) Then
-            key.DeleteSubKey(sName)
+            key.DeleteSubKey(sName, False)
             key.Close()
         End If
     End Sub

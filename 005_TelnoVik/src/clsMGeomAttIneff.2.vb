@@ -22,7 +22,7 @@ Public Class clsMGeomAttIneff
 
         ' Skipped when the key does not exist under the current user.
         If Not regTmp Is Nothing Then
-            regTmp.CreateSubKey(sToolbarName)              'Add key to toolbar
+            regTmp.CreateSubKey(sToolbarName).Close()              'Add key to toolbar
             regTmp.Close()
         End If
     End Sub
@@ -38,9 +38,7 @@ Public Class clsMGeomAttIneff
             Microsoft.Win32.Registry.CurrentUser.OpenSubKey(sToolBarKey, True)
 
         If Not regTmp Is Nothing Then
-            ' The subkey must already exist, because DeleteSubKey raises an exception for a
-            ' missing one.
-            regTmp.DeleteSubKey(sToolbarName)
+            regTmp.DeleteSubKey(sToolbarName, False)
             regTmp.Close()
         End If
     End Sub

@@ -36,7 +36,7 @@ Public Class clsMGeomAttIneff
         ' OpenSubKey returns Nothing when the catalog settings key is absent for this user, so the
         ' premier toolbar step is skipped rather than creating the path.
         If (Not key Is Nothing) Then
-            key.CreateSubKey(sName)
+            key.CreateSubKey(sName).Close()
             key.Close()
         End If
     End Sub
@@ -57,7 +57,7 @@ Public Class clsMGeomAttIneff
         keyBar = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyBar, True)
         If (Not key Is Nothing) Then
-            key.DeleteSubKey(sName)
+            key.DeleteSubKey(sName, False)
             key.Close()
         End If
     End Sub

@@ -23,7 +23,7 @@ Public Class clsMGeomAttLatWeir
 
         ' OpenSubKey opens for writing and returns Nothing for a missing key.
         If Not regTmp Is Nothing Then
-            regTmp.CreateSubKey(sToolbarName)              'Add key to toolbar
+            regTmp.CreateSubKey(sToolbarName).Close()              'Add key to toolbar
             regTmp.Close()
         End If
     End Sub
@@ -39,9 +39,7 @@ Public Class clsMGeomAttLatWeir
             Microsoft.Win32.Registry.CurrentUser.OpenSubKey(sToolBarKey, True)
 
         If Not regTmp Is Nothing Then
-            ' DeleteSubKey needs the subkey that Reg created, and it raises an exception
-            ' otherwise.
-            regTmp.DeleteSubKey(sToolbarName)
+            regTmp.DeleteSubKey(sToolbarName, False)
             regTmp.Close()
         End If
     End Sub

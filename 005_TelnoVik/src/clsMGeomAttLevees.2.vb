@@ -24,7 +24,7 @@ Public Class clsMGeomAttLevees
         ' still completes.
         Dim oKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Keyy, True)
         If Not oKey Is Nothing Then
-            oKey.CreateSubKey(tmpStr)
+            oKey.CreateSubKey(tmpStr).Close()
             oKey.Close()
         End If
     End Sub
@@ -38,9 +38,7 @@ Public Class clsMGeomAttLevees
         Dim Keyy As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim oKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Keyy, True)
         If Not oKey Is Nothing Then
-            ' DeleteSubKey throws when the subkey is missing, as it is when Reg found no
-            ' PremierToolbars key.
-            oKey.DeleteSubKey(tmpStr)
+            oKey.DeleteSubKey(tmpStr, False)
             oKey.Close()
         End If
     End Sub

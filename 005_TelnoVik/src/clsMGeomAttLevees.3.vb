@@ -34,7 +34,7 @@ Public Class clsMGeomAttLevees
         If (Not key Is Nothing) Then
             ' Writes under the current user's hive only. Other accounts on the machine do not get
             ' the premier toolbar entry.
-            key.CreateSubKey(sName)
+            key.CreateSubKey(sName).Close()
             key.Close()
         End If
     End Sub
@@ -57,7 +57,7 @@ Public Class clsMGeomAttLevees
         If (Not key Is Nothing) Then
             ' Removes only the subkey named after this class. Entries that other menus of the
             ' extension add under the same parent remain.
-            key.DeleteSubKey(sName)
+            key.DeleteSubKey(sName, False)
             key.Close()
         End If
     End Sub

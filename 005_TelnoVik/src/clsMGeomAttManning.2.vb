@@ -24,7 +24,7 @@ Public Class clsMGeomAttManning
         ' without failing.
         Dim oKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Keyy, True)
         If Not oKey Is Nothing Then
-            oKey.CreateSubKey(tmpStr)
+            oKey.CreateSubKey(tmpStr).Close()
             oKey.Close()
         End If
     End Sub
@@ -38,8 +38,7 @@ Public Class clsMGeomAttManning
         Dim Keyy As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim oKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Keyy, True)
         If Not oKey Is Nothing Then
-            ' Throws when no such subkey exists, e.g. if Reg skipped creating it.
-            oKey.DeleteSubKey(tmpStr)
+            oKey.DeleteSubKey(tmpStr, False)
             oKey.Close()
         End If
     End Sub

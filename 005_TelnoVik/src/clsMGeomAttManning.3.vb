@@ -23,7 +23,7 @@ Public Class clsMGeomAttManning
     Dim RegKey2 As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
     Dim regCatalog As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(mCatPal, True)
     If Not regCatalog Is Nothing Then
-      regCatalog.CreateSubKey(RegKey2)
+      regCatalog.CreateSubKey(RegKey2).Close()
       regCatalog.Close()
     End If
   End Sub
@@ -38,7 +38,7 @@ Public Class clsMGeomAttManning
     Dim RegKey2 As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
     Dim regCatalog As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(mCatPal, True)
     If Not regCatalog Is Nothing Then
-      regCatalog.DeleteSubKey(RegKey2)
+      regCatalog.DeleteSubKey(RegKey2, False)
       regCatalog.Close()
     End If
   End Sub

@@ -33,7 +33,7 @@ Public Class clsMGeomAttManning
         ' Nothing here means the catalog settings path does not exist for this user. The toolbar
         ' entry is then skipped without error.
         If (Not key Is Nothing) Then
-            key.CreateSubKey(sName)
+            key.CreateSubKey(sName).Close()
             key.Close()
         End If
     End Sub
@@ -54,7 +54,7 @@ Public Class clsMGeomAttManning
         keyBar = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyBar, True)
         If (Not key Is Nothing) Then
-            key.DeleteSubKey(sName)
+            key.DeleteSubKey(sName, False)
             key.Close()
         End If
     End Sub

@@ -23,7 +23,7 @@ Public Class clsMGeomAttStoreArea
         ' Nothing is created when the key is missing, because OpenSubKey then returns Nothing.
         Dim oKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Keyy, True)
         If Not oKey Is Nothing Then
-            oKey.CreateSubKey(tmpStr)
+            oKey.CreateSubKey(tmpStr).Close()
             oKey.Close()
         End If
     End Sub
@@ -37,8 +37,7 @@ Public Class clsMGeomAttStoreArea
         Dim Keyy As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim oKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Keyy, True)
         If Not oKey Is Nothing Then
-            ' DeleteSubKey throws if the subkey was never created.
-            oKey.DeleteSubKey(tmpStr)
+            oKey.DeleteSubKey(tmpStr, False)
             oKey.Close()
         End If
     End Sub

@@ -33,7 +33,7 @@ Public Class clsMGeomAttStoreArea
         key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyBar, True)
         ' Skips the toolbar step when the catalog settings key is missing for the current user.
         If (Not key Is Nothing) Then
-            key.CreateSubKey(sName)
+            key.CreateSubKey(sName).Close()
             key.Close()
         End If
     End Sub
@@ -55,7 +55,7 @@ Public Class clsMGeomAttStoreArea
         key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyBar, True)
         ' Removes the subkey named after this class and leaves sibling entries alone.
         If (Not key Is Nothing) Then
-            key.DeleteSubKey(sName)
+            key.DeleteSubKey(sName, False)
             key.Close()
         End If
     End Sub

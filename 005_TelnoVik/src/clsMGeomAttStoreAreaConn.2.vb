@@ -23,7 +23,7 @@ Public Class clsMGeomAttStoreAreaConn
         ' Writable open. A missing key yields Nothing, and the If skips the write.
         Dim oKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Keyy, True)
         If Not oKey Is Nothing Then
-            oKey.CreateSubKey(tmpStr)
+            oKey.CreateSubKey(tmpStr).Close()
             oKey.Close()
         End If
     End Sub
@@ -37,8 +37,7 @@ Public Class clsMGeomAttStoreAreaConn
         Dim Keyy As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim oKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Keyy, True)
         If Not oKey Is Nothing Then
-            ' Throws when the subkey is not present.
-            oKey.DeleteSubKey(tmpStr)
+            oKey.DeleteSubKey(tmpStr, False)
             oKey.Close()
         End If
     End Sub

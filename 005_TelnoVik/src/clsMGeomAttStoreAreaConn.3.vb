@@ -34,7 +34,7 @@ Public Class clsMGeomAttStoreAreaConn
         ' requires.
         key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyBar, True)
         If (Not key Is Nothing) Then
-            key.CreateSubKey(sName)
+            key.CreateSubKey(sName).Close()
             key.Close()
         End If
     End Sub
@@ -55,7 +55,7 @@ Public Class clsMGeomAttStoreAreaConn
         keyBar = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyBar, True)
         If (Not key Is Nothing) Then
-            key.DeleteSubKey(sName)
+            key.DeleteSubKey(sName, False)
             key.Close()
         End If
     End Sub

@@ -21,7 +21,7 @@ Dim toolbarsKeySuffix As String = "Software\ESRI\ArcCatalog\Settings\PremierTool
 ' rather than creating the path.
 Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(toolbarsKeySuffix, True)
 If Not key Is Nothing Then
-    key.CreateSubKey(name)
+    key.CreateSubKey(name).Close()
     key.Close()
 End If
     End Sub
@@ -33,9 +33,7 @@ Dim name As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
 Dim toolbarsKeySuffix As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
 Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(toolbarsKeySuffix, True)
 If Not key Is Nothing Then
-    ' DeleteSubKey throws if the entry is absent, for example when registration ran under a
-    ' different user's hive.
-    key.DeleteSubKey(name)
+    key.DeleteSubKey(name, False)
     key.Close()
 End If
     End Sub

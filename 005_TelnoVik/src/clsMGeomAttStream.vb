@@ -20,7 +20,7 @@ Dim name As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
 Dim toolbarsKeySuffix As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
 Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(toolbarsKeySuffix, True)
 If Not key Is Nothing Then
-    key.CreateSubKey(name)
+    key.CreateSubKey(name).Close()
     key.Close()
 End If
     End Sub
@@ -32,7 +32,7 @@ Dim name As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
 Dim toolbarsKeySuffix As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
 Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(toolbarsKeySuffix, True)
 If Not key Is Nothing Then
-    key.DeleteSubKey(name)
+    key.DeleteSubKey(name, False)
     key.Close()
 End If
     End Sub

@@ -34,7 +34,7 @@ Public Class clsMGeomAttXSCutlines
         ' OpenSubKey gives Nothing when the settings path is absent. In that case only the
         ' category registration above takes effect.
         If (Not key Is Nothing) Then
-            key.CreateSubKey(sName)
+            key.CreateSubKey(sName).Close()
             key.Close()
         End If
     End Sub
@@ -55,7 +55,7 @@ Public Class clsMGeomAttXSCutlines
         keyBar = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(keyBar, True)
         If (Not key Is Nothing) Then
-            key.DeleteSubKey(sName)
+            key.DeleteSubKey(sName, False)
             key.Close()
         End If
     End Sub

@@ -24,7 +24,7 @@ Public Class clsMGeomCreateALayer
         ' The ArcCatalog toolbar entry is added only when the settings key already exists for the
         ' current user; otherwise this step is skipped.
         If Not (rk Is Nothing) Then
-            rk.CreateSubKey(xKey)
+            rk.CreateSubKey(xKey).Close()
             rk.Close()
         End If
     End Sub
@@ -36,7 +36,7 @@ Public Class clsMGeomCreateALayer
         Dim xSubKey As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim rk As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(xSubKey, True)
         If Not (rk Is Nothing) Then
-            rk.DeleteSubKey(xKey)
+            rk.DeleteSubKey(xKey, False)
             rk.Close()
         End If
     End Sub

@@ -31,7 +31,7 @@ Public Class clsMenuGeometry
         ' If the catalog settings key is missing for the registering user, nothing is written and
         ' registration does not fail.
         If Not RegKeyAU Is Nothing Then
-            Call RegKeyAU.CreateSubKey(resources)
+            Call RegKeyAU.CreateSubKey(resources).Close()
             RegKeyAU.Close()
         End If
     End Sub
@@ -45,9 +45,7 @@ Public Class clsMenuGeometry
         Dim RegKeyAU As Microsoft.Win32.RegistryKey
         RegKeyAU = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKey, True)
         If Not RegKeyAU Is Nothing Then
-            ' Throws if the entry was never created, because DeleteSubKey requires the key to
-            ' exist.
-            Call RegKeyAU.DeleteSubKey(resources)
+            Call RegKeyAU.DeleteSubKey(resources, False)
             RegKeyAU.Close()
         End If
     End Sub

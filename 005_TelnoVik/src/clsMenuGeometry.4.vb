@@ -22,7 +22,7 @@ Public Class clsMenuGeometry
         Dim regKey3 As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subkey, True)
 
         If Not (regKey3 Is Nothing) Then
-            regKey3.CreateSubKey(toolbarName)
+            regKey3.CreateSubKey(toolbarName).Close()
             regKey3.Close()
         End If
     End Sub
@@ -35,7 +35,7 @@ Public Class clsMenuGeometry
 
         ' If the premier toolbars key is absent, nothing is deleted.
         If Not (regKey3 Is Nothing) Then
-            regKey3.DeleteSubKey(toolbarName)
+            regKey3.DeleteSubKey(toolbarName, False)
             regKey3.Close()
         End If
     End Sub

@@ -23,14 +23,13 @@ Public Class clsMenuGeometry
         Dim regToolbarsKey As RegistryKey = Registry.CurrentUser.OpenSubKey(sRegPathToolbars, True)
         If (Not regToolbarsKey Is Nothing) Then
             ' CreateSubKey opens an existing key, so registering twice still leaves one subkey.
-            regToolbarsKey.CreateSubKey(mxtbCurrent)
+            regToolbarsKey.CreateSubKey(mxtbCurrent).Close()
             regToolbarsKey.Close()
         End If
     End Sub
 
     ''' <summary>
-    ''' Mirrors Reg. DeleteSubKey fails when the subkey is missing, so Reg must have run for the
-    ''' same user.
+    ''' Mirrors Reg. A missing subkey is skipped.
     ''' </summary>
     <ComUnregisterFunction()> Public Shared Sub Unreg(ByVal regKey As String)
         ESRI.ArcGIS.ADF.CATIDs.MxCommandBars.Unregister(regKey)
@@ -38,7 +37,7 @@ Public Class clsMenuGeometry
         Const sRegPathToolbars As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim regToolbarsKey As RegistryKey = Registry.CurrentUser.OpenSubKey(sRegPathToolbars, True)
         If (Not regToolbarsKey Is Nothing) Then
-            regToolbarsKey.DeleteSubKey(mxtbCurrent)
+            regToolbarsKey.DeleteSubKey(mxtbCurrent, False)
             regToolbarsKey.Close()
         End If
     End Sub

@@ -315,7 +315,11 @@ Public Class MappingJobsTests
         Using boxes As New Dialogs(closeWindows:=True)
             Assert.True(CBool(Invoke(cmd, "ApplyExistingSymbology", form)), String.Join(vbLf, boxes.Texts))
         End Using
-        Assert.Same(CType(LayerNamed(map, "v 10 yr"), IRasterLayer).Renderer, CType(LayerNamed(map, "v 100 yr"), IRasterLayer).Renderer)
+        ' The grid gets a copy of the source layer's renderer, not the source layer's own.
+        Dim source As IRasterStretchColorRampRenderer = CType(CType(LayerNamed(map, "v 10 yr"), IRasterLayer).Renderer, IRasterStretchColorRampRenderer)
+        Dim target As IRasterStretchColorRampRenderer = CType(CType(LayerNamed(map, "v 100 yr"), IRasterLayer).Renderer, IRasterStretchColorRampRenderer)
+        Assert.NotSame(source, target)
+        Assert.Equal(source.ColorRamp.Color(0).RGB, target.ColorRamp.Color(0).RGB)
     End Sub
 
     <Fact>
@@ -430,14 +434,11 @@ Public Class MappingJobsTests
                 Member(Of System.Windows.Forms.Button)(f, "cmdOK").PerformClick()
             End Sub)
         Assert.True(msgs.Count = 0, String.Join(vbLf, msgs))
-        ' The one renderer every grid gets takes its breaks from each grid it is bound to, the last (bottom) one last.
+        ' Each grid gets its own copy of the renderer, which takes its breaks from that grid.
         Dim map As IMap = host.Document.FocusMap
-        Dim last As IRasterLayer = Nothing
-        For i As Integer = 0 To map.LayerCount - 1
-            If TypeOf map.Layer(i) Is IRasterLayer Then last = CType(map.Layer(i), IRasterLayer)
-        Next
-        Dim ren As IRasterClassifyColorRampRenderer = CType(CType(LayerNamed(map, "d 10 yr"), IRasterLayer).Renderer, IRasterClassifyColorRampRenderer)
-        Dim stats As IRasterStatistics = CType(last.Raster, ESRI.ArcGIS.DataSourcesRaster.IRasterBandCollection).Item(0).Statistics
+        Dim depth As IRasterLayer = CType(LayerNamed(map, "d 10 yr"), IRasterLayer)
+        Dim ren As IRasterClassifyColorRampRenderer = CType(depth.Renderer, IRasterClassifyColorRampRenderer)
+        Dim stats As IRasterStatistics = CType(depth.Raster, ESRI.ArcGIS.DataSourcesRaster.IRasterBandCollection).Item(0).Statistics
         Assert.Equal(4, ren.ClassCount)
         Assert.Equal(stats.Minimum, ren.Break(0), 3)
         Assert.Equal(stats.Maximum, ren.Break(4), 3)

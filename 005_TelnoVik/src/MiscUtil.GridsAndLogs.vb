@@ -604,8 +604,8 @@ errorhandler:
                 Dim pFromColor As IColor = New RgbColor
                 Dim pToColor As IColor = New RgbColor
 
-                ' LayerType defaults to "" rather than Nothing, so "Floodplain" is applied only
-                ' when a caller passes Nothing explicitly.
+                ' A Nothing LayerType gives the Floodplain ramp; the renderer call below does the
+                ' same for the default "".
                 If LayerType Is Nothing Then LayerType = "Floodplain"
 
                 ApplyRasterCatalogStretchColorRampRender(pMxDoc, pMap, pRasterCatalogLayer, pFromColor, pToColor, LayerType)

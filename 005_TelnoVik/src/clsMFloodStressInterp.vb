@@ -668,11 +668,11 @@ ErrorHandler:
             ' applied to every layer named in pSSLayerCollection.
             Dim pLowVelColor As ESRI.ArcGIS.Display.IColor
             pLowVelColor = New RgbColor
-            pLowVelColor.RGB = System.Drawing.Color.LightPink.ToArgb
+            pLowVelColor.RGB = System.Drawing.ColorTranslator.ToWin32(System.Drawing.Color.LightPink)
 
             Dim pHighVelColor As ESRI.ArcGIS.Display.IColor
             pHighVelColor = New RgbColor
-            pHighVelColor.RGB = System.Drawing.Color.DarkMagenta.ToArgb
+            pHighVelColor.RGB = System.Drawing.ColorTranslator.ToWin32(System.Drawing.Color.DarkMagenta)
             ' Both branches use the same colours. The tiled case applies the renderer to raster
             ' catalog layers, using ccStress as the name passed to the renderer.
             If m_bAddLayers Then
@@ -1081,11 +1081,11 @@ ErrorHandler:
                     End While
                     Dim pLowVelColor As ESRI.ArcGIS.Display.IColor
                     pLowVelColor = New RgbColor
-                    pLowVelColor.RGB = System.Drawing.Color.LightPink.ToArgb
+                    pLowVelColor.RGB = System.Drawing.ColorTranslator.ToWin32(System.Drawing.Color.LightPink)
 
                     Dim pHighVelColor As ESRI.ArcGIS.Display.IColor
                     pHighVelColor = New RgbColor
-                    pHighVelColor.RGB = System.Drawing.Color.DarkMagenta.ToArgb
+                    pHighVelColor.RGB = System.Drawing.ColorTranslator.ToWin32(System.Drawing.Color.DarkMagenta)
                     If m_bAddLayers Then
                         MiscUtil.ApplyStretchRenderer2VelRasterCatalog(m_pMap, m_pMxDoc, pSSLayerCollection, pLowVelColor, pHighVelColor, ccStress)
                         pSbar.Message(0) = "Symbology applied to Shear Stress GRIDs "

@@ -803,7 +803,7 @@ errHand:
 
             If pExtentDataset IsNot Nothing Then
                 ' The extent is passed as "XMin YMin XMax YMax", separated by spaces.
-                Dim sEnvExtentDataset As String = pExtentDataset.XMin.ToString() & " " & pExtentDataset.YMin.ToString() & " " & pExtentDataset.XMax.ToString() & " " & pExtentDataset.YMax.ToString()
+                Dim sEnvExtentDataset As String = pExtentDataset.XMin.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & pExtentDataset.YMin.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & pExtentDataset.XMax.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & pExtentDataset.YMax.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 'DO NOT USE extentProvider, otherwise grid re-numbered
                 gp.SetEnvironmentValue("extent", sEnvExtentDataset)
             End If

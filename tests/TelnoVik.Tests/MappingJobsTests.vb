@@ -343,6 +343,17 @@ Public Class MappingJobsTests
     End Sub
 
     <Fact>
+    Public Sub BankPointsStayWhenTheCutLinesAreEmpty()
+        Dim host As ArcMapHost.ExtensionHost = Imported()
+        Dim banks As IFeatureClass = Gdb().OpenFeatureClass("BankPoints")
+        CType(Gdb().OpenFeatureClass("XSCutlines"), ITable).DeleteSearchedRows(Nothing)
+        Dim msgs As List(Of String) = Click(host, "TelnoVik.clsMFloodCreateBanks")
+        Assert.True(msgs(0).Contains("No features found"), String.Join(vbLf, msgs))
+        Assert.Equal(12, banks.FeatureCount(Nothing))
+        Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateNotEditing, ApConfigWork.Editor.EditState)
+    End Sub
+
+    <Fact>
     Public Sub SedimentMappingAndAnimationTellTheyAreNotThere()
         Dim host As ArcMapHost.ExtensionHost = ExampleHost.StartHost(CopyExample())
         Dim msgs As List(Of String) = Click(host, "TelnoVik.clsMFloodSedimentMapping")

@@ -7,9 +7,9 @@ Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.Catalog
 
 ''' <summary>
-''' Submenu placed in the RAS Mapping menu. The Guid must equal the first ComClass ID.
+''' Submenu placed in the RAS Mapping menu. Its class ID is the first ComClass ID.
 ''' </summary>
-<Guid("1739AA5F-8ACA-4706-94EB-05099D6F1E16"), ClassInterface(ClassInterfaceType.None), ComClass("1739AA5F-8ACA-4706-94EB-05099D6F1E16", "22A84C1D-9E52-40A9-A7A2-031B7E13A511", "CA72BEF9-01A9-4DD0-A51D-BBFCC6F9802B")> _
+<ComClass("1739AA5F-8ACA-4706-94EB-05099D6F1E16", "22A84C1D-9E52-40A9-A7A2-031B7E13A511", "CA72BEF9-01A9-4DD0-A51D-BBFCC6F9802B")> _
 Public Class clsMFloodInundationMapping
     Implements IMenuDef
     '

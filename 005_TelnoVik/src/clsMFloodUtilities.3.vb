@@ -7,9 +7,9 @@ Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.Catalog
 
 ''' <summary>
-''' Submenu placed last in the RAS Mapping menu. The Guid must equal the first ComClass ID.
+''' Submenu placed last in the RAS Mapping menu. Its class ID is the first ComClass ID.
 ''' </summary>
-<ClassInterface(ClassInterfaceType.None), Guid("50A4F0D3-8B2E-4362-B2B0-7A4C16B8F853"), ComClass("50A4F0D3-8B2E-4362-B2B0-7A4C16B8F853", "4C6854E0-3BFE-4C06-88FE-C6104CA4A79C", "98E19218-3FCD-4127-9A34-823D462D6754")> _
+<ComClass("50A4F0D3-8B2E-4362-B2B0-7A4C16B8F853", "4C6854E0-3BFE-4C06-88FE-C6104CA4A79C", "98E19218-3FCD-4127-9A34-823D462D6754")> _
 Public Class clsMFloodUtilities
     Implements IMenuDef
     '

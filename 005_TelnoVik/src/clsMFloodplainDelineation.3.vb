@@ -7,12 +7,9 @@ Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.Catalog
 
 ''' <summary>
-''' Floodplain delineation menu. Its Guid is repeated as the first ComClass ID and the two must stay
-''' equal.
+''' Floodplain delineation menu. Its class ID is the first ComClass ID.
 ''' </summary>
-<Guid("3B97B6AC-F399-48A0-A776-4597EAC5F0F6")> _
 <ComClass("3B97B6AC-F399-48A0-A776-4597EAC5F0F6", "2D5BDC5E-6536-4AF6-A9A2-9B9D8092895C", "AFCD676E-F3EF-4D49-998E-DA701ADCA256")> _
-<ClassInterface(ClassInterfaceType.None)> _
 Public Class clsMFloodplainDelineation
     Implements IMenuDef
     '

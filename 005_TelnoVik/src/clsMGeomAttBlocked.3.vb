@@ -7,10 +7,9 @@ Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.Catalog
 
 ''' <summary>
-''' Submenu at position 7 of the RAS Geometry menu. The Guid and the first ComClass ID must stay the
-''' same value.
+''' Submenu at position 7 of the RAS Geometry menu. Its class ID is the first ComClass ID.
 ''' </summary>
-<Guid("8115630A-C7BE-4C0D-8E98-941B534515CD"), ClassInterface(ClassInterfaceType.None), ComClass("8115630A-C7BE-4C0D-8E98-941B534515CD", "35788282-EE30-4D93-9641-0A9202E94339", "59B9979F-D4F2-4A5C-97DE-6BA5B0359594")> _
+<ComClass("8115630A-C7BE-4C0D-8E98-941B534515CD", "35788282-EE30-4D93-9641-0A9202E94339", "59B9979F-D4F2-4A5C-97DE-6BA5B0359594")> _
 Public Class clsMGeomAttBlocked
     Implements IMenuDef
     '

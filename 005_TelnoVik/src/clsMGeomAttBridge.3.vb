@@ -7,10 +7,9 @@ Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.Catalog
 
 ''' <summary>
-''' Submenu at position 8 of the RAS Geometry menu. The Guid must stay equal to the first ComClass
-''' ID.
+''' Submenu at position 8 of the RAS Geometry menu. Its class ID is the first ComClass ID.
 ''' </summary>
-<Guid("FBD53828-B16D-4AE5-8D8B-CED880063A54"), ClassInterface(ClassInterfaceType.None), ComClass("FBD53828-B16D-4AE5-8D8B-CED880063A54", "B6E1EBE6-B36A-4D7A-AB02-052210E6C85D", "EB038F2E-E479-4600-B6A2-43D97510D211")> _
+<ComClass("FBD53828-B16D-4AE5-8D8B-CED880063A54", "B6E1EBE6-B36A-4D7A-AB02-052210E6C85D", "EB038F2E-E479-4600-B6A2-43D97510D211")> _
 Public Class clsMGeomAttBridge
     Implements IMenuDef
     '

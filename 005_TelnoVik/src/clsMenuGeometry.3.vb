@@ -7,10 +7,9 @@ Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.Catalog
 
 ''' <summary>
-''' Top-level menu for the geometry tools. The Guid and the first ComClass ID must stay the same
-''' value.
+''' Top-level menu for the geometry tools. Its class ID is the first ComClass ID.
 ''' </summary>
-<Guid("CA685FB6-35A0-4A30-B1AB-E3CDD48F5A89"), ClassInterface(ClassInterfaceType.None), ComClass("CA685FB6-35A0-4A30-B1AB-E3CDD48F5A89", "20161B9B-1E18-4DE2-8E6B-B01B95C63928", "47BDFDAC-95BD-4991-B31B-E28E82C9B266")> _
+<ComClass("CA685FB6-35A0-4A30-B1AB-E3CDD48F5A89", "20161B9B-1E18-4DE2-8E6B-B01B95C63928", "47BDFDAC-95BD-4991-B31B-E28E82C9B266")> _
 Public Class clsMenuGeometry
     Implements IMenuDef
     '

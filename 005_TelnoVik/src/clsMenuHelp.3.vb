@@ -7,10 +7,8 @@ Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.Catalog
 
 ''' <summary>
-''' Help menu. The Guid must match the first ComClass ID.
+''' Help menu. Its class ID is the first ComClass ID.
 ''' </summary>
-<Guid("0BAFA16F-13A8-47AF-BF75-C444DE4510A8")> _
-<ClassInterface(ClassInterfaceType.None)> _
 <ComClass("0BAFA16F-13A8-47AF-BF75-C444DE4510A8", "8C1A758D-FD61-49CA-8152-57A20FB71563", "C9B4F7B4-DCF3-41BB-8D24-59C7E2B1AFC9")> _
 Public Class clsMenuHelp
     Implements IMenuDef

@@ -281,11 +281,15 @@ Public NotInheritable Class clsMFloodStressInterp
             fSys = Nothing
 
         Catch ex As Exception
-            '
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, m_sTitle)
         Finally
             ' The form is disposed and the workspace is cleared on every exit, so the next click
             ' reopens the geodatabase from scratch.
             GeoRasNetConfig.g_velIceProfiles = False
+            If Not TStream Is Nothing Then
+                TStream.Close()
+                TStream = Nothing
+            End If
             m_pGDBWS = Nothing
             If Not m_pFrmProfileSelect Is Nothing Then
                 m_pFrmProfileSelect.Dispose()
@@ -423,6 +427,7 @@ ErrorHandler:
             ' the floodplains written to XML come from the same set of rows.
             whereClause = "Processed = 2"
             pProfileCollection = GetProfileCollection(pFWS, whereClause)
+            If pProfileCollection Is Nothing Then Return False
             If pProfileCollection.Count = 0 Then
                 MsgBox("No flow profile found with floodplain delineated", MsgBoxStyle.OkOnly, m_sTitle)
                 Call MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "No flow profile found with floodplain delineated")
@@ -604,8 +609,6 @@ ErrorHandler:
                     sWaterGRIDpath = MiscUtil.FixDirectoryName(GeoRasNetConfig.g_sOutDirFullName) & sWaterGRID
                 End If
                 MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Starting to convert float point data to ESRI grid for profile " & sProfile & "...")
-                ' A failed conversion is only logged. The raster reopened below then comes back
-                ' Nothing, and the layer is not added.
                 pWaterRaster = MiscUtil.Float2GridGP(m_pApp, sFloatGRIDpath, sWaterGRID, GeoRasNetConfig.g_sOutDirFullName)
                 If Not pWaterRaster Is Nothing Then
                     MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Successfully converted float point data to ESRI grid for profile " & sProfile & "...")
@@ -613,6 +616,7 @@ ErrorHandler:
                 Else
                     MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Failed to convert float point data to ESRI grid for profile " & sProfile & "...")
                     pSbar.Message(0) = "Failed to convert float point data to ESRI grid for profile " & sProfile
+                    Return False
                 End If
 
                 'remove shear stress layer with same profile if it exists
@@ -747,6 +751,7 @@ ErrorHandler:
                     Dim whereClause As String
                     whereClause = "Processed = 2"
                     pProfileCollection = GetProfileCollection(pWS, whereClause)
+                    If pProfileCollection Is Nothing Then Return False
                     If pProfileCollection.Count = 0 Then
                         MsgBox("No flow profile found with floodplain delineated", MsgBoxStyle.OkOnly, m_sTitle)
                         Call MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "No flow profile found with floodplain delineated")
@@ -981,6 +986,7 @@ ErrorHandler:
                                     pSbar.Message(0) = "Float point Shear Stress raster found for profile " & sProfile & "..."
                                     MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Failed to find Shear Stress grid in float point format for profile " & sProfile & "...")
                                     CreateVelSurface4Tile = False
+                                    MiscUtil.ReleaseComObject(pTileCursor)
                                     Exit Function
                                 End If
                                 Dim sOutputGrid As String
@@ -1068,7 +1074,7 @@ ErrorHandler:
                             ' The layer gets the same "s " plus alias name that was collected in
                             ' pSSLayerCollection, which the renderer looks layers up by.
                             pRCatLayer = MiscUtil.AddRasterCatalog(m_pMxDoc, m_pMap, rasCat, sLayerName, True, ccStress, m_bDrawLayers)
-                            pRCatLayer.Name = sLayerName
+                            If Not pRCatLayer Is Nothing Then pRCatLayer.Name = sLayerName
                             If bLogFileExists Then
                                 If Not pRCatLayer Is Nothing Then
                                     MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Shear Stress raster catalog added to map.")
@@ -1323,6 +1329,9 @@ ErrorHandler:
 ' Normal completion falls through into this label, so the cursor is released on both the success
 ' and the error path.
 ErrorHandler:
+        If Err.Number <> 0 Then
+            MsgBox("Floodplain2XML " & vbLf & Err.Description, MsgBoxStyle.OkOnly, m_sTitle)
+        End If
             'Release cursor
         If Not pFeatureCursor Is Nothing Then
             MiscUtil.ReleaseComObject(pFeatureCursor)
@@ -1700,6 +1709,7 @@ ErrorHandler:
                 If nRasterExtAvailable = 1 Then
                     MsgBox("Shear stress interpolation requires tiled grids." & vbLf & "Convert TINs to grids and try again!", MsgBoxStyle.OkOnly, m_sTitle)
                     WriteParametersXML4Tile = False
+                    MiscUtil.ReleaseComObject(pTileCursor)
                     Exit Function
                 ElseIf nRasterExtAvailable = 0 Then
                     pRasterDS = m_pUtils.OpenRasterDataset(sIndexName, sIndexPath, Nothing)
@@ -1710,6 +1720,7 @@ ErrorHandler:
                     uly = pGeoData.Extent.YMin
                 Else
                     MsgBox("Failed to get terrain tile layer at:" & vbLf & sIndexPath, MsgBoxStyle.OkOnly, m_sTitle)
+                    MiscUtil.ReleaseComObject(pTileCursor)
                     Exit Function
                 End If
 
@@ -2002,7 +2013,7 @@ ErrorHandler:
 
     ''' <summary>
     ''' True when at least one cross section in the RAS export has a ShearStressData element. A file
-    ''' that cannot be loaded or parsed returns False without setting m_Error.
+    ''' that cannot be loaded or parsed returns False with the load error in m_Error.
     ''' </summary>
     Private Function IsStressDataInXML(ByVal RasXMLFile As String) As Boolean
         Try
@@ -2025,6 +2036,7 @@ ErrorHandler:
             IsStressDataInXML = True
 
         Catch ex As Exception
+            m_Error = ex.Message
             IsStressDataInXML = False
             Exit Function
         End Try

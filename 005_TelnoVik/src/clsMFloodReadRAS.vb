@@ -182,6 +182,7 @@ Public Class clsMFloodReadRAS
 
             ' The import runs from the form's ImportRASData_Event while this modal dialog is open.
             ' Closing the dialog only returns here.
+            If m_form IsNot Nothing Then m_form.Dispose()
             m_form = New frmXMLImport()
             m_form.ShowDialog()
 

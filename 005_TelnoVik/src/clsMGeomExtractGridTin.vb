@@ -74,10 +74,11 @@ Public Class clsMGeomExtractGridTin
 
             ' The form takes the map from the shared application.
             GeoRasNetConfig.g_pApp = m_pApp
-            Dim frm As New frmGridTiles
+            Using frm As New frmGridTiles
             frm.ShowDialog()
             If frm.UserCancelled Then Exit Sub
             If ExtractGridTinWk(frm) Then MsgBox("Terrain tiles extracted successfully!", vbOKOnly, "TelnoVik")
+            End Using
         Catch ex As Exception
             ApConfigBasic.ShowMsg("ApCommand activation failure: " & ex.Message, MsgBoxStyle.Exclamation)
         End Try

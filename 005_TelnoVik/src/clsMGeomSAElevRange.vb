@@ -145,7 +145,7 @@ Public Class clsMGeomSAElevRange
         Catch ex As Exception
             ApConfigBasic.ShowMsg("ApCommand activation failure: " & ex.Message, MsgBoxStyle.Exclamation, "Warning", False, -1)
         Finally
-            ApConfigWork.pApProgMgr.pUtils.Try2RemoveTempRasters(Nothing, "")
+            If Not ApConfigWork.pApProgMgr Is Nothing Then ApConfigWork.pApProgMgr.pUtils.Try2RemoveTempRasters(Nothing, "")
         End Try
 
     End Sub
@@ -345,7 +345,7 @@ err:
             GeoRasNetConfig.g_oAppErr = pColl.GetValue(CStr(1)) 'again try to get possible errors
             If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                 If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                    Dim errdesc As String = Err.Description : MsgBox(errdesc & " " & errmsg, vbOKOnly, sTitle)
+                    Dim errdesc As String = GeoRasNetConfig.g_oAppErr.ToString() : MsgBox(errdesc & " " & errmsg, vbOKOnly, sTitle)
                 End If
             End If
         Else

@@ -128,7 +128,7 @@ Public Class clsMGeomSATINPts
         Catch ex As Exception
             ApConfigBasic.ShowMsg("ApCommand activation failure: " & ex.Message, MsgBoxStyle.Exclamation, "Warning", False, -1)
         Finally
-            ApConfigWork.pApProgMgr.pUtils.Try2RemoveTempRasters()
+            If Not ApConfigWork.pApProgMgr Is Nothing Then ApConfigWork.pApProgMgr.pUtils.Try2RemoveTempRasters()
         End Try
     End Sub
 
@@ -303,7 +303,7 @@ ErrHandler:
             If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                 ' An error whose message is "20000" is not shown to the user.
                 If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                    sErrDescription = Err.Description
+                    sErrDescription = GeoRasNetConfig.g_oAppErr.ToString()
                     MsgBox(sErrDescription & " " & sErrMsg, , sTitle) ' "ApLayers collection could not be returned."
                 End If
             End If

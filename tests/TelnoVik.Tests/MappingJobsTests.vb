@@ -185,6 +185,16 @@ Public Class MappingJobsTests
         Assert.Equal(2, profiles.RowCount(New QueryFilter With {.WhereClause = "Processed = 1"}))
     End Sub
 
+    <Fact>
+    Public Sub WaterSurfaceLeavesTheUsersEditSessionOpen()
+        Dim host As ArcMapHost.ExtensionHost = Imported()
+        Dim editor As ESRI.ArcGIS.Editor.IEditor = ApConfigWork.Editor
+        If editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateNotEditing Then editor.StartEditing(CType(Gdb(), IWorkspace))
+        Click(host, "TelnoVik.clsMFloodWaterSurface")
+        Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateEditing, editor.EditState)
+        editor.StopEditing(False)
+    End Sub
+
     <Theory>
     <InlineData(False)>
     <InlineData(True)>

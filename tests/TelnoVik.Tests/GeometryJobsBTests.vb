@@ -190,6 +190,30 @@ Public Class GeometryJobsBTests
         Assert.Equal(45 / 280, CDbl(V(r, "EndFrac")), 4)
     End Sub
 
+    <Fact>
+    Public Sub BlockedObstructionPositionsStayWhenARunStopsOffTheTerrain()
+        Dim host As ArcMapHost.ExtensionHost = StartHost(bTin:=True)
+        Using d As New Dialogs()
+            Click(host, "clsMGeomBlockedPositions")
+            AllSucceeded(d, 1)
+        End Using
+        ' A cut line east of the TIN, with an obstruction on it, stops the next run.
+        Dim xs As IFeature = CType(Table(host, "XSCutLines"), IFeatureClass).CreateFeature()
+        xs.Shape = Line(1700, 2300, 1700, 2100)
+        xs.Value(xs.Fields.FindField("HydroID")) = 999
+        xs.Store()
+        Dim bo As IFeature = CType(Table(host, "BlockedObs"), IFeatureClass).CreateFeature()
+        bo.Shape = Box(1690, 2150, 1710, 2200)
+        bo.Value(bo.Fields.FindField("HydroID")) = 499
+        bo.Store()
+        Using d As New Dialogs()
+            Click(host, "clsMGeomBlockedPositions")
+            Assert.Contains("not located on terrain surface", Assert.Single(d.Texts))
+        End Using
+        ' The positions of the run before are kept.
+        Assert.Equal(401, CInt(V(Assert.Single(Rows(host, "BlockedPositions")), "BO2DID")))
+    End Sub
+
     ''' <summary>River and reach names, stations and 3D profiles of a kind of structure, one command each, after the stream stations.</summary>
     <Theory>
     <InlineData("Bridge", "Bridges", "BC2DID", "Lower", 200)>

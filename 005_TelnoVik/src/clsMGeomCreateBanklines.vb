@@ -190,7 +190,7 @@ Public Class clsMGeomCreateBanklines
                 ' the sub also ends without any message.
                 If GeoRasNetConfig.g_oAppErr Is Nothing = False Then
                     If GeoRasNetConfig.g_oAppErr.Message <> "20000" Then
-                        Dim serr As String = Err.Description
+                        Dim serr As String = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(serr & " " & sMsg, vbOKOnly, sTitle)
                         Exit Sub
                     End If

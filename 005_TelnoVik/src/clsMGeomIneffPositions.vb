@@ -288,7 +288,7 @@ Public Class clsMGeomIneffPositions
 
                     ' An error whose message is "20000" is not shown again here.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                        vErr = Err.Description
+                        vErr = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(vErr & " " & sErr, MsgBoxStyle.OkOnly, sTitle)
                     End If
                 End If

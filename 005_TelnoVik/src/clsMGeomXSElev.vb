@@ -342,7 +342,7 @@ errHandler:
                     ' An application error whose message is "20000" is a cancel and is not
                     ' reported.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                        Dim sError As String = Err.Description
+                        Dim sError As String = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(sError & " " & sMsg, MsgBoxStyle.OkOnly, sTitle)
                     End If
                 End If

@@ -219,7 +219,7 @@ NoMessage:
                 GeoRasNetConfig.g_oAppErr = cApLayers.GetValue(1)
                 If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                     If GeoRasNetConfig.g_oAppErr.Message <> "20000" Then
-                        sDesc = Err.Description
+                        sDesc = GeoRasNetConfig.g_oAppErr.ToString()
                         'display the error message
                         MsgBox(sDesc & " " & sErr, , sTitleStr)
                     End If

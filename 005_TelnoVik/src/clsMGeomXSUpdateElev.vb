@@ -133,7 +133,7 @@ Public Class clsMGeomXSUpdateElev
         If pAppLayers Is Nothing Then
             GeoRasNetConfig.g_oAppErr = CType(pAppRes.GetValue(CStr(1)), ApError)
             If Not GeoRasNetConfig.g_oAppErr Is Nothing AndAlso GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                MsgBox(Err.Description & " Problem with input themes.  Operation cancelled!", vbOKOnly, ApplicationName)
+                MsgBox(GeoRasNetConfig.g_oAppErr.ToString() & " Problem with input themes.  Operation cancelled!", vbOKOnly, ApplicationName)
             End If
             Return 20000
         End If

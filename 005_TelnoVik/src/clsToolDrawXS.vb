@@ -284,7 +284,7 @@ errHandler:
                 If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                     ' An error whose message is 20000 produces no message box.
                     If Not GeoRasNetConfig.g_oAppErr.Message = CStr(20000) Then
-                        sTag = Err.Description
+                        sTag = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(sTag & " " & sErr, MsgBoxStyle.OkOnly, sCommand)
                     End If
                 End If

@@ -593,16 +593,16 @@ errHandler:
         Dim pDS As IDataset
         pDS = CType(pFC3D, IDataset)
         pWS = pDS.Workspace
-        ' All CreateFeature/Store calls below happen inside this edit session on the 3D class's
-        ' workspace. Success saves the edits, and the error path discards them.
-        m_pEditor.StartEditing(pWS)
-
         Dim pFromFClass As IFeatureClass
         pFromFClass = pFCInline
 
         ' Must run before the cursor loop, so every 2D attribute has a matching field in the
         ' output class.
         Call dbUtil.CopyFeatureClassFields(pFromFClass, m_pOutFClass, 0, Nothing)
+
+        ' All CreateFeature/Store calls below happen inside this edit session on the 3D class's
+        ' workspace. Success saves the edits, and the error path discards them.
+        m_pEditor.StartEditing(pWS)
 
         Dim pFeatCursor As IFeatureCursor
 
@@ -947,12 +947,12 @@ errHandlerC:
         Dim pDS As IDataset
         pDS = CType(pFC3D, IDataset)
         pWS = pDS.Workspace
-        m_pEditor.StartEditing(pWS)
-
         Dim pFromFClass As IFeatureClass
         pFromFClass = pFCInline
 
         Call dbUtil.CopyFeatureClassFields(pFromFClass, m_pOutFClass, 0, Nothing)
+
+        m_pEditor.StartEditing(pWS)
 
         Dim pFeatCursor As IFeatureCursor
         Dim pFeat2D As IFeature
@@ -1116,7 +1116,7 @@ errHandlerC:
             pSpatialFilter = New SpatialFilter
             With pSpatialFilter
                 .Geometry = pTileFeat.Shape
-                .GeometryField = UCase(pFCTiles.ShapeFieldName)
+                .GeometryField = UCase(pFromFClass.ShapeFieldName)
                 ' Only inline features that lie wholly inside the tile polygon are selected. A
                 ' line crossing a tile boundary is contained by no tile and gets no 3D feature. If
                 ' tiles overlap, a line inside both is processed once per tile.

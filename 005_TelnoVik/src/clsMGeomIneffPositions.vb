@@ -661,7 +661,7 @@ ErrorHandler:
             pIASpatialFilter = New SpatialFilter
             With pIASpatialFilter
                 .Geometry = pFeature.Shape
-                .GeometryField = UCase(pFeatureClass.ShapeFieldName)
+                .GeometryField = UCase(pIAFeatClass.ShapeFieldName)
                 .SpatialRel = esriSpatialRelEnum.esriSpatialRelContains
             End With
             'A set of Ineffective Area Polygons within the current tile.

@@ -905,7 +905,7 @@ err1:
             pSpatFilter = New SpatialFilter
             With pSpatFilter
                 .Geometry = pFeature1.Shape
-                .GeometryField = UCase(pTilesFtrClass.ShapeFieldName)
+                .GeometryField = UCase(pFtrClass.ShapeFieldName)
                 .SpatialRel = esriSpatialRelEnum.esriSpatialRelContains
             End With
             pFeatureCursor = pFtrClass.Search(pSpatFilter, False)

@@ -951,7 +951,7 @@ CloseandResetSA:
             pSpatialFilter = New ESRI.ArcGIS.Geodatabase.SpatialFilter
             With pSpatialFilter
                 .Geometry = pTile.Shape
-                .GeometryField = UCase(pFCTiles.ShapeFieldName)
+                .GeometryField = UCase(pFeatureClass.ShapeFieldName)
                 ' The tile is the filter geometry, so only storage areas lying wholly inside this
                 ' tile are returned. An area that crosses a tile edge matches no tile and gets no
                 ' points. An area inside two overlapping tiles is processed once per tile, and

@@ -748,7 +748,7 @@ errHandler:
                     ' cutline that crosses two tiles is skipped here and shows up in the count
                     ' check after the loop.
                     .Geometry = pTileFeature.Shape
-                    .GeometryField = UCase(pTileFClass.ShapeFieldName)
+                    .GeometryField = UCase(pInputFClass.ShapeFieldName)
                     .SpatialRel = esriSpatialRelEnum.esriSpatialRelContains
                 End With
                 pFeatureCur = Nothing

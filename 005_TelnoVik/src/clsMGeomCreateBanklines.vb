@@ -277,10 +277,11 @@ ErrorHandler:
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
             Dim sDebug As String
             Dim i As Integer
+            pApLayer = cApLayers.GetApLayerByTagName("BankLines")
             For i = 0 To cApLayers.Count
                 i = i + 1
                 sDebug = sDebug + "Layer" & i & "=" & pApLayer.TagName & vbCrLf
-                sDebug = sDebug & pApLayer.ToString.Chars("  ") & vbCrLf
+                sDebug = sDebug & "  " & pApLayer.ToString & vbCrLf
             Next
             MsgBox(sDebug, vbOKOnly, sTitle)
         End If

@@ -597,9 +597,8 @@ errHandler:
         pFromFClass = pFCInline
 
         ' Must run before the cursor loop, so every 2D attribute has a matching field in the
-        ' output class.
+        ' output class, and before editing starts, which allows no schema change.
         Call dbUtil.CopyFeatureClassFields(pFromFClass, m_pOutFClass, 0, Nothing)
-
         ' All CreateFeature/Store calls below happen inside this edit session on the 3D class's
         ' workspace. Success saves the edits, and the error path discards them.
         m_pEditor.StartEditing(pWS)
@@ -612,10 +611,6 @@ errHandler:
         pFeat2D = pFeatCursor.NextFeature
 
         pGeoType = m_pOutFClass.ShapeType
-        ' A polygon output class is treated as a multipatch target.
-        If (pGeoType = ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon) Then
-            pGeoType = esriGeometryType.esriGeometryMultiPatch
-        End If
 
         Dim bIsMultipatch As Boolean
         ' The multipatch path is taken only for a TIN surface. A DEM surface is always draped with
@@ -951,7 +946,6 @@ errHandlerC:
         pFromFClass = pFCInline
 
         Call dbUtil.CopyFeatureClassFields(pFromFClass, m_pOutFClass, 0, Nothing)
-
         m_pEditor.StartEditing(pWS)
 
         Dim pFeatCursor As IFeatureCursor
@@ -959,9 +953,6 @@ errHandlerC:
         Dim pGeoType As esriGeometryType
 
         pGeoType = m_pOutFClass.ShapeType
-        If (pGeoType = ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon) Then
-            pGeoType = esriGeometryType.esriGeometryMultiPatch
-        End If
 
         Dim bIsMultipatch As Boolean
         bIsMultipatch = (pGeoType = esriGeometryType.esriGeometryMultiPatch _
@@ -1110,7 +1101,9 @@ errHandlerC:
                 pTINDS = dbUtil.OpenTin(sPath, sGridName)
                 pGeoDS = CType(pTINDS, IGeoDataset)
                 pSurface = CType(pGeoDS, ISurface)
+                m_pInputSurfGDS = pGeoDS
             End If
+            bIsMultipatch = pGeoType = esriGeometryType.esriGeometryMultiPatch And TypeOf pSurface Is ITin
 
             Dim pSpatialFilter As ISpatialFilter
             pSpatialFilter = New SpatialFilter

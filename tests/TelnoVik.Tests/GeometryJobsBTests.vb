@@ -237,6 +237,23 @@ Public Class GeometryJobsBTests
         Assert.All(Zs(host, sLayer & "3D"), Sub(z) Assert.InRange(z, ZMin, ZMax))
     End Sub
 
+    ''' <summary>A structure that crosses no stream is left as it is; the others still get their names.</summary>
+    <Theory>
+    <InlineData("Bridge", "Bridges")>
+    <InlineData("InWeir", "InlineStructures")>
+    Public Sub StructureNamesPassOverAStructureAwayFromTheStream(ByVal sKind As String, ByVal sLayer As String)
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Dim f As IFeature = CType(Table(host, sLayer), IFeatureClass).CreateFeature()
+        f.Shape = Line(1005, 2395, 1015, 2395)
+        f.Value(f.Fields.FindField("HydroID")) = 999
+        f.Store()
+        Using d As New Dialogs()
+            Click(host, "clsMGeom" & sKind & "RiverNames")
+            AllSucceeded(d, 1)
+        End Using
+        Assert.Equal(1, Rows(host, sLayer).Where(Function(r) "Creek".Equals(V(r, "RiverCode"))).Count())
+    End Sub
+
     <Theory>
     <InlineData("Bridge", "Bridges")>
     <InlineData("InWeir", "InlineStructures")>

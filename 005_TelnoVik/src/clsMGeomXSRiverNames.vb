@@ -431,8 +431,8 @@ UserErr:
 
                 m_pApp.StatusBar.Message(0) = "Calculating RiverID and ReachID ..."
 
-                'start editing on the dataset!
-                pDataset = pRiverLayer
+                'start editing on the cross-section dataset, where the names are stored
+                pDataset = pCrossSectionLayer
                 pWorkspace = pDataset.Workspace
 
                 'get the progressor, cancel button

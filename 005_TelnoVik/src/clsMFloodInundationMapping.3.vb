@@ -7,9 +7,9 @@ Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.Catalog
 
 ''' <summary>
-''' Submenu placed in the RAS Mapping menu. The Guid must equal the first ComClass ID.
+''' Submenu placed in the RAS Mapping menu. Its class ID is the first ComClass ID.
 ''' </summary>
-<Guid("1739AA5F-8ACA-4706-94EB-05099D6F1E16"), ClassInterface(ClassInterfaceType.None), ComClass("1739AA5F-8ACA-4706-94EB-05099D6F1E16", "22A84C1D-9E52-40A9-A7A2-031B7E13A511", "CA72BEF9-01A9-4DD0-A51D-BBFCC6F9802B")> _
+<ComClass("1739AA5F-8ACA-4706-94EB-05099D6F1E16", "22A84C1D-9E52-40A9-A7A2-031B7E13A511", "CA72BEF9-01A9-4DD0-A51D-BBFCC6F9802B")> _
 Public Class clsMFloodInundationMapping
     Implements IMenuDef
     '
@@ -28,7 +28,7 @@ Public Class clsMFloodInundationMapping
         RegKeyAU = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKey, True)
         ' Skipped when the catalog settings key is missing for this user.
         If Not RegKeyAU Is Nothing Then
-            Call RegKeyAU.CreateSubKey(resources)
+            Call RegKeyAU.CreateSubKey(resources).Close()
             RegKeyAU.Close()
         End If
     End Sub
@@ -42,7 +42,7 @@ Public Class clsMFloodInundationMapping
         RegKeyAU = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKey, True)
         If Not RegKeyAU Is Nothing Then
             ' Fails if the entry does not exist.
-            Call RegKeyAU.DeleteSubKey(resources)
+            Call RegKeyAU.DeleteSubKey(resources, False)
             RegKeyAU.Close()
         End If
     End Sub

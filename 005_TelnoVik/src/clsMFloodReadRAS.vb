@@ -182,6 +182,7 @@ Public Class clsMFloodReadRAS
 
             ' The import runs from the form's ImportRASData_Event while this modal dialog is open.
             ' Closing the dialog only returns here.
+            If m_form IsNot Nothing Then m_form.Dispose()
             m_form = New frmXMLImport()
             m_form.ShowDialog()
 
@@ -1274,7 +1275,10 @@ L1:
 
             ' Decides the export format from the root element. Any read or parse error reports
             ' unknown.
-            Dim xPathDoc As XPath.XPathDocument = New XPath.XPathDocument(XmlReader.Create(XmlUri))
+            Dim xPathDoc As XPath.XPathDocument
+            Using reader As XmlReader = XmlReader.Create(XmlUri)
+                xPathDoc = New XPath.XPathDocument(reader)
+            End Using
 
             Dim xNav As XPath.XPathNavigator = xPathDoc.CreateNavigator()
             Dim geoExpr As XPath.XPathExpression = xNav.Compile("/RAS2GIS")

@@ -7,9 +7,9 @@ Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.Catalog
 
 ''' <summary>
-''' Submenu placed last in the RAS Mapping menu. The Guid must equal the first ComClass ID.
+''' Submenu placed last in the RAS Mapping menu. Its class ID is the first ComClass ID.
 ''' </summary>
-<ClassInterface(ClassInterfaceType.None), Guid("50A4F0D3-8B2E-4362-B2B0-7A4C16B8F853"), ComClass("50A4F0D3-8B2E-4362-B2B0-7A4C16B8F853", "4C6854E0-3BFE-4C06-88FE-C6104CA4A79C", "98E19218-3FCD-4127-9A34-823D462D6754")> _
+<ComClass("50A4F0D3-8B2E-4362-B2B0-7A4C16B8F853", "4C6854E0-3BFE-4C06-88FE-C6104CA4A79C", "98E19218-3FCD-4127-9A34-823D462D6754")> _
 Public Class clsMFloodUtilities
     Implements IMenuDef
     '
@@ -28,7 +28,7 @@ Public Class clsMFloodUtilities
         RegKeyAU = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKey, True)
         ' Only the current user's catalog settings are changed, and only if that key exists.
         If Not RegKeyAU Is Nothing Then
-            Call RegKeyAU.CreateSubKey(resources)
+            Call RegKeyAU.CreateSubKey(resources).Close()
             RegKeyAU.Close()
         End If
     End Sub
@@ -41,8 +41,7 @@ Public Class clsMFloodUtilities
         Dim RegKeyAU As Microsoft.Win32.RegistryKey
         RegKeyAU = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKey, True)
         If Not RegKeyAU Is Nothing Then
-            ' Throws if the entry is absent.
-            Call RegKeyAU.DeleteSubKey(resources)
+            Call RegKeyAU.DeleteSubKey(resources, False)
             RegKeyAU.Close()
         End If
     End Sub

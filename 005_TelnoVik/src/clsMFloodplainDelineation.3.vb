@@ -7,12 +7,9 @@ Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.Catalog
 
 ''' <summary>
-''' Floodplain delineation menu. Its Guid is repeated as the first ComClass ID and the two must stay
-''' equal.
+''' Floodplain delineation menu. Its class ID is the first ComClass ID.
 ''' </summary>
-<Guid("3B97B6AC-F399-48A0-A776-4597EAC5F0F6")> _
 <ComClass("3B97B6AC-F399-48A0-A776-4597EAC5F0F6", "2D5BDC5E-6536-4AF6-A9A2-9B9D8092895C", "AFCD676E-F3EF-4D49-998E-DA701ADCA256")> _
-<ClassInterface(ClassInterfaceType.None)> _
 Public Class clsMFloodplainDelineation
     Implements IMenuDef
     '
@@ -31,7 +28,7 @@ Public Class clsMFloodplainDelineation
         RegKeyAU = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKey, True)
         ' Nothing is written when the catalog settings key is missing for the registering user.
         If Not RegKeyAU Is Nothing Then
-            Call RegKeyAU.CreateSubKey(resources)
+            Call RegKeyAU.CreateSubKey(resources).Close()
             RegKeyAU.Close()
         End If
     End Sub
@@ -44,8 +41,7 @@ Public Class clsMFloodplainDelineation
         Dim RegKeyAU As Microsoft.Win32.RegistryKey
         RegKeyAU = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKey, True)
         If Not RegKeyAU Is Nothing Then
-            ' DeleteSubKey throws when the entry is missing.
-            Call RegKeyAU.DeleteSubKey(resources)
+            Call RegKeyAU.DeleteSubKey(resources, False)
             RegKeyAU.Close()
         End If
     End Sub

@@ -288,7 +288,7 @@ Public Class clsMGeomIneffPositions
 
                     ' An error whose message is "20000" is not shown again here.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                        vErr = Err.Description
+                        vErr = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(vErr & " " & sErr, MsgBoxStyle.OkOnly, sTitle)
                     End If
                 End If
@@ -661,7 +661,7 @@ ErrorHandler:
             pIASpatialFilter = New SpatialFilter
             With pIASpatialFilter
                 .Geometry = pFeature.Shape
-                .GeometryField = UCase(pFeatureClass.ShapeFieldName)
+                .GeometryField = UCase(pIAFeatClass.ShapeFieldName)
                 .SpatialRel = esriSpatialRelEnum.esriSpatialRelContains
             End With
             'A set of Ineffective Area Polygons within the current tile.

@@ -342,7 +342,7 @@ errHandler:
                     ' An application error whose message is "20000" is a cancel and is not
                     ' reported.
                     If GeoRasNetConfig.g_oAppErr.Message <> CStr(20000) Then
-                        Dim sError As String = Err.Description
+                        Dim sError As String = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(sError & " " & sMsg, MsgBoxStyle.OkOnly, sTitle)
                     End If
                 End If
@@ -748,7 +748,7 @@ errHandler:
                     ' cutline that crosses two tiles is skipped here and shows up in the count
                     ' check after the loop.
                     .Geometry = pTileFeature.Shape
-                    .GeometryField = UCase(pTileFClass.ShapeFieldName)
+                    .GeometryField = UCase(pInputFClass.ShapeFieldName)
                     .SpatialRel = esriSpatialRelEnum.esriSpatialRelContains
                 End With
                 pFeatureCur = Nothing

@@ -219,7 +219,7 @@ NoMessage:
                 GeoRasNetConfig.g_oAppErr = cApLayers.GetValue(1)
                 If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                     If GeoRasNetConfig.g_oAppErr.Message <> "20000" Then
-                        sDesc = Err.Description
+                        sDesc = GeoRasNetConfig.g_oAppErr.ToString()
                         'display the error message
                         MsgBox(sDesc & " " & sErr, , sTitleStr)
                     End If
@@ -431,8 +431,8 @@ UserErr:
 
                 m_pApp.StatusBar.Message(0) = "Calculating RiverID and ReachID ..."
 
-                'start editing on the dataset!
-                pDataset = pRiverLayer
+                'start editing on the cross-section dataset, where the names are stored
+                pDataset = pCrossSectionLayer
                 pWorkspace = pDataset.Workspace
 
                 'get the progressor, cancel button

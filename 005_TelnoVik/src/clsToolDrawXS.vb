@@ -168,6 +168,10 @@ Public Class clsToolDrawXS
         Return True
     End Function
 
+    Public Overrides Sub OnKeyDown(ByVal keyCode As Integer, ByVal Shift As Integer)
+        ITool_OnKeyDown(keyCode, Shift)
+    End Sub
+
     Private Sub ITool_OnKeyDown(ByVal keyCode As Integer, ByVal Shift As Integer)
         ' 27 is the Escape key, and it only refreshes the map.
         If keyCode = 27 Then
@@ -280,7 +284,7 @@ errHandler:
                 If Not GeoRasNetConfig.g_oAppErr Is Nothing Then
                     ' An error whose message is 20000 produces no message box.
                     If Not GeoRasNetConfig.g_oAppErr.Message = CStr(20000) Then
-                        sTag = Err.Description
+                        sTag = GeoRasNetConfig.g_oAppErr.ToString()
                         MsgBox(sTag & " " & sErr, MsgBoxStyle.OkOnly, sCommand)
                     End If
                 End If

@@ -190,6 +190,30 @@ Public Class GeometryJobsBTests
         Assert.Equal(45 / 280, CDbl(V(r, "EndFrac")), 4)
     End Sub
 
+    <Fact>
+    Public Sub BlockedObstructionPositionsStayWhenARunStopsOffTheTerrain()
+        Dim host As ArcMapHost.ExtensionHost = StartHost(bTin:=True)
+        Using d As New Dialogs()
+            Click(host, "clsMGeomBlockedPositions")
+            AllSucceeded(d, 1)
+        End Using
+        ' A cut line east of the TIN, with an obstruction on it, stops the next run.
+        Dim xs As IFeature = CType(Table(host, "XSCutLines"), IFeatureClass).CreateFeature()
+        xs.Shape = Line(1700, 2300, 1700, 2100)
+        xs.Value(xs.Fields.FindField("HydroID")) = 999
+        xs.Store()
+        Dim bo As IFeature = CType(Table(host, "BlockedObs"), IFeatureClass).CreateFeature()
+        bo.Shape = Box(1690, 2150, 1710, 2200)
+        bo.Value(bo.Fields.FindField("HydroID")) = 499
+        bo.Store()
+        Using d As New Dialogs()
+            Click(host, "clsMGeomBlockedPositions")
+            Assert.Contains("not located on terrain surface", Assert.Single(d.Texts))
+        End Using
+        ' The positions of the run before are kept.
+        Assert.Equal(401, CInt(V(Assert.Single(Rows(host, "BlockedPositions")), "BO2DID")))
+    End Sub
+
     ''' <summary>River and reach names, stations and 3D profiles of a kind of structure, one command each, after the stream stations.</summary>
     <Theory>
     <InlineData("Bridge", "Bridges", "BC2DID", "Lower", 200)>
@@ -211,6 +235,23 @@ Public Class GeometryJobsBTests
         Dim r3 As IRow = Assert.Single(Rows(host, sLayer & "3D"))
         Assert.Equal(V(r, "HydroID"), V(r3, s2DID))
         Assert.All(Zs(host, sLayer & "3D"), Sub(z) Assert.InRange(z, ZMin, ZMax))
+    End Sub
+
+    ''' <summary>A structure that crosses no stream is left as it is; the others still get their names.</summary>
+    <Theory>
+    <InlineData("Bridge", "Bridges")>
+    <InlineData("InWeir", "InlineStructures")>
+    Public Sub StructureNamesPassOverAStructureAwayFromTheStream(ByVal sKind As String, ByVal sLayer As String)
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Dim f As IFeature = CType(Table(host, sLayer), IFeatureClass).CreateFeature()
+        f.Shape = Line(1005, 2395, 1015, 2395)
+        f.Value(f.Fields.FindField("HydroID")) = 999
+        f.Store()
+        Using d As New Dialogs()
+            Click(host, "clsMGeom" & sKind & "RiverNames")
+            AllSucceeded(d, 1)
+        End Using
+        Assert.Equal(1, Rows(host, sLayer).Where(Function(r) "Creek".Equals(V(r, "RiverCode"))).Count())
     End Sub
 
     <Theory>
@@ -384,6 +425,28 @@ Public Class GeometryJobsBTests
     End Sub
 
     <Fact>
+    Public Sub ExtractTerrainTilesClosedAfterAnInvalidOKExtractsNothing()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        AddFeature(host, "TerrainTiles", Box(1000, 2000, 1600, 2400))
+        Dim sLocation As String = Path.Combine(Path.GetTempPath(), "telnovik-geo-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(sLocation, "tiles"))
+        Using d As New Dialogs()
+            ' The folder exists, so OK is refused; the dialog is then closed from its title bar.
+            d.Answer("frmGridTiles", Sub(f)
+                                         CType(Ctl(f, "cboLocTiles"), ComboBox).SelectedItem = "TerrainTiles"
+                                         CType(Ctl(f, "cboTerrain"), ComboBox).SelectedItem = "TerrainTIN"
+                                         Ctl(f, "txtLocation").Text = sLocation
+                                         Ctl(f, "txtDirName").Text = "tiles"
+                                         Press(f, "cmdOK_Click")
+                                         f.Close()
+                                     End Sub)
+            Click(host, "clsMGeomExtractGridTin")
+            Assert.Contains("Directory already exists", Assert.Single(d.Texts))
+        End Using
+        Assert.Empty(Directory.GetFileSystemEntries(Path.Combine(sLocation, "tiles")))
+    End Sub
+
+    <Fact>
     Public Sub FlipReversesTheSelectedCutLines()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         Dim map As IMap = host.Document.FocusMap
@@ -467,6 +530,22 @@ Public Class GeometryJobsBTests
             Assert.Empty(d.Texts)
         End Using
         Assert.Equal({"Upper", "Middle"}, Rows(host, "River").Select(Function(r) CStr(V(r, "ReachCode"))))
+    End Sub
+
+    <Fact>
+    Public Sub RiverReachIDToolTellsOfAClickAwayAfterACancel()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using d As New Dialogs()
+            d.Answer("frmRiverReachCode", Sub(f) Press(f, "cmdCancel_Click"))
+            Dim tool As ITool = CType(ClickTool(host, "clsToolRiverReachID", 1450, 2205.5), ITool)
+            ' The same tool, clicked away from the river after the cancel.
+            Dim p As IPoint = New Point
+            p.PutCoords(1300, 2380)
+            Dim px, py As Integer
+            CType(host.Document.FocusMap, IActiveView).ScreenDisplay.DisplayTransformation.FromMapPoint(p, px, py)
+            tool.OnMouseDown(1, 0, px, py)
+            Assert.Contains("No river feature found", Assert.Single(d.Texts))
+        End Using
     End Sub
 
     <Fact>

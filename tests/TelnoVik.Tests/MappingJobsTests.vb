@@ -185,6 +185,16 @@ Public Class MappingJobsTests
         Assert.Equal(2, profiles.RowCount(New QueryFilter With {.WhereClause = "Processed = 1"}))
     End Sub
 
+    <Fact>
+    Public Sub WaterSurfaceLeavesTheUsersEditSessionOpen()
+        Dim host As ArcMapHost.ExtensionHost = Imported()
+        Dim editor As ESRI.ArcGIS.Editor.IEditor = ApConfigWork.Editor
+        If editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateNotEditing Then editor.StartEditing(CType(Gdb(), IWorkspace))
+        Click(host, "TelnoVik.clsMFloodWaterSurface")
+        Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateEditing, editor.EditState)
+        editor.StopEditing(False)
+    End Sub
+
     <Theory>
     <InlineData(False)>
     <InlineData(True)>
@@ -315,7 +325,11 @@ Public Class MappingJobsTests
         Using boxes As New Dialogs(closeWindows:=True)
             Assert.True(CBool(Invoke(cmd, "ApplyExistingSymbology", form)), String.Join(vbLf, boxes.Texts))
         End Using
-        Assert.Same(CType(LayerNamed(map, "v 10 yr"), IRasterLayer).Renderer, CType(LayerNamed(map, "v 100 yr"), IRasterLayer).Renderer)
+        ' The grid gets a copy of the source layer's renderer, not the source layer's own.
+        Dim source As IRasterStretchColorRampRenderer = CType(CType(LayerNamed(map, "v 10 yr"), IRasterLayer).Renderer, IRasterStretchColorRampRenderer)
+        Dim target As IRasterStretchColorRampRenderer = CType(CType(LayerNamed(map, "v 100 yr"), IRasterLayer).Renderer, IRasterStretchColorRampRenderer)
+        Assert.NotSame(source, target)
+        Assert.Equal(source.ColorRamp.Color(0).RGB, target.ColorRamp.Color(0).RGB)
     End Sub
 
     <Fact>
@@ -336,6 +350,17 @@ Public Class MappingJobsTests
             f = cur.NextFeature()
         End While
         Assert.Contains(2233.0, ys)
+    End Sub
+
+    <Fact>
+    Public Sub BankPointsStayWhenTheCutLinesAreEmpty()
+        Dim host As ArcMapHost.ExtensionHost = Imported()
+        Dim banks As IFeatureClass = Gdb().OpenFeatureClass("BankPoints")
+        CType(Gdb().OpenFeatureClass("XSCutlines"), ITable).DeleteSearchedRows(Nothing)
+        Dim msgs As List(Of String) = Click(host, "TelnoVik.clsMFloodCreateBanks")
+        Assert.True(msgs(0).Contains("No features found"), String.Join(vbLf, msgs))
+        Assert.Equal(12, banks.FeatureCount(Nothing))
+        Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateNotEditing, ApConfigWork.Editor.EditState)
     End Sub
 
     <Fact>
@@ -430,14 +455,11 @@ Public Class MappingJobsTests
                 Member(Of System.Windows.Forms.Button)(f, "cmdOK").PerformClick()
             End Sub)
         Assert.True(msgs.Count = 0, String.Join(vbLf, msgs))
-        ' The one renderer every grid gets takes its breaks from each grid it is bound to, the last (bottom) one last.
+        ' Each grid gets its own copy of the renderer, which takes its breaks from that grid.
         Dim map As IMap = host.Document.FocusMap
-        Dim last As IRasterLayer = Nothing
-        For i As Integer = 0 To map.LayerCount - 1
-            If TypeOf map.Layer(i) Is IRasterLayer Then last = CType(map.Layer(i), IRasterLayer)
-        Next
-        Dim ren As IRasterClassifyColorRampRenderer = CType(CType(LayerNamed(map, "d 10 yr"), IRasterLayer).Renderer, IRasterClassifyColorRampRenderer)
-        Dim stats As IRasterStatistics = CType(last.Raster, ESRI.ArcGIS.DataSourcesRaster.IRasterBandCollection).Item(0).Statistics
+        Dim depth As IRasterLayer = CType(LayerNamed(map, "d 10 yr"), IRasterLayer)
+        Dim ren As IRasterClassifyColorRampRenderer = CType(depth.Renderer, IRasterClassifyColorRampRenderer)
+        Dim stats As IRasterStatistics = CType(depth.Raster, ESRI.ArcGIS.DataSourcesRaster.IRasterBandCollection).Item(0).Statistics
         Assert.Equal(4, ren.ClassCount)
         Assert.Equal(stats.Minimum, ren.Break(0), 3)
         Assert.Equal(stats.Maximum, ren.Break(4), 3)

@@ -503,16 +503,11 @@ ErrHandler:
         pFeat = pFCursor.NextFeature
 
         Dim eGeomType As esriGeometry.esriGeometryType = m_pOutFClass.ShapeType
-        ' A polygon output class is mapped to multipatch in eGeomType. The path choice below
-        ' reads the output class shape type itself.
-        If eGeomType = esriGeometry.esriGeometryType.esriGeometryPolygon Then
-            eGeomType = esriGeometry.esriGeometryType.esriGeometryMultiPatch
-        End If
 
         ' The multipatch path needs an ITinAdvanced2 and a multipatch output class, so it is taken
         ' only for multipatch output over a TIN. Raster surfaces, line and polygon output go
         ' through InterpolateShape.
-        Dim bMultPatch As Boolean = m_pOutFClass.ShapeType = esriGeometry.esriGeometryType.esriGeometryMultiPatch And TypeOf pC2 Is esriGeoDatabase.ITin
+        Dim bMultPatch As Boolean = eGeomType = esriGeometry.esriGeometryType.esriGeometryMultiPatch And TypeOf pC2 Is esriGeoDatabase.ITin
 
         Dim pTrackCancel As esriSystem.ITrackCancel
         pTrackCancel = New esriDisplay.CancelTracker

@@ -134,6 +134,16 @@ Partial Public Class MiscUtil
   ''' <param name="pEnv">Extent of the new raster</param>
   ''' <returns>IRasterDataset</returns>
   ''' <remarks></remarks>
+  ''' <summary>
+  ''' The geoprocessing extent environment value of an envelope: "XMin YMin XMax YMax" separated by
+  ''' spaces, so an envelope from (1000, 2000) to (1500, 2600) gives "1000 2000 1500 2600". The
+  ''' invariant culture is used, so fractional coordinates always use a period as the decimal
+  ''' separator.
+  ''' </summary>
+  Public Shared Function ExtentEnvironmentValue(ByVal pEnv As IEnvelope) As String
+    Return String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0} {1} {2} {3}", pEnv.XMin, pEnv.YMin, pEnv.XMax, pEnv.YMax)
+  End Function
+
   Public Shared Function Terrain2RasterGP(ByVal terrainFullName As String, _
                                                 ByVal rasterName As String, _
                                                ByVal rasterPath As String, _
@@ -171,14 +181,7 @@ Partial Public Class MiscUtil
       ' pEnv is read only inside this block, so it may be Nothing when useExtent is False; in that
       ' case this call sets no extent environment.
       If useExtent Then
-        Dim extent As String
-        ' The extent environment takes "XMin YMin XMax YMax" separated by spaces, so an envelope
-        ' from (1000, 2000) to (1500, 2600) gives "1000 2000 1500 2600". The invariant culture is
-        ' used, so fractional coordinates always use a period as the decimal separator.
-        extent = pEnv.XMin.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & pEnv.YMin.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & _
-                           pEnv.XMax.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & pEnv.YMax.ToString(System.Globalization.CultureInfo.InvariantCulture)
-
-        geoProc.SetEnvironmentValue("extent", extent)
+        geoProc.SetEnvironmentValue("extent", ExtentEnvironmentValue(pEnv))
       End If
 
 

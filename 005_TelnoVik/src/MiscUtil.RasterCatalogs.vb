@@ -218,10 +218,8 @@ Partial Public Class MiscUtil
                 'add reasters'
                 gp = New ESRI.ArcGIS.Geoprocessor.Geoprocessor
                 If Not TileEnvelope Is Nothing Then
-                    ' The extent environment takes "XMin YMin XMax YMax" separated by spaces, e.g.
-                    ' "100 200 300 400". Only this geoprocessor instance uses it.
-                    Dim extent As String = TileEnvelope.XMin.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & TileEnvelope.YMin.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & TileEnvelope.XMax.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & TileEnvelope.YMax.ToString(System.Globalization.CultureInfo.InvariantCulture)
-                    gp.SetEnvironmentValue("extent", extent)
+                    ' Only this geoprocessor instance uses the extent.
+                    gp.SetEnvironmentValue("extent", ExtentEnvironmentValue(TileEnvelope))
                 End If
 
                 Dim tool_raster2GDB As New ESRI.ArcGIS.ConversionTools.RasterToGeodatabase

@@ -802,10 +802,8 @@ errHand:
             gp.OverwriteOutput = True ' Overwrite existing file
 
             If pExtentDataset IsNot Nothing Then
-                ' The extent is passed as "XMin YMin XMax YMax", separated by spaces.
-                Dim sEnvExtentDataset As String = pExtentDataset.XMin.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & pExtentDataset.YMin.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & pExtentDataset.XMax.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & pExtentDataset.YMax.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 'DO NOT USE extentProvider, otherwise grid re-numbered
-                gp.SetEnvironmentValue("extent", sEnvExtentDataset)
+                gp.SetEnvironmentValue("extent", MiscUtil.ExtentEnvironmentValue(pExtentDataset))
             End If
             If pSnapRasterDataset IsNot Nothing Then
                 Dim sEnvSnapRasterDataset As String = pSnapRasterDataset.CompleteName 'fullname

@@ -224,6 +224,16 @@ Namespace ESRI.APWR.ApFramework
             End Get
         End Property
 
+        ''' <summary>The layer's name, kind, shape type and map layer, each line after the indent (the commands' debug listings).</summary>
+        Public Overloads Function ToString(ByVal sIndent As String) As String
+            Return sIndent & "Name=" & LayerName & vbCrLf & sIndent & "LayerType=" & LayerType.ToString() & vbCrLf &
+                   sIndent & "ShapeType=" & ShapeType.ToString() & vbCrLf & sIndent & "MapLayer=" & If(pLayer Is Nothing, "", pLayer.Name)
+        End Function
+
+        Public Overrides Function ToString() As String
+            Return ToString("")
+        End Function
+
         ''' <summary>The layers of the map (and its group layers) whose kind, and for feature layers shape type, fit this definition.</summary>
         Public Function FindCandidateLayersInMap(ByVal pMap As ESRI.ArcGIS.Carto.IMap) As ApLayers
             Dim result As New ApLayers()

@@ -674,7 +674,7 @@ Namespace ESRI.ArcGIS.Carto
 
     ''' <summary>A table shown in the table of contents without geometry.</summary>
     Public Class StandaloneTable
-        Implements IStandaloneTable
+        Implements IStandaloneTable, IDataset
 
         Private m_table As ITable
         Private m_name As String = ""
@@ -703,6 +703,56 @@ Namespace ESRI.ArcGIS.Carto
                 Return m_table IsNot Nothing
             End Get
         End Property
+
+        '---- IDataset: the table shown
+        Private ReadOnly Property Ds As IDataset
+            Get
+                Return CType(m_table, IDataset)
+            End Get
+        End Property
+        Private ReadOnly Property DsName As String Implements IDataset.Name
+            Get
+                Return Ds.Name
+            End Get
+        End Property
+        Private Property DsBrowseName As String Implements IDataset.BrowseName
+            Get
+                Return Ds.BrowseName
+            End Get
+            Set(ByVal value As String)
+                Ds.BrowseName = value
+            End Set
+        End Property
+        Private ReadOnly Property DsCategory As String Implements IDataset.Category
+            Get
+                Return Ds.Category
+            End Get
+        End Property
+        Private ReadOnly Property DsFullName As ESRI.ArcGIS.esriSystem.IName Implements IDataset.FullName
+            Get
+                Return Ds.FullName
+            End Get
+        End Property
+        Private ReadOnly Property DsType As esriDatasetType Implements IDataset.Type
+            Get
+                Return Ds.Type
+            End Get
+        End Property
+        Private ReadOnly Property DsWorkspace As IWorkspace Implements IDataset.Workspace
+            Get
+                Return Ds.Workspace
+            End Get
+        End Property
+        Private ReadOnly Property DsSubsets As IEnumDataset Implements IDataset.Subsets
+            Get
+                Return Ds.Subsets
+            End Get
+        End Property
+        Private Function DsCanDelete() As Boolean Implements IDataset.CanDelete
+            Return False
+        End Function
+        Private Sub DsDelete() Implements IDataset.Delete
+        End Sub
     End Class
 
 

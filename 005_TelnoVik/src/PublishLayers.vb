@@ -616,7 +616,7 @@ Partial Public NotInheritable Class PublishLayers
                 If bIsZAware Then
                     Z = pPoint.Z
                 End If
-                sKMLStr = "        ," & X & "," & Y & "," & Z
+                sKMLStr = "        " & X & "," & Y & "," & Z
                 PrintLine(1, sKMLStr)
                 PrintLine(1, "      </coordinates>")
                 PrintLine(1, "   </Point>")
@@ -774,7 +774,7 @@ Partial Public NotInheritable Class PublishLayers
                             Z = pPoint.Z
                         End If
 
-                        sKMLStr = "        ," & X & "," & Y & "," & Z
+                        sKMLStr = "        " & X & "," & Y & "," & Z
                         PrintLine(1, sKMLStr)
 
                     Next

@@ -332,4 +332,28 @@ Public Class JobBodiesTests
             Assert.True(opaque > 0, "the raster is drawn in the image")
         Next
     End Sub
+
+    <Fact>
+    Public Sub PublishLayersWritesEachPointAndLineVertexAsALonLatAltTuple()
+        Dim sDir As String = ExampleHost.CopyExample(NewDir())
+        Dim host As ArcMapHost.ExtensionHost = ExampleHost.StartHost(sDir)
+        Dim cmd As Object = host.CreateItem("TelnoVik.PublishLayers")
+        Dim sOut As String = Path.Combine(sDir, "kmz")
+        Directory.CreateDirectory(sOut)
+        Using boxes As New Dialogs(), form As New frmLayers()
+            Const flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+            CType(GetType(frmLayers).GetProperty("txtLocation", flags).GetValue(form), System.Windows.Forms.TextBox).Text = sOut
+            cmd.GetType().GetProperty("m_pForm", flags).SetValue(cmd, form)
+            cmd.GetType().GetMethod("m_pForm_SelectedLayers", flags).Invoke(cmd, New Object() {New Hashtable From {{0, "BathymetryPoints"}, {1, "River"}}})
+        End Using
+        ' KML coordinates are "lon,lat,alt" tuples separated by white space.
+        For Each sLayer As String In {"BathymetryPoints", "River"}
+            Dim kml As XDocument = KmzEntry(Path.Combine(sOut, sLayer & ".kmz"), sLayer & ".kml", Function(st) XDocument.Load(st))
+            Dim tuples As String() = kml.Descendants().Where(Function(e) e.Name.LocalName = "coordinates") _
+                .SelectMany(Function(e) e.Value.Split({" "c, vbLf(0), vbCr(0), vbTab(0)}, StringSplitOptions.RemoveEmptyEntries)).ToArray()
+            Assert.NotEmpty(tuples)
+            Assert.All(tuples, Sub(t) Assert.Matches("^[^,]+,[^,]+,[^,]+$", t))
+        Next
+    End Sub
+
 End Class

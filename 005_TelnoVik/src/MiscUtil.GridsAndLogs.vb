@@ -574,6 +574,7 @@ errorhandler:
                 pFL.Name = pFC.AliasName
                 Dim pLayer As ILayer = pFL
                 If bAdd2Map Then pMap.AddLayer(pFL)
+                Return pLayer
             End If
         Catch ex As Exception
             Return Nothing

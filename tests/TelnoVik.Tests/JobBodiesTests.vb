@@ -356,4 +356,16 @@ Public Class JobBodiesTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub AddRasterCatalogByNameReturnsTheLayerItAddsToTheMap()
+        Dim sGdb As String = Path.Combine(NewDir(), "tiles.gdb")
+        Call New ESRI.ArcGIS.Geoprocessor.Geoprocessor().Execute(New ESRI.ArcGIS.DataManagementTools.CreateRasterCatalog With {.out_path = sGdb, .out_name = "DepthTiles"}, Nothing)
+        Dim ws As IFeatureWorkspace = New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactory().OpenFromFile(sGdb, 0)
+        Dim doc As IMxDocument = New MxDocument()
+
+        Dim lyr As ILayer = MiscUtil.AddRasterCatalogByName(doc, ws, "DepthTiles", True)
+
+        Assert.NotNull(lyr)
+        Assert.Same(lyr, doc.FocusMap.Layer(0))
+    End Sub
 End Class

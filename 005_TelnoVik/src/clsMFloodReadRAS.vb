@@ -348,10 +348,10 @@ L0:
             m_pStressTable = AddTableLayer(pMap, pDS, "ShearStressData")
             GeoRasNetConfig.g_pStressTable = m_pStressTable
 
-            m_pPowerTable = AddTableLayer(pMap, pDS, "ShearStressData")
+            m_pPowerTable = AddTableLayer(pMap, pDS, "StreamPowerData")
             GeoRasNetConfig.g_pPowerTable = m_pPowerTable
 
-            m_pPowerTable = AddTableLayer(pMap, pDS, "ShearStressData")
+            m_pPowerTable = AddTableLayer(pMap, pDS, "StreamPowerData")
 
         End If
         ' The water surface extents layer is read from the workspace stored in m_pFWS. That

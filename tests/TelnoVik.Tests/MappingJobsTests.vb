@@ -102,10 +102,20 @@ Public Class MappingJobsTests
     <Fact>
     Public Sub ImportRasDataBringsTheExportIntoRasResultsWithValueAndBankPoints()
         Dim sDir As String = CopyExample()
+        Dim host As ArcMapHost.ExtensionHost
         Using boxes As New Dialogs(closeWindows:=True)
-            Import(SetUp(sDir))
+            host = SetUp(sDir)
+            Import(host)
             Assert.True(boxes.Texts.Count = 1 AndAlso boxes.Texts(0).Contains("successfully"), String.Join(vbLf, boxes.Texts))
         End Using
+        ' The result tables are in the analysis map, the stream power table among them.
+        Dim tables As IStandaloneTableCollection = CType(ApConfigWork.pApProgMgr.pUtils.GetMapByName(host.Document, "Run1"), IStandaloneTableCollection)
+        Dim names As New List(Of String)
+        For i As Integer = 0 To tables.StandaloneTableCount - 1
+            names.Add(tables.StandaloneTable(i).Name)
+        Next
+        Assert.Contains("StreamPowerData", names)
+        Assert.Equal("StreamPowerData", CType(GeoRasNetConfig.g_pPowerTable, IDataset).Name)
         Dim xs As IFeatureClass = Gdb().OpenFeatureClass("XSCutlines")
         Assert.Equal(6, xs.FeatureCount(Nothing))
         Dim f As IFeature = xs.GetFeature(1)

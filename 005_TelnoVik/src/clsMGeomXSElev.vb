@@ -419,10 +419,10 @@ errHandler:
         'report the input layers to verify the param settings
         lInputCount = 0
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-            For lInputCount = 0 To cApLayers.Count
+            For Each pInputLayer In cApLayers.Values
                 lInputCount = lInputCount + 1
                 sMsg = sMsg & "Layer" & lInputCount & "=" & pInputLayer.TagName & vbCrLf
-                sMsg = sMsg & pInputLayer.ToString()("  ") & vbCrLf
+                sMsg = sMsg & pInputLayer.ToString("  ") & vbCrLf
             Next
             MsgBox(sMsg, , sTitle)
         End If

@@ -262,6 +262,28 @@ Public Class GeometryJobsATests
     End Sub
 
     <Fact>
+    Public Sub XSElevationsAtADebugLevelListTheLayersAndMakeTheProfiles()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        SetTerrain(host, False)
+        Dim cmd As Object = host.CreateItem("TelnoVik.clsMGeomXSElev")
+        Dim iLevel As Integer = ApConfigBasic.ProgDebugLevel
+        ApConfigBasic.ProgDebugLevel = 1
+        Try
+            Using boxes As New Dialogs()
+                Assert.Equal(0, Invoke(cmd, "CalcXSElevationsWp", 1, host.Application))
+                ' One box lists the job's three layers, numbered from 1.
+                Dim sList As String = Assert.Single(boxes.Texts)
+                Assert.Contains("Layer1=", sList)
+                Assert.Contains("Layer3=", sList)
+                Assert.DoesNotContain("Layer4=", sList)
+            End Using
+        Finally
+            ApConfigBasic.ProgDebugLevel = iLevel
+        End Try
+        Assert.Equal(6, FC(host, "XSCutLines3D").FeatureCount(Nothing))
+    End Sub
+
+    <Fact>
     Public Sub XSAllToolsRunOnTheTin()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         SetTerrain(host, True)

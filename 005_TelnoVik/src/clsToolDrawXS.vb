@@ -363,7 +363,7 @@ labelExit:
         Dim pCutLinesFC As IFeatureClass
 
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-            For iApLayerCount = 0 To cApLayers.Count
+            For Each iApLayer In cApLayers.Values
                 iApLayerCount = iApLayerCount + 1
                 sErr = sErr & "Layer" & CStr(iApLayerCount) & "=" & iApLayer.TagName & vbCrLf
                 sErr = sErr & iApLayer.ToString("  ") & vbCrLf

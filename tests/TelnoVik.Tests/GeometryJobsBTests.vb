@@ -505,6 +505,29 @@ Public Class GeometryJobsBTests
     End Sub
 
     <Fact>
+    Public Sub DrawXSToolAtADebugLevelStillLaysTheCutLines()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Dim iLevel As Integer = ApConfigBasic.ProgDebugLevel
+        ApConfigBasic.ProgDebugLevel = 1
+        Try
+            Using d As New Dialogs(DialogResult.Yes)
+                d.Answer("frmCreateCross", Sub(f)
+                                               Ctl(f, "txtInter").Text = "100"
+                                               Ctl(f, "txtWidth").Text = "200"
+                                               Press(f, "cmdOK_Click")
+                                           End Sub)
+                CType(ClickTool(host, "clsToolDrawXS", 1100, 2205), ITool).OnKeyDown(Keys.Escape, 0)
+            End Using
+        Finally
+            ApConfigBasic.ProgDebugLevel = iLevel
+        End Try
+        ' The example's cut lines (280 long) are replaced by the new ones, 200 long.
+        Dim lines As List(Of IRow) = Rows(host, "XSCutLines")
+        Assert.True(lines.Count > 2)
+        Assert.All(lines, Sub(r) Assert.Equal(200, CType(CType(r, IFeature).Shape, IPolyline).Length, 1))
+    End Sub
+
+    <Fact>
     Public Sub FlowpathToolSetsTheLineTypeOfTheClickedPath()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         Using d As New Dialogs()

@@ -335,11 +335,11 @@ errHandler:
             Else
                 iCnt = 0
                 If (pApProgMgr.pUtils.ProgDebugLevel > 0) Then
-                    For iCnt = 0 To cApLayers.Count Step 1
+                    For Each pApLayer In cApLayers.Values
                         iCnt = iCnt + 1
                         sMsg = sMsg & "Layer" & iCnt & "=" & pApLayer.TagName & vbCrLf
                         sMsg = sMsg & pApLayer.ToString("  ") & vbCrLf
-                    Next iCnt
+                    Next pApLayer
 
                     MsgBox(sMsg, MsgBoxStyle.OkOnly, sTitle)
                 End If

@@ -335,7 +335,7 @@ ErrorHandler:
 
         ' The layer listing is shown only when the debug level is above alerts.
         If pApProgMgr.pUtils.ProgDebugLevel > XDEProgressLevel.XDEProgressAlerts Then
-            For i = 0 To cApLayers.Count
+            For Each cApLayer In cApLayers.Values
                 i = i + 1
                 sMessage = sMessage & "Layer" & i & "=" & cApLayer.TagName & vbCrLf
                 sMessage = sMessage & cApLayer.ToString("  ") & vbCrLf

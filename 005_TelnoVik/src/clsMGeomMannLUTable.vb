@@ -278,7 +278,7 @@ L0:
         Dim pApLayer As ApLayer
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
             ' Debug-level output only: lists each input layer in one box before the work starts.
-            For lCounter = 0 To cApLayers.Count
+            For Each pApLayer In cApLayers.Values
                 lCounter = lCounter + 1
                 m_strMsg = m_strMsg & "Layer" & lCounter & "=" & pApLayer.TagName & vbCrLf
                 m_strMsg = m_strMsg & pApLayer.ToString("  ") & vbCrLf

@@ -444,11 +444,11 @@ ErrorHandler:
             Dim iCountAp As Integer
             iCountAp = cApLayers.Count
 
-            For i = 0 To iCountAp
+            For Each pApLayer In cApLayers.Values
                 i = i + 1 'i starts with 1 at the start
                 sMsg = sMsg & "Layer" & i & "=" & pApLayer.TagName & vbCrLf
-                sMsg = sMsg & pApLayer.ToString()("  ") & vbCrLf
-            Next i
+                sMsg = sMsg & pApLayer.ToString("  ") & vbCrLf
+            Next pApLayer
             MsgBox(sMsg, vbOKOnly, sTitle)
 
         End If

@@ -324,7 +324,7 @@ L0:
 
         If pApProgMgr.pUtils.ProgDebugLevel > enumProgDebugLevel.DebugOff Then
 
-            For j = 0 To cApLayers.Count
+            For Each pApLayer In cApLayers.Values
                 j += 1
                 sMsg = sMsg + "Layer" & j & "=" & pApLayer.TagName & ChrW(13) + ChrW(10)
                 sMsg = sMsg & pApLayer.ToString("  ") & ChrW(13) + ChrW(10)

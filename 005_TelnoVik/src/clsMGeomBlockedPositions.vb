@@ -381,7 +381,7 @@ ErrHand:
       End If
 
       If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-        For j = 0 To cApLayers.Count
+        For Each pLayer In cApLayers.Values
           j = j + 1
           cSolveError = cSolveError & "Layer" & j & "=" & pLayer.TagName & vbCr & vbLf
           cSolveError = cSolveError & pLayer.ToString("  ") & vbCr & vbLf
@@ -861,7 +861,7 @@ ErrHand:
       End If
 
       If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-        For j = 0 To cApLayers.Count
+        For Each pLayer In cApLayers.Values
           j = j + 1
           cSolveError = cSolveError & "Layer" & j & "=" & pLayer.TagName & vbCr & vbLf
           cSolveError = cSolveError & pLayer.ToString("  ") & vbCr & vbLf

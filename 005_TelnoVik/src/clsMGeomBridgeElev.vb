@@ -392,7 +392,7 @@ ErrHandler:
         Dim pApLayer As ApLayer
         Dim i As Integer = 0
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-            For i = 0 To cApLayers.Count
+            For Each pApLayer In cApLayers.Values
                 i = i + 1
                 strMsg = strMsg & "Layer" & CStr(i) & "=" & pApLayer.TagName & vbCrLf
                 strMsg = strMsg & pApLayer.ToString("  ") & vbCrLf
@@ -701,7 +701,7 @@ ErrHandler:
         Dim pApLayer As ApLayer
         Dim i As Integer = 0
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-            For i = 0 To cApLayers.Count
+            For Each pApLayer In cApLayers.Values
                 i = i + 1
                 strMsg = strMsg & "Layer" & CStr(i) & "=" & pApLayer.TagName & vbCrLf
                 strMsg = strMsg & pApLayer.ToString("  ") & vbCrLf

@@ -347,7 +347,7 @@ ChWp:
             GoTo CheckErr
         End If
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-            For klay = 0 To cApLayers.Count
+            For Each apl In cApLayers.Values
                 klay = klay + 1
                 sDebugInfo = sDebugInfo & "Layer" & CStr(klay) & "=" & apl.TagName & vbCrLf
                 sDebugInfo = sDebugInfo & apl.ToString("  ") & vbCrLf

@@ -365,11 +365,11 @@ L0:
         Dim i As Integer
 
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-            For i = 0 To cApLayers.Count
+            For Each layerRivers In cApLayers.Values
                 i = i + 1
                 sError = sError + "Layer" & i & "=" & layerRivers.TagName & vbNewLine
                 sError = sError + layerRivers.ToString("  ") & vbNewLine
-            Next i
+            Next
             MsgBox(sError, MsgBoxStyle.OkOnly, sTitle)
         End If
 

@@ -416,9 +416,8 @@ hell:
         Dim sMessage As String
 
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-            For iApLayers = 0 To cApLayers.Count
+            For Each pTargetLayer As ApFramework.ApLayer In cApLayers.Values
                 iApLayers = iApLayers + 1
-                Dim pTargetLayer As ApFramework.ApLayer
 
                 sMessage = sMessage & "Layer" & iApLayers & "=" & pTargetLayer.TagName & vbCr & vbLf
                 sMessage = sMessage & pTargetLayer.ToString("  ") & vbCr & vbLf
@@ -805,9 +804,8 @@ hell:
         Dim sMessage As String
 
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-            For iApLayers = 0 To cApLayers.Count
+            For Each pTargetLayer As ApFramework.ApLayer In cApLayers.Values
                 iApLayers = iApLayers + 1
-                Dim pTargetLayer As ApFramework.ApLayer
 
                 sMessage = sMessage & "Layer" & iApLayers & "=" & pTargetLayer.TagName & vbCr & vbLf
                 sMessage = sMessage & pTargetLayer.ToString("  ") & vbCr & vbLf

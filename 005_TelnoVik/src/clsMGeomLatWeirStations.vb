@@ -288,7 +288,7 @@ End Function
         End If
         sDebug = ""
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-            For iPos = 0 To cApLayers.Count
+            For Each pPanelLayer In cApLayers.Values
                 iPos = iPos + 1
                 sDebug = sDebug & "Layer" & CStr(iPos) & "=" & pPanelLayer.TagName & vbCrLf
                 sDebug = sDebug & pPanelLayer.ToString(vbTab) & vbCrLf

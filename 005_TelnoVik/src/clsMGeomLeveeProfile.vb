@@ -491,10 +491,10 @@ Exit_Proc:
         'display all elements in the layer's collection if debugging is on
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
             Dim iCtr As Integer
-            For iCtr = 0 To cApLayers.Count
+            For Each pLayer In cApLayers.Values
                 iCtr += 1
                 sMsg = sMsg & "Layer" & iCtr & "=" & pLayer.TagName & vbCrLf
-                sMsg = sMsg & pLayer.ToString.Chars("  ") & vbCrLf
+                sMsg = sMsg & pLayer.ToString("  ") & vbCrLf
             Next
             MsgBox(sMsg, MsgBoxStyle.OkOnly, sTitle)
         End If
@@ -1124,10 +1124,10 @@ errhandler:
         'display all elements in the layer's collection if debugging is on
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
             Dim iCtr As Integer
-            For iCtr = 0 To cApLayers.Count
+            For Each pLayer In cApLayers.Values
                 iCtr += 1
                 sMsg = sMsg & "Layer" & iCtr & "=" & pLayer.TagName & vbCrLf
-                sMsg = sMsg & pLayer.ToString.Chars("  ") & vbCrLf
+                sMsg = sMsg & pLayer.ToString("  ") & vbCrLf
             Next
             MsgBox(sMsg, MsgBoxStyle.OkOnly, sTitle)
         End If

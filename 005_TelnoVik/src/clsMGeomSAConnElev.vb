@@ -440,11 +440,11 @@ ErrHandler:
         lLayerLoop = 0
 
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-            For lLayerLoop = 0 To cApLayers.Count
+            For Each pLayer In cApLayers.Values
                 lLayerLoop = lLayerLoop + 1
                 sErr = sErr & "Layer" & lLayerLoop & "=" & pLayer.TagName & vbCrLf
                 sErr = sErr & Mid(pLayer.ToString, 2) & vbCrLf
-            Next lLayerLoop
+            Next
             MsgBox(sErr, MsgBoxStyle.OkOnly, sTitle)
         End If
 
@@ -814,11 +814,11 @@ ErrCleanup:
         lLayerLoop = 0
 
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-            For lLayerLoop = 0 To cApLayers.Count
+            For Each pLayer In cApLayers.Values
                 lLayerLoop = lLayerLoop + 1
                 sErr = sErr & "Layer" & lLayerLoop & "=" & pLayer.TagName & vbCrLf
                 sErr = sErr & Mid(pLayer.ToString, 2) & vbCrLf
-            Next lLayerLoop
+            Next
             MsgBox(sErr, MsgBoxStyle.OkOnly, sTitle)
         End If
 

@@ -309,7 +309,7 @@ L0:
         End If
 
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-            For iLayer = 0 To cApLayers.Count
+            For Each pApLayer In cApLayers.Values
                 iLayer = iLayer + 1
                 sErrMessage = sErrMessage & "Layer" & CStr(iLayer) & "=" & pApLayer.TagName & vbCrLf
                 sErrMessage = sErrMessage & pApLayer.ToString("  ") & vbCrLf

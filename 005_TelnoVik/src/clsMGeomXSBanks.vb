@@ -297,13 +297,12 @@ Cleanup:
 
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
             Dim i As Integer
-            For i = 0 To cApLayers.Count
+            For Each cLayer As ApLayer In cApLayers.Values
                 i += 1
                 'Show each layer in the collection
-                Dim cLayer As ApLayer
                 m_err &= "Layer" & i & "=" & cLayer.TagName & vbCrLf
                 m_err &= vbTab & cLayer.ToString & vbCrLf
-            Next i
+            Next
             MsgBox(m_err, vbOKOnly + vbApplicationModal, sTitle)
         End If
 

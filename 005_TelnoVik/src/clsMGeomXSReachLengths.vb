@@ -662,7 +662,7 @@ ErrHandler:
         End If
 
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-            For iLayerCount = 0 To cApLayers.Count
+            For Each pLayer In cApLayers.Values
                 iLayerCount = iLayerCount + 1
                 sMsg = sMsg & "Layer" & CStr(iLayerCount) & "=" & _
                 pLayer.TagName & vbCrLf

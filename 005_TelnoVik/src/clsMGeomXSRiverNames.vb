@@ -313,10 +313,10 @@ UserErr:
                 GoTo GeoRasErr
             Else
                 If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-                    For iCnt = 0 To cApLayers.Count
+                    For Each sLayer In cApLayers.Values
                         iCnt = iCnt + 1
                         sMsg = sMsg & "Layer" & iCnt & "=" & sLayer.TagName & vbCrLf
-                        sMsg = sMsg & sLayer.ToString()("  ") & vbCrLf
+                        sMsg = sMsg & sLayer.ToString("  ") & vbCrLf
                     Next
                     MsgBox(sMsg, , sTitle)
                 End If

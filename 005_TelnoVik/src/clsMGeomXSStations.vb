@@ -308,7 +308,7 @@ ErrHandlerWp:
         End If
 
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-            For i = 0 To cApLayers.Count
+            For Each pApLayer In cApLayers.Values
                 i = i + 1
                 sTmpDescr = sTmpDescr & "Layer" & CStr(i) & "=" & pApLayer.TagName _
                                              & vbCrLf

@@ -323,10 +323,10 @@ L0:
 
 			If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
 
-				For i = 0 To cApLayers.Count
+				For Each pApLayer In cApLayers.Values
 					i = i + 1
 					sMsg = sMsg & "Layer" & i & "=" & pApLayer.TagName & vbCr & vbLf
-					sMsg = sMsg & pApLayer.ToString()("  ") & vbCr & vbLf
+					sMsg = sMsg & pApLayer.ToString("  ") & vbCr & vbLf
 				Next
 				MsgBox(sMsg, MsgBoxStyle.OkOnly, sTitle)
 

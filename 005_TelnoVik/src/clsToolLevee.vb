@@ -515,11 +515,11 @@ Error_Handler:
             GoTo Error_Processing
         End If
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
-            For iCurLayerIndex = 0 To cApLayers.Count
+            For Each pApLayer In cApLayers.Values
                 iCurLayerIndex = iCurLayerIndex + 1
                 sMessage = sMessage & "Layer" & CStr(iCurLayerIndex) & "=" & pApLayer.TagName & vbCrLf
                 sMessage = sMessage & pApLayer.ToString("  ") & vbCrLf
-            Next iCurLayerIndex
+            Next
             MsgBox(sMessage, vbOKOnly, sTitle)
         End If
         pApLayerLev = cApLayers.GetApLayerByTagName("LeveePoints")

@@ -448,13 +448,13 @@ L0:
 
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then
 
-            For n = 0 To cApLayers.Count
+            For Each cApLayer In cApLayers.Values
                 n = n + 1
                 sMsg = sMsg & "Layer" & n & "=" & cApLayer.TagName & vbCrLf
 
-                sMsg = sMsg & cApLayer.ToString()("  ") & vbCrLf
+                sMsg = sMsg & cApLayer.ToString("  ") & vbCrLf
 
-            Next n
+            Next
             MsgBox(sMsg, MsgBoxStyle.OkOnly, sTitle)
         End If
 

@@ -692,4 +692,43 @@ Public Class GeometryJobsBTests
         Assert.Equal(175 / 280, CDbl(V(r, "BegFrac")), 4)
         Assert.InRange(CDbl(V(r, "EndElev")), ZMin, ZMax)
     End Sub
+
+    ''' <summary>At a debug level above none, each command first lists its input layers by tag, numbered from 1, then does its work.</summary>
+    <Fact>
+    Public Sub DebugLevelListsEachInputLayerAndTheJobsStillRun()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using d As New Dialogs()
+            Click(host, "clsMGeomStreamLengths")
+        End Using
+        Dim iLevel As Integer = ApConfigBasic.ProgDebugLevel
+        ApConfigBasic.ProgDebugLevel = 1
+        Try
+            Using d As New Dialogs()
+                For Each sClass As String In {"clsMGeomXSRiverNames", "clsMGeomXSBanks", "clsMGeomLatWeirRiverNames", "clsMGeomLatWeirStations", "clsMGeomLatWeirElev"}
+                    Click(host, sClass)
+                Next
+                Dim map As IMap = host.Document.FocusMap
+                CType(Enumerable.Range(0, map.LayerCount).Select(Function(i) map.Layer(i)).First(Function(l) l.Name = "XSCutLines"), IFeatureSelection).SelectionSet.Add(1)
+                Click(host, "clsToolFlipXSCutlines")
+                ' Each listing box (its title, then its "LayerN=tag" lines); every other box told of success.
+                Dim listings As String() = d.Texts.Where(Function(t) t.Contains("Layer1=")).Select(Function(t) t.Substring(0, t.IndexOf(":"c)) & ": " &
+                    String.Join(",", Text.RegularExpressions.Regex.Matches(t, "Layer\d+=\S+").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Value))).ToArray()
+                Assert.Equal({"Assign RiverID and ReachID to XS Cut Lines: Layer1=XSCutLines,Layer2=Stream2d",
+                              "Bank Stations: Layer1=XSCutLines,Layer2=BankLines,Layer3=BankPoints",
+                              "Stationing for Lateral Structures: Layer1=LateralStructures,Layer2=Stream2d",
+                              "Lateral Structures Profiles: Layer1=LateralStructures,Layer2=TerrainDEM,Layer3=LateralStructures3D",
+                              "Flip Cross Sections: Layer1=XSCutLines"}, listings)
+                Dim others As List(Of String) = d.Texts.Where(Function(t) Not t.Contains("Layer1=")).ToList()
+                Assert.Equal(5, others.Count)
+                Assert.All(others, Sub(t) Assert.Contains("successfully", t))
+            End Using
+        Finally
+            ApConfigBasic.ProgDebugLevel = iLevel
+        End Try
+        ' The jobs did their work: bank stations, the structure's station and profile, the selected cut line flipped.
+        Assert.All(Rows(host, "XSCutLines"), Sub(r) Assert.Equal(0.4, CDbl(V(r, "LeftBank")), 2))
+        Assert.Equal(140, CDbl(V(Assert.Single(Rows(host, "LateralStructures")), "ProfileM")), 3)
+        Assert.Single(Rows(host, "LateralStructures3D"))
+        Assert.Equal(2345, CType(CType(Rows(host, "XSCutLines")(1), IFeature).Shape, IPolyline).FromPoint.Y, 3)
+    End Sub
 End Class

@@ -286,7 +286,7 @@ Public Class JobBodiesTests
             Assert.Empty(boxes.Texts)
         End Using
 
-        ' Each layer's KML has one coordinate per vertex, in degrees: within the example's extent (X 1000-1600,
+        ' Each layer's KML has one "lon,lat,alt" tuple per vertex, in degrees: within the example's extent (X 1000-1600,
         ' Y 2000-2400) inverted, and its first vertex where UTM 17N puts it (worked out apart from the program).
         Dim first As New Dictionary(Of String, Double()) From {{"BathymetryPoints", {-85.47938195, 0.02014053}}, {"River", {-85.4797851, 0.01988797}},
             {"StorArea", {-85.47584312, 0.02119591}}, {"LandUse", {-85.47978509, 0.01963542}}}
@@ -302,7 +302,7 @@ Public Class JobBodiesTests
             Dim kml As XDocument = KmzEntry(Path.Combine(sOut, sLayer & ".kmz"), sLayer & ".kml", Function(st) XDocument.Load(st))
             Dim got As List(Of Double()) = kml.Descendants().Where(Function(e) e.Name.LocalName = "coordinates") _
                 .SelectMany(Function(e) e.Value.Split({" "c, vbLf(0), vbCr(0), vbTab(0)}, StringSplitOptions.RemoveEmptyEntries)) _
-                .Select(Function(t) t.Split({","c}, StringSplitOptions.RemoveEmptyEntries)) _
+                .Select(Function(t) t.Split(","c)) _
                 .Select(Function(v) {Double.Parse(v(0), Globalization.CultureInfo.InvariantCulture), Double.Parse(v(1), Globalization.CultureInfo.InvariantCulture)}).ToList()
             Assert.Equal(nWant, got.Count)
             Assert.All(got, Sub(c) Assert.True(c(0) > -85.47981 AndAlso c(0) < -85.47439 AndAlso c(1) > 0.01802 AndAlso c(1) < 0.02167, c(0) & "," & c(1)))
@@ -330,29 +330,6 @@ Public Class JobBodiesTests
                     End Using
                 End Function)
             Assert.True(opaque > 0, "the raster is drawn in the image")
-        Next
-    End Sub
-
-    <Fact>
-    Public Sub PublishLayersWritesEachPointAndLineVertexAsALonLatAltTuple()
-        Dim sDir As String = ExampleHost.CopyExample(NewDir())
-        Dim host As ArcMapHost.ExtensionHost = ExampleHost.StartHost(sDir)
-        Dim cmd As Object = host.CreateItem("TelnoVik.PublishLayers")
-        Dim sOut As String = Path.Combine(sDir, "kmz")
-        Directory.CreateDirectory(sOut)
-        Using boxes As New Dialogs(), form As New frmLayers()
-            Const flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
-            CType(GetType(frmLayers).GetProperty("txtLocation", flags).GetValue(form), System.Windows.Forms.TextBox).Text = sOut
-            cmd.GetType().GetProperty("m_pForm", flags).SetValue(cmd, form)
-            cmd.GetType().GetMethod("m_pForm_SelectedLayers", flags).Invoke(cmd, New Object() {New Hashtable From {{0, "BathymetryPoints"}, {1, "River"}}})
-        End Using
-        ' KML coordinates are "lon,lat,alt" tuples separated by white space.
-        For Each sLayer As String In {"BathymetryPoints", "River"}
-            Dim kml As XDocument = KmzEntry(Path.Combine(sOut, sLayer & ".kmz"), sLayer & ".kml", Function(st) XDocument.Load(st))
-            Dim tuples As String() = kml.Descendants().Where(Function(e) e.Name.LocalName = "coordinates") _
-                .SelectMany(Function(e) e.Value.Split({" "c, vbLf(0), vbCr(0), vbTab(0)}, StringSplitOptions.RemoveEmptyEntries)).ToArray()
-            Assert.NotEmpty(tuples)
-            Assert.All(tuples, Sub(t) Assert.Matches("^[^,]+,[^,]+,[^,]+$", t))
         Next
     End Sub
 

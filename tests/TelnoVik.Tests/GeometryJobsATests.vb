@@ -262,28 +262,6 @@ Public Class GeometryJobsATests
     End Sub
 
     <Fact>
-    Public Sub XSElevationsAtADebugLevelListTheLayersAndMakeTheProfiles()
-        Dim host As ArcMapHost.ExtensionHost = StartHost()
-        SetTerrain(host, False)
-        Dim cmd As Object = host.CreateItem("TelnoVik.clsMGeomXSElev")
-        Dim iLevel As Integer = ApConfigBasic.ProgDebugLevel
-        ApConfigBasic.ProgDebugLevel = 1
-        Try
-            Using boxes As New Dialogs()
-                Assert.Equal(0, Invoke(cmd, "CalcXSElevationsWp", 1, host.Application))
-                ' One box lists the job's three layers, numbered from 1.
-                Dim sList As String = Assert.Single(boxes.Texts)
-                Assert.Contains("Layer1=", sList)
-                Assert.Contains("Layer3=", sList)
-                Assert.DoesNotContain("Layer4=", sList)
-            End Using
-        Finally
-            ApConfigBasic.ProgDebugLevel = iLevel
-        End Try
-        Assert.Equal(6, FC(host, "XSCutLines3D").FeatureCount(Nothing))
-    End Sub
-
-    <Fact>
     Public Sub XSAllToolsRunOnTheTin()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         SetTerrain(host, True)
@@ -525,6 +503,7 @@ Public Class GeometryJobsATests
             Using boxes As New Dialogs()
                 host.CreateItem("TelnoVik.clsMGeomStreamTopology").GenerateFNodeTNodeWp(0, host.Application)
                 host.CreateItem("TelnoVik.clsMGeomStreamLengths").CalcLengthStationsWp(0, host.Application)
+                host.CreateItem("TelnoVik.clsMGeomXSElev").CalcXSElevationsWp(0, host.Application)
                 texts.AddRange(boxes.Texts)
             End Using
             texts.AddRange(Click(host, "TelnoVik.clsMGeomMannLUTable"))
@@ -532,9 +511,10 @@ Public Class GeometryJobsATests
 
             ' One listing per command, its layers numbered from 1, then the command's own success.
             Assert.Equal({"Create River Topology: 1=Stream2d 2=TerrainTin", "Calculate Length for Stations: 1=Stream2d",
-                          "Create LU-Manning Table: 1=LandUse 2=LUManning", "Create Ineffective Flow Areas: 1=InEffAreas"},
+                          "XS Cutline Profiles: 1=XSCutLines 2=TerrainTin 3=XSCutLines3D", "Create LU-Manning Table: 1=LandUse 2=LUManning", "Create Ineffective Flow Areas: 1=InEffAreas"},
                          texts.Where(Function(t) ListedLayers(t).Length > 0).Select(Function(t) t.Substring(0, t.IndexOf(": ") + 2) & String.Join(" ", ListedLayers(t))))
             Assert.Equal({"Create River Topology: River topology successfully created!", "Calculate Length for Stations: River length and station distance successfully calculated!",
+                          "XS Cutline Profiles: XS CutLine converted to 3D layer successfully!",
                           "Create LU-Manning Table: LU-Manning table created successfully!",
                           "Create Ineffective Flow Areas: Ineffective Flow Area layer created successfully!" & vbLf & "Complete layer by digitizing features."},
                          texts.Where(Function(t) ListedLayers(t).Length = 0))

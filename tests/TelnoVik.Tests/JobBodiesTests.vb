@@ -220,8 +220,16 @@ Public Class JobBodiesTests
         rl.Name = "FloodplainGRID"
         map.AddLayer(rl)
 
+        ' Run at a debug level: the job first lists its three layers in one box, then clips as at level 0.
+        Dim iLevel As Integer = ApConfigBasic.ProgDebugLevel
+        ApConfigBasic.ProgDebugLevel = 1
         Using boxes As New Dialogs()
-            Assert.Equal(0, cmd.ClipGRIDWp(1, app))
+            Try
+                Assert.Equal(0, cmd.ClipGRIDWp(1, app))
+            Finally
+                ApConfigBasic.ProgDebugLevel = iLevel
+            End Try
+            Assert.Matches("Layer1=FloodPolygon\s[\s\S]*Layer2=FloodplainGRID\s[\s\S]*Layer3=ClippedGRID\s", Assert.Single(boxes.Texts))
         End Using
 
         ' The clipped GRID is saved in the output folder under the name given in the dialog.

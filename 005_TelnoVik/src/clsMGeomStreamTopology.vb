@@ -441,9 +441,6 @@ ErrorHandler:
 
         If pApProgMgr.pUtils.ProgDebugLevel > 0 Then       'DebugLevel=0, dont't bring a msg
 
-            Dim iCountAp As Integer
-            iCountAp = cApLayers.Count
-
             For Each pApLayer In cApLayers.Values
                 i = i + 1 'i starts with 1 at the start
                 sMsg = sMsg & "Layer" & i & "=" & pApLayer.TagName & vbCrLf

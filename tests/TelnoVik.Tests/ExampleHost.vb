@@ -3,7 +3,7 @@ Imports Path = System.IO.Path
 Imports ESRI.APWR.ApFramework
 Imports TelnoVik
 
-''' <summary>The host's example data copied for a test, and the host started on a folder, as the job tests share them.</summary>
+''' <summary>The host's example data copied for a test, the host started on a folder, and the layers a command's debug listing names, as the job tests share them.</summary>
 Friend NotInheritable Class ExampleHost
 
     ''' <summary>A copy of the host's example (found above the test's own folder) in sDir; returns sDir.</summary>
@@ -26,5 +26,10 @@ Friend NotInheritable Class ExampleHost
         ApConfig.AppPath = AppDomain.CurrentDomain.BaseDirectory
         GeoRasNetConfig.g_bXmlLoaded = False
         Return ArcMapHost.Program.StartHost(sDir)
+    End Function
+
+    ''' <summary>The "LayerN=tag" lines of a command's layer listing box, in order.</summary>
+    Friend Shared Function ListedLayers(ByVal sText As String) As String()
+        Return Text.RegularExpressions.Regex.Matches(sText, "\bLayer(\d+)=(.*?)\r?$", Text.RegularExpressions.RegexOptions.Multiline).Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Groups(1).Value & "=" & m.Groups(2).Value).ToArray()
     End Function
 End Class

@@ -486,11 +486,6 @@ Public Class GeometryJobsATests
         Next
     End Sub
 
-    ''' <summary>The "LayerN=tag" lines of a command's layer listing box, in order.</summary>
-    Private Shared Function ListedLayers(ByVal sText As String) As String()
-        Return Text.RegularExpressions.Regex.Matches(sText, "\bLayer(\d+)=(.*?)\r?$", Text.RegularExpressions.RegexOptions.Multiline).Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Groups(1).Value & "=" & m.Groups(2).Value).ToArray()
-    End Function
-
     <Fact>
     Public Sub AtADebugLevelEachCommandListsItsLayersOnceAndGoesOn()
         Dim iLevel As Integer = ApConfigBasic.ProgDebugLevel
@@ -512,12 +507,12 @@ Public Class GeometryJobsATests
             ' One listing per command, its layers numbered from 1, then the command's own success.
             Assert.Equal({"Create River Topology: 1=Stream2d 2=TerrainTin", "Calculate Length for Stations: 1=Stream2d",
                           "XS Cutline Profiles: 1=XSCutLines 2=TerrainTin 3=XSCutLines3D", "Create LU-Manning Table: 1=LandUse 2=LUManning", "Create Ineffective Flow Areas: 1=InEffAreas"},
-                         texts.Where(Function(t) ListedLayers(t).Length > 0).Select(Function(t) t.Substring(0, t.IndexOf(": ") + 2) & String.Join(" ", ListedLayers(t))))
+                         texts.Where(Function(t) ExampleHost.ListedLayers(t).Length > 0).Select(Function(t) t.Substring(0, t.IndexOf(": ") + 2) & String.Join(" ", ExampleHost.ListedLayers(t))))
             Assert.Equal({"Create River Topology: River topology successfully created!", "Calculate Length for Stations: River length and station distance successfully calculated!",
                           "XS Cutline Profiles: XS CutLine converted to 3D layer successfully!",
                           "Create LU-Manning Table: LU-Manning table created successfully!",
                           "Create Ineffective Flow Areas: Ineffective Flow Area layer created successfully!" & vbLf & "Complete layer by digitizing features."},
-                         texts.Where(Function(t) ListedLayers(t).Length = 0))
+                         texts.Where(Function(t) ExampleHost.ListedLayers(t).Length = 0))
         Finally
             ApConfigBasic.ProgDebugLevel = iLevel
         End Try

@@ -482,18 +482,22 @@ Public Class GeometryJobsBTests
         Return tool
     End Function
 
+    ''' <summary>The Draw XS tool clicked on the stream, its dialog (an ApForm) answered with cut lines every 100, 200 wide, then Escape.</summary>
+    Private Shared Sub DrawCutLines(ByVal host As ArcMapHost.ExtensionHost, ByVal d As Dialogs)
+        d.Answer("frmCreateCross", Sub(f)
+                                       Ctl(f, "txtInter").Text = "100"
+                                       Ctl(f, "txtWidth").Text = "200"
+                                       Press(f, "cmdOK_Click")
+                                   End Sub)
+        CType(ClickTool(host, "clsToolDrawXS", 1100, 2205), ITool).OnKeyDown(Keys.Escape, 0)
+    End Sub
+
     <Fact>
     Public Sub DrawXSToolLaysCutLinesAcrossTheStream()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         ' The layer's cut lines are to be deleted first: Yes.
         Using d As New Dialogs(DialogResult.Yes)
-            ' Its dialog (an ApForm) asks for the spacing and width of the cut lines.
-            d.Answer("frmCreateCross", Sub(f)
-                                           Ctl(f, "txtInter").Text = "100"
-                                           Ctl(f, "txtWidth").Text = "200"
-                                           Press(f, "cmdOK_Click")
-                                       End Sub)
-            CType(ClickTool(host, "clsToolDrawXS", 1100, 2205), ITool).OnKeyDown(Keys.Escape, 0)
+            DrawCutLines(host, d)
             Assert.Contains("delete all XS cutline", Assert.Single(d.Texts))
         End Using
         Dim lines As List(Of IRow) = Rows(host, "XSCutLines")
@@ -511,12 +515,7 @@ Public Class GeometryJobsBTests
         ApConfigBasic.ProgDebugLevel = 1
         Try
             Using d As New Dialogs(DialogResult.Yes)
-                d.Answer("frmCreateCross", Sub(f)
-                                               Ctl(f, "txtInter").Text = "100"
-                                               Ctl(f, "txtWidth").Text = "200"
-                                               Press(f, "cmdOK_Click")
-                                           End Sub)
-                CType(ClickTool(host, "clsToolDrawXS", 1100, 2205), ITool).OnKeyDown(Keys.Escape, 0)
+                DrawCutLines(host, d)
             End Using
         Finally
             ApConfigBasic.ProgDebugLevel = iLevel
@@ -711,14 +710,14 @@ Public Class GeometryJobsBTests
                 CType(Enumerable.Range(0, map.LayerCount).Select(Function(i) map.Layer(i)).First(Function(l) l.Name = "XSCutLines"), IFeatureSelection).SelectionSet.Add(1)
                 Click(host, "clsToolFlipXSCutlines")
                 ' Each listing box (its title, then its "LayerN=tag" lines); every other box told of success.
-                Dim listings As String() = d.Texts.Where(Function(t) t.Contains("Layer1=")).Select(Function(t) t.Substring(0, t.IndexOf(":"c)) & ": " &
-                    String.Join(",", Text.RegularExpressions.Regex.Matches(t, "Layer\d+=\S+").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Value))).ToArray()
-                Assert.Equal({"Assign RiverID and ReachID to XS Cut Lines: Layer1=XSCutLines,Layer2=Stream2d",
-                              "Bank Stations: Layer1=XSCutLines,Layer2=BankLines,Layer3=BankPoints",
-                              "Stationing for Lateral Structures: Layer1=LateralStructures,Layer2=Stream2d",
-                              "Lateral Structures Profiles: Layer1=LateralStructures,Layer2=TerrainDEM,Layer3=LateralStructures3D",
-                              "Flip Cross Sections: Layer1=XSCutLines"}, listings)
-                Dim others As List(Of String) = d.Texts.Where(Function(t) Not t.Contains("Layer1=")).ToList()
+                Dim listings As String() = d.Texts.Where(Function(t) ExampleHost.ListedLayers(t).Length > 0).Select(Function(t) t.Substring(0, t.IndexOf(": ") + 2) &
+                    String.Join(" ", ExampleHost.ListedLayers(t))).ToArray()
+                Assert.Equal({"Assign RiverID and ReachID to XS Cut Lines: 1=XSCutLines 2=Stream2d",
+                              "Bank Stations: 1=XSCutLines 2=BankLines 3=BankPoints",
+                              "Stationing for Lateral Structures: 1=LateralStructures 2=Stream2d",
+                              "Lateral Structures Profiles: 1=LateralStructures 2=TerrainDEM 3=LateralStructures3D",
+                              "Flip Cross Sections: 1=XSCutLines"}, listings)
+                Dim others As List(Of String) = d.Texts.Where(Function(t) ExampleHost.ListedLayers(t).Length = 0).ToList()
                 Assert.Equal(5, others.Count)
                 Assert.All(others, Sub(t) Assert.Contains("successfully", t))
             End Using

@@ -45,8 +45,9 @@ Public Class tinUtil
         Dim pPolygonEx As IPolygon, pClipPline As IPolyline
         'if the polygon does not have z values then we need to interpolate them
         If pZClip.ZAware Then
-            'just use the polygon
+            'just use the polygon, its boundary is the hard line
             pPolygonEx = pClip
+            pClipPline = CType(pPolygonEx, ITopologicalOperator).Boundary
         Else
             'interpolate the shape of the polygon so that we can add it to the TIN
             Dim pPline As IGeometryCollection = New Polyline
@@ -61,7 +62,7 @@ Public Class tinUtil
             pSurface.InterpolateShape(pPline, pClipPline)
         End If
 
-        'add in the interpolated boundary as a hard line with a tag value of zero
+        'add in the boundary (interpolated when the polygon had no z values) as a hard line with a tag value of zero
         pTinEdit.AddShapeZ(pClipPline, esriTinSurfaceType.esriTinHardLine, 0)
 
         Dim pTinAdv As ITinAdvanced
@@ -232,6 +233,7 @@ Public Class tinUtil
 ' This label is reached only through the GoTo statements above, since it is not an On Error
 ' target.
 ErrorHandler:
+        pTinEdit.StopEditing(False)
         Return Nothing
     End Function
     ''--------------------------------------------------------------------
@@ -345,7 +347,7 @@ ErrorHandler:
                         ' This widens the low end when dZ is below the first class's low break.
                         If dZ < pClassBreaksUIProperties.LowBreak(0) Then
                             pClassBreaksUIProperties.LowBreak(0) = dZ
-                            pTinColorRampRenderer.Label(pTinColorRampRenderer.BreakCount - 1) = _
+                            pTinColorRampRenderer.Label(0) = _
                             pNumberFormat.ValueToString(dZ) & " - " & _
                             pNumberFormat.ValueToString(pTinColorRampRenderer.Break(0))
                             pTinColorRampRenderer.MinimumBreak = dZ
@@ -355,10 +357,10 @@ ErrorHandler:
                         ' This widens the high end when dZ is above the last break.
                         If dZ > pTinColorRampRenderer.Break(pTinColorRampRenderer.BreakCount - 1) Then
                             pTinColorRampRenderer.Break(pTinColorRampRenderer.BreakCount - 1) = dZ
-                            pTinColorRampRenderer.Label(0) = _
+                            pTinColorRampRenderer.Label(pTinColorRampRenderer.BreakCount - 1) = _
                             pNumberFormat.ValueToString(pClassBreaksUIProperties.LowBreak(pTinColorRampRenderer.BreakCount - 1)) & " - " & _
                             pNumberFormat.ValueToString(dZ)
-                            pTinColorRampRenderer.Label(pTinColorRampRenderer.BreakCount - 1) = _
+                            pTinColorRampRenderer.Label(0) = _
                             pNumberFormat.ValueToString(pClassBreaksUIProperties.LowBreak(0)) & " - " & _
                             pNumberFormat.ValueToString(pTinColorRampRenderer.Break(0))
                             bChanged = True

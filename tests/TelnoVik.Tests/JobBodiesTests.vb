@@ -353,4 +353,34 @@ Public Class JobBodiesTests
         Assert.NotNull(lyr)
         Assert.Same(lyr, doc.FocusMap.Layer(0))
     End Sub
+
+    <Fact>
+    Public Sub PolygonToMultiPatchLeavesTheTinOutOfEditModeWhenThePolygonMissesIt()
+        ' The plane z = x over 0..10, not in edit mode.
+        Dim tin As Tin = MakeTin(0, 0, 0, 10, 0, 10, 10, 10, 10, 0, 10, 0)
+        tin.StopEditing(True)
+
+        Assert.Null(tinUtil.PolygonToMultiPatch(Ring(50, 50, 50, 60, 60, 60, 60, 50), tin))
+
+        Assert.False(tin.IsInEditMode)
+        Assert.NotNull(tinUtil.PolygonToMultiPatch(Ring(2, 2, 2, 6, 6, 6, 6, 2), tin))
+    End Sub
+
+    <Fact>
+    Public Sub CheckTinLegendZRangeRelabelsTheClassItWidens()
+        Dim ramp As New TinElevationRenderer
+        Dim fmt As ESRI.ArcGIS.esriSystem.INumberFormat = CType(ramp, IClassBreaksUIProperties).NumberFormat
+        Dim range As Func(Of Double, Double, String) = Function(a, b) fmt.ValueToString(a) & " - " & fmt.ValueToString(b)
+        ramp.BreakCount = 3
+        For i As Integer = 0 To 2
+            ramp.LowBreak(i) = 10 * i : ramp.Break(i) = 10 * (i + 1) : ramp.Label(i) = range(10 * i, 10 * (i + 1))
+        Next
+        Dim layer As ITinLayer = New TinLayer
+        layer.AddRenderer(ramp)
+
+        Assert.True(tinUtil.CheckTinLegendZRange(layer, -5))
+        Assert.Equal({range(-5, 10), range(10, 20), range(20, 30)}, {ramp.Label(0), ramp.Label(1), ramp.Label(2)})
+        Assert.True(tinUtil.CheckTinLegendZRange(layer, 40))
+        Assert.Equal({range(-5, 10), range(10, 20), range(20, 40)}, {ramp.Label(0), ramp.Label(1), ramp.Label(2)})
+    End Sub
 End Class

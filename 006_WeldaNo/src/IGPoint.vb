@@ -58,8 +58,7 @@ Public Class GPoint : Implements IGPoint
             el.SetAttribute("X", _X.ToString("", ci))
             el.SetAttribute("Y", _Y.ToString("", ci))
             If Not Double.IsNaN(Me.Z) Then el.SetAttribute("Z", Me.Z.ToString("", ci))
-            ' In this branch W is written under the attribute name M.
-            If Not Double.IsNaN(Me.W) Then el.SetAttribute("M", Me.W.ToString("", ci))
+            If Not Double.IsNaN(Me.W) Then el.SetAttribute("W", Me.W.ToString("", ci))
         Else
             el.SetAttribute("X", _X.ToString(ptFormat.XFormat, ci))
             el.SetAttribute("Y", _Y.ToString(ptFormat.YFormat, ci))

@@ -45,4 +45,12 @@ Public Class GeometryTests
         Assert.False(poly.PointInPolygon(GFactory.CreatePoint(11, 5)))
     End Sub
 
+    <Fact>
+    Public Sub PointXmlReadsBackWithOrWithoutAFormat()
+        Dim doc As New System.Xml.XmlDocument
+        Dim pt As IGPoint = GFactory.CreatePoint(1, 2, Double.NaN, 7.25)
+        Assert.Equal(7.25, GFactory.CreatePoint(pt.XMLExport(doc)).W)
+        Assert.Equal(7.25, GFactory.CreatePoint(pt.XMLExport(doc, New GPointFormat("0", "0", "0", "0.00"))).W)
+    End Sub
+
 End Class

@@ -416,8 +416,11 @@ Partial Public Class GGrid
                                 Dim Cell As List(Of GridPoint) = DrawLine(sgt)
                                 For Each gp As GridPoint In Cell
                                     ' Boundary cells are outlined 2 pixels inside the cell, so the
-                                    ' outline sits within the cell fill.
-                                    g.DrawRectangle(Pens.Purple, PixelX(gp.Col) + 2, PixelY(gp.Row) + 2, PixelX(gp.Col + 1) - PixelX(gp.Col) - 4, PixelY(gp.Row + 1) - PixelY(gp.Row) - 4)
+                                    ' outline sits within the cell fill. Only the visible cells
+                                    ' have pixel edges.
+                                    If gp.Col >= c1 And gp.Col <= c2 And gp.Row >= r1 And gp.Row <= r2 Then
+                                        g.DrawRectangle(Pens.Purple, PixelX(gp.Col) + 2, PixelY(gp.Row) + 2, PixelX(gp.Col + 1) - PixelX(gp.Col) - 4, PixelY(gp.Row + 1) - PixelY(gp.Row) - 4)
+                                    End If
                                 Next
                             End If
                         Next
@@ -1063,6 +1066,7 @@ SkipCellFill:
 
             reader.Close()
             fs.Close()
+            _ResetParameters = True
         End If
     End Sub
 
@@ -1295,6 +1299,7 @@ SkipCellFill:
                 End If
             Next
         Next
+        _ResetParameters = True
     End Sub
 
     Private Enum enumCellSmoothFillMode

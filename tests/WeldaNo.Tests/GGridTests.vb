@@ -44,6 +44,12 @@ Public Class GGridTests
         Assert.Equal(120.0, g.Extent.MaxY)
         ' Row 0 is the top row.
         Assert.Equal(115.0, g.CellCenter(0, 0).Y)
+        ' Changes after the statistics were read show in them.
+        g.SubtractGrid(WriteSmallFlt(0.5, 1, 1, 1, 1, 1))
+        Assert.Equal(0.5, g.Minimum)
+        Assert.Equal(5.0, g.Maximum)
+        g.SetPerimeterCells(9)
+        Assert.Equal(9.0, g.Maximum)
     End Sub
 
     <Fact>

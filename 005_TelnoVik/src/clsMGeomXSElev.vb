@@ -705,9 +705,11 @@ errHandler:
                         m_Err = "Tile layer " & sName & " found in map. Remove layer, reopen ArcMap and try again." & vbLf & _
                                                 "Terrain tile option requires that no tiled TIN/GRID layers are in the map."
                         CalcXSElevationsWk = -99
-                        ' A tile already in the map ends the run with -99. The message is in
-                        ' m_Err, which CalcXSElevationsWp shows for any nonzero return other
-                        ' than 20000.
+                        ' A tile already in the map ends the run with -99, its edits discarded.
+                        ' The message is in m_Err, which CalcXSElevationsWp shows for any
+                        ' nonzero return other than 20000.
+                        m_pEditor.StopEditing(False)
+                        pProgress.Hide()
                         GoTo errHandler2
                     Else
                         pInputRfLayer = GetRaster(sDirectory, sName)
@@ -734,6 +736,8 @@ errHandler:
                         m_Err = "Tile layer " & sName & " found in map. Remove layer, reopen ArcMap and try again." & vbLf & _
                         "Terrain tile option requires that no tiled TIN/GRID layers are in the map."
                         CalcXSElevationsWk = -99
+                        m_pEditor.StopEditing(False)
+                        pProgress.Hide()
                         GoTo errHandler2
                     Else
                         pTin = OpenTin(sDirectory, sName)
@@ -981,7 +985,9 @@ errHandler1:
             MiscUtil.ReleaseComObject(pTileFeatureCur)
             pTileFeatureCur = Nothing
         End If
-        If GeoRasNetConfig.g_bIsTiledPrePro Then
+        If pFeature Is Nothing Then
+            sMsg = ""
+        ElseIf GeoRasNetConfig.g_bIsTiledPrePro Then
             sMsg = "Error with the following features:" & vbLf & "Tile Feature OID " & pTileFeature.OID & "  XS cutline OID  " & pFeature.OID
         Else
             sMsg = "Error with the following feature: " & " XS cutline OID  " & pFeature.OID
@@ -990,7 +996,7 @@ errHandler1:
             m_pUniqueIDExt.DisableEvent(False)
         End If
         CalcXSElevationsWk = Err.Number
-        pProgress.Hide()
+        If Not pProgress Is Nothing Then pProgress.Hide()
         ' Discarding edits on failure means no partial set of 3D profiles is saved.
         If m_pEditor.EditState <> esriEditState.esriStateNotEditing Then m_pEditor.StopEditing(False)
         If Not GeoRasNetConfig.g_oAppErr Is Nothing Then

@@ -233,6 +233,49 @@ Public Class GeometryJobsATests
     End Sub
 
     <Fact>
+    Public Sub XSElevationsOnAnEmptyCutLineLayerSayWhy()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        SetTerrain(host, False)
+        Dim xs As IFeatureClass = FC(host, "XSCutLines")
+        For oid As Integer = 1 To 6
+            xs.GetFeature(oid).Delete()
+        Next
+        Using boxes As New Dialogs()
+            host.CreateItem("TelnoVik.clsMGeomXSElev").CalcXSElevationsWp(0, host.Application)
+            Assert.Equal({"XS Cutline Profiles: No features found in cross-section layer."}, boxes.Texts.Select(Function(t) t.TrimEnd()))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub XSElevationsOnATileShownInTheMapStopAndEndTheEditSession()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        host.CreateItem("TelnoVik.clsMGeomLayerSetup")
+        ApConfigWork.pApProgMgr.GetFunctionNode(ApConfig.ConfigNodeName(""), "RASPreProcessSetup").InnerXml = "<IsTerrainTiled>True</IsTerrainTiled><IsTIN>False</IsTIN>"
+        ' One grid tile over the example, named like the grid layer the map shows.
+        Dim tiles As IFeatureClass = FC(host, "TerrainTiles")
+        Dim ring As IPointCollection = New Polygon
+        For Each xy As Double() In {({1000.0, 2000.0}), ({1000.0, 2400.0}), ({1600.0, 2400.0}), ({1600.0, 2000.0})}
+            Dim p As IPoint = New Point
+            p.PutCoords(xy(0), xy(1))
+            ring.AddPoint(p)
+        Next
+        CType(ring, IPolygon).Close()
+        Dim tile As IFeature = tiles.CreateFeature()
+        tile.Shape = ring
+        tile.Value(tiles.FindField("TerrainType")) = 0
+        tile.Value(tiles.FindField("TileName")) = "Terrain"
+        tile.Value(tiles.FindField("TileDirectory")) = m_sDir
+        tile.Store()
+
+        Using boxes As New Dialogs()
+            Assert.Equal(-99, host.CreateItem("TelnoVik.clsMGeomXSElev").CalcXSElevationsWp(0, host.Application))
+            Assert.Single(boxes.Texts, Function(t) t.StartsWith("XS Cutline Profiles: Tile layer Terrain found in map."))
+        End Using
+        Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateNotEditing, ApConfigWork.Editor.EditState)
+        Assert.False(CObj(host.Application.StatusBar.ProgressBar).Visible)
+    End Sub
+
+    <Fact>
     Public Sub XSElevationsMakeTheProfilesAndUpdateElevationsTakesTheBathymetry()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         SetTerrain(host, False)

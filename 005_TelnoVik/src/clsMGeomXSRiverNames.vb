@@ -383,8 +383,8 @@ UserErr:
 
                 pRiverRiverFld = pcRiverLayer.Fields.GetApFieldByTagName("RiverCode")
                 pXSectionRiverFld = pcRiverLayer.Fields.GetApFieldByTagName("ReachCode")
-                iRiverField = pcRiverLayer.Fields.GetApFieldByTagName("RiverCode")
-                iRiverReachFld = pcRiverLayer.Fields.GetApFieldByTagName("ReachCode")
+                iRiverField = pcCrossSectionLayer.Fields.GetApFieldByTagName("RiverCode")
+                iRiverReachFld = pcCrossSectionLayer.Fields.GetApFieldByTagName("ReachCode")
 
                 Dim iRiverNameField As Integer
                 Dim iReachNameField As Integer
@@ -483,22 +483,24 @@ UserErr:
                     End If
 
                     'take the one feature and populate its fields
-                    'the search should produce 0 or 1 features
-                    If MiscUtil.IsDataNull(pCurrentRiverFeature, iRiverCodeField) Or MiscUtil.IsDataNull(pCurrentRiverFeature, iReachCodeField) Then
-                        iReturn = 20000
-                        sMsg = vbCrLf & "ReachCode and RiverCode attributes are not populated " _
-                            & vbCrLf & "for River feature OID = " & pCurrentRiverFeature.OID
-                        GoTo GeoRasErr
+                    'the search should produce 0 or 1 features; with 0 the cross-section is left as it is
+                    If Not pCurrentRiverFeature Is Nothing Then
+                        If MiscUtil.IsDataNull(pCurrentRiverFeature, iRiverCodeField) Or MiscUtil.IsDataNull(pCurrentRiverFeature, iReachCodeField) Then
+                            iReturn = 20000
+                            sMsg = vbCrLf & "ReachCode and RiverCode attributes are not populated " _
+                                & vbCrLf & "for River feature OID = " & pCurrentRiverFeature.OID
+                            GoTo GeoRasErr
+                        End If
+
+                        'get the attributes
+                        sOldRiver = pCurrentRiverFeature.Value(iRiverCodeField)
+                        sOldReach = pCurrentRiverFeature.Value(iReachCodeField)
+
+                        'set the cross-section values
+                        pXSectionFeature.Value(iRiverNameField) = sOldRiver
+                        pXSectionFeature.Value(iReachNameField) = sOldReach
+                        pXSectionFeature.Store()
                     End If
-
-                    'get the attributes
-                    sOldRiver = pCurrentRiverFeature.Value(iRiverCodeField)
-                    sOldReach = pCurrentRiverFeature.Value(iReachCodeField)
-
-                    'set the cross-section values
-                    pXSectionFeature.Value(iRiverNameField) = sOldRiver
-                    pXSectionFeature.Value(iReachNameField) = sOldReach
-                    pXSectionFeature.Store()
 
                     If Not pRiverCursor Is Nothing Then
                         MiscUtil.ReleaseComObject(pRiverCursor)

@@ -446,7 +446,7 @@ Public Class GeometryJobsATests
     End Sub
 
     <Fact>
-    Public Sub XSRiverNamesTakeOnlyTheSelectedCutLinesAndStopAtOneCrossingNoStream()
+    Public Sub XSRiverNamesTakeOnlyTheSelectedCutLinesAndLeaveOneCrossingNoStream()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         Dim map As IMap = host.Document.FocusMap
         Dim xsLayer As IFeatureLayer = Enumerable.Range(0, map.LayerCount).Select(Function(i) map.Layer(i)).OfType(Of IFeatureLayer)().First(Function(l) l.Name = "XSCutLines")
@@ -457,15 +457,36 @@ Public Class GeometryJobsATests
         RunSilent(host, "TelnoVik.clsMGeomXSRiverNames", "CalcXSRiverReachIDWp")
         Assert.Equal({"", "", "", "Lower", "", ""}, Values(xs, "ReachCode").Select(Function(v) Convert.ToString(v)).ToArray())
 
-        ' A cut line crossing no stream stops the job, and the names given before it are discarded.
+        ' A cut line crossing no stream is left as it is; the others are named.
         sel.Clear()
         AddLine(xs, 1100, 2390, 1200, 2390, "HydroID", 107)
-        Dim cmd As Object = host.CreateItem("TelnoVik.clsMGeomXSRiverNames")
-        Using boxes As New Dialogs()
-            Invoke(cmd, "CalcXSRiverReachIDWp", 1, host.Application)
-            Assert.Equal({"TelnoVik: Problem with cross-section OID  7" & vbLf & "Terminating task"}, boxes.Texts)
-        End Using
-        Assert.Equal({"", "", "", "Lower", "", "", ""}, Values(xs, "ReachCode").Select(Function(v) Convert.ToString(v)).ToArray())
+        Assert.Equal(0, RunSilent(host, "TelnoVik.clsMGeomXSRiverNames", "CalcXSRiverReachIDWp"))
+        Assert.Equal({"Upper", "Upper", "Upper", "Lower", "Lower", "Lower", ""}, Values(xs, "ReachCode").Select(Function(v) Convert.ToString(v)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub XSRiverNamesGoToTheCutLinesOwnFieldsWhenTheirNamesDifferFromTheStreams()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Dim xs As IFeatureClass = FC(host, "XSCutLines")
+        For Each sName As String In {"XSRiver", "XSReach"}
+            xs.AddField(New Field With {.Name = sName, .Length = 16})
+        Next
+        ' The cut lines' RiverCode and ReachCode are mapped to XSRiver and XSReach.
+        Dim layers As New ApLayers
+        For Each t As String() In {({"Stream2d", "River", "RiverCode", "ReachCode"}), ({"XSCutLines", "XSCutLines", "XSRiver", "XSReach"})}
+            Dim flds As New ApFields
+            flds.Add(New ApField With {.TagName = "HydroID", .Name = "HydroID"}, "HydroID")
+            flds.Add(New ApField With {.TagName = "RiverCode", .Name = t(2)}, "RiverCode")
+            flds.Add(New ApField With {.TagName = "ReachCode", .Name = t(3)}, "ReachCode")
+            Dim def As ApLayer = layers.Create(t(0), True, ApLayer.ApLayerType.apLayerTypeFeature, ApLayer.ApLayerCreation.apLCreateNone, flds,
+                                               esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False)
+            def.pLayer = New FeatureLayer With {.FeatureClass = FC(host, t(1))}
+            layers.Add(def, t(0))
+        Next
+        Assert.Equal(0, host.CreateItem("TelnoVik.clsMGeomXSRiverNames").CalcXSRiverReachIDWk(ApConfigWork.pApProgMgr, layers, "River Names"))
+        Assert.Equal({"Upper", "Upper", "Upper", "Lower", "Lower", "Lower"}, Values(xs, "XSReach").Select(Function(v) Convert.ToString(v)).ToArray())
+        Assert.All(Values(xs, "XSRiver"), Sub(v) Assert.Equal("Creek", Convert.ToString(v)))
+        Assert.All(Values(xs, "RiverCode"), Sub(v) Assert.Equal("", Convert.ToString(v)))
     End Sub
 
     <Fact>

@@ -423,9 +423,9 @@ Public Class clsMGeomCreateFlowpaths
                 m_pApp.StatusBar().Message(0) = "Copying stream centerline to flowpath..."
 
                 Dim workspace As IWorkspace, dataset As IDataset
-                dataset = agsFeatureClassR
+                dataset = agsFeatureClass
                 workspace = dataset.Workspace
-                ' The session is opened on the stream class's workspace. The flowpath features
+                ' The session is opened on the flowpath class's workspace. The flowpath features
                 ' are stored inside this session and saved by StopEditing(True).
                 m_pEditor.StartEditing(workspace)
 
@@ -447,6 +447,8 @@ Public Class clsMGeomCreateFlowpaths
                         sMsg = "Operation cancelled by the user!"
                         m_err = sMsg
                         CreateFlowPathsWk = -1
+                        theStepProg.Hide()
+                        m_pEditor.StopEditing(False)
                         Exit Function
                     End If
                     feat = agsFeatureClass.CreateFeature

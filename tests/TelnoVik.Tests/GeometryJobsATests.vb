@@ -114,6 +114,32 @@ Public Class GeometryJobsATests
         Assert.All(lineTypes.Skip(nBefore), Sub(v) Assert.Equal("Channel", CStr(v)))
     End Sub
 
+    <Fact>
+    Public Sub CreateFlowPathsSavesTheCopiesInTheFlowpathsOwnFolder()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using boxes As New Dialogs()
+            Assert.Equal(0, host.CreateItem("TelnoVik.clsMGeomStreamTopology").GenerateFNodeTNodeWp(1, host.Application))
+        End Using
+        ' The Flowpaths layer's data moved to a shapefile folder of its own, away from the stream's geodatabase.
+        Dim sDir As String = Directory.CreateDirectory(Path.Combine(m_sDir, "flowpaths")).FullName
+        For Each f As String In Directory.GetFiles(Path.Combine(m_sDir, "example.gdb", "Layers"), "Flowpaths.*")
+            File.Copy(f, Path.Combine(sDir, Path.GetFileName(f)))
+        Next
+        Dim map As IMap = host.Document.FocusMap
+        Dim layer As IFeatureLayer = Enumerable.Range(0, map.LayerCount).Select(Function(i) TryCast(map.Layer(i), IFeatureLayer)).First(Function(l) l IsNot Nothing AndAlso l.Name = "Flowpaths")
+        layer.FeatureClass = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactory().OpenFromFile(sDir, 0), IFeatureWorkspace).OpenFeatureClass("Flowpaths")
+        Dim nBefore As Integer = layer.FeatureClass.FeatureCount(Nothing)
+
+        Using boxes As New Dialogs(System.Windows.Forms.DialogResult.Yes)
+            host.CreateItem("TelnoVik.clsMGeomCreateFlowpaths").OnClick()
+            Assert.Contains(boxes.Texts, Function(t) t.EndsWith("Flow Path layer created successfully!"))
+        End Using
+
+        ' Every copy is in the layer's files once the command ends (a shape index holds 8 bytes a record after its 100-byte header).
+        Dim nSaved As Integer = CInt((New FileInfo(Path.Combine(sDir, "Flowpaths.shx")).Length - 100) \ 8)
+        Assert.Equal(nBefore + FC(host, "River").FeatureCount(Nothing), nSaved)
+    End Sub
+
     ''' <summary>The preprocessing terrain options in the configuration: a single TIN or grid.</summary>
     Private Shared Sub SetTerrain(ByVal host As ArcMapHost.ExtensionHost, ByVal bTIN As Boolean)
         host.CreateItem("TelnoVik.clsMGeomLayerSetup")

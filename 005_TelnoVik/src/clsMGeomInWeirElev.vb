@@ -484,11 +484,11 @@ errHandler:
         li = 0
 
         If CInt(pApProgMgr.pUtils.ProgDebugLevel) > 0 Then
-            For li = 0 To CType(cApLayers, Dictionary(Of String, ApLayer)).Count
+            For Each pApLayer In cApLayers.Values
                 li = li + 1
                 sErrMsg = sErrMsg & "Layer" & CStr(li) & "=" & pApLayer.TagName & vbCrLf
-                sErrMsg = sErrMsg & pApLayer.ToString()(CInt("  ")) & vbCrLf
-            Next li
+                sErrMsg = sErrMsg & pApLayer.ToString("  ") & vbCrLf
+            Next
             MsgBox(sErrMsg, MsgBoxStyle.OkOnly, sTitle)
         End If
         If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
@@ -573,6 +573,8 @@ errHandler:
         If GeoRasNetConfig.g_bIsTINPrePro Then
             pInTerrainLayer = cApLayers.GetApLayerByTagName("TerrainTin")
             pTinFL = CType(pInTerrainLayer.pLayer, ITinLayer)
+            ' The TIN dataset is also kept in m_pInputSurfGDS, which the multipatch path needs.
+            m_pInputSurfGDS = CType(pTinFL.Dataset, IGeoDataset)
             pSurface = CType(pTinFL.Dataset, ISurface)
         Else
             pInTerrainLayer = cApLayers.GetApLayerByTagName("TerrainDEM")
@@ -861,11 +863,11 @@ errHandlerC:
         li = 0
 
         If CInt(pApProgMgr.pUtils.ProgDebugLevel) > 0 Then
-            For li = 0 To CType(cApLayers, Dictionary(Of String, ApLayer)).Count
+            For Each pApLayer In cApLayers.Values
                 li = li + 1
                 sErrMsg = sErrMsg & "Layer" & CStr(li) & "=" & pApLayer.TagName & vbCrLf
-                sErrMsg = sErrMsg & pApLayer.ToString()(CInt("  ")) & vbCrLf
-            Next li
+                sErrMsg = sErrMsg & pApLayer.ToString("  ") & vbCrLf
+            Next
             MsgBox(sErrMsg, MsgBoxStyle.OkOnly, sTitle)
         End If
         If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then

@@ -703,7 +703,7 @@ Public Class GeometryJobsBTests
         ApConfigBasic.ProgDebugLevel = 1
         Try
             Using d As New Dialogs()
-                For Each sClass As String In {"clsMGeomXSRiverNames", "clsMGeomXSBanks", "clsMGeomLatWeirRiverNames", "clsMGeomLatWeirStations", "clsMGeomLatWeirElev"}
+                For Each sClass As String In {"clsMGeomXSRiverNames", "clsMGeomXSBanks", "clsMGeomLatWeirRiverNames", "clsMGeomLatWeirStations", "clsMGeomLatWeirElev", "clsMGeomInWeirElev"}
                     Click(host, sClass)
                 Next
                 Dim map As IMap = host.Document.FocusMap
@@ -716,9 +716,10 @@ Public Class GeometryJobsBTests
                               "Bank Stations: 1=XSCutLines 2=BankLines 3=BankPoints",
                               "Stationing for Lateral Structures: 1=LateralStructures 2=Stream2d",
                               "Lateral Structures Profiles: 1=LateralStructures 2=TerrainDEM 3=LateralStructures3D",
+                              "Inline Structures Profiles: 1=InlineStructures 2=TerrainDEM 3=InlineStructures3D",
                               "Flip Cross Sections: 1=XSCutLines"}, listings)
                 Dim others As List(Of String) = d.Texts.Where(Function(t) ExampleHost.ListedLayers(t).Length = 0).ToList()
-                Assert.Equal(5, others.Count)
+                Assert.Equal(6, others.Count)
                 Assert.All(others, Sub(t) Assert.Contains("successfully", t))
             End Using
         Finally

@@ -354,8 +354,9 @@ Public Class frmCopyAnalysis
             If Not (pActConfigNode Is Nothing) Then
                 Dim pXMLMgr As ApXmlMgr = ApConfigWork.pApProgMgr.XMLMgr
                 pSelectNode = ApConfigWork.pApProgMgr.GetFunctionParamNode(ApConfig.ConfigNodeName(""), "RASPostProcessSetup", "SelectedAnalysis", "", "")
-                If Not (pSelectNode Is Nothing) Then
+                If pSelectNode Is Nothing Then
                     pSelectNode = pXMLMgr.CreateNode("SelectedAnalysis", Nothing, Xml.XmlNodeType.Element, Nothing)
+                    pActConfigNode.AppendChild(pSelectNode)
                 End If
             Else
                 MsgBox("RASPostProcessSetup node not found" & vbLf & "User entered values may not be saved", MsgBoxStyle.Information, "Layer Setup")

@@ -404,6 +404,7 @@ Public Class MappingJobsTests
             End Sub)
         Assert.True(msgs.Count = 1 AndAlso msgs(0).Contains("Analysis files copied"), String.Join(vbLf, msgs))
         Assert.Contains("Run2", AnalysisNames())
+        Assert.Equal("Run2", ApConfigWork.pApProgMgr.GetFunctionParam(ApConfig.ConfigNodeName(""), "RASPostProcessSetup", "SelectedAnalysis"))
         Assert.Equal("Run2", GeoRasNetConfig.g_sAnalysisName)
         Assert.Equal(6, Gdb().OpenFeatureClass("XSCutlines").FeatureCount(Nothing))
         Assert.StartsWith(sNewDir, GeoRasNetConfig.g_sOutDirFullName)

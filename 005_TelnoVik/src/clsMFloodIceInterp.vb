@@ -2106,7 +2106,7 @@ ErrorHandler:
             Exit Function
         End If
 
-        sParamStr = sEXEPath & " " & sParamsXML
+        sParamStr = """" & sEXEPath & """ " & sParamsXML
 
         WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Parameters file being used is located at: " & sParamsXML)
         ' Shell with Wait set to True blocks ArcMap until the interpolator exits, and it waits

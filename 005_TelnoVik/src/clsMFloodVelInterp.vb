@@ -1717,7 +1717,7 @@ ErrHandler:
             Return False
         End If
 
-        sInterpolator = sInterpolator & " " & sParamsXML
+        sInterpolator = """" & sInterpolator & """ " & sParamsXML
         MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Parameters file being used is located at: " & sParamsXML)
         ' Shell with Wait set to True and a timeout of -1 blocks until the interpolator exits. Its
         ' return value is only a process ID, so success here means the process ran and finished.

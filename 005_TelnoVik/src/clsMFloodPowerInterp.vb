@@ -1640,7 +1640,7 @@ Errhand:
             Return False
         End If
         ' The parameters argument arrives already quoted by the caller.
-        sFullTransitionExeFileName = sFullTransitionExeFileName & " " & sParamsXML
+        sFullTransitionExeFileName = """" & sFullTransitionExeFileName & """ " & sParamsXML
         MiscUtil.WriteLine("Information", frmMsg.GxDEMsgsDGV, TStream, "Parameters file being used is located at: " & sParamsXML)
 
         ' Shell waits for the interpolator to exit because Wait is True and the timeout is

@@ -264,7 +264,7 @@ Partial Public NotInheritable Class PublishLayers
                             sKMZFile = System.IO.Path.Combine(m_sFileLocation, sLayerName & ".kml")
                             sKMZFile = TinNRaster2KMZ(pLayer, sKMZFile)
                         End If
-                        If sKMZFile.Length > 0 Then
+                        If Not String.IsNullOrEmpty(sKMZFile) Then
                             ' Each output path is listed once, even when the same layer is
                             ' exported again while the dialog is open.
                             If m_pForm.lbKMZFiles.Items.Contains(sKMZFile) = False Then

@@ -281,6 +281,8 @@ Public Class JobBodiesTests
         CType(layers("LandUse"), IGeoFeatureLayer).Renderer = classes
         ' A layer of the terrain's raster as the jobs add their grids (from the raster, not a path).
         MiscUtil.AddRasterLayer(host.Application, CType(layers("Terrain"), IRasterLayer).Raster, "dTerrain")
+        ' A multipoint layer, which has no KML writer, handed in ahead of the others (the last key comes first).
+        map.AddLayer(New FeatureLayer With {.Name = "Soundings", .FeatureClass = NewFC(New ShapefileWorkspaceFactory().OpenFromFile(NewDir(), 0), "Soundings", esriGeometryType.esriGeometryMultipoint, False)})
 
         ' What the form hands in: the checked layer names and the folder.
         Dim cmd As Object = host.CreateItem("TelnoVik.PublishLayers")
@@ -290,7 +292,7 @@ Public Class JobBodiesTests
             Const flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
             CType(GetType(frmLayers).GetProperty("txtLocation", flags).GetValue(form), System.Windows.Forms.TextBox).Text = sOut
             cmd.GetType().GetProperty("m_pForm", flags).SetValue(cmd, form)
-            cmd.GetType().GetMethod("m_pForm_SelectedLayers", flags).Invoke(cmd, New Object() {New Hashtable From {{0, "BathymetryPoints"}, {1, "River"}, {2, "StorArea"}, {3, "LandUse"}, {4, "Terrain"}, {5, "dTerrain"}, {6, "TerrainTIN"}}})
+            cmd.GetType().GetMethod("m_pForm_SelectedLayers", flags).Invoke(cmd, New Object() {New Hashtable From {{0, "BathymetryPoints"}, {1, "River"}, {2, "StorArea"}, {3, "LandUse"}, {4, "Terrain"}, {5, "dTerrain"}, {6, "TerrainTIN"}, {7, "Soundings"}}})
             Assert.Empty(boxes.Texts)
         End Using
 

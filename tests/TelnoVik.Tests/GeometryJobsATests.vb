@@ -114,6 +114,32 @@ Public Class GeometryJobsATests
         Assert.All(lineTypes.Skip(nBefore), Sub(v) Assert.Equal("Channel", CStr(v)))
     End Sub
 
+    <Fact>
+    Public Sub CreateFlowPathsSavesTheCopiesInTheFlowpathsOwnFolder()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Using boxes As New Dialogs()
+            Assert.Equal(0, host.CreateItem("TelnoVik.clsMGeomStreamTopology").GenerateFNodeTNodeWp(1, host.Application))
+        End Using
+        ' The Flowpaths layer's data moved to a shapefile folder of its own, away from the stream's geodatabase.
+        Dim sDir As String = Directory.CreateDirectory(Path.Combine(m_sDir, "flowpaths")).FullName
+        For Each f As String In Directory.GetFiles(Path.Combine(m_sDir, "example.gdb", "Layers"), "Flowpaths.*")
+            File.Copy(f, Path.Combine(sDir, Path.GetFileName(f)))
+        Next
+        Dim map As IMap = host.Document.FocusMap
+        Dim layer As IFeatureLayer = Enumerable.Range(0, map.LayerCount).Select(Function(i) TryCast(map.Layer(i), IFeatureLayer)).First(Function(l) l IsNot Nothing AndAlso l.Name = "Flowpaths")
+        layer.FeatureClass = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactory().OpenFromFile(sDir, 0), IFeatureWorkspace).OpenFeatureClass("Flowpaths")
+        Dim nBefore As Integer = layer.FeatureClass.FeatureCount(Nothing)
+
+        Using boxes As New Dialogs(System.Windows.Forms.DialogResult.Yes)
+            host.CreateItem("TelnoVik.clsMGeomCreateFlowpaths").OnClick()
+            Assert.Contains(boxes.Texts, Function(t) t.EndsWith("Flow Path layer created successfully!"))
+        End Using
+
+        ' Every copy is in the layer's files once the command ends (a shape index holds 8 bytes a record after its 100-byte header).
+        Dim nSaved As Integer = CInt((New FileInfo(Path.Combine(sDir, "Flowpaths.shx")).Length - 100) \ 8)
+        Assert.Equal(nBefore + FC(host, "River").FeatureCount(Nothing), nSaved)
+    End Sub
+
     ''' <summary>The preprocessing terrain options in the configuration: a single TIN or grid.</summary>
     Private Shared Sub SetTerrain(ByVal host As ArcMapHost.ExtensionHost, ByVal bTIN As Boolean)
         host.CreateItem("TelnoVik.clsMGeomLayerSetup")
@@ -230,6 +256,49 @@ Public Class GeometryJobsATests
         Assert.Equal({100.0, 100.0, 110.0, 100.0, 100.0, 45.0}, Doubles(xs, "ChLength"))
         ' The left flow path (Y 2265) meets the skewed cut lines 8.57 m upstream of the channel's crossing.
         Assert.Equal({91.43, 108.57, 110.0, 91.43, 108.57, 45.0}, Doubles(xs, "LLength"))
+    End Sub
+
+    <Fact>
+    Public Sub XSElevationsOnAnEmptyCutLineLayerSayWhy()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        SetTerrain(host, False)
+        Dim xs As IFeatureClass = FC(host, "XSCutLines")
+        For oid As Integer = 1 To 6
+            xs.GetFeature(oid).Delete()
+        Next
+        Using boxes As New Dialogs()
+            host.CreateItem("TelnoVik.clsMGeomXSElev").CalcXSElevationsWp(0, host.Application)
+            Assert.Equal({"XS Cutline Profiles: No features found in cross-section layer."}, boxes.Texts.Select(Function(t) t.TrimEnd()))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub XSElevationsOnATileShownInTheMapStopAndEndTheEditSession()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        host.CreateItem("TelnoVik.clsMGeomLayerSetup")
+        ApConfigWork.pApProgMgr.GetFunctionNode(ApConfig.ConfigNodeName(""), "RASPreProcessSetup").InnerXml = "<IsTerrainTiled>True</IsTerrainTiled><IsTIN>False</IsTIN>"
+        ' One grid tile over the example, named like the grid layer the map shows.
+        Dim tiles As IFeatureClass = FC(host, "TerrainTiles")
+        Dim ring As IPointCollection = New Polygon
+        For Each xy As Double() In {({1000.0, 2000.0}), ({1000.0, 2400.0}), ({1600.0, 2400.0}), ({1600.0, 2000.0})}
+            Dim p As IPoint = New Point
+            p.PutCoords(xy(0), xy(1))
+            ring.AddPoint(p)
+        Next
+        CType(ring, IPolygon).Close()
+        Dim tile As IFeature = tiles.CreateFeature()
+        tile.Shape = ring
+        tile.Value(tiles.FindField("TerrainType")) = 0
+        tile.Value(tiles.FindField("TileName")) = "Terrain"
+        tile.Value(tiles.FindField("TileDirectory")) = m_sDir
+        tile.Store()
+
+        Using boxes As New Dialogs()
+            Assert.Equal(-99, host.CreateItem("TelnoVik.clsMGeomXSElev").CalcXSElevationsWp(0, host.Application))
+            Assert.Single(boxes.Texts, Function(t) t.StartsWith("XS Cutline Profiles: Tile layer Terrain found in map."))
+        End Using
+        Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateNotEditing, ApConfigWork.Editor.EditState)
+        Assert.False(CObj(host.Application.StatusBar.ProgressBar).Visible)
     End Sub
 
     <Fact>
@@ -403,7 +472,7 @@ Public Class GeometryJobsATests
     End Sub
 
     <Fact>
-    Public Sub XSRiverNamesTakeOnlyTheSelectedCutLinesAndStopAtOneCrossingNoStream()
+    Public Sub XSRiverNamesTakeOnlyTheSelectedCutLinesAndLeaveOneCrossingNoStream()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         Dim map As IMap = host.Document.FocusMap
         Dim xsLayer As IFeatureLayer = Enumerable.Range(0, map.LayerCount).Select(Function(i) map.Layer(i)).OfType(Of IFeatureLayer)().First(Function(l) l.Name = "XSCutLines")
@@ -414,15 +483,36 @@ Public Class GeometryJobsATests
         RunSilent(host, "TelnoVik.clsMGeomXSRiverNames", "CalcXSRiverReachIDWp")
         Assert.Equal({"", "", "", "Lower", "", ""}, Values(xs, "ReachCode").Select(Function(v) Convert.ToString(v)).ToArray())
 
-        ' A cut line crossing no stream stops the job, and the names given before it are discarded.
+        ' A cut line crossing no stream is left as it is; the others are named.
         sel.Clear()
         AddLine(xs, 1100, 2390, 1200, 2390, "HydroID", 107)
-        Dim cmd As Object = host.CreateItem("TelnoVik.clsMGeomXSRiverNames")
-        Using boxes As New Dialogs()
-            Invoke(cmd, "CalcXSRiverReachIDWp", 1, host.Application)
-            Assert.Equal({"TelnoVik: Problem with cross-section OID  7" & vbLf & "Terminating task"}, boxes.Texts)
-        End Using
-        Assert.Equal({"", "", "", "Lower", "", "", ""}, Values(xs, "ReachCode").Select(Function(v) Convert.ToString(v)).ToArray())
+        Assert.Equal(0, RunSilent(host, "TelnoVik.clsMGeomXSRiverNames", "CalcXSRiverReachIDWp"))
+        Assert.Equal({"Upper", "Upper", "Upper", "Lower", "Lower", "Lower", ""}, Values(xs, "ReachCode").Select(Function(v) Convert.ToString(v)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub XSRiverNamesGoToTheCutLinesOwnFieldsWhenTheirNamesDifferFromTheStreams()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Dim xs As IFeatureClass = FC(host, "XSCutLines")
+        For Each sName As String In {"XSRiver", "XSReach"}
+            xs.AddField(New Field With {.Name = sName, .Length = 16})
+        Next
+        ' The cut lines' RiverCode and ReachCode are mapped to XSRiver and XSReach.
+        Dim layers As New ApLayers
+        For Each t As String() In {({"Stream2d", "River", "RiverCode", "ReachCode"}), ({"XSCutLines", "XSCutLines", "XSRiver", "XSReach"})}
+            Dim flds As New ApFields
+            flds.Add(New ApField With {.TagName = "HydroID", .Name = "HydroID"}, "HydroID")
+            flds.Add(New ApField With {.TagName = "RiverCode", .Name = t(2)}, "RiverCode")
+            flds.Add(New ApField With {.TagName = "ReachCode", .Name = t(3)}, "ReachCode")
+            Dim def As ApLayer = layers.Create(t(0), True, ApLayer.ApLayerType.apLayerTypeFeature, ApLayer.ApLayerCreation.apLCreateNone, flds,
+                                               esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False)
+            def.pLayer = New FeatureLayer With {.FeatureClass = FC(host, t(1))}
+            layers.Add(def, t(0))
+        Next
+        Assert.Equal(0, host.CreateItem("TelnoVik.clsMGeomXSRiverNames").CalcXSRiverReachIDWk(ApConfigWork.pApProgMgr, layers, "River Names"))
+        Assert.Equal({"Upper", "Upper", "Upper", "Lower", "Lower", "Lower"}, Values(xs, "XSReach").Select(Function(v) Convert.ToString(v)).ToArray())
+        Assert.All(Values(xs, "XSRiver"), Sub(v) Assert.Equal("Creek", Convert.ToString(v)))
+        Assert.All(Values(xs, "RiverCode"), Sub(v) Assert.Equal("", Convert.ToString(v)))
     End Sub
 
     <Fact>

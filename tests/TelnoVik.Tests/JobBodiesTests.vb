@@ -281,6 +281,8 @@ Public Class JobBodiesTests
         CType(layers("LandUse"), IGeoFeatureLayer).Renderer = classes
         ' A layer of the terrain's raster as the jobs add their grids (from the raster, not a path).
         MiscUtil.AddRasterLayer(host.Application, CType(layers("Terrain"), IRasterLayer).Raster, "dTerrain")
+        ' A multipoint layer, which has no KML writer, handed in ahead of the others (the last key comes first).
+        map.AddLayer(New FeatureLayer With {.Name = "Soundings", .FeatureClass = NewFC(New ShapefileWorkspaceFactory().OpenFromFile(NewDir(), 0), "Soundings", esriGeometryType.esriGeometryMultipoint, False)})
 
         ' What the form hands in: the checked layer names and the folder.
         Dim cmd As Object = host.CreateItem("TelnoVik.PublishLayers")
@@ -290,7 +292,7 @@ Public Class JobBodiesTests
             Const flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
             CType(GetType(frmLayers).GetProperty("txtLocation", flags).GetValue(form), System.Windows.Forms.TextBox).Text = sOut
             cmd.GetType().GetProperty("m_pForm", flags).SetValue(cmd, form)
-            cmd.GetType().GetMethod("m_pForm_SelectedLayers", flags).Invoke(cmd, New Object() {New Hashtable From {{0, "BathymetryPoints"}, {1, "River"}, {2, "StorArea"}, {3, "LandUse"}, {4, "Terrain"}, {5, "dTerrain"}, {6, "TerrainTIN"}}})
+            cmd.GetType().GetMethod("m_pForm_SelectedLayers", flags).Invoke(cmd, New Object() {New Hashtable From {{0, "BathymetryPoints"}, {1, "River"}, {2, "StorArea"}, {3, "LandUse"}, {4, "Terrain"}, {5, "dTerrain"}, {6, "TerrainTIN"}, {7, "Soundings"}}})
             Assert.Empty(boxes.Texts)
         End Using
 
@@ -352,5 +354,35 @@ Public Class JobBodiesTests
 
         Assert.NotNull(lyr)
         Assert.Same(lyr, doc.FocusMap.Layer(0))
+    End Sub
+
+    <Fact>
+    Public Sub PolygonToMultiPatchLeavesTheTinOutOfEditModeWhenThePolygonMissesIt()
+        ' The plane z = x over 0..10, not in edit mode.
+        Dim tin As Tin = MakeTin(0, 0, 0, 10, 0, 10, 10, 10, 10, 0, 10, 0)
+        tin.StopEditing(True)
+
+        Assert.Null(tinUtil.PolygonToMultiPatch(Ring(50, 50, 50, 60, 60, 60, 60, 50), tin))
+
+        Assert.False(tin.IsInEditMode)
+        Assert.NotNull(tinUtil.PolygonToMultiPatch(Ring(2, 2, 2, 6, 6, 6, 6, 2), tin))
+    End Sub
+
+    <Fact>
+    Public Sub CheckTinLegendZRangeRelabelsTheClassItWidens()
+        Dim ramp As New TinElevationRenderer
+        Dim fmt As ESRI.ArcGIS.esriSystem.INumberFormat = CType(ramp, IClassBreaksUIProperties).NumberFormat
+        Dim range As Func(Of Double, Double, String) = Function(a, b) fmt.ValueToString(a) & " - " & fmt.ValueToString(b)
+        ramp.BreakCount = 3
+        For i As Integer = 0 To 2
+            ramp.LowBreak(i) = 10 * i : ramp.Break(i) = 10 * (i + 1) : ramp.Label(i) = range(10 * i, 10 * (i + 1))
+        Next
+        Dim layer As ITinLayer = New TinLayer
+        layer.AddRenderer(ramp)
+
+        Assert.True(tinUtil.CheckTinLegendZRange(layer, -5))
+        Assert.Equal({range(-5, 10), range(10, 20), range(20, 30)}, {ramp.Label(0), ramp.Label(1), ramp.Label(2)})
+        Assert.True(tinUtil.CheckTinLegendZRange(layer, 40))
+        Assert.Equal({range(-5, 10), range(10, 20), range(20, 40)}, {ramp.Label(0), ramp.Label(1), ramp.Label(2)})
     End Sub
 End Class

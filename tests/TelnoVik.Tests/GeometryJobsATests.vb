@@ -278,20 +278,7 @@ Public Class GeometryJobsATests
         host.CreateItem("TelnoVik.clsMGeomLayerSetup")
         ApConfigWork.pApProgMgr.GetFunctionNode(ApConfig.ConfigNodeName(""), "RASPreProcessSetup").InnerXml = "<IsTerrainTiled>True</IsTerrainTiled><IsTIN>False</IsTIN>"
         ' One grid tile over the example, named like the grid layer the map shows.
-        Dim tiles As IFeatureClass = FC(host, "TerrainTiles")
-        Dim ring As IPointCollection = New Polygon
-        For Each xy As Double() In {({1000.0, 2000.0}), ({1000.0, 2400.0}), ({1600.0, 2400.0}), ({1600.0, 2000.0})}
-            Dim p As IPoint = New Point
-            p.PutCoords(xy(0), xy(1))
-            ring.AddPoint(p)
-        Next
-        CType(ring, IPolygon).Close()
-        Dim tile As IFeature = tiles.CreateFeature()
-        tile.Shape = ring
-        tile.Value(tiles.FindField("TerrainType")) = 0
-        tile.Value(tiles.FindField("TileName")) = "Terrain"
-        tile.Value(tiles.FindField("TileDirectory")) = m_sDir
-        tile.Store()
+        AddTile(FC(host, "TerrainTiles"), 1000, 1600, 0, "Terrain")
 
         Using boxes As New Dialogs()
             Assert.Equal(-99, host.CreateItem("TelnoVik.clsMGeomXSElev").CalcXSElevationsWp(0, host.Application))
@@ -459,6 +446,23 @@ Public Class GeometryJobsATests
         Assert.Empty(Directory.GetFiles(Path.GetDirectoryName(sSdf), Path.GetFileNameWithoutExtension(sSdf) & "_RAS*"))
     End Sub
 
+    ''' <summary>A terrain tile of the example folder over X x0 to x1, the example's full Y range.</summary>
+    Private Shared Sub AddTile(ByVal tiles As IFeatureClass, ByVal x0 As Double, ByVal x1 As Double, ByVal iType As Integer, ByVal sName As String)
+        Dim ring As IPointCollection = New Polygon
+        For Each xy As Double() In {({x0, 2000.0}), ({x0, 2400.0}), ({x1, 2400.0}), ({x1, 2000.0})}
+            Dim p As IPoint = New Point
+            p.PutCoords(xy(0), xy(1))
+            ring.AddPoint(p)
+        Next
+        CType(ring, IPolygon).Close()
+        Dim f As IFeature = tiles.CreateFeature()
+        f.Shape = ring
+        f.Value(tiles.FindField("TerrainType")) = iType
+        f.Value(tiles.FindField("TileName")) = sName
+        f.Value(tiles.FindField("TileDirectory")) = m_sDir
+        f.Store()
+    End Sub
+
     ''' <summary>Adds a two-point line to the feature class.</summary>
     Private Shared Sub AddLine(ByVal fc As IFeatureClass, ByVal x1 As Double, ByVal y1 As Double, ByVal x2 As Double, ByVal y2 As Double, ByVal sField As String, ByVal value As Object)
         Dim pc As IPointCollection = New Polyline
@@ -542,22 +546,8 @@ Public Class GeometryJobsATests
         host.CreateItem("TelnoVik.clsMGeomLayerSetup")
         ApConfigWork.pApProgMgr.GetFunctionNode(ApConfig.ConfigNodeName(""), "RASPreProcessSetup").InnerXml = "<IsTerrainTiled>True</IsTerrainTiled><IsTIN>False</IsTIN>"
         ' West half the grid (type 0), east half the TIN (type 1), both of the example folder.
-        Dim tiles As IFeatureClass = FC(host, "TerrainTiles")
-        For Each t In {New Object() {1000.0, 1300.0, 0, "Terrain"}, New Object() {1300.0, 1600.0, 1, "TerrainTIN"}}
-            Dim ring As IPointCollection = New Polygon
-            For Each xy In {({t(0), 2000.0}), ({t(0), 2400.0}), ({t(1), 2400.0}), ({t(1), 2000.0})}
-                Dim p As IPoint = New Point
-                p.PutCoords(CDbl(xy(0)), CDbl(xy(1)))
-                ring.AddPoint(p)
-            Next
-            CType(ring, IPolygon).Close()
-            Dim f As IFeature = tiles.CreateFeature()
-            f.Shape = ring
-            f.Value(tiles.FindField("TerrainType")) = t(2)
-            f.Value(tiles.FindField("TileName")) = t(3)
-            f.Value(tiles.FindField("TileDirectory")) = m_sDir
-            f.Store()
-        Next
+        AddTile(FC(host, "TerrainTiles"), 1000, 1300, 0, "Terrain")
+        AddTile(FC(host, "TerrainTiles"), 1300, 1600, 1, "TerrainTIN")
 
         ' The Elevations command refuses tiled terrain; the all-tools command takes it.
         Assert.Equal(-1, RunSilent(host, "TelnoVik.clsMGeomStreamElev", "CalcRiverElevationsWp"))

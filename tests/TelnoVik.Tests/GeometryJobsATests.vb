@@ -140,11 +140,11 @@ Public Class GeometryJobsATests
         Assert.Equal(nBefore + FC(host, "River").FeatureCount(Nothing), nSaved)
     End Sub
 
-    ''' <summary>The preprocessing terrain options in the configuration: a single TIN or grid.</summary>
-    Private Shared Sub SetTerrain(ByVal host As ArcMapHost.ExtensionHost, ByVal bTIN As Boolean)
+    ''' <summary>The preprocessing terrain options in the configuration: a TIN or grid, single or tiled.</summary>
+    Private Shared Sub SetTerrain(ByVal host As ArcMapHost.ExtensionHost, ByVal bTIN As Boolean, Optional ByVal bTiled As Boolean = False)
         host.CreateItem("TelnoVik.clsMGeomLayerSetup")
         ApConfigWork.pApProgMgr.GetFunctionNode(ApConfig.ConfigNodeName(""), "RASPreProcessSetup").InnerXml =
-            "<IsTerrainTiled>False</IsTerrainTiled><IsTIN>" & bTIN & "</IsTIN>"
+            "<IsTerrainTiled>" & bTiled & "</IsTerrainTiled><IsTIN>" & bTIN & "</IsTIN>"
     End Sub
 
     <Fact>
@@ -275,8 +275,7 @@ Public Class GeometryJobsATests
     <Fact>
     Public Sub XSElevationsOnATileShownInTheMapStopAndEndTheEditSession()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
-        host.CreateItem("TelnoVik.clsMGeomLayerSetup")
-        ApConfigWork.pApProgMgr.GetFunctionNode(ApConfig.ConfigNodeName(""), "RASPreProcessSetup").InnerXml = "<IsTerrainTiled>True</IsTerrainTiled><IsTIN>False</IsTIN>"
+        SetTerrain(host, False, True)
         ' One grid tile over the example, named like the grid layer the map shows.
         AddTile(FC(host, "TerrainTiles"), 1000, 1600, 0, "Terrain")
 
@@ -543,8 +542,7 @@ Public Class GeometryJobsATests
     <Fact>
     Public Sub StreamProfilesOnTerrainTilesTakeEachTilesSurface()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
-        host.CreateItem("TelnoVik.clsMGeomLayerSetup")
-        ApConfigWork.pApProgMgr.GetFunctionNode(ApConfig.ConfigNodeName(""), "RASPreProcessSetup").InnerXml = "<IsTerrainTiled>True</IsTerrainTiled><IsTIN>False</IsTIN>"
+        SetTerrain(host, False, True)
         ' West half the grid (type 0), east half the TIN (type 1), both of the example folder.
         AddTile(FC(host, "TerrainTiles"), 1000, 1300, 0, "Terrain")
         AddTile(FC(host, "TerrainTiles"), 1300, 1600, 1, "TerrainTIN")

@@ -230,6 +230,7 @@ Public Class clsMFloodReadRAS
         On Error GoTo L0
 
         If Not pApp Is Nothing Then
+            m_pApp = pApp
             m_pMXDoc = CType(pApp.Document, IMxDocument)
             m_pMap = m_pMXDoc.FocusMap
             FloodReadRASNoAPFrameWk()
@@ -1209,12 +1210,12 @@ L1:
             ' If the header has no SpatialExtent node, xmlCursor is Nothing. The attribute reads
             ' then throw, and the Catch returns False.
             xmlCursor = xmlDoc.SelectSingleNode("//RAS2GIS/Header/SpatialExtent")
-            ' Under Option Strict Off, the attribute text is converted to Double using the current
-            ' culture's number format.
-            MinX = xmlCursor.Attributes("XMin").Value
-            MinY = xmlCursor.Attributes("YMin").Value
-            MaxX = xmlCursor.Attributes("XMax").Value
-            MaxY = xmlCursor.Attributes("YMax").Value
+            ' The attribute text is read as a Double in the invariant culture's number format (a dot
+            ' decimal), whatever the current culture.
+            MinX = Double.Parse(xmlCursor.Attributes("XMin").Value, System.Globalization.CultureInfo.InvariantCulture)
+            MinY = Double.Parse(xmlCursor.Attributes("YMin").Value, System.Globalization.CultureInfo.InvariantCulture)
+            MaxX = Double.Parse(xmlCursor.Attributes("XMax").Value, System.Globalization.CultureInfo.InvariantCulture)
+            MaxY = Double.Parse(xmlCursor.Attributes("YMax").Value, System.Globalization.CultureInfo.InvariantCulture)
 
             xmlDoc = Nothing
 
@@ -1721,10 +1722,10 @@ L0:
             'Get velocity value associated with cut line
             pQF.WhereClause = m_sRiverField & "='" & Replace(sRiver, "'", "''") & "'" & " AND " & _
                               m_sReachField & "='" & Replace(sReach, "'", "''") & "'" & " AND " & _
-                              m_sStationField & "=" & CStr(dStation)
+                              m_sStationField & "=" & Convert.ToString(dStation, System.Globalization.CultureInfo.InvariantCulture)
             ' River and reach codes are quoted, with any embedded single quote doubled so the SQL
-            ' literal stays valid. The station must equal the cut line's ProfileM value as written
-            ' by CStr.
+            ' literal stays valid. The station must equal the cut line's ProfileM value, written in
+            ' the invariant culture (a dot decimal).
             pCursor2 = pTable.Search(pQF, False)
 
             If Not pCursor2 Is Nothing Then
@@ -1897,7 +1898,7 @@ L0:
             'Get ice value associated with cut line
             pQF.WhereClause = m_sRiverField & "='" & Replace(sRiver, "'", "''") & "'" & " AND " & _
                               m_sReachField & "='" & Replace(sReach, "'", "''") & "'" & " AND " & _
-                              m_sStationField & "=" & CStr(dStation)
+                              m_sStationField & "=" & Convert.ToString(dStation, System.Globalization.CultureInfo.InvariantCulture)
             pCursor2 = pTable.Search(pQF, False)
 
             If Not pCursor2 Is Nothing Then
@@ -2066,7 +2067,7 @@ L0:
             'Get stress value associated with cut line
             pQF.WhereClause = m_sRiverField & "='" & Replace(sRiver, "'", "''") & "'" & " AND " & _
                               m_sReachField & "='" & Replace(sReach, "'", "''") & "'" & " AND " & _
-                              m_sStationField & "=" & CStr(dStation)
+                              m_sStationField & "=" & Convert.ToString(dStation, System.Globalization.CultureInfo.InvariantCulture)
             pCursor2 = pTable.Search(pQF, False)
 
             If Not pCursor2 Is Nothing Then
@@ -2256,7 +2257,7 @@ L0:
             'Get power value associated with cut line
             pQF.WhereClause = m_sRiverField & "='" & Replace(sRiver, "'", "''") & "'" & " AND " & _
                               m_sReachField & "='" & Replace(sReach, "'", "''") & "'" & " AND " & _
-                              m_sStationField & "=" & CStr(dStation)
+                              m_sStationField & "=" & Convert.ToString(dStation, System.Globalization.CultureInfo.InvariantCulture)
             pCursor2 = pTable.Search(pQF, False)
 
             If Not pCursor2 Is Nothing Then

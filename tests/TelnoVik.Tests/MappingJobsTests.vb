@@ -130,6 +130,37 @@ Public Class MappingJobsTests
         Assert.Equal(12, Gdb().OpenFeatureClass("BankPoints").FeatureCount(Nothing))
     End Sub
 
+    <Fact>
+    Public Sub ImportRasDataUnderACommaCultureReadsTheExtentAndPlacesThePointsOfAFractionalStation()
+        Dim sDir As String = CopyExample()
+        Dim sXml As String = Path.Combine(sDir, "Creek.RASexport.xml")
+        File.WriteAllText(sXml, File.ReadAllText(sXml).Replace("XMin=""1000""", "XMin=""999.5""").Replace("Station=""900""", "Station=""900.5"""))
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Dim form As frmXMLImport
+        Using New Dialogs(closeWindows:=True)
+            Dim host As ArcMapHost.ExtensionHost = SetUp(sDir)
+            Try
+                Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+                form = Member(Of frmXMLImport)(Import(host), "m_form")
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = culture
+            End Try
+        End Using
+        Assert.DoesNotContain(form.GxDEMsgsDGV.Rows.Cast(Of System.Windows.Forms.DataGridViewRow)(), Function(r) InStr(CStr(r.Cells(2).Value), "outside") > 0)
+        Assert.Equal(6 * 7 * 2, Gdb().OpenFeatureClass("Velocities").FeatureCount(Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub ReadRasDataOnANewCommandImportsThroughTheApplicationGiven()
+        Dim sDir As String = CopyExample()
+        Using boxes As New Dialogs(closeWindows:=True)
+            Dim host As ArcMapHost.ExtensionHost = SetUp(sDir)
+            Call New clsMFloodReadRAS().ReadRASData(host.Application)
+            Assert.True(boxes.Texts.Count = 0, String.Join(vbLf, boxes.Texts))
+        End Using
+        Assert.Equal(6 * 7 * 2, Gdb().OpenFeatureClass("Velocities").FeatureCount(Nothing))
+    End Sub
+
     ''' <summary>The command of this ProgID clicked (its work asks for the profiles), message boxes answered.</summary>
     Private Shared Function Click(ByVal host As ArcMapHost.ExtensionHost, ByVal sProgId As String,
                                   Optional ByVal dialog As Type = Nothing, Optional ByVal answer As Action(Of System.Windows.Forms.Form) = Nothing) As List(Of String)

@@ -293,7 +293,7 @@ Public Class clsMGeomCreateFlowpaths
 
             ' Each result maps to one message. 0 means success. -99 means the layer was
             ' created but no stream shapes were copied, and m_err explains why. Any other
-            ' value except 20000 is reported as an error, and 20000 shows nothing.
+            ' value except 20000 is reported as an error with m_err, and 20000 shows nothing.
             If ilResult <> 20000 Then
                 If isilent = 0 Then
                     If ilResult = 0 Then
@@ -301,7 +301,7 @@ Public Class clsMGeomCreateFlowpaths
                     ElseIf ilResult = -99 Then
                         MsgBox(m_err & Chr(10) & "Complete layer by digitizing features.", MsgBoxStyle.OkOnly, Title:=sTitle)
                     Else
-                        MsgBox("Error occurred while creating Flow Path layer!", MsgBoxStyle.OkOnly, Title:=sTitle)
+                        MsgBox("Error occurred while creating Flow Path layer!" & Chr(10) & m_err, MsgBoxStyle.OkOnly, Title:=sTitle)
                     End If
 
                 End If
@@ -316,7 +316,7 @@ Public Class clsMGeomCreateFlowpaths
 
     ''' <summary>
     ''' Returns 0 on success, -99 when there were no stream features to copy, and -1 on bad
-    ''' input, cancellation or an error while editing. m_err holds the text shown to the user.
+    ''' input, cancellation or an error. m_err holds the text shown to the user.
     ''' </summary>
     Private Function CreateFlowPathsWk(ByVal pApProgMgr As ApProgworkMgr, ByVal cApLayers As ApLayers, ByVal sTitle As String) As Integer
 
@@ -466,14 +466,14 @@ Public Class clsMGeomCreateFlowpaths
                 CreateFlowPathsWk = 0
             End If
         Catch ex As Exception
-            theStepProg.Hide()
-            ' Edits are discarded and -1 returned only while an edit session is active.
+            If Not theStepProg Is Nothing Then theStepProg.Hide()
+            ' Edits are discarded only while an edit session is active; -1 and the error text are
+            ' returned either way.
             If m_pEditor.EditState = esriEditState.esriStateEditing Then
                 m_pEditor.StopEditing(False)
-                m_err = sMsg + System.Environment.NewLine + ex.Message
-                CreateFlowPathsWk = -1
-                Exit Function
             End If
+            m_err = sMsg + System.Environment.NewLine + ex.Message
+            CreateFlowPathsWk = -1
         End Try
 
     End Function

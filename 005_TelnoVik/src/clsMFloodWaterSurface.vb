@@ -558,12 +558,8 @@ Public Class clsMFloodWaterSurface
                     Exit Sub
                 End If
 
+                ' Storage areas are optional: without them only the plain surface is made below.
                 g_pStorAreaFC = MiscUtil.GetFeatureClass(pFeatureWorkspace, "StorageAreas")
-
-                If g_pStorAreaFC Is Nothing Then
-                    MsgBox("Failed to find bounding polygon layer in geodatabase " & g_sGDBShortName & " at location:" & vbLf & g_sOutDirFullName & vbLf & "Make sure that the geodatabase is created correctly", MsgBoxStyle.OkOnly, m_sTitle)
-                    Exit Sub
-                End If
 
                 Dim pDS As IDataset
                 Dim pFDS As IFeatureDataset

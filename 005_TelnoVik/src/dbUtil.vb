@@ -181,8 +181,8 @@ errHandler:
         'Outputs:
         '*****************************************************************************
         Try
-            ' The inner Try ends silently on a failed AddField, so the caller gets no sign the
-            ' field is missing.
+            ' A failed AddField (a duplicate name or a locked table) is shown in a message box, as
+            ' the outer Catch shows any other error.
             Try
                 'add the field
                 Dim pField As IField = New Field
@@ -207,7 +207,7 @@ errHandler:
                 pTable.AddField(pField)
 
             Catch ex As Exception
-
+                MsgBox("dbUtil.AddField: " & vbLf & ex.ToString)
             End Try
 
         Catch ex As Exception

@@ -360,12 +360,14 @@ errorhandler:
     'of Math that is CPU intensive when used in tight FOR-NEXT loop
     Public Shared Function roundDown(dblValue As Double) As Double
         On Error GoTo errorhandler
-        Dim iPos As Integer
-        ' This works on the number's string form. For example, 7.9 becomes "7.9", and Left up to
-        ' the dot gives "7.", which is 7.
-        iPos = InStr(1, dblValue, ".", vbTextCompare)
+        Dim iPos As Integer, sValue As String
+        ' This works on the number's string form, with a dot in any culture and no exponent. For
+        ' example, 7.9 becomes "7.9", and Left up to the dot gives "7.", which is 7; a negative
+        ' fraction goes one lower, so -7.9 gives -8.
+        sValue = dblValue.ToString("0.###############", System.Globalization.CultureInfo.InvariantCulture)
+        iPos = InStr(1, sValue, ".", vbTextCompare)
         If (iPos > 0) Then
-            Return CDbl(Microsoft.VisualBasic.Left(dblValue, iPos))
+            Return Val(Microsoft.VisualBasic.Left(sValue, iPos)) - If(dblValue < 0, 1.0, 0.0)
         Else
             Return dblValue
         End If
@@ -378,12 +380,13 @@ errorhandler:
     'of Math that is CPU intensive when used in tight FOR-NEXT loop
     Public Shared Function roundUp(dblValue As Double) As Double
         On Error GoTo errorhandler
-        Dim iPos As Integer
-        ' For example, 2.5 gives "2." and then 3. A whole number such as 2.0 prints with no dot,
-        ' so it is returned unchanged rather than increased.
-        iPos = InStr(1, dblValue, ".", vbTextCompare)
+        Dim iPos As Integer, sValue As String
+        ' For example, 2.5 gives "2." and then 3, while -2.5 gives "-2.", which is -2. A whole
+        ' number such as 2.0 prints with no dot, so it is returned unchanged rather than increased.
+        sValue = dblValue.ToString("0.###############", System.Globalization.CultureInfo.InvariantCulture)
+        iPos = InStr(1, sValue, ".", vbTextCompare)
         If (iPos > 0) Then
-            Return CDbl(Microsoft.VisualBasic.Left(dblValue, iPos)) + 1.0
+            Return Val(Microsoft.VisualBasic.Left(sValue, iPos)) + If(dblValue > 0, 1.0, 0.0)
         Else
             Return dblValue
         End If

@@ -140,6 +140,18 @@ Public Class GeometryJobsATests
         Assert.Equal(nBefore + FC(host, "River").FeatureCount(Nothing), nSaved)
     End Sub
 
+    <Fact>
+    Public Sub CreateFlowPathsReportsTheErrorOfALayerNotDrawnWithOneSymbol()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Dim map As IMap = host.Document.FocusMap
+        CType(Enumerable.Range(0, map.LayerCount).Select(Function(i) map.Layer(i)).First(Function(l) l.Name = "Flowpaths"), IGeoFeatureLayer).Renderer = New ClassBreaksRenderer()
+
+        Using boxes As New Dialogs(System.Windows.Forms.DialogResult.No)
+            host.CreateItem("TelnoVik.clsMGeomCreateFlowpaths").OnClick()
+            Assert.True(boxes.Texts.Count = 1 AndAlso boxes.Texts(0).Contains("Error occurred") AndAlso boxes.Texts(0).Contains("cast"), String.Join(vbLf, boxes.Texts))
+        End Using
+    End Sub
+
     ''' <summary>The preprocessing terrain options in the configuration: a TIN or grid, single or tiled.</summary>
     Private Shared Sub SetTerrain(ByVal host As ArcMapHost.ExtensionHost, ByVal bTIN As Boolean, Optional ByVal bTiled As Boolean = False)
         host.CreateItem("TelnoVik.clsMGeomLayerSetup")

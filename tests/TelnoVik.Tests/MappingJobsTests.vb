@@ -184,7 +184,14 @@ Public Class MappingJobsTests
     <Fact>
     Public Sub WaterSurfaceMakesATinPerProfileAndMarksItProcessed()
         Dim host As ArcMapHost.ExtensionHost = Imported()
-        Dim msgs As List(Of String) = Click(host, "TelnoVik.clsMFloodWaterSurface")
+        ' As in a new session, the tool reads the analysis geodatabase itself; the import made no StorageAreas class.
+        GeoRasNetConfig.g_bImported = False
+        Dim msgs As List(Of String)
+        Try
+            msgs = Click(host, "TelnoVik.clsMFloodWaterSurface")
+        Finally
+            GeoRasNetConfig.g_bImported = True
+        End Try
         Assert.True(msgs.Count = 0, String.Join(vbLf, msgs))
         For Each sProfile As String In {"P1", "P2"}
             Dim tin As ITinAdvanced = New Tin

@@ -244,17 +244,14 @@ Partial Public NotInheritable Class PublishLayers
                                     Select Case pFClass.ShapeType
                                         Case Is = esriGeometryType.esriGeometryPoint
                                             sPointColor = GetColorPointLayer(pFLayer)
-                                            Point2KMZ(sLayerName, sPointColor, pFClass)
-                                            sKMZFile = ZipKML(m_sFileLocation, sLayerName, sLayerName & ".kml")
+                                            If Point2KMZ(sLayerName, sPointColor, pFClass) Then sKMZFile = ZipKML(m_sFileLocation, sLayerName, sLayerName & ".kml") Else sKMZFile = Nothing
                                         Case Is = esriGeometryType.esriGeometryPolyline
                                             sLineColor = GetColorLineLayer(pFLayer)
-                                            Polyline2KMZ(sLineColor, sLayerName, pFClass)
-                                            sKMZFile = ZipKML(m_sFileLocation, sLayerName, sLayerName & ".kml")
+                                            If Polyline2KMZ(sLineColor, sLayerName, pFClass) Then sKMZFile = ZipKML(m_sFileLocation, sLayerName, sLayerName & ".kml") Else sKMZFile = Nothing
                                         Case Is = esriGeometryType.esriGeometryPolygon
                                             sLineColor = GetOutlineColorPolygonLayer(pFLayer)
                                             sFillColor = GetFillColorPolygonLayer(pFLayer)
-                                            PolygonKMZ_Updated(sLayerName, sLineColor, sFillColor, pLayer)
-                                            sKMZFile = ZipKML(m_sFileLocation, sLayerName, sLayerName & ".kml")
+                                            If PolygonKMZ_Updated(sLayerName, sLineColor, sFillColor, pLayer) Then sKMZFile = ZipKML(m_sFileLocation, sLayerName, sLayerName & ".kml") Else sKMZFile = Nothing
                                     End Select
                                 Case Is = esriDatasetType.esriDTRasterCatalog
                                     sKMZFile = System.IO.Path.Combine(m_sFileLocation, sLayerName & ".kml")
@@ -521,7 +518,7 @@ Partial Public NotInheritable Class PublishLayers
     ''' <summary>
     ''' Writes one Placemark per point feature inside a Folder, with coordinates in WGS 84.
     ''' </summary>
-    Private Sub Point2KMZ(ByVal sLayername As String, ByVal sColor As String, ByVal pFClass As IFeatureClass)
+    Private Function Point2KMZ(ByVal sLayername As String, ByVal sColor As String, ByVal pFClass As IFeatureClass) As Boolean
 
         Dim pFCursor As IFeatureCursor
 
@@ -530,13 +527,13 @@ Partial Public NotInheritable Class PublishLayers
             Dim pGeoCoordSys As IGeographicCoordinateSystem
             Dim pSpatRef As ISpatialReference
             Dim sStartKML As String
-            Dim X As Single
-            Dim Y As Single
-            Dim Z As Single
+            Dim X As Double
+            Dim Y As Double
+            Dim Z As Double
             Dim sKMLStr As String
 
             If pFClass Is Nothing Then
-                Exit Sub
+                Exit Function
             End If
 
             'Create a WGS 84 geographic coordinate system object.
@@ -550,7 +547,7 @@ Partial Public NotInheritable Class PublishLayers
             PrintLine(1, "<?xml version=""1.0"" encoding=""UTF-8""?>")
             PrintLine(1, "<kml xmlns=""http://earth.google.com/kml/2.0"">")
             PrintLine(1, "<Folder>")
-            PrintLine(1, "  <name>" & sLayername & "</name>")
+            PrintLine(1, "  <name>" & System.Security.SecurityElement.Escape(sLayername) & "</name>")
             PrintLine(1, "  <visibility>1</visibility>")
             PrintLine(1, "  <open>0</open>")
 
@@ -616,7 +613,7 @@ Partial Public NotInheritable Class PublishLayers
                 If bIsZAware Then
                     Z = pPoint.Z
                 End If
-                sKMLStr = "        " & X & "," & Y & "," & Z
+                sKMLStr = String.Format(System.Globalization.CultureInfo.InvariantCulture, "        {0},{1},{2}", X, Y, Z)
                 PrintLine(1, sKMLStr)
                 PrintLine(1, "      </coordinates>")
                 PrintLine(1, "   </Point>")
@@ -637,8 +634,10 @@ Partial Public NotInheritable Class PublishLayers
 
             FileSystem.FileClose(1)
             m_pForm.pbar.Value = 0
+            Return True
 
         Catch ex As Exception
+            FileSystem.FileClose(1)
         Finally
             If Not pFCursor Is Nothing Then
                 MiscUtil.ReleaseComObject(pFCursor)
@@ -646,12 +645,12 @@ Partial Public NotInheritable Class PublishLayers
             End If
         End Try
 
-    End Sub
+    End Function
     ''' <summary>
     ''' Writes every feature of a line layer into a single Placemark with one line colour and a
     ''' MultiGeometry of LineStrings.
     ''' </summary>
-    Private Sub Polyline2KMZ(ByVal sLineColor As String, ByVal sLayername As String, ByVal pFClass As IFeatureClass)
+    Private Function Polyline2KMZ(ByVal sLineColor As String, ByVal sLayername As String, ByVal pFClass As IFeatureClass) As Boolean
 
         Dim pFCursor As IFeatureCursor
 
@@ -659,13 +658,13 @@ Partial Public NotInheritable Class PublishLayers
             Dim pSpatRefEnv As SpatialReferenceEnvironment
             Dim pGeoCoordSys As IGeographicCoordinateSystem
             Dim pSpatRef As ISpatialReference
-            Dim X As Single
-            Dim Y As Single
-            Dim Z As Single
+            Dim X As Double
+            Dim Y As Double
+            Dim Z As Double
             Dim sKMLStr As String
 
             If pFClass Is Nothing Then
-                Exit Sub
+                Exit Function
             End If
 
             'Create a WGS 84 geographic coordinate system object.
@@ -678,7 +677,7 @@ Partial Public NotInheritable Class PublishLayers
             PrintLine(1, "<?xml version=""1.0"" encoding=""UTF-8""?>")
             PrintLine(1, "<kml xmlns=""http://earth.google.com/kml/2.0"">")
             PrintLine(1, "<Placemark>")
-            PrintLine(1, "  <name>" & sLayername & "</name>")
+            PrintLine(1, "  <name>" & System.Security.SecurityElement.Escape(sLayername) & "</name>")
             PrintLine(1, "  <visibility>1</visibility>")
             PrintLine(1, "  <open>0</open>")
             PrintLine(1, "  <Style>")
@@ -760,7 +759,7 @@ Partial Public NotInheritable Class PublishLayers
                             If bIsZAware Then
                                 Z = pPoint.Z
                             End If
-                            sKMLStr = "        " & X & "," & Y & "," & Z
+                            sKMLStr = String.Format(System.Globalization.CultureInfo.InvariantCulture, "        {0},{1},{2}", X, Y, Z)
                             PrintLine(1, sKMLStr)
 
                         End If
@@ -774,7 +773,7 @@ Partial Public NotInheritable Class PublishLayers
                             Z = pPoint.Z
                         End If
 
-                        sKMLStr = "        " & X & "," & Y & "," & Z
+                        sKMLStr = String.Format(System.Globalization.CultureInfo.InvariantCulture, "        {0},{1},{2}", X, Y, Z)
                         PrintLine(1, sKMLStr)
 
                     Next
@@ -793,19 +792,21 @@ Partial Public NotInheritable Class PublishLayers
 
             FileSystem.FileClose(1)
             m_pForm.pbar.Value = 0
+            Return True
         Catch ex As Exception
+            FileSystem.FileClose(1)
         Finally
             If Not pFCursor Is Nothing Then
                 MiscUtil.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
             End If
         End Try
-    End Sub
+    End Function
     ''' <summary>
     ''' Like the line writer, but for polygons: one line colour and one fill colour apply to every
     ''' feature.
     ''' </summary>
-    Private Sub Polygon2KMZ(ByVal sLayername As String, ByVal sLineColor As String, ByVal sFillColor As String, ByVal pFClass As IFeatureClass)
+    Private Function Polygon2KMZ(ByVal sLayername As String, ByVal sLineColor As String, ByVal sFillColor As String, ByVal pFClass As IFeatureClass) As Boolean
 
         Dim pFCursor As IFeatureCursor
 
@@ -813,9 +814,9 @@ Partial Public NotInheritable Class PublishLayers
             Dim pSpatRefEnv As SpatialReferenceEnvironment
             Dim pGeoCoordSys As IGeographicCoordinateSystem
             Dim pSpatRef As ISpatialReference
-            Dim X As Single
-            Dim Y As Single
-            Dim Z As Single
+            Dim X As Double
+            Dim Y As Double
+            Dim Z As Double
             Dim sKMLStr As String
             Dim lFeatureCount As Integer
 
@@ -828,7 +829,7 @@ Partial Public NotInheritable Class PublishLayers
             PrintLine(1, "<?xml version=""1.0"" encoding=""UTF-8""?>")
             PrintLine(1, "<kml xmlns=""http://earth.google.com/kml/2.0"">")
             PrintLine(1, "<Placemark>")
-            PrintLine(1, "  <name>" & sLayername & "</name>")
+            PrintLine(1, "  <name>" & System.Security.SecurityElement.Escape(sLayername) & "</name>")
             PrintLine(1, "  <visibility>1</visibility>")
             PrintLine(1, "  <open>0</open>")
             PrintLine(1, "  <Style>")
@@ -933,7 +934,7 @@ Partial Public NotInheritable Class PublishLayers
                             If bIsZAware Then
                                 Z = pPoint.Z
                             End If
-                            sKMLStr = "        " & X & "," & Y & "," & Z
+                            sKMLStr = String.Format(System.Globalization.CultureInfo.InvariantCulture, "        {0},{1},{2}", X, Y, Z)
                             PrintLine(1, sKMLStr)
                         End If
 
@@ -943,7 +944,7 @@ Partial Public NotInheritable Class PublishLayers
                         Y = pPoint.Y
                         ' Z is read only at the ring's first point; every later point of the ring
                         ' repeats that value.
-                        sKMLStr = "        " & X & "," & Y & "," & Z
+                        sKMLStr = String.Format(System.Globalization.CultureInfo.InvariantCulture, "        {0},{1},{2}", X, Y, Z)
                         PrintLine(1, sKMLStr)
                     Next
                     PrintLine(1, "      </coordinates>")
@@ -964,8 +965,10 @@ Partial Public NotInheritable Class PublishLayers
 
             FileSystem.FileClose(1)
             m_pForm.pbar.Value = 0
+            Return True
 
         Catch ex As Exception
+            FileSystem.FileClose(1)
 
         Finally
             If Not pFCursor Is Nothing Then
@@ -974,10 +977,10 @@ Partial Public NotInheritable Class PublishLayers
             End If
         End Try
 
-    End Sub
+    End Function
 
 
-    Private Sub PolygonKMZ_Updated(ByVal sLayername As String, ByVal sLineColor As String, ByVal sFillColor As String, ByVal pLayer As ILayer)
+    Private Function PolygonKMZ_Updated(ByVal sLayername As String, ByVal sLineColor As String, ByVal sFillColor As String, ByVal pLayer As ILayer) As Boolean
         Try
             Dim pGeoFLayr As IGeoFeatureLayer
             Dim pFLayer As IFeatureLayer
@@ -990,20 +993,20 @@ Partial Public NotInheritable Class PublishLayers
             ' taken from each category's symbol, and the colours passed in are replaced there. Any
             ' other renderer writes all polygons under the single style passed in.
             If TypeOf pGeoFLayr.Renderer Is IUniqueValueRenderer Or TypeOf pGeoFLayr.Renderer Is IClassBreaksRenderer Then
-                Polygon2KML_Categories(sLayername, sLineColor, sFillColor, pLayer)
+                Return Polygon2KML_Categories(sLayername, sLineColor, sFillColor, pLayer)
             Else
-                Polygon2KMZ(sLayername, sLineColor, sFillColor, pFClass)
+                Return Polygon2KMZ(sLayername, sLineColor, sFillColor, pFClass)
             End If
 
         Catch ex As Exception
         End Try
-    End Sub
+    End Function
 
     ''' <summary>
     ''' Writes a polygon layer as a Folder with one Placemark per renderer category, each with its
     ''' own style and a MultiGeometry of the features that the category's query selects.
     ''' </summary>
-    Private Sub Polygon2KML_Categories(ByVal sLayername As String, ByVal sLineColor As String, ByVal sFillColor As String, ByVal pLayer As ILayer)
+    Private Function Polygon2KML_Categories(ByVal sLayername As String, ByVal sLineColor As String, ByVal sFillColor As String, ByVal pLayer As ILayer) As Boolean
 
         Dim pClassFeatLayer As IFeatureLayer
         Dim pClass As IFeatureClass
@@ -1017,7 +1020,7 @@ Partial Public NotInheritable Class PublishLayers
         Dim pPoint As IPoint
         Dim X As Double
         Dim Y As Double
-        Dim Z As Single
+        Dim Z As Double
         Dim kmlString As String
         Dim pFeatCursor As IFeatureCursor
         Dim pZAware As IZAware
@@ -1027,7 +1030,7 @@ Partial Public NotInheritable Class PublishLayers
 
             If pLayer Is Nothing Then
                 MsgBox("Failed to find layer!", MsgBoxStyle.OkOnly + MsgBoxStyle.DefaultButton1, "TelnoVik")
-                Exit Sub
+                Exit Function
             End If
 
             Dim pSpatRefEnv As SpatialReferenceEnvironment
@@ -1056,7 +1059,7 @@ Partial Public NotInheritable Class PublishLayers
             PrintLine(1, "<?xml version=""1.0"" encoding=""UTF-8""?>")
             PrintLine(1, "<kml xmlns=""http://earth.google.com/kml/2.0"">")
             PrintLine(1, "<Folder>")
-            PrintLine(1, "  <name>" & sLayername & "</name>")
+            PrintLine(1, "  <name>" & System.Security.SecurityElement.Escape(sLayername) & "</name>")
             PrintLine(1, "  <visibility>1</visibility>")
             PrintLine(1, "  <open>0</open>")
 
@@ -1083,7 +1086,7 @@ Partial Public NotInheritable Class PublishLayers
                     lFieldType = pClass.Fields.Field(lCategoryFieldIndex).VarType
 
                     PrintLine(1, "  <Placemark>")
-                    PrintLine(1, "  <name>" & sValueName & "</name>")
+                    PrintLine(1, "  <name>" & System.Security.SecurityElement.Escape(sValueName) & "</name>")
 
                     'Getting back color
                     Dim pFillSymb As IFillSymbol
@@ -1202,7 +1205,7 @@ Partial Public NotInheritable Class PublishLayers
                                     If bIsZAware Then
                                         Z = pPoint.Z
                                     End If
-                                    kmlString = "        " & X & "," & Y & "," & Z
+                                    kmlString = String.Format(System.Globalization.CultureInfo.InvariantCulture, "        {0},{1},{2}", X, Y, Z)
                                     PrintLine(1, kmlString)
                                 End If
 
@@ -1210,7 +1213,7 @@ Partial Public NotInheritable Class PublishLayers
                                 pPoint.Project(pSpatRef)
                                 X = pPoint.X
                                 Y = pPoint.Y
-                                kmlString = "        " & X & "," & Y & "," & Z
+                                kmlString = String.Format(System.Globalization.CultureInfo.InvariantCulture, "        {0},{1},{2}", X, Y, Z)
                                 PrintLine(1, kmlString)
                             Next
                             PrintLine(1, "      </coordinates>")
@@ -1257,7 +1260,7 @@ Partial Public NotInheritable Class PublishLayers
                     End If
                     dUpperBreak = pCBRend.Break(lVals)
                     PrintLine(1, "  <Placemark>")
-                    PrintLine(1, "  <name>" & sValueName & "</name>")
+                    PrintLine(1, "  <name>" & System.Security.SecurityElement.Escape(sValueName) & "</name>")
 
                     'Getting back color
                     Dim pFillSymb As IFillSymbol
@@ -1296,9 +1299,9 @@ Partial Public NotInheritable Class PublishLayers
                     ' value equal to a break falls into exactly one class. With a minimum of 0 and
                     ' breaks 10 and 20, the classes are 0 <= v <= 10 and 10 < v <= 20.
                     If lVals = 0 Then
-                        pQryFilter.WhereClause = sCategoryField & " >= " & dLowerBreak & " and " & sCategoryField & " <= " & dUpperBreak
+                        pQryFilter.WhereClause = sCategoryField & " >= " & dLowerBreak.ToString(System.Globalization.CultureInfo.InvariantCulture) & " and " & sCategoryField & " <= " & dUpperBreak.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     Else
-                        pQryFilter.WhereClause = sCategoryField & " > " & dLowerBreak & " and " & sCategoryField & " <= " & dUpperBreak
+                        pQryFilter.WhereClause = sCategoryField & " > " & dLowerBreak.ToString(System.Globalization.CultureInfo.InvariantCulture) & " and " & sCategoryField & " <= " & dUpperBreak.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     End If
 
                     pFeatCursor = pClass.Search(pQryFilter, False)
@@ -1359,7 +1362,7 @@ Partial Public NotInheritable Class PublishLayers
                                     If bIsZAware Then
                                         Z = pPoint.Z
                                     End If
-                                    kmlString = "        " & X & "," & Y & "," & Z
+                                    kmlString = String.Format(System.Globalization.CultureInfo.InvariantCulture, "        {0},{1},{2}", X, Y, Z)
                                     PrintLine(1, kmlString)
                                 End If
 
@@ -1367,7 +1370,7 @@ Partial Public NotInheritable Class PublishLayers
                                 pPoint.Project(pSpatRef)
                                 X = pPoint.X
                                 Y = pPoint.Y
-                                kmlString = "        " & X & "," & Y & "," & Z
+                                kmlString = String.Format(System.Globalization.CultureInfo.InvariantCulture, "        {0},{1},{2}", X, Y, Z)
                                 PrintLine(1, kmlString)
                             Next
                             PrintLine(1, "      </coordinates>")
@@ -1393,11 +1396,13 @@ Partial Public NotInheritable Class PublishLayers
 
             FileSystem.FileClose(1)
             m_pForm.pbar.Value = 0
+            Return True
 
         Catch ex As Exception
             ' Unlike the other writers, this one reports a failure in a message box with the full
             ' exception.
             MsgBox("Failed to export layer to KML:" & vbLf & ex.ToString, MsgBoxStyle.OkOnly + MsgBoxStyle.DefaultButton1, "TelnoVik")
+            FileSystem.FileClose(1)
         Finally
             If Not pFeatCursor Is Nothing Then
                 MiscUtil.ReleaseComObject(pFeatCursor)
@@ -1405,7 +1410,7 @@ Partial Public NotInheritable Class PublishLayers
             End If
         End Try
 
-    End Sub
+    End Function
 
 #End Region
 
@@ -1453,13 +1458,13 @@ Partial Public NotInheritable Class PublishLayers
             PrintLine(1, "<?xml version=""1.0"" encoding=""UTF-8""?>")
             PrintLine(1, "<kml xmlns=""http://earth.google.com/kml/2.0"">")
             PrintLine(1, "<GroundOverlay>")
-            PrintLine(1, "  <name>" & sLayerName & "</name>")
-            PrintLine(1, "  <description>" & sLayerName & "</description>")
+            PrintLine(1, "  <name>" & System.Security.SecurityElement.Escape(sLayerName) & "</name>")
+            PrintLine(1, "  <description>" & System.Security.SecurityElement.Escape(sLayerName) & "</description>")
             PrintLine(1, "  <LookAt>")
             ' The camera looks at the south-east corner of the envelope (XMax, YMin). The
             ' LatLonBox below needs the envelope in geographic degrees.
-            PrintLine(1, "    <longitude>" & pEnvelope.XMax & "</longitude>")
-            PrintLine(1, "    <latitude>" & pEnvelope.YMin & "</latitude>")
+            PrintLine(1, "    <longitude>" & pEnvelope.XMax.ToString(System.Globalization.CultureInfo.InvariantCulture) & "</longitude>")
+            PrintLine(1, "    <latitude>" & pEnvelope.YMin.ToString(System.Globalization.CultureInfo.InvariantCulture) & "</latitude>")
             ' In KML the range is the camera distance in metres.
             PrintLine(1, "    <range>" & ccRange & "</range>")
             PrintLine(1, "    <tilt></tilt>")
@@ -1469,20 +1474,21 @@ Partial Public NotInheritable Class PublishLayers
             ' makes the overlay partly see-through.
             PrintLine(1, "  <color>a3ffffff</color>")
             PrintLine(1, "  <Icon>")
-            PrintLine(1, "    <href>" & sImageFullName & "</href>")
+            PrintLine(1, "    <href>" & System.Security.SecurityElement.Escape(sImageFullName) & "</href>")
             PrintLine(1, "    <viewBoundScale>0.75</viewBoundScale>")
             PrintLine(1, "  </Icon>")
             PrintLine(1, "  <LatLonBox>")
-            PrintLine(1, "    <north>" & pEnvelope.YMax & "</north>")
-            PrintLine(1, "    <south>" & pEnvelope.YMin & "</south>")
-            PrintLine(1, "    <east>" & pEnvelope.XMax & "</east>")
-            PrintLine(1, "    <west>" & pEnvelope.XMin & "</west>")
+            PrintLine(1, "    <north>" & pEnvelope.YMax.ToString(System.Globalization.CultureInfo.InvariantCulture) & "</north>")
+            PrintLine(1, "    <south>" & pEnvelope.YMin.ToString(System.Globalization.CultureInfo.InvariantCulture) & "</south>")
+            PrintLine(1, "    <east>" & pEnvelope.XMax.ToString(System.Globalization.CultureInfo.InvariantCulture) & "</east>")
+            PrintLine(1, "    <west>" & pEnvelope.XMin.ToString(System.Globalization.CultureInfo.InvariantCulture) & "</west>")
             PrintLine(1, "  </LatLonBox>")
             PrintLine(1, "</GroundOverlay>")
             PrintLine(1, "</kml>")
             FileSystem.FileClose(1)
             Return True
         Catch ex As Exception
+            FileSystem.FileClose(1)
         End Try
     End Function
 

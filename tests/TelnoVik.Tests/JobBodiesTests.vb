@@ -281,8 +281,16 @@ Public Class JobBodiesTests
         CType(layers("LandUse"), IGeoFeatureLayer).Renderer = classes
         ' A layer of the terrain's raster as the jobs add their grids (from the raster, not a path).
         MiscUtil.AddRasterLayer(host.Application, CType(layers("Terrain"), IRasterLayer).Raster, "dTerrain")
-        ' A multipoint layer, which has no KML writer, handed in ahead of the others (the last key comes first).
+        ' A multipoint layer, which has no KML writer, handed in ahead of the example's layers (the last key comes first).
         map.AddLayer(New FeatureLayer With {.Name = "Soundings", .FeatureClass = NewFC(New ShapefileWorkspaceFactory().OpenFromFile(NewDir(), 0), "Soundings", esriGeometryType.esriGeometryMultipoint, False)})
+        ' Two point layers of no known reference (their coordinates stay as they are): one named with an ampersand, its gauge
+        ' given to more digits than a Single holds, and one whose only well has no shape yet, so that its writer fails; both go first.
+        Dim wsPts As IFeatureWorkspace = New ShapefileWorkspaceFactory().OpenFromFile(NewDir(), 0)
+        Dim gauges As IFeatureClass = NewFC(wsPts, "Gauges", esriGeometryType.esriGeometryPoint, False)
+        AddFeature(gauges, Pt(1234.56789012, 2345.67890123))
+        map.AddLayer(New FeatureLayer With {.Name = "Gauges & Wells", .FeatureClass = gauges})
+        Dim wells As IFeatureClass = NewFC(wsPts, "Wells", esriGeometryType.esriGeometryPoint, False)
+        map.AddLayer(New FeatureLayer With {.Name = "Wells", .FeatureClass = wells})
 
         ' What the form hands in: the checked layer names and the folder.
         Dim cmd As Object = host.CreateItem("TelnoVik.PublishLayers")
@@ -292,8 +300,20 @@ Public Class JobBodiesTests
             Const flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
             CType(GetType(frmLayers).GetProperty("txtLocation", flags).GetValue(form), System.Windows.Forms.TextBox).Text = sOut
             cmd.GetType().GetProperty("m_pForm", flags).SetValue(cmd, form)
-            cmd.GetType().GetMethod("m_pForm_SelectedLayers", flags).Invoke(cmd, New Object() {New Hashtable From {{0, "BathymetryPoints"}, {1, "River"}, {2, "StorArea"}, {3, "LandUse"}, {4, "Terrain"}, {5, "dTerrain"}, {6, "TerrainTIN"}, {7, "Soundings"}}})
+            ' Run where numbers are written with a decimal comma.
+            Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Try
+                AddFeature(wells, Nothing)
+                cmd.GetType().GetMethod("m_pForm_SelectedLayers", flags).Invoke(cmd, New Object() {New Hashtable From {{0, "BathymetryPoints"}, {1, "River"}, {2, "StorArea"}, {3, "LandUse"}, {4, "Terrain"}, {5, "dTerrain"}, {6, "TerrainTIN"}, {7, "Soundings"}, {8, "Gauges & Wells"}, {9, "Wells"}}})
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = culture
+                ' The stand-in's shapefiles can hold no feature without a shape, so the wells go before anything writes them out.
+                CType(wells, IDataset).Delete()
+            End Try
             Assert.Empty(boxes.Texts)
+            ' The layer whose writer failed is not listed as exported.
+            Assert.DoesNotContain("Wells.kmz", CType(GetType(frmLayers).GetProperty("lbKMZFiles", flags).GetValue(form), System.Windows.Forms.ListBox).Items.Cast(Of String)().Select(Function(s) Path.GetFileName(s)))
         End Using
 
         ' Each layer's KML has one "lon,lat,alt" tuple per vertex, in degrees: within the example's extent (X 1000-1600,
@@ -323,6 +343,11 @@ Public Class JobBodiesTests
                 Assert.All(kml.Descendants().Where(Function(e) e.Name.LocalName = "LineStyle"), Sub(e) Assert.Equal("FF000000", e.Elements().First().Value))
             End If
         Next
+
+        ' The ampersand is written as XML text, and the gauge to every digit given.
+        Dim kmlG As XDocument = KmzEntry(Path.Combine(sOut, "Gauges&Wells.kmz"), "Gauges&Wells.kml", Function(st) XDocument.Load(st))
+        Assert.Equal("Gauges&Wells", kmlG.Descendants().First(Function(e) e.Name.LocalName = "name").Value)
+        Assert.Equal("1234.56789012,2345.67890123,0", kmlG.Descendants().Single(Function(e) e.Name.LocalName = "coordinates").Value.Trim())
 
         ' The rasters and the TIN: an image of each laid over its extent in degrees (north, south, east,
         ' west of the terrain's projected edges, to within a cell).

@@ -638,6 +638,7 @@ errHandler:
         pSpatFilter = New SpatialFilter
         Dim lCurXSCount As Integer
         lCurXSCount = 0
+        Dim cDone As New Microsoft.VisualBasic.Collection
 
         Dim iRasLayerType As Integer
         Dim pSurface As ISurface
@@ -771,6 +772,9 @@ errHandler:
                     sMsg = "Operation cancelled by the user!"
                     GoTo errHandler
                 End If
+                ' A cutline lying in two overlapping tiles is converted for the first only.
+                If cDone.Contains(CStr(pFeature.OID)) Then pFeature = pFeatureCur.NextFeature : Continue While
+                cDone.Add(pFeature.OID, CStr(pFeature.OID))
                 lCurXSCount = lCurXSCount + 1
 
                 'Display Progress of every feature processed 

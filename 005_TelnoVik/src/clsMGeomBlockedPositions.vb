@@ -842,6 +842,7 @@ ErrHand:
       Dim oCol2ndKeys As System.Object
       Dim i2nd As Integer
       Dim pCol1 As Collection
+      Dim pColDone As New Collection
       Dim Fraction1, Fraction2 As Double
       Dim dBlkElev, dXSElev, dUserElev As Double
       Dim XSHydroID As Integer, BlkHydroID As Integer
@@ -1075,8 +1076,9 @@ ErrHand:
         End With
 
         ' With Contains and the tile as the query shape, only obstructions lying wholly inside
-        ' this tile are returned. An obstruction that crosses a tile edge matches no tile and gets
-        ' no rows. One lying inside two overlapping tiles is processed once for each.
+        ' this tile are returned. An obstruction that crosses a tile edge matches no tile, gets
+        ' no rows and is counted as not converted after the loop. One lying inside two
+        ' overlapping tiles is processed for the first only (pColDone holds the OIDs done).
         pFeatureCur1 = pBlockedObsFC.Search(pSpaFilter, False)
         pFeature1 = pFeatureCur1.NextFeature
         pCol2 = New dCollection
@@ -1087,6 +1089,8 @@ ErrHand:
             cSolveError = "Operation cancelled by the user!"
             GoTo ErrorHandler
           End If
+          If pColDone.Contains(CStr(pFeature1.OID)) Then pFeature1 = pFeatureCur1.NextFeature : Continue Do
+          pColDone.Add(pFeature1.OID, CStr(pFeature1.OID))
 
           If MiscUtil.IsDataNull(pFeature1, iBOHydroField) Then
             lSolveError = 20000
@@ -1225,6 +1229,14 @@ ErrHand:
       If Not pFeatureCurTile Is Nothing Then MiscUtil.ReleaseComObject(pFeatureCurTile) : pFeatureCurTile = Nothing
       m_pEditor.StopEditing(True)
       BlockedObsPositionsWk4TerrainTiles = Err.Number
+      ' An obstruction in no single tile was not converted: the positions of the others are
+      ' kept, and -99 makes the caller show m_errMsg.
+      If iCount2ndary < pBlockedObsFC.FeatureCount(Nothing) Then
+        BlockedObsPositionsWk4TerrainTiles = -99
+        m_errMsg = "Failed to convert " & (pBlockedObsFC.FeatureCount(Nothing) - iCount2ndary) & " blocked obstruction features" & vbLf & _
+        "You may have blocked obstructions intersecting multiple tiles." & vbLf & _
+        "TelnoVik requires that each blocked obstruction be completely contained in single tile."
+      End If
       pStepProg.Hide()
 
       Exit Function

@@ -785,6 +785,7 @@ ErrCleanup:
         Dim lNbOfFeats As Integer
         Dim pFieldCount As Integer
         Dim pFieldStruct As ILongArray
+        Dim cDone As New Collection
 
         lErr = 0
 
@@ -1043,7 +1044,9 @@ ErrCleanup:
                     .SpatialRel = esriSpatialRelEnum.esriSpatialRelContains
                 End With
 
-                'Find the input features that lie within the current tile feature.
+                'Find the input features that lie within the current tile feature. One crossing a
+                'tile edge is in no tile and is counted as not converted after the loop; one in two
+                'overlapping tiles is done for the first only (cDone holds the OIDs done).
                 If Not pFCursor Is Nothing Then
                     MiscUtil.ReleaseComObject(pFCursor)
                     pFCursor = Nothing
@@ -1060,6 +1063,8 @@ ErrCleanup:
                     GoTo ErrHandler
 
                 End If
+                If cDone.Contains(CStr(pInFX.OID)) Then pInFX = pFCursor.NextFeature : Continue Do
+                cDone.Add(pInFX.OID, CStr(pInFX.OID))
                 lCNT = lCNT + 1
                 pStepProg.Step()
                 pStepProg.Message = "Processing SA Connection " & lCNT & " ... " & "Hit Esc to Cancel"
@@ -1119,6 +1124,12 @@ ErrCleanup:
         m_pEditor.StopEditing(True)
 
         CalcRiverElevationsWk4TerrainTiles = Err.Number
+        If lCNT < lNbFeature Then
+            CalcRiverElevationsWk4TerrainTiles = -99
+            m_Err = "Failed to convert " & (lNbFeature - lCNT) & " SA Connection features" & vbLf & _
+            "You may have SA Connections intersecting multiple tiles." & vbLf & _
+            "TelnoVik requires that each SA Connection be completely contained in single tile."
+        End If
 
         pStepProg.Hide()
         If m_pUniqueIDExt IsNot Nothing Then

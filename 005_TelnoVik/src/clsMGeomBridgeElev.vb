@@ -683,6 +683,7 @@ ErrHandler:
         Dim lErrCode As Integer
         Dim lFldCount As Integer
         Dim pFldIdxArray As esriSystem.ILongArray
+        Dim cDone As New Microsoft.VisualBasic.Collection
         Init(ApConfigWork.pApProgMgr.pApp)
         If GeoRasNetConfig.g_iRunDebug = DebugFlag.DebugOff Then
             pMouseCursor = New esriFramework.MouseCursor
@@ -911,8 +912,9 @@ ErrHandler:
                 .Geometry = pFeat.Shape
                 .GeometryField = UCase(pGCTerrainTiles.ShapeFieldName)
                 ' With Contains, only bridges lying wholly inside this tile's outline are
-                ' returned. A bridge that crosses a tile edge is matched by no tile, and one
-                ' inside overlapping tiles is processed once for each of them.
+                ' returned. A bridge that crosses a tile edge is matched by no tile and is
+                ' counted as not converted after the loop; one inside overlapping tiles is
+                ' processed for the first of them only (cDone holds the OIDs done).
                 .SpatialRel = esriGeoDatabase.esriSpatialRelEnum.esriSpatialRelContains
             End With
             pFCursor = pGC.Search(pSpatFilter, False)
@@ -925,6 +927,8 @@ ErrHandler:
                     strMsg = "Operation cancelled by the user!"
                     GoTo ErrMsgHandler
                 End If
+                If cDone.Contains(CStr(pFeat2.OID)) Then pFeat2 = pFCursor.NextFeature : Continue Do
+                cDone.Add(pFeat2.OID, CStr(pFeat2.OID))
                 iStrmCh2 = iStrmCh2 + 1
                 pStepPro.Step()
                 pStepPro.Message = "Processing Bridges/Culverts " & CStr(iStrmCh2) & " ... Hit Esc to Cancel"
@@ -952,9 +956,8 @@ ErrHandler:
                             If UCase(pFldName) = UCase(sHydroIDNm) Then
                                 pFeatT.Value(iHIndex3B) = pFeat2.Value(m)
                                 pFeatT.Value(iHIndex2B) = 0
-                                ' iStrmCh2 runs across all tiles and is never reset per tile. A
-                                ' bridge picked up by two tiles takes two slots, and this guard
-                                ' stops the index from running past the array.
+                                ' iStrmCh2 runs across all tiles and is never reset per tile.
+                                ' This guard stops the index from running past the array.
                                 If adOIDs.Length >= iStrmCh2 Then
                                     pFeatT.Value(iHIndex2B) = CInt(adOIDs(iStrmCh2 - 1))
                                 End If
@@ -979,6 +982,12 @@ ErrHandler:
         End If
         m_pEditor.StopEditing(True)
         CalcBCElevationsWk4TerrainTiles = Err.Number
+        If iStrmCh2 < lFtrCt Then
+            CalcBCElevationsWk4TerrainTiles = -99
+            m_errMsg = "Failed to convert " & CStr(lFtrCt - iStrmCh2) & " bridge/culvert features" & vbLf & _
+                "You may have bridges/culverts intersecting multiple tiles." & vbLf & _
+                "TelnoVik requires that each bridge/culvert be completely contained in single tile."
+        End If
         pStepPro.Hide()
 
         If Not m_pUniqueIDExt Is Nothing Then

@@ -838,6 +838,7 @@ errHandlerC:
         Dim lErr As Integer
         Dim pApLayer As ApLayer
         Dim pSurface As ISurface
+        Dim cDone As New Collection
 
         On Error GoTo errHandlerC
 
@@ -1113,8 +1114,9 @@ errHandlerC:
                 .Geometry = pTileFeat.Shape
                 .GeometryField = UCase(pFromFClass.ShapeFieldName)
                 ' Only inline features that lie wholly inside the tile polygon are selected. A
-                ' line crossing a tile boundary is contained by no tile and gets no 3D feature. If
-                ' tiles overlap, a line inside both is processed once per tile.
+                ' line crossing a tile boundary is contained by no tile, gets no 3D feature and is
+                ' counted as not converted after the loop. If tiles overlap, a line inside both is
+                ' processed for the first only (cDone holds the OIDs done).
                 .SpatialRel = esriSpatialRelEnum.esriSpatialRelContains
             End With
             'Features of the current tile
@@ -1126,7 +1128,10 @@ errHandlerC:
                     sErrMsg = "Operation cancelled by the user!"
                     GoTo errHandler
 
+                ElseIf cDone.Contains(CStr(pFeat2D.OID)) Then
+                    pFeat2D = pFeatCursor.NextFeature
                 Else
+                    cDone.Add(pFeat2D.OID, CStr(pFeat2D.OID))
                     ' ipCount is not reset per tile, so IDs keep advancing across tiles. The ID
                     ' order follows tile order first, then cursor order within each tile.
                     ipCount = ipCount + 1
@@ -1200,6 +1205,12 @@ errHandlerC:
         m_pEditor.StopEditing(True)
 
         CalcIWElevationsWk4TerrainTiles = Err.Number
+        If ipCount < iCount Then
+            CalcIWElevationsWk4TerrainTiles = -99
+            m_Err = "Failed to convert " & CStr(iCount - ipCount) & " inline structure features" & vbLf & _
+                "You may have inline structures intersecting multiple tiles." & vbLf & _
+                "TelnoVik requires that each inline structure be completely contained in single tile."
+        End If
 
         pStepProgressor.Hide()
 

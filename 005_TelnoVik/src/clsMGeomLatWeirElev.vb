@@ -1009,6 +1009,7 @@ hell:
 
         Dim iCount2 As Integer
         Dim iterCount As Integer
+        Dim cDone As New Collection
         iterCount = 0
         iCount2 = 0
         For iterCount = 0 To itCount - 1
@@ -1052,8 +1053,9 @@ hell:
                 .Geometry = pTerrFeat.Shape
                 .GeometryField = UCase(pTerrainTileFeatClass.ShapeFieldName)
                 ' Contains selects only structures lying wholly inside this tile. A structure that
-                ' crosses a tile boundary is inside no single tile and gets no 3D feature. A
-                ' structure inside overlapping tiles is written once for each of them.
+                ' crosses a tile boundary is inside no single tile, gets no 3D feature and is
+                ' counted as not converted after the loop. A structure inside overlapping tiles is
+                ' written for the first of them only (cDone holds the OIDs done).
                 .SpatialRel = esriSpatialRelEnum.esriSpatialRelContains
             End With
 
@@ -1070,6 +1072,8 @@ hell:
 
                     GoTo ErrHandler
                 End If
+                If cDone.Contains(CStr(pSrcFeat.OID)) Then pSrcFeat = pLStrFCursor.NextFeature : Continue While
+                cDone.Add(pSrcFeat.OID, CStr(pSrcFeat.OID))
 
                 ' iCount2 runs on across all tiles, so new IDs are handed out in processing order
                 ' over the whole run, not per tile.
@@ -1137,6 +1141,12 @@ hell:
         m_pEditor.StopEditing(True)
 
         CalcLWElevationsWk4TerrainTiles = Err.Number
+        If iCount2 < lMaxUIDGet Then
+            CalcLWElevationsWk4TerrainTiles = -99
+            m_err = "Failed to convert " & CStr(lMaxUIDGet - iCount2) & " lateral structure features" & vbLf & _
+                "You may have lateral structures intersecting multiple tiles." & vbLf & _
+                "TelnoVik requires that each lateral structure be completely contained in single tile."
+        End If
 
         pStepProgressor.Hide()
 

@@ -619,6 +619,7 @@ ErrorHandler:
         ' LOOP THROUGH EACH TERRAIN TILE
         '-------------------------------------------------------------
         Dim lCounter As Integer
+        Dim cDone As New Collection
         pPointCollect = New dCollection
         lzz = 0
         lCounter = 0
@@ -657,7 +658,9 @@ ErrorHandler:
                 pSurface = CType(pGeoDataset, ISurface)   'define terrain data
             End If
 
-            'Create a spatial filter to select out the Ineffective Area Polygons that lie within the current tile
+            'Create a spatial filter to select out the Ineffective Area Polygons that lie within the current tile.
+            'One crossing a tile edge is in no tile and is counted as not converted after the loop; one in two
+            'overlapping tiles is done for the first only (cDone holds the OIDs done).
             pIASpatialFilter = New SpatialFilter
             With pIASpatialFilter
                 .Geometry = pFeature.Shape
@@ -676,6 +679,8 @@ ErrorHandler:
                     sErr = "Operation cancelled by the user!"
                     GoTo ErrorReport
                 End If
+                If cDone.Contains(CStr(pIAPolyFeature.OID)) Then pIAPolyFeature = pIACursor.NextFeature : Continue While
+                cDone.Add(pIAPolyFeature.OID, CStr(pIAPolyFeature.OID))
                 If MiscUtil.IsDataNull(pIAPolyFeature, iIAHydroID) Then
                     IAreaPositionsWk4TerrainTiles = 20000
                     sErr = vbNewLine & "HydroID attribute is not populated " & _
@@ -875,6 +880,12 @@ ErrorHandler:
 
         ' Every raised error jumps to ErrorHandler, so Err.Number is 0 here and success returns 0.
         IAreaPositionsWk4TerrainTiles = Err.Number
+        If lCounter < lCount Then
+            IAreaPositionsWk4TerrainTiles = -99
+            m_err = "Failed to convert " & (lCount - lCounter) & " ineffective area features" & vbNewLine & _
+                "You may have ineffective areas intersecting multiple tiles." & vbNewLine & _
+                "TelnoVik requires that each ineffective area be completely contained in single tile."
+        End If
 
         progressor.Hide()
 

@@ -890,6 +890,7 @@ ErrorHandler:
         Dim pCurve As ICurve
         Dim bRightSide As Boolean
         Dim idx As Integer
+        Dim cDone As New Collection
 
         ' The function can be entered directly, so the application, map and editor references are
         ' reloaded before use.
@@ -1152,7 +1153,9 @@ ErrorHandler:
                     ' The levee class's own shape field name is used here in upper case.
                     .GeometryField = UCase(pLev3DFeaCls.ShapeFieldName)
                     ' Contains only matches levees lying wholly inside this tile polygon. A levee
-                    ' that spans two tiles is contained by neither, so it gets no rows.
+                    ' that spans two tiles is contained by neither, so it gets no rows and is
+                    ' counted as not converted after the loop. One inside two overlapping tiles is
+                    ' done for the first only (cDone holds the OIDs done).
                     .SpatialRel = esriSpatialRelEnum.esriSpatialRelContains
                 End With
                 ' In tiled mode the levee cursor is replaced for each tile. Which levees are
@@ -1168,6 +1171,8 @@ ErrorHandler:
             Dim pFeatLevee3D As IFeature
             pFeatLevee3D = pCursor.NextFeature
             While Not pFeatLevee3D Is Nothing
+                If cDone.Contains(CStr(pFeatLevee3D.OID)) Then pFeatLevee3D = pCursor.NextFeature : Continue While
+                cDone.Add(pFeatLevee3D.OID, CStr(pFeatLevee3D.OID))
 
                 i = i + 1
                 pStepPro.Step()
@@ -1392,6 +1397,12 @@ ErrorHandler:
         '----END PROCESSING
 
         LeveePositionsWk4TerrainTiles = Err.Number
+        If i < pLev3DFeaCls.FeatureCount(Nothing) Then
+            LeveePositionsWk4TerrainTiles = -99
+            m_err = "Failed to convert " & CStr(pLev3DFeaCls.FeatureCount(Nothing) - i) & " levee features" & vbCrLf & _
+                "You may have levees intersecting multiple tiles." & vbCrLf & _
+                "TelnoVik requires that each levee be completely contained in single tile."
+        End If
         pStepPro.Hide()
         Exit Function
 ' ManualError falls through into ErrorHandler. Manual stops and runtime errors therefore share the

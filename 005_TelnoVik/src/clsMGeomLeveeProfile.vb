@@ -1334,6 +1334,7 @@ errhandler:
         Dim iLv As Integer
         iLv = 0
         Dim iCountTerrainSurface As Integer
+        Dim cDone As New Collection
 
         'loop through all terrain tiles
         For iCountTerrainSurface = 0 To iNumTiles - 1
@@ -1382,7 +1383,8 @@ errhandler:
                     ' The shape field name is upper-cased before being set on the filter.
                     .GeometryField = UCase(pLeveesFClass.ShapeFieldName)
                     ' Contains, not intersects, so a levee crossing a tile edge is not drawn
-                    ' from a partial surface.
+                    ' from a partial surface; it is counted as not converted after the loop. A
+                    ' levee inside two overlapping tiles is done for the first only (cDone).
                     .SpatialRel = esriSpatialRelEnum.esriSpatialRelContains
                 End With
 
@@ -1403,6 +1405,8 @@ errhandler:
                     sMsg = "Operation cancelled by the user!"
                     GoTo ErrExit
                 End If
+                If cDone.Contains(CStr(pFIn.OID)) Then pFIn = pCursor.NextFeature : Continue While
+                cDone.Add(pFIn.OID, CStr(pFIn.OID))
                 ' The counter runs across all tiles, so unique IDs and progress are indexed
                 ' over the whole run, not per tile.
                 iLv = iLv + 1
@@ -1620,6 +1624,12 @@ errhandler:
         End If
 
         ProfileCompletionWk4TiledTerrain = Err.Number
+        If iLv < iCountFeatureSurface Then
+            ProfileCompletionWk4TiledTerrain = -99
+            m_err = "Failed to convert " & (iCountFeatureSurface - iLv) & " levee features" & vbLf & _
+                "You may have levees intersecting multiple tiles." & vbLf & _
+                "TelnoVik requires that each levee be completely contained in single tile."
+        End If
         ProgBar.Hide()
 
         Exit Function

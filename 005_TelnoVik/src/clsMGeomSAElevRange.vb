@@ -864,6 +864,7 @@ err1:
         Dim pSurface2 As ISurface
         Dim pTin2 As ITin
         Dim ii As Integer
+        Dim cDone As New Collection
 
         Dim pDataset3 As IDataset
         pDataset3 = pFtrClass
@@ -911,7 +912,9 @@ err1:
             pFeatureCursor = pFtrClass.Search(pSpatFilter, False)
 
             ' The counter restarts for each tile, so the progress message counts features
-            ' within the current tile only.
+            ' within the current tile only. cDone holds the OIDs done in any tile: an area in
+            ' no tile (one crossing a tile edge) is counted as not converted after the loop. An
+            ' area in two overlapping tiles is done again, which stores its range once more.
             j = 0
             'For each queried (from curr tile) feature
             pFeature = pFeatureCursor.NextFeature
@@ -921,6 +924,7 @@ err1:
                     errmsg = "Operation cancelled by the user!" : GoTo err
                 End If
                 j = j + 1
+                If Not cDone.Contains(CStr(pFeature.OID)) Then cDone.Add(pFeature.OID, CStr(pFeature.OID))
                 pProgressB.Step()
                 pProgressB.Message = "Processing Storage Areas " & j & " ... Hit Esc to Cancel"
 
@@ -1019,6 +1023,12 @@ err1:
 
         MiscUtil.ResetMapSelection(pSelSet, pFtrLayer, m_pMXDoc)
         CalcElevationRangeWk4TerrainTiles = Err.Number
+        If cDone.Count < pFeatCount Then
+            CalcElevationRangeWk4TerrainTiles = -99
+            m_err = "Failed to convert " & (pFeatCount - cDone.Count) & " storage area features" & vbLf & _
+                "You may have storage areas intersecting multiple tiles." & vbLf & _
+                "TelnoVik requires that each storage area be completely contained in single tile."
+        End If
 
         pProgressB.Hide()
 

@@ -1034,6 +1034,7 @@ errHandler:
         Dim alElevList As ArrayList = Nothing
         Dim iProfilePtDone As Integer = 0
         Dim pSpatialFilter As ISpatialFilter
+        Dim cDone As New Collection
         ' One pass per tile feature in cursor order. The outer cursor supplies one feature per
         ' iteration, so iTileCount must equal the class's feature count.
         For iProfilePtDone = 0 To iTileCount - 1
@@ -1078,9 +1079,9 @@ errHandler:
             'Use a spatial filter to select the storage areas contained in the tile
             pSpatialFilter = New SpatialFilter
             ' Contains keeps only storage areas that lie wholly inside this tile. An area that
-            ' crosses a tile edge is processed by no tile. An area inside two overlapping
-            ' tiles is written twice, and the delete before writing leaves the rows from the
-            ' later tile.
+            ' crosses a tile edge is processed by no tile and is counted as not converted after
+            ' the loop (cDone holds the OIDs done). An area inside two overlapping tiles is
+            ' written twice, and the delete before writing leaves the rows from the later tile.
             With pSpatialFilter
                 .Geometry = pTileFeature.Shape
                 .GeometryField = UCase(pStorAreaFC.ShapeFieldName)
@@ -1109,6 +1110,7 @@ errHandler:
                 End If
 
                 iMaxFeatures = iMaxFeatures + 1
+                If Not cDone.Contains(CStr(pStorAreaFeature.OID)) Then cDone.Add(pStorAreaFeature.OID, CStr(pStorAreaFeature.OID))
 
                 pPro.Message = "Calculating Elevation-Volume data for storage area OID " + CStr(pStorAreaFeature.OID) + " ... Hit Esc to Cancel"
                 'Check if area id field is null
@@ -1282,6 +1284,12 @@ errHandler:
         MiscUtil.ResetMapSelection(pSelectionSet, pStorAreaFLayer, m_pMXDoc)
 
         CalcElevationVolumeWk4TerrainTiles = Err.Number
+        If cDone.Count < pStorAreaFC.FeatureCount(Nothing) Then
+            CalcElevationVolumeWk4TerrainTiles = -99
+            m_err = "Failed to convert " & (pStorAreaFC.FeatureCount(Nothing) - cDone.Count) & " storage area features" & vbLf & _
+                "You may have storage areas intersecting multiple tiles." & vbLf & _
+                "TelnoVik requires that each storage area be completely contained in single tile."
+        End If
         pPro.Hide()
 
         Exit Function

@@ -922,6 +922,7 @@ CloseandResetSA:
         pTrackCancel = New ESRI.ArcGIS.Display.CancelTracker
 
         Dim i2 As Integer = 0
+        Dim cDone As New Collection
 
         pTile = pTilecursor.NextFeature()
         While Not pTile Is Nothing
@@ -953,8 +954,9 @@ CloseandResetSA:
                 .Geometry = pTile.Shape
                 .GeometryField = UCase(pFeatureClass.ShapeFieldName)
                 ' The tile is the filter geometry, so only storage areas lying wholly inside this
-                ' tile are returned. An area that crosses a tile edge matches no tile and gets no
-                ' points. An area inside two overlapping tiles is processed once per tile, and
+                ' tile are returned. An area that crosses a tile edge matches no tile, gets no
+                ' points and is counted as not converted after the loop (cDone holds the OIDs
+                ' done). An area inside two overlapping tiles is processed once per tile, and
                 ' each pass deletes the points the earlier pass wrote.
                 .SpatialRel = ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelContains
             End With
@@ -968,6 +970,7 @@ CloseandResetSA:
                     GoTo CloseAndExit
                 End If
                 i = i + 1
+                If Not cDone.Contains(CStr(pFeature.OID)) Then cDone.Add(pFeature.OID, CStr(pFeature.OID))
                 pQueryFilter = New ESRI.ArcGIS.Geodatabase.QueryFilter
                 pQueryFilter.WhereClause = pFieldsElev.Name & " = " & pFeature.Value(AttIndex)
                 pUt = pApProgMgr.pUtils
@@ -1111,6 +1114,12 @@ CloseandResetSA:
         m_pEditor.StopEditing(True)
         Call MiscUtil.ResetMapSelection(pSelectionSet, pFeatureLayer, m_pMXDoc)
         TINPointExtractionWk4TerrainTiles = Err.Number
+        If cDone.Count < pFeatureClass.FeatureCount(Nothing) Then
+            TINPointExtractionWk4TerrainTiles = -99
+            m_err = "Failed to convert " & CStr(pFeatureClass.FeatureCount(Nothing) - cDone.Count) & " storage area features" & vbLf & _
+                "You may have storage areas intersecting multiple tiles." & vbLf & _
+                "TelnoVik requires that each storage area be completely contained in single tile."
+        End If
         pStepProgressor.Hide()
         Exit Function
 

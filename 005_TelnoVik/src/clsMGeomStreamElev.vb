@@ -974,6 +974,7 @@ ErrorHandler:
             End If
             Dim j As Integer = 0
             Dim pSpatFilt As ISpatialFilter = Nothing
+            Dim cDone As New Collection
 
 
             iCounter = 0
@@ -1006,8 +1007,9 @@ ErrorHandler:
                     .Geometry = pStreamCntr2DFeat.Shape
                     .GeometryField = UCase(pStrmCntr2DFC.ShapeFieldName)
                     ' Contains keeps only centerlines lying entirely within the tile. A line
-                    ' crossing a tile boundary matches no tile and gets no 3D feature, and one
-                    ' inside two overlapping tiles is converted once per tile.
+                    ' crossing a tile boundary matches no tile, gets no 3D feature and is counted
+                    ' as not converted after the loop; one inside two overlapping tiles is
+                    ' converted for the first only (cDone holds the OIDs done).
                     .SpatialRel = esriSpatialRelEnum.esriSpatialRelContains
                 End With
                 pSearchCursor = pStrmCntr2DFC.Search(pSpatFilt, False)
@@ -1019,6 +1021,8 @@ ErrorHandler:
                         sErrMsg = "Operation cancelled by the user!"
                         GoTo DoCleanScript
                     End If
+                    If cDone.Contains(CStr(pFeat.OID)) Then pFeat = pSearchCursor.NextFeature : Continue Do
+                    cDone.Add(pFeat.OID, CStr(pFeat.OID))
                     ' iCounter runs across all tiles, so generated IDs are indexed by overall
                     ' processing order, not by position within a tile.
                     iCounter += 1
@@ -1081,6 +1085,12 @@ ErrorHandler:
             m_pEditor.StopEditing(True)
 
             CalcRiverElevationsWk4TerrainTiles = Err.Number
+            If iCounter < uidCount Then
+                CalcRiverElevationsWk4TerrainTiles = -99
+                m_err = "Failed to convert " & CStr(uidCount - iCounter) & " river features" & vbNewLine & _
+                    "You may have river reaches intersecting multiple tiles." & vbNewLine & _
+                    "TelnoVik requires that each river reach be completely contained in single tile."
+            End If
 
 
             pStepPro.Hide()

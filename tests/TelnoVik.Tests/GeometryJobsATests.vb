@@ -445,8 +445,8 @@ Public Class GeometryJobsATests
         Assert.Empty(Directory.GetFiles(Path.GetDirectoryName(sSdf), Path.GetFileNameWithoutExtension(sSdf) & "_RAS*"))
     End Sub
 
-    ''' <summary>A terrain tile of the example folder over X x0 to x1, the example's full Y range.</summary>
-    Private Shared Sub AddTile(ByVal tiles As IFeatureClass, ByVal x0 As Double, ByVal x1 As Double, ByVal iType As Integer, ByVal sName As String)
+    ''' <summary>A terrain tile of the example folder (the last started here, unless given) over X x0 to x1, the example's full Y range.</summary>
+    Friend Shared Sub AddTile(ByVal tiles As IFeatureClass, ByVal x0 As Double, ByVal x1 As Double, ByVal iType As Integer, ByVal sName As String, Optional ByVal sDir As String = Nothing)
         Dim ring As IPointCollection = New Polygon
         For Each xy As Double() In {({x0, 2000.0}), ({x0, 2400.0}), ({x1, 2400.0}), ({x1, 2000.0})}
             Dim p As IPoint = New Point
@@ -458,7 +458,7 @@ Public Class GeometryJobsATests
         f.Shape = ring
         f.Value(tiles.FindField("TerrainType")) = iType
         f.Value(tiles.FindField("TileName")) = sName
-        f.Value(tiles.FindField("TileDirectory")) = m_sDir
+        f.Value(tiles.FindField("TileDirectory")) = If(sDir, m_sDir)
         f.Store()
     End Sub
 
@@ -562,6 +562,21 @@ Public Class GeometryJobsATests
                 Assert.InRange(pts.Point(i).Z, 99 + 0.003 * (1600 - pts.Point(i).X) - 0.3, 99 + 0.003 * (1600 - pts.Point(i).X) + 0.3)
             Next
         Next
+    End Sub
+
+    <Fact>
+    Public Sub StreamProfilesOnOverlappingTilesTakeEachReachOnceAndFailOnOneInNoTile()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        SetTerrain(host, False, True)
+        ' Upper (x 1000 to 1300) crosses the first two tiles' edges; Lower (x 1300 to 1600) lies in the last two.
+        For Each t As Double() In {({1000.0, 1250.0}), ({1240.0, 1600.0}), ({1290.0, 1600.0})}
+            AddTile(FC(host, "TerrainTiles"), t(0), t(1), 0, "Terrain")
+        Next
+        Using boxes As New Dialogs()
+            host.CreateItem("TelnoVik.clsMGeomStreamAll").StreamAllWp(1, host.Application)
+            Assert.Equal({"All Stream Tools: Error occurred in Elevations tool!"}, boxes.Texts)
+        End Using
+        Assert.Equal(1, FC(host, "River3D").FeatureCount(Nothing))
     End Sub
 
     <Fact>

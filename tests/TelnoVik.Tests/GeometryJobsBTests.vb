@@ -33,9 +33,13 @@ Public Class GeometryJobsBTests
         Return f.Controls.Find(sName, True).First()
     End Function
 
+    ''' <summary>The folder of the example copy the host was last started on.</summary>
+    Private Shared m_sDir As String
+
     ''' <summary>The host started on a copy of the example (configuration loaded afresh), the terrain the grid or the TIN.</summary>
     Private Shared Function StartHost(Optional ByVal bTin As Boolean = False, Optional ByVal bTiled As Boolean = False) As ArcMapHost.ExtensionHost
         Dim sDir As String = ExampleHost.CopyExample(Path.Combine(Path.GetTempPath(), "telnovik-geo-" & Guid.NewGuid().ToString("N"), "example"))
+        m_sDir = sDir
         Dim host As ArcMapHost.ExtensionHost = ExampleHost.StartHost(sDir)
         host.CreateItem("TelnoVik.clsMGeomLeveePositions")
         ' The terrain options as Layer Setup records them.
@@ -214,6 +218,73 @@ Public Class GeometryJobsBTests
         Assert.Equal(401, CInt(V(Assert.Single(Rows(host, "BlockedPositions")), "BO2DID")))
     End Sub
 
+    ''' <summary>Two grid tiles of the example, west and east, overlapping over x - 110 to x + 110.</summary>
+    Private Shared Sub AddTilesOverlappingAt(ByVal host As ArcMapHost.ExtensionHost, ByVal x As Double)
+        GeometryJobsATests.AddTile(CType(Table(host, "TerrainTiles"), IFeatureClass), 1000, x + 110, 0, "Terrain", m_sDir)
+        GeometryJobsATests.AddTile(CType(Table(host, "TerrainTiles"), IFeatureClass), x - 110, 1600, 0, "Terrain", m_sDir)
+    End Sub
+
+    ''' <summary>On tiles overlapping at the example's area (at x), it lies in both and gets its positions once; a new area crossing their edges is told of.</summary>
+    <Theory>
+    <InlineData("BlockedPositions", "BlockedObs", "BlockedPositions", "BO2DID", 1245)>
+    <InlineData("IneffPositions", "InEffAreas", "IneffectivePositions", "IA2DID", 1380)>
+    Public Sub PositionsOnTilesTakeEachAreaOnceAndTellOfOneInNoTile(ByVal sClass As String, ByVal sLayer As String, ByVal sTable As String, ByVal s2DID As String, ByVal x As Double)
+        Dim host As ArcMapHost.ExtensionHost = StartHost(bTiled:=True)
+        AddTilesOverlappingAt(host, x)
+        Dim oHydroID As Object = V(Rows(host, sLayer).First(), "HydroID")
+        Dim f As IFeature = CType(Table(host, sLayer), IFeatureClass).CreateFeature()
+        f.Shape = Box(x - 125, 2370, x + 125, 2390)
+        f.Value(f.Fields.FindField("HydroID")) = 999
+        f.Store()
+        Using d As New Dialogs()
+            Click(host, "clsMGeom" & sClass)
+            Assert.Contains(": Failed to convert 1 ", Assert.Single(d.Texts))
+        End Using
+        Assert.Equal(oHydroID, V(Assert.Single(Rows(host, sTable)), s2DID))
+    End Sub
+
+    ''' <summary>On tiles overlapping at the example's line (at x), it lies in both and gets one profile; a new line crossing their edges is told of.</summary>
+    <Theory>
+    <InlineData("SAConnElev", "SAConnections", "SAC2DID", 1510)>
+    <InlineData("BridgeElev", "Bridges", "BC2DID", 1400)>
+    <InlineData("InWeirElev", "InlineStructures", "IS2DID", 1200)>
+    <InlineData("LatWeirElev", "LateralStructures", "LS2DID", 1500)>
+    <InlineData("LeveeProfile", "Levees", "Lev2DID", 1420)>
+    Public Sub ProfilesOnTilesTakeEachLineOnceAndTellOfOneInNoTile(ByVal sKind As String, ByVal sLayer As String, ByVal s2DID As String, ByVal x As Double)
+        Dim host As ArcMapHost.ExtensionHost = StartHost(bTiled:=True)
+        AddTilesOverlappingAt(host, x)
+        Dim oHydroID As Object = V(Rows(host, sLayer).First(), "HydroID")
+        Dim f As IFeature = CType(Table(host, sLayer), IFeatureClass).CreateFeature()
+        f.Shape = Line(x - 125, 2370, x + 125, 2370)
+        f.Value(f.Fields.FindField("HydroID")) = 999
+        f.Store()
+        Using d As New Dialogs()
+            Click(host, "clsMGeom" & sKind)
+            Assert.Contains(": Failed to convert 1 ", Assert.Single(d.Texts))
+        End Using
+        Assert.Equal(oHydroID, V(Assert.Single(Rows(host, sLayer & "3D")), s2DID))
+    End Sub
+
+    <Fact>
+    Public Sub LeveePositionsOnTilesTakeEachLeveeOnceAndTellOfOneInNoTile()
+        Dim host As ArcMapHost.ExtensionHost = StartHost(bTiled:=True)
+        ' The levee (x 1320 to 1520) lies in both tiles; a new profile crosses both tiles' edges.
+        AddTilesOverlappingAt(host, 1420)
+        Using d As New Dialogs()
+            Click(host, "clsMGeomLeveeProfile")
+            AllSucceeded(d, 1)
+        End Using
+        Dim f As IFeature = CType(Table(host, "Levees3D"), IFeatureClass).CreateFeature()
+        f.Shape = Line(1295, 2370, 1545, 2370)
+        f.Value(f.Fields.FindField("HydroID")) = 999
+        f.Store()
+        Using d As New Dialogs()
+            Click(host, "clsMGeomLeveePositions")
+            Assert.Contains(": Failed to convert 1 ", Assert.Single(d.Texts))
+        End Using
+        Assert.Equal({104, 105}, Rows(host, "LeveePositions").Select(Function(r) CInt(V(r, "XS2DID"))).OrderBy(Function(i) i))
+    End Sub
+
     ''' <summary>River and reach names, stations and 3D profiles of a kind of structure, one command each, after the stream stations.</summary>
     <Theory>
     <InlineData("Bridge", "Bridges", "BC2DID", "Lower", 200)>
@@ -293,6 +364,27 @@ Public Class GeometryJobsBTests
             Click(host, "clsMGeomSAElevRange")
             Assert.Contains("HydroID for storage area feature OID 3 is null.", Assert.Single(d.Texts))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub StorageAreaToolsOnTilesTellOfAnAreaInNoTile()
+        Dim host As ArcMapHost.ExtensionHost = StartHost(bTiled:=True)
+        ' Both areas (x 1440 to 1580) lie in both tiles; a new one crosses both tiles' edges.
+        AddTilesOverlappingAt(host, 1510)
+        Dim f As IFeature = CType(Table(host, "StorArea"), IFeatureClass).CreateFeature()
+        f.Shape = Box(1385, 2300, 1635, 2340)
+        f.Value(f.Fields.FindField("HydroID")) = 999
+        f.Store()
+        Using d As New Dialogs()
+            Click(host, "clsMGeomSAElevRange")
+            Click(host, "clsMGeomSAElevVolume")
+            Click(host, "clsMGeomSATINPts")
+            Assert.Equal(3, d.Texts.Where(Function(t) t.Contains(": Failed to convert 1 ")).Count())
+        End Using
+        ' Each of the two areas has one elevation-volume curve.
+        Dim ev As List(Of IRow) = Rows(host, "ElevVol")
+        Assert.Equal({801, 802}, ev.Select(Function(r) CInt(V(r, "SAID"))).Distinct().OrderBy(Function(i) i))
+        Assert.Equal(ev.Count, ev.Select(Function(r) V(r, "SAID") & " " & V(r, "Elevation")).Distinct().Count())
     End Sub
 
     <Fact>
@@ -684,7 +776,7 @@ Public Class GeometryJobsBTests
         End Using
         ' The storage areas hold water over the TIN triangles inside them.
         Assert.All(Rows(host, "StorArea"), Sub(sa) Assert.True(Rows(host, "ElevVol").Where(Function(ev) V(ev, "SAID").Equals(V(sa, "HydroID"))).Max(Function(ev) CDbl(V(ev, "Volume"))) > 0))
-        ' The connection runs over both tiles.
+        ' The connection (x 1510) lies in the east tile.
         Assert.Single(Rows(host, "SAConnections3D"))
         Assert.All(Zs(host, "SAConnections3D"), Sub(z) Assert.InRange(z, ZMin, ZMax))
         Dim r As IRow = Assert.Single(Rows(host, "IneffectivePositions"))

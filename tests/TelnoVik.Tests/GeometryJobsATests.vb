@@ -300,6 +300,21 @@ Public Class GeometryJobsATests
     End Sub
 
     <Fact>
+    Public Sub XSElevationsOnOverlappingTilesConvertEachCutLineOnce()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        SetTerrain(host, False, True)
+        ' Two tiles of a copy of the grid that the map does not show, overlapping from x 1200 to 1400.
+        For Each sExt As String In {".flt", ".hdr", ".prj"}
+            File.Copy(Path.Combine(m_sDir, "Terrain" & sExt), Path.Combine(m_sDir, "GridTile" & sExt), True)
+        Next
+        AddTile(FC(host, "TerrainTiles"), 1000, 1400, 0, "GridTile")
+        AddTile(FC(host, "TerrainTiles"), 1200, 1600, 0, "GridTile")
+
+        Assert.Equal(0, RunSilent(host, "TelnoVik.clsMGeomXSElev", "CalcXSElevationsWp"))
+        Assert.Equal(6, FC(host, "XSCutLines3D").FeatureCount(Nothing))
+    End Sub
+
+    <Fact>
     Public Sub XSElevationsMakeTheProfilesAndUpdateElevationsTakesTheBathymetry()
         Dim host As ArcMapHost.ExtensionHost = StartHost()
         SetTerrain(host, False)

@@ -140,6 +140,18 @@ Public Class GeometryJobsATests
         Assert.Equal(nBefore + FC(host, "River").FeatureCount(Nothing), nSaved)
     End Sub
 
+    <Fact>
+    Public Sub CreateFlowPathsReportsTheErrorOfALayerNotDrawnWithOneSymbol()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        Dim map As IMap = host.Document.FocusMap
+        CType(Enumerable.Range(0, map.LayerCount).Select(Function(i) map.Layer(i)).First(Function(l) l.Name = "Flowpaths"), IGeoFeatureLayer).Renderer = New ClassBreaksRenderer()
+
+        Using boxes As New Dialogs(System.Windows.Forms.DialogResult.No)
+            host.CreateItem("TelnoVik.clsMGeomCreateFlowpaths").OnClick()
+            Assert.True(boxes.Texts.Count = 1 AndAlso boxes.Texts(0).Contains("Error occurred") AndAlso boxes.Texts(0).Contains("cast"), String.Join(vbLf, boxes.Texts))
+        End Using
+    End Sub
+
     ''' <summary>The preprocessing terrain options in the configuration: a TIN or grid, single or tiled.</summary>
     Private Shared Sub SetTerrain(ByVal host As ArcMapHost.ExtensionHost, ByVal bTIN As Boolean, Optional ByVal bTiled As Boolean = False)
         host.CreateItem("TelnoVik.clsMGeomLayerSetup")
@@ -285,6 +297,21 @@ Public Class GeometryJobsATests
         End Using
         Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateNotEditing, ApConfigWork.Editor.EditState)
         Assert.False(CObj(host.Application.StatusBar.ProgressBar).Visible)
+    End Sub
+
+    <Fact>
+    Public Sub XSElevationsOnOverlappingTilesConvertEachCutLineOnce()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        SetTerrain(host, False, True)
+        ' Two tiles of a copy of the grid that the map does not show, overlapping from x 1200 to 1400.
+        For Each sExt As String In {".flt", ".hdr", ".prj"}
+            File.Copy(Path.Combine(m_sDir, "Terrain" & sExt), Path.Combine(m_sDir, "GridTile" & sExt), True)
+        Next
+        AddTile(FC(host, "TerrainTiles"), 1000, 1400, 0, "GridTile")
+        AddTile(FC(host, "TerrainTiles"), 1200, 1600, 0, "GridTile")
+
+        Assert.Equal(0, RunSilent(host, "TelnoVik.clsMGeomXSElev", "CalcXSElevationsWp"))
+        Assert.Equal(6, FC(host, "XSCutLines3D").FeatureCount(Nothing))
     End Sub
 
     <Fact>
@@ -445,8 +472,8 @@ Public Class GeometryJobsATests
         Assert.Empty(Directory.GetFiles(Path.GetDirectoryName(sSdf), Path.GetFileNameWithoutExtension(sSdf) & "_RAS*"))
     End Sub
 
-    ''' <summary>A terrain tile of the example folder over X x0 to x1, the example's full Y range.</summary>
-    Private Shared Sub AddTile(ByVal tiles As IFeatureClass, ByVal x0 As Double, ByVal x1 As Double, ByVal iType As Integer, ByVal sName As String)
+    ''' <summary>A terrain tile of the example folder (the last started here, unless given) over X x0 to x1, the example's full Y range.</summary>
+    Friend Shared Sub AddTile(ByVal tiles As IFeatureClass, ByVal x0 As Double, ByVal x1 As Double, ByVal iType As Integer, ByVal sName As String, Optional ByVal sDir As String = Nothing)
         Dim ring As IPointCollection = New Polygon
         For Each xy As Double() In {({x0, 2000.0}), ({x0, 2400.0}), ({x1, 2400.0}), ({x1, 2000.0})}
             Dim p As IPoint = New Point
@@ -458,7 +485,7 @@ Public Class GeometryJobsATests
         f.Shape = ring
         f.Value(tiles.FindField("TerrainType")) = iType
         f.Value(tiles.FindField("TileName")) = sName
-        f.Value(tiles.FindField("TileDirectory")) = m_sDir
+        f.Value(tiles.FindField("TileDirectory")) = If(sDir, m_sDir)
         f.Store()
     End Sub
 
@@ -562,6 +589,21 @@ Public Class GeometryJobsATests
                 Assert.InRange(pts.Point(i).Z, 99 + 0.003 * (1600 - pts.Point(i).X) - 0.3, 99 + 0.003 * (1600 - pts.Point(i).X) + 0.3)
             Next
         Next
+    End Sub
+
+    <Fact>
+    Public Sub StreamProfilesOnOverlappingTilesTakeEachReachOnceAndFailOnOneInNoTile()
+        Dim host As ArcMapHost.ExtensionHost = StartHost()
+        SetTerrain(host, False, True)
+        ' Upper (x 1000 to 1300) crosses the first two tiles' edges; Lower (x 1300 to 1600) lies in the last two.
+        For Each t As Double() In {({1000.0, 1250.0}), ({1240.0, 1600.0}), ({1290.0, 1600.0})}
+            AddTile(FC(host, "TerrainTiles"), t(0), t(1), 0, "Terrain")
+        Next
+        Using boxes As New Dialogs()
+            host.CreateItem("TelnoVik.clsMGeomStreamAll").StreamAllWp(1, host.Application)
+            Assert.Equal({"All Stream Tools: Error occurred in Elevations tool!"}, boxes.Texts)
+        End Using
+        Assert.Equal(1, FC(host, "River3D").FeatureCount(Nothing))
     End Sub
 
     <Fact>

@@ -224,45 +224,30 @@ Public Class GeometryJobsBTests
         GeometryJobsATests.AddTile(CType(Table(host, "TerrainTiles"), IFeatureClass), x - 110, 1600, 0, "Terrain", m_sDir)
     End Sub
 
-    ''' <summary>On tiles overlapping at the example's area (at x), it lies in both and gets its positions once; a new area crossing their edges is told of.</summary>
+    ''' <summary>On tiles overlapping at the example's area or line (at x), it lies in both and gets its positions or profile
+    ''' once; a new one crossing their edges is told of.</summary>
     <Theory>
     <InlineData("BlockedPositions", "BlockedObs", "BlockedPositions", "BO2DID", 1245)>
     <InlineData("IneffPositions", "InEffAreas", "IneffectivePositions", "IA2DID", 1380)>
-    Public Sub PositionsOnTilesTakeEachAreaOnceAndTellOfOneInNoTile(ByVal sClass As String, ByVal sLayer As String, ByVal sTable As String, ByVal s2DID As String, ByVal x As Double)
+    <InlineData("SAConnElev", "SAConnections", "SAConnections3D", "SAC2DID", 1510)>
+    <InlineData("BridgeElev", "Bridges", "Bridges3D", "BC2DID", 1400)>
+    <InlineData("InWeirElev", "InlineStructures", "InlineStructures3D", "IS2DID", 1200)>
+    <InlineData("LatWeirElev", "LateralStructures", "LateralStructures3D", "LS2DID", 1500)>
+    <InlineData("LeveeProfile", "Levees", "Levees3D", "Lev2DID", 1420)>
+    Public Sub OnTilesEachFeatureIsDoneOnceAndOneInNoTileIsToldOf(ByVal sClass As String, ByVal sLayer As String, ByVal sResult As String, ByVal s2DID As String, ByVal x As Double)
         Dim host As ArcMapHost.ExtensionHost = StartHost(bTiled:=True)
         AddTilesOverlappingAt(host, x)
         Dim oHydroID As Object = V(Rows(host, sLayer).First(), "HydroID")
-        Dim f As IFeature = CType(Table(host, sLayer), IFeatureClass).CreateFeature()
-        f.Shape = Box(x - 125, 2370, x + 125, 2390)
+        Dim fc As IFeatureClass = CType(Table(host, sLayer), IFeatureClass)
+        Dim f As IFeature = fc.CreateFeature()
+        f.Shape = If(fc.ShapeType = esriGeometryType.esriGeometryPolygon, CType(Box(x - 125, 2370, x + 125, 2390), IGeometry), Line(x - 125, 2370, x + 125, 2370))
         f.Value(f.Fields.FindField("HydroID")) = 999
         f.Store()
         Using d As New Dialogs()
             Click(host, "clsMGeom" & sClass)
             Assert.Contains(": Failed to convert 1 ", Assert.Single(d.Texts))
         End Using
-        Assert.Equal(oHydroID, V(Assert.Single(Rows(host, sTable)), s2DID))
-    End Sub
-
-    ''' <summary>On tiles overlapping at the example's line (at x), it lies in both and gets one profile; a new line crossing their edges is told of.</summary>
-    <Theory>
-    <InlineData("SAConnElev", "SAConnections", "SAC2DID", 1510)>
-    <InlineData("BridgeElev", "Bridges", "BC2DID", 1400)>
-    <InlineData("InWeirElev", "InlineStructures", "IS2DID", 1200)>
-    <InlineData("LatWeirElev", "LateralStructures", "LS2DID", 1500)>
-    <InlineData("LeveeProfile", "Levees", "Lev2DID", 1420)>
-    Public Sub ProfilesOnTilesTakeEachLineOnceAndTellOfOneInNoTile(ByVal sKind As String, ByVal sLayer As String, ByVal s2DID As String, ByVal x As Double)
-        Dim host As ArcMapHost.ExtensionHost = StartHost(bTiled:=True)
-        AddTilesOverlappingAt(host, x)
-        Dim oHydroID As Object = V(Rows(host, sLayer).First(), "HydroID")
-        Dim f As IFeature = CType(Table(host, sLayer), IFeatureClass).CreateFeature()
-        f.Shape = Line(x - 125, 2370, x + 125, 2370)
-        f.Value(f.Fields.FindField("HydroID")) = 999
-        f.Store()
-        Using d As New Dialogs()
-            Click(host, "clsMGeom" & sKind)
-            Assert.Contains(": Failed to convert 1 ", Assert.Single(d.Texts))
-        End Using
-        Assert.Equal(oHydroID, V(Assert.Single(Rows(host, sLayer & "3D")), s2DID))
+        Assert.Equal(oHydroID, V(Assert.Single(Rows(host, sResult)), s2DID))
     End Sub
 
     <Fact>
